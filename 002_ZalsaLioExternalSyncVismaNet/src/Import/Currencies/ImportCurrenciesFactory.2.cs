@@ -1,0 +1,36 @@
+using ZalsaLio.Core.Services.ImportedCurrency;
+using ZalsaLio.Core.SharedKernel.ExternalSync;
+using ZalsaLio.Core.Types.ExternalSync;
+using ZalsaLio.ExternalSync.VismaNet.ApiClient;
+
+namespace ZalsaLio.ExternalSync.VismaNet.Import.Currencies
+{
+    /// <summary>
+    /// Creates currency imports. Each Create call builds a new config and API client around the one
+    /// shared currency service.
+    /// </summary>
+    public class ImportCurrenciesFactory : IExternalSyncFactory
+    {
+        private readonly IImportedCurrencyService _service;
+
+        public ImportCurrenciesFactory(IImportedCurrencyService service)
+        {
+            _service = service;
+        }
+
+        public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
+        {
+            // Only resource type 364 selects this factory.
+            return externalSyncConfig.ResourceType == 364;
+        }
+
+        public IExternalSync Create(ExternalSyncConfig syncConfig)
+        {
+            var config = new ImportCurrenciesConfig(syncConfig);
+
+            var client = new VismaNetApiClient(config);
+
+            return new ImportCurrencies(config, client, _service);
+        }
+    }
+}

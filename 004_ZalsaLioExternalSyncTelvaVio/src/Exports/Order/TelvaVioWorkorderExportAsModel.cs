@@ -1,0 +1,39 @@
+using System.Collections.Generic;
+using ZalsaLio.Core.Services.Workorder;
+using ZalsaLio.Core.SharedKernel.Mapping.ExportMapping;
+using ZalsaLio.Core.Types.DynamicMapping;
+using ZalsaLio.Core.Types.DynamicQuery;
+
+namespace ZalsaLio.ExternalSync.TelvaVio.Exports.Order
+{
+    /// <summary>
+    /// Tells the export which work orders to read and how to map each one.
+    /// </summary>
+    internal class TelvaVioWorkorderExportAsModel : IExportAsModel
+    {
+        public IWorkorderQueryModel Query { get; }
+        /// <summary>
+        /// Run passes the same literal as the external-system filter.
+        /// </summary>
+        public string ExternalSystem => "telvavio";
+
+        /// <summary>
+        /// Builds a new list on every read.
+        /// </summary>
+        public IEnumerable<IDynamicExportDefaultMapping<IWorkorderModelResult>> DefaultMappings =>
+            new List<DynamicExportDefaultMapping<IWorkorderModelResult>>
+            {
+                new("ExternalReference", order => order.Id),
+                new("WorkorderId", order => order.ExternalReference),
+                new("Status", order => order.Status),
+                new("Company", order => order.Company),
+                new("ExternalSystem", order => order.ExternalSystem),
+                new("Modified", order => order.Modified)
+            };
+
+        public TelvaVioWorkorderExportAsModel(IWorkorderQueryModel query)
+        {
+            Query = query;
+        }
+    }
+}

@@ -1,0 +1,6 @@
+namespace ZalsaLio.BackgroundWorkers.ExportEnvironments.PortalAdminApiClient.Response;
+
+public class GetCompanyByFiscalIdResponse
+{
+    public int companyId { get; set; }
+}

@@ -1,0 +1,6 @@
+namespace ZalsaLio.ExternalSync.EmailSender.Interfaces;
+
+public interface ISyncProvider
+{
+    void Run();
+}

@@ -1,0 +1,6 @@
+namespace ZalsaLio.ExternalSync.EmailSender;
+    
+public enum ResourceType
+{
+    EmailSender = 246,
+}

@@ -1,0 +1,9 @@
+namespace ZalsaLio.ExternalSync.FTP
+{
+    public enum FilePostProcessAction
+    {
+        None,
+        Move,
+        Delete
+    }
+}

@@ -1,0 +1,54 @@
+using ZalsaLio.Core.SharedKernel.ExternalSync;
+using ZalsaLio.ExternalSync.BL.ApiClient;
+using ZalsaLio.ExternalSync.BL.ApiClient.Import;
+using ZalsaLio.ExternalSync.BL.ApiClient.Interface;
+using ZalsaLio.Core.Services.ImportedArticle;
+using System.Linq;
+
+namespace ZalsaLio.ExternalSync.BL.Import.Articles
+{
+    /// <summary>
+    /// Fetches all Company's articles from the API and imports them to imported article.
+    /// </summary>
+    public class ImportArticlesIntegration : BaseExternalSync
+    {
+        private readonly ImportArticlesConfig _config;
+        private readonly IBjornLundenApiClient _client;
+        private readonly IImportedArticleService _importService;
+
+        public ImportArticlesIntegration(ImportArticlesConfig config, IBjornLundenApiClient client, IImportedArticleService importService)
+        {
+            _config = config;
+            _client = client;
+            _importService = importService;
+        }
+
+        public override IExternalSyncResult Run()
+        {
+            // On resync, all imported articles are deleted before anything is fetched. An empty
+            // API list then leaves the company with none.
+            if (_config.Resync)
+            {
+                _importService.DeleteAll(_config.CompanyId);
+            }
+
+            // Company details are fetched once per run and shared by every article model, because
+            // VAT depends on them. A failing request here ends the run before any article is
+            // imported.
+            var companyDetails = _client.Get<CompanyResponse>(new Endpoint(_config.Url, $"details")).Result;
+            var articlesFromApi = _client.List<ArticleResponse>(new Endpoint(_config.Url, $"article")).Result.ToList();
+
+            if (!articlesFromApi.Any())
+            {
+                return NoChanges();
+            }
+
+            foreach (var article in articlesFromApi)
+            {
+                _importService.Import(new ImportArticleModel(article, companyDetails, _config));
+            }
+
+            return CompletedWithChanges();
+        }
+    }
+}

@@ -1,0 +1,25 @@
+using ZalsaLio.Core.Types.__ExternalSync;
+using System;
+
+namespace ZalsaLio.ExternalSync.BL.Import.CostBearers
+{
+    public class ImportCostBearersConfig : AuthenticationConfiguration
+    {
+        private readonly ExternalSyncConfig _config;
+
+        public ImportCostBearersConfig(ExternalSyncConfig config) : base(config)
+        {
+            _config = config;
+        }
+
+        /// <summary>
+        /// A missing company becomes int.MinValue rather than null.
+        /// </summary>
+        public int CompanyId => _config.Company.GetValueOrDefault(int.MinValue);
+        public bool Resync => _config.Status == 2;
+        /// <summary>
+        /// Null on resync; otherwise the stored Sync value.
+        /// </summary>
+        public DateTime? FetchFrom => !Resync ? _config.Sync : ((DateTime?) null);
+    }
+}

@@ -1,0 +1,52 @@
+using System.Linq;
+using ZalsaLio.Core.Services.ImportedProject;
+using ZalsaLio.Core.SharedKernel.ExternalSync;
+using ZalsaLio.ExternalSync.BL.ApiClient;
+using ZalsaLio.ExternalSync.BL.ApiClient.Import;
+using ZalsaLio.ExternalSync.BL.ApiClient.Interface;
+
+namespace ZalsaLio.ExternalSync.BL.Import.Projects;
+
+public class ImportProjectsIntegration : BaseExternalSync
+{
+    private readonly ImportProjectsConfig _config;
+    private readonly IBjornLundenApiClient _client;
+    private readonly IImportedProjectService _importService;
+
+    public ImportProjectsIntegration(
+        ImportProjectsConfig config,
+        IBjornLundenApiClient client,
+        IImportedProjectService importService)
+    {
+        _config = config;
+        _client = client;
+        _importService = importService;
+    }
+
+    public override IExternalSyncResult Run()
+    {
+        // Clearing runs before the fetch, so a fetch that fails afterwards leaves no imported
+        // projects for the company.
+        if (_config.Resync)
+        {
+            _importService.DeleteAll(_config.CompanyId);
+        }
+        
+        var endpoint = new Endpoint(_config.Url, "project");
+        var listOfProjects = _client.List<ProjectResponse>(endpoint).Result.ToList();
+
+        // An empty list reports no changes, even when a resync has just deleted the earlier
+        // projects.
+        if (!listOfProjects.Any())
+        {
+            return NoChanges();
+        }
+
+        foreach (var project in listOfProjects)
+        {
+            _importService.Import(new ImportProjectModel(project, _config));
+        }
+
+        return CompletedWithChanges();
+    }
+}

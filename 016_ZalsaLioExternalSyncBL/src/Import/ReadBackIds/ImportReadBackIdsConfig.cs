@@ -1,0 +1,24 @@
+using ZalsaLio.Core.Types.__ExternalSync;
+
+namespace ZalsaLio.ExternalSync.BL.Import.ReadBackIds
+{
+    public class ImportReadBackIdsConfig : AuthenticationConfiguration
+    {
+        private readonly ExternalSyncConfig _config;
+
+        public ImportReadBackIdsConfig(ExternalSyncConfig config) : base(config)
+        {
+            _config = config;
+        }
+
+        /// <summary>
+        /// A missing company becomes int.MinValue rather than null.
+        /// </summary>
+        public int CompanyId => _config.Company.GetValueOrDefault(int.MinValue);
+        public bool Resync => _config.Status == 2;
+        /// <summary>
+        /// Null on resync; otherwise the stored Sync value.
+        /// </summary>
+        public System.DateTime? FetchFrom => !Resync ? _config.Sync : ((System.DateTime?) null);
+    }
+}

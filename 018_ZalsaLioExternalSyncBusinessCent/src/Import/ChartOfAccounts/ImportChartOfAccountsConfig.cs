@@ -1,0 +1,34 @@
+using System;
+using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.ExternalSync.BusinessCentral.Authentication;
+
+namespace ZalsaLio.ExternalSync.BusinessCentral.Import.ChartOfAccounts;
+
+/// <summary>
+/// Chart-of-accounts sync settings, read from the shared sync record on every property access.
+/// </summary>
+public class ImportChartOfAccountsConfig : AuthenticationConfiguration
+{
+    private readonly ExternalSyncConfig _config;
+
+    public ImportChartOfAccountsConfig(ExternalSyncConfig config)
+        : base(config)
+    {
+        _config = config;
+    }
+
+    public int CompanyId =>
+        _config.Company ?? throw new NullReferenceException("Company is null");
+
+    /// <summary>
+    /// Only Status 2 selects the delete-all-then-import path.
+    /// </summary>
+    public bool Resync => _config.Status == 2;
+
+    public DateTime FetchFrom => DateTimeHandler.SetFetchFrom(_config);
+
+    /// <summary>
+    /// A missing Parameter1 throws when the endpoint is built.
+    /// </summary>
+    public string Url => _config.Parameter1 ?? throw new NullReferenceException("Parameter1 is null");
+}

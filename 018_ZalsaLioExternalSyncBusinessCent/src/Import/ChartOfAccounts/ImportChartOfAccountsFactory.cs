@@ -1,0 +1,33 @@
+using ZalsaLio.Core.Services.ExternalSync;
+using ZalsaLio.Core.Services.ImportedAccount;
+using ZalsaLio.Core.SharedKernel.ExternalSync;
+using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
+
+namespace ZalsaLio.ExternalSync.BusinessCentral.Import.ChartOfAccounts;
+
+/// <summary>
+/// Builds the chart-of-accounts import for sync records of resource type 328.
+/// </summary>
+public class ImportChartOfAccountsFactory : IExternalSyncFactory
+{
+    private readonly IImportedAccountService _service;
+
+    public ImportChartOfAccountsFactory(IImportedAccountService service)
+    {
+        _service = service;
+    }
+
+    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) =>
+        externalSyncConfig.ResourceType == 328;
+
+    /// <summary>
+    /// Config and client are new per sync, while the account service is shared.
+    /// </summary>
+    public IExternalSync Create(ExternalSyncConfig syncConfig)
+    {
+        var config = new ImportChartOfAccountsConfig(syncConfig);
+        var client = new BusinessCentralApiClient(config);
+        return new ImportChartOfAccounts(config, client, _service);
+    }
+}

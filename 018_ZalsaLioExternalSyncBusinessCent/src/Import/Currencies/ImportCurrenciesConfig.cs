@@ -1,0 +1,34 @@
+using ZalsaLio.ExternalSync.BusinessCentral.Authentication;
+using System;
+
+namespace ZalsaLio.ExternalSync.BusinessCentral.Import.Currencies
+{
+    public class ImportCurrenciesConfig : AuthenticationConfiguration
+    {
+        private readonly Core.Types.__ExternalSync.ExternalSyncConfig _config;
+
+        public ImportCurrenciesConfig(Core.Types.__ExternalSync.ExternalSyncConfig config) : base(config)
+        {
+            _config = config;
+        }
+
+        /// <summary>
+        /// Run reads this before DeleteAll, so a missing Company throws before anything is deleted.
+        /// </summary>
+        public int CompanyId => _config.Company ?? throw new NullReferenceException("Company is null");
+        /// <summary>
+        /// If true, remove all data on company and replace with currencies from api.
+        /// This will clean up deleted currencies.
+        /// </summary>
+        public bool Resync => _config.Status == 2;
+        /// <summary>
+        /// Converted to UTC in Run before it bounds the modified-since filter.
+        /// </summary>
+        public DateTime FetchFrom => DateTimeHandler.SetFetchFrom(_config);
+        /// <summary>
+        /// Base address for the currencies endpoint; a null Parameter1 throws.
+        /// </summary>
+        public string Url =>
+            _config.Parameter1 ?? throw new NullReferenceException("Parameter1 is null");
+    }
+}

@@ -1,0 +1,2 @@
+Partial Module NavIntegration
+End Module

@@ -1,0 +1,32 @@
+using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
+using ZalsaLio.ExternalSync.BriljantAsp.Imports.ReadBackId.Interfaces;
+
+namespace ZalsaLio.ExternalSync.BriljantAsp.Imports.ReadBackId.Providers;
+
+/// <summary>
+/// Used only for Project object types. Each Create returns a new provider that holds no state.
+/// </summary>
+public class ReadBackProjectFactory : IBriljantAspReadbackFactory
+{
+    public bool AppliesTo(ExternalSyncObjectType externalSyncObjectType)
+    {
+        return externalSyncObjectType == ExternalSyncObjectType.Project;
+    }
+
+    public IBriljantAspReadbackProvider Create()
+    {
+        return new ReadBackProject();
+    }
+}
+
+/// <summary>
+/// Run always reports true and never contacts the accounting system.
+/// </summary>
+public class ReadBackProject : IBriljantAspReadbackProvider
+{
+    public bool Run(ExternalSyncReadBack readBack, BriljantAspReadBackIdConfig config)
+    {
+        return true;
+    }
+}

@@ -1,0 +1,11 @@
+using ZalsaLio.ExternalSync.Biluppgifter.BiluppgifterApi.ResponseClasses;
+
+namespace ZalsaLio.ExternalSync.Biluppgifter.BiluppgifterApi;
+
+public class BiluppgifterApiVehicleInspectionDtoResult
+{
+    /// <summary>
+    /// No JsonPropertyName, so binding follows the serializer's naming and case options.
+    /// </summary>
+    public endpoint_Vehicle_Inspection_Data Data { get; set; }
+}

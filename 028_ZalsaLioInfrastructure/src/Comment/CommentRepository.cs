@@ -1,0 +1,71 @@
+using ZalsaLio.Core.Infrastructure.Comment;
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using ZalsaLio.Core.SharedKernel.Configuration;
+using ZalsaLio.EntityFramework;
+
+namespace ZalsaLio.Infrastructure.Comment
+{
+    public class CommentRepository : ICommentRepository
+    {
+        private readonly ISystemOptions _systemOptions;
+
+        public CommentRepository(ISystemOptions systemOptions)
+        {
+            _systemOptions = systemOptions;
+        }
+
+        /// <summary>
+        /// Returns ids of comments that are not deleted, have type 8 and int_system other than 1,
+        /// and were created strictly after date. A null e-mail flag counts as not yet notified,
+        /// like any value other than 1.
+        /// </summary>
+        public IEnumerable<int> GetCommentsNotNotified(DateTime date)
+        {
+            using (Entities context = Entities.ConnectToSqlServer(_systemOptions.DatabaseConnectionString))
+            {
+	            int commentType = 8;
+	            var commentsQuery = context.comment
+					.Where(comments => comments.bit_deleted == false && comments.int_type == commentType
+	                                                                      && comments.int_system != 1
+	                                                                      && (comments.int_notified_email == null || comments.int_notified_email != 1)
+	                                                                      && comments.time_date > date)
+					.Select(comments => comments.id);
+
+				// The ids are materialized here because the context is disposed when the method
+				// returns.
+				var commentsList = commentsQuery.ToList();
+	            return commentsList;
+            };
+        }
+
+        /// <summary>
+        /// Setting the flag to 1 removes this comment from GetCommentsNotNotified results. Each
+        /// call marks one comment and saves it in its own context.
+        /// </summary>
+        public void UpdateNotifiedComments(int idNotified)
+        {
+            using (Entities context = Entities.ConnectToSqlServer(_systemOptions.DatabaseConnectionString))
+            {
+				context.comment.FirstOrDefault(x => x.id == idNotified).int_notified_email = 1;
+
+                context.SaveChanges();
+            };
+        }
+    }
+    
+    public class CommentToNotifyDTOResult: Core.Infrastructure.Comment.ICommentToNotifyRepositoryDTOResult
+    {
+		public int Id { get; set; }
+	    public string Comment { get; set; }
+		public int WorkorderId { get; set; }
+	    public string WorkingSite { get; set; }
+	    public int SalesmanId { get; set; }
+	    public string SalesmanEmail { get; set; }
+	    public int CommentById { get; set; }
+	    public string CommentBy { get; set; }
+	    public DateTime? CommentDate { get; set; }
+		public int Category { get; set; }
+	}
+}

@@ -1,0 +1,10 @@
+namespace ZalsaLio.ExternalSync.DataPortal.Imports.GoogleMaps
+{
+    public interface IImportGoogleMapsSyncConfig
+    {
+        string IdentityColumn { get; }
+        string Url { get; }
+        string FileNameWithoutExtension { get; }
+        string FileExtension { get; }
+    }
+}

@@ -1,0 +1,52 @@
+using Microsoft.Identity.Client;
+using System;
+using System.Net.Http;
+using System.Net.Http.Headers;
+using System.Threading.Tasks;
+
+namespace ZalsaLio.ExternalSync.PrilaTra.Api.Authentication
+{
+    public class MicrosoftEntraId : IAuthentication
+    {
+        private readonly IOauth2Credentials _credentials;
+
+        /// <summary>
+        /// Cached token, reused by later calls on this instance until it expires.
+        /// </summary>
+        private AuthenticationResult _authentication = null;
+
+        public MicrosoftEntraId(IOauth2Credentials credentials)
+        {
+            _credentials = credentials;
+        }
+
+        public async Task<HttpClient> Authenticate(HttpClient client)
+        {
+            // A token is refetched only once it has expired, so one close to expiry is still sent.
+            if (_authentication == null || _authentication.ExpiresOn < DateTime.Now)
+            {
+                _authentication = await GetAccessToken();
+            }
+
+            client.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", _authentication.AccessToken);
+            // Accept is appended rather than replaced each time this runs on the same client.
+            client.DefaultRequestHeaders.Accept.Add(new MediaTypeWithQualityHeaderValue("application/json"));
+
+            return client;
+        }
+
+        private async Task<AuthenticationResult> GetAccessToken()
+        {
+            var uri = new Uri(_credentials.Authority);
+            // A new confidential client is built per token request, so MSAL's in-memory cache is
+            // not reused; the cached field is the only reuse.
+            return await ConfidentialClientApplicationBuilder
+                .Create(_credentials.ClientId)
+                    .WithClientSecret(_credentials.ClientSecret)
+                    .WithAuthority(uri, true)
+                        .Build()
+                            .AcquireTokenForClient(_credentials.Scope)
+                                .ExecuteAsync();
+        }
+    }
+}

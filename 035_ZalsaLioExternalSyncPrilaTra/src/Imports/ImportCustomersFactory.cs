@@ -1,0 +1,40 @@
+using Microsoft.Extensions.Logging;
+using ZalsaLio.Core.SharedKernel.ExternalSync;
+using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
+using System.Net.Http;
+
+namespace ZalsaLio.ExternalSync.PrilaTra.Imports
+{
+    /// <summary>
+    /// Handles only sync configs whose ResourceType is 439; Create builds the customer import for
+    /// them.
+    /// </summary>
+    public class ImportCustomersFactory : IExternalSyncFactory
+    {
+        private readonly ILogger<ImportCustomersSync> _logger;
+        private readonly IHttpClientFactory _httpClientFactory;
+
+        public ImportCustomersFactory(ILogger<ImportCustomersSync> logger, IHttpClientFactory httpClientFactory)
+        {
+            _logger = logger;
+            _httpClientFactory = httpClientFactory;
+        }
+
+        public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
+        {
+            return externalSyncConfig.ResourceType == 439;
+        }
+
+        /// <summary>
+        /// Each call builds a fresh config, HttpClient and API client, so no state is shared
+        /// between sync runs.
+        /// </summary>
+        public IExternalSync Create(ExternalSyncConfig syncConfig)
+        {
+            var config = new ImportCustomersConfig(syncConfig);
+            var api = new PrilaTraApiClient(_httpClientFactory.CreateClient(), config);
+            return new ImportCustomersSync(_logger, config, api);
+        }
+    }
+}

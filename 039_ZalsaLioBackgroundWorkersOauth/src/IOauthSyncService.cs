@@ -1,0 +1,11 @@
+using System.Threading.Tasks;
+
+namespace ZalsaLio.BackgroundWorkers.Oauth;
+
+/// <summary>
+/// Brings the admin service's identities in line with local salesman records.
+/// </summary>
+public interface IOauthSyncService
+{
+    Task Sync();
+}

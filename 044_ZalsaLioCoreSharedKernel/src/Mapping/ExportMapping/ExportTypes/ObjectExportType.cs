@@ -1,0 +1,23 @@
+using System;
+
+namespace ZalsaLio.Core.SharedKernel.Mapping.ExportMapping.ExportTypes;
+
+public class ObjectExportType : BaseExportType
+{
+    protected override bool Applies(ExportTypeMeta meta)
+    {
+        return true;
+    }
+
+    /// <summary>
+    /// Catch-all handler. It always creates a new instance and replaces any existing value, so the
+    /// type needs a parameterless constructor.
+    /// </summary>
+    protected override ValueTuple<Type, object> Execute(ExportTypeMeta meta)
+    {
+        var currentInstance = Activator.CreateInstance(meta.PropertyType);
+        meta.CurrentPropertyInfo?.SetValue(meta.CurrentTarget, currentInstance);
+
+        return new ValueTuple<Type, object>(meta.PropertyType, currentInstance);
+    }
+}

@@ -1,0 +1,31 @@
+using System;
+using ZalsaLio.Core.SharedKernel.Extensions;
+using ZalsaLio.Core.Types.__ExternalSync;
+
+namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.Currencies
+{
+    public class ImportCurrenciesConfig
+    {
+        private readonly ExternalSyncConfig _config;
+
+        public ImportCurrenciesConfig(ExternalSyncConfig config)
+        {
+            _config = config;
+        }
+
+        /// <summary>
+        /// Throws on every read while Company is unset.
+        /// </summary>
+        public int CompanyId => _config.Company ?? throw new NullReferenceException("Company is null");
+        public string BaseUrl => _config.Parameter1;
+        public string ClientId => _config.Parameter2;
+        public string ClientSecret => _config.Parameter3;
+        public string IdentityBaseUrl => _config.Parameter4;
+
+        /// <summary>
+        /// Status 2 means full resync; FetchFrom is then null instead of the last Sync time.
+        /// </summary>
+        public bool Resync => _config.Status == 2;
+        public DateTime? FetchFrom => Resync ? null : _config.Sync;
+    }
+}

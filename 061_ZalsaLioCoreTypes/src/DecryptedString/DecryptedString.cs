@@ -1,0 +1,16 @@
+namespace ZalsaLio.Core.Types.DecryptedString
+{
+    public class DecryptedString
+    {
+        private readonly string _value;
+        private readonly IDecryption _decryption;
+
+        public string DecryptedValue => _decryption.Decrypt(_value);
+
+        public DecryptedString(string value, IDecryption encryption = null)
+        {
+            _value = value;
+            _decryption = encryption ?? Decryption.None;
+        }
+    }
+}

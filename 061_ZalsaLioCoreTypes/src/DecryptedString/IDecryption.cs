@@ -1,0 +1,7 @@
+namespace ZalsaLio.Core.Types.DecryptedString
+{
+    public interface IDecryption
+    {
+        string Decrypt(string input);
+    }
+}

@@ -1,0 +1,7 @@
+namespace ZalsaLio.Core.Types.Encryption
+{
+    public interface IEncryption
+    {
+        string Encrypt(string input);
+    }
+}

@@ -1,0 +1,9 @@
+namespace ZalsaLio.Core.Types.Encryption
+{
+    public class PasswordString : EncryptedString
+    {
+        public PasswordString(string value) : base(value, Encryption.Password)
+        {
+        }
+    }
+}

@@ -1,0 +1,7 @@
+namespace ZalsaLio.Core.Types.Enums
+{
+    public enum ArticleProductType
+    {
+        Forbrukning = 2,
+    }
+}

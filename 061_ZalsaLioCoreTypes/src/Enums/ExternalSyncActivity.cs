@@ -1,0 +1,8 @@
+namespace ZalsaLio.Core.Types.Enums
+{
+    public enum ExternalSyncActivity
+    {
+        Idle = 0,
+        Working = 1,
+    }
+}

@@ -1,0 +1,79 @@
+using System;
+using System.ComponentModel.DataAnnotations.Schema;
+
+namespace ZalsaLio.EntityFramework
+{
+    /// <summary>
+    /// Maps to imported_voucher. Every property names its column explicitly, so renaming a property
+    /// leaves the schema unchanged.
+    /// </summary>
+    [Table("imported_voucher")]
+    public class ImportedVoucher
+    {
+        [Column("int_documentno")]
+        public int? DocumentNumber { get; set; }
+        [Column("str_type")]
+        public string Type { get; set; }
+        [Column("int_company")]
+        public int? CompanyId { get; set; }
+        /// <summary>
+        /// Held as a string, so filtering and sorting on it compare text, not dates.
+        /// </summary>
+        [Column("time_date")]
+        public string Date { get; set; }
+        [Column("str_info")]
+        public string Info { get; set; }
+        [Column("dec_sum")]
+        public decimal? Sum { get; set; }
+        [Column("int_project0")]
+        public int? Project0 { get; set; }
+        [Column("int_project1")]
+        public int? Project1 { get; set; }
+        [Column("int_project2")]
+        public int? Project2 { get; set; }
+        [Column("str_yearid")]
+        public string YearId { get; set; }
+        /// <summary>
+        /// The verification value has two columns: an integer one here and a string one,
+        /// str_verification, further down.
+        /// </summary>
+        [Column("int_verification")]
+        public int? int_verification { get; set; }
+        [Column("int_row")]
+        public int? RowId { get; set; }
+        [Column("int_nodelete")]
+        public int? NoDelete { get; set; }
+        /// <summary>
+        /// Id is the key by Entity Framework convention and is the only non-nullable column in this
+        /// class.
+        /// </summary>
+        [Column("id")]
+        public int Id { get; set; }
+        [Column("str_account_number")]
+        public string AccountNumber { get; set; }
+        [Column("int_deleted")]
+        public int? Deleted { get; set; }
+        [Column("guid_id")]
+        public Guid? Guid { get; set; }
+        [Column("str_project")]
+        public string Project { get; set; }
+        [Column("str_dim3")]
+        public string Dimension3 { get; set; }
+        [Column("str_dim4")]
+        public string Dimension4 { get; set; }
+        [Column("str_dim5")]
+        public string Dimension5 { get; set; }
+        [Column("str_dim6")]
+        public string Dimension6 { get; set; }
+        [Column("str_dim7")]
+        public string Dimension7 { get; set; }
+        [Column("str_verification")]
+        public string str_verification { get; set; }
+        [Column("dec_debit")]
+        public decimal? Debit { get; set; }
+        [Column("dec_credit")]
+        public decimal? Credit { get; set; }
+        [Column("str_referencetype")]
+        public string ReferenceType { get; set; }
+    }
+}

@@ -1,0 +1,20 @@
+using System.Xml.Serialization;
+
+namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Case
+{
+	/// <summary>
+	/// Names a classification scheme by id, name and URL, which qualifies the meaning of a class
+	/// code.
+	/// </summary>
+	[XmlRoot(ElementName = "fi2class_scheme")]
+	public class Fi2ClassScheme
+	{
+		[XmlElement(ElementName = "fi2scheme_id")]
+		public string Fi2SchemeId { get; set; }
+		[XmlElement(ElementName = "fi2scheme_name")]
+		public string Fi2SchemeName { get; set; }
+		[XmlElement(ElementName = "fi2scheme_url")]
+		public string Fi2SchemeUrl { get; set; }
+	}
+
+}

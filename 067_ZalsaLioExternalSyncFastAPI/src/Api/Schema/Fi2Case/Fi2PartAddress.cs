@@ -1,0 +1,39 @@
+using System;
+using System.Collections.Generic;
+using System.Xml.Serialization;
+
+namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Case
+{
+	[XmlRoot(ElementName = "fi2part_address")]
+	public class Fi2PartAddress
+	{
+		[XmlElement(ElementName = "fi2addr_class")]
+		public Fi2AddrClass Fi2AddrClass { get; set; }
+		[XmlElement(ElementName = "fi2addr_descr")]
+		public Fi2AddrDescr Fi2AddrDescr { get; set; }
+		[XmlElement(ElementName = "fi2addr_addrline")]
+		public List<Fi2AddrAddrline> Fi2AddrAddrline { get; set; }
+		/// <summary>
+		/// Parsed as int, so an empty or non-numeric zipcode fails deserialization, and leading
+		/// zeros are dropped when written back.
+		/// </summary>
+		[XmlElement(ElementName = "fi2addr_zipcode")]
+		public int Fi2AddrZipcode { get; set; }
+		[XmlElement(ElementName = "fi2addr_city")]
+		public string Fi2AddrCity { get; set; }
+		[XmlElement(ElementName = "fi2addr_country")]
+		public string Fi2AddrCountry { get; set; }
+		[XmlElement(ElementName = "fi2addr_region")]
+		public string Fi2AddrRegion { get; set; }
+		[XmlElement(ElementName = "fi2addr_tel")]
+		public List<Fi2AddrTel> Fi2AddrTel { get; set; }
+		[XmlAttribute(AttributeName = "guid")]
+		public string Guid { get; set; }
+		/// <summary>
+		/// Holds any loose text inside the element, apart from the child elements.
+		/// </summary>
+		[XmlText]
+		public string Text { get; set; }
+	}
+
+}

@@ -1,0 +1,19 @@
+using System.Xml.Serialization;
+
+namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Order
+{
+    /// <summary>
+    /// Used by every class element in this namespace. Its id, name and url qualify the
+    /// fi2class_code beside it.
+    /// </summary>
+    [XmlRoot(ElementName = "fi2class_scheme")]
+    public class Fi2ClassScheme
+    {
+        [XmlElement(ElementName = "fi2scheme_id")]
+        public string Fi2SchemeId { get; set; }
+        [XmlElement(ElementName = "fi2scheme_name")]
+        public string Fi2SchemeName { get; set; }
+        [XmlElement(ElementName = "fi2scheme_url")]
+        public string Fi2SchemeUrl { get; set; }
+    }
+}

@@ -1,0 +1,16 @@
+using System.Xml.Serialization;
+
+namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Order
+{
+    [XmlRoot(ElementName = "fi2cont_tel")]
+    public class Fi2ContTel
+    {
+        [XmlAttribute(AttributeName = "usage")]
+        public string Usage { get; set; }
+        /// <summary>
+        /// Kept as text, unlike the Int32 fi2addr_tel, so any phone format reads without error.
+        /// </summary>
+        [XmlText]
+        public string Text { get; set; }
+    }
+}

@@ -1,0 +1,15 @@
+using System.Collections.Generic;
+using System.Xml.Serialization;
+
+namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Order
+{
+    [XmlRoot(ElementName = "fi2part_ids")]
+    public class Fi2PartIds
+    {
+        /// <summary>
+        /// Every fi2_id child is collected, and each keeps its own usage.
+        /// </summary>
+        [XmlElement(ElementName = "fi2_id")]
+        public List<Fi2Id> Fi2Id { get; set; }
+    }
+}

@@ -1,0 +1,16 @@
+using System.Xml.Serialization;
+
+namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2SpatiSystem
+{
+    /// <summary>
+    /// Only the lang and usage attributes are read into this class.
+    /// </summary>
+    [XmlRoot(ElementName ="fi2spsys_name")]
+    public class Fi2SpsysName
+    {
+        [XmlAttribute(AttributeName ="lang")]
+        public string Lang { get; set; }
+        [XmlAttribute(AttributeName ="usage")]
+        public string Usage { get; set; }
+    }
+}

@@ -1,0 +1,117 @@
+using System.Linq;
+using System.Threading.Tasks;
+using ZalsaLio.Core.SharedKernel.ExternalSync;
+using ZalsaLio.ExternalSync.FastAPI.Api;
+using ZalsaLio.ExternalSync.FastAPI.ValbeTra.Core;
+using ZalsaLio.ExternalSync.FastAPI.Api.Extensions;
+using ZalsaLio.Core.Types.Extensions;
+using ZalsaLio.ExternalSync.FastAPI.ValbeTra.Entities.Workorder;
+
+namespace ZalsaLio.ExternalSync.FastAPI.Import.Order
+{
+    /// <summary>
+    /// Same flow as the Syrerio import without the error report; only created work orders count as
+    /// changes.
+    /// </summary>
+    public class ImportOrder : BaseExternalSync
+    {
+        private readonly IFastApiClient _fastApiClient;
+        private readonly IValbeTraClient _valbeTraClient;
+        private readonly ImportOrderConfig _importCaseConfig;
+        
+        public ImportOrder(IFastApiClient fastApiClient, IValbeTraClient valbeTraClient, ImportOrderConfig importCaseConfig)
+        {
+            _fastApiClient = fastApiClient;
+            _valbeTraClient = valbeTraClient;
+            _importCaseConfig = importCaseConfig;
+        }
+        
+        #pragma warning disable 618
+        /// <summary>
+        /// Orders run one at a time, blocking on each; an exception stops the loop, so later orders
+        /// are not attempted.
+        /// </summary>
+        public override IExternalSyncResult Run()
+        {
+            var orders = _fastApiClient
+                .GetOrdersAsync(_importCaseConfig.FetchFrom)
+                .GetAwaiter()
+                .GetResult()
+                .ToList();
+            
+            if (orders.None())
+            {
+                return NoChanges();
+            }
+            
+            var propertyFinder = PropertyFinder.Create(_fastApiClient);
+            var hasChanges = false;
+
+            foreach(var order in orders)
+            {
+                // ProcessOrder sits left of || so it is called every iteration; hasChanges first
+                // would short-circuit after the first creation.
+                hasChanges = ProcessOrder(order, propertyFinder).GetAwaiter().GetResult() || hasChanges;
+            }
+            
+            return Completed(hasChanges);
+        }
+        
+        private async Task<bool> ProcessOrder(Api.Schema.Fi2Order.Fi2Order order, PropertyFinder propertyFinder)
+        {
+            // Orders lacking a contractor name are imported even with a filter set; only a
+            // non-empty, case-sensitively different name is skipped.
+            if (!string.IsNullOrEmpty(_importCaseConfig.OrderContractorActorFullNameFilter))
+            {
+                var orderCompanyActorFullName = order.Fi2OrderContractor?.Fi2ActorPartner?.Fi2PartFullname ?? string.Empty;
+
+                if (!string.IsNullOrEmpty(orderCompanyActorFullName) && orderCompanyActorFullName != _importCaseConfig.OrderContractorActorFullNameFilter)
+                {
+                    return false;
+                }
+            }
+            
+            // Only the first "fi2case" parent counts; if none, the case stays null and the import
+            // still proceeds.
+            var caseId = order.Fi2OrderParentobject
+                .FirstOrDefault(x => x.Fi2Item == "fi2case")?.Fi2ParentIds.Fi2Id;
+
+            var fi2Case = string.IsNullOrEmpty(caseId) ? null : await _fastApiClient.GetFi2CaseAsync(caseId);
+
+            var spaceId = order.Fi2OrderParentobject
+                .FirstOrDefault(x => x.Fi2Item == "fi2space")?.Fi2ParentIds.Fi2Id;
+
+            var fi2Space = string.IsNullOrEmpty(spaceId) ? null : await _fastApiClient.GetFi2SpaceAsync(spaceId);
+            
+            var spatiSystemId = fi2Space?.Fi2SpaceParentobject?.Fi2ParentIds?.Fi2Id;
+
+            var fi2SpatiSystem = string.IsNullOrEmpty(spatiSystemId) ? null : await _fastApiClient.GetFi2SpatiSystemAsync(spatiSystemId);
+
+            var property = await order.FindPropertyAsync(propertyFinder);
+            
+            var importResult = await _valbeTraClient.Workorder.Commands.ImportAsync(new ImportWorkorderCommand
+            {
+                Data = new ImportOrderData(order, property, fi2Case, fi2Space, fi2SpatiSystem),
+                CompanyId = _importCaseConfig.CompanyId,
+                DefaultProject = _importCaseConfig.DefaultProject,
+                ExternalSystem = _importCaseConfig.SystemName,
+                UpdateIfExists = _importCaseConfig.UpdateIfExists,
+                ExistingProjectRequired = true
+            });
+
+            // Any result other than Created counts as no change and skips write-back.
+            if (importResult.ImportResult != ImportResult.Created)
+            {
+                return false;
+            }
+
+            if (_importCaseConfig.WriteBackWorkorderId)
+            {
+                order.SetComment(importResult.Data.Id.ToString());
+                await _fastApiClient.Update(order);
+            }
+            
+            return true;
+        }
+    }
+}

@@ -1,0 +1,11 @@
+namespace ZalsaLio.Core.Infrastructure.ImportedPriceList
+{
+    public interface IImportedPriceListDto
+    {
+        string No { get; }
+        int? Company { get; }
+        string Name { get; }
+        string Note { get; }
+        int? NoDelete { get; }
+    }
+}

@@ -1,0 +1,7 @@
+namespace ZalsaLio.ExternalSync.Edi.Shared
+{
+    public interface IPriceUpdater
+    {
+        void UpdateEdiPrices(int id, bool skipArticleUnitMatch);
+    }
+}

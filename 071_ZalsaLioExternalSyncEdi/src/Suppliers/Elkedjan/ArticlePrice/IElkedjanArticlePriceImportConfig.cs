@@ -1,0 +1,13 @@
+using ZalsaLio.ExternalSync.Edi.Shared.ArticlePrice;
+
+namespace ZalsaLio.ExternalSync.Edi.Suppliers.Elkedjan.ArticlePrice
+{
+    /// <summary>
+    /// Adds separate article and discount file settings to the shared price import settings.
+    /// </summary>
+    public interface IElkedjanArticlePriceImportConfig : IArticlePriceImportConfig
+    {
+        string ArticleFile { get; }
+        string DiscountFile { get; }
+    }
+}
