@@ -3,6 +3,8 @@ using System.Globalization;
 
 namespace ZalsaLio.Core.Types.Extensions.String.ToDateTime
 {
+	using DateTime = System.DateTime;
+
 	public static class StringToNullableDateTime
 	{
 		public static DateTime? ToNullableDateTime(this string input)
