@@ -1,10 +1,13 @@
+using System;
 using System.Collections.Generic;
+using System.Data.SqlClient;
 using System.Data.Entity;
 using System.Data.Entity.Infrastructure;
 using System.Data.Entity.ModelConfiguration.Conventions;
 using System.Data.Entity.Utilities;
 using System.Data.Entity.Validation;
 using System.Linq;
+using ZalsaLio.EntityFramework.Queries;
 
 namespace ZalsaLio.EntityFramework
 {
@@ -25,6 +28,29 @@ namespace ZalsaLio.EntityFramework
         public static Entities ConnectToSqlServer(string connectionString)
         {
             return new Entities(connectionString);
+        }
+
+        /// <summary>
+        /// The article with this number, its unit name (the object_value of the property named
+        /// unitProperty) and the company's imported article linked to it; null when no article has
+        /// this number.
+        /// </summary>
+        public PreInvoiceLineManualArticleDtoResult GetPreInvoiceLineManualArticle(int companyId, string articleNo, string unitProperty)
+        {
+            return Database.SqlQuery<PreInvoiceLineManualArticleDtoResult>(
+                @"SELECT TOP 1 a.int_unit AS Unit, ov.str_name AS UnitName, a.dec_pricebuy AS PriceBuy, a.dec_price AS Price,
+                    a.str_no AS ArticleNo, a.str_name AS Name, a.int_supplier AS Supplier, a.int_producttype AS ProductType,
+                    ia.str_no AS ImportedArticleNo, ia.str_name AS ImportedName
+                FROM article a
+                LEFT JOIN object_property op ON op.str_name = @unitProperty
+                LEFT JOIN object_value ov ON ov.int_property = op.id AND ov.int_no = a.int_unit
+                LEFT JOIN article_imported_link ail ON ail.int_article = a.id AND ail.int_company = @companyId
+                LEFT JOIN imported_article ia ON ia.int_company = ail.int_company AND ia.str_no = ail.str_imported_articleno
+                WHERE a.str_no = @articleNo
+                ORDER BY a.id",
+                new SqlParameter("@companyId", companyId),
+                new SqlParameter("@articleNo", (object)articleNo ?? DBNull.Value),
+                new SqlParameter("@unitProperty", (object)unitProperty ?? DBNull.Value)).FirstOrDefault();
         }
 
         protected override void OnModelCreating(DbModelBuilder modelBuilder)

@@ -7,6 +7,13 @@ namespace ZalsaLio.Core.Types.DynamicQuery
         LessThan = 2,
         GreaterThan = 3,
         LessOrEqualThan = 4,
-        GreaterOrEqualThan = 5
+        GreaterOrEqualThan = 5,
+        Equal = Equals,
+        EqualTo = Equals,
+        IsEqual = Equals,
+        IsGreaterThan = GreaterThan,
+        GreaterOrEqualTo = GreaterOrEqualThan,
+        GreaterThanOrEqual = GreaterOrEqualThan,
+        GTEq = GreaterOrEqualThan
     }
 }

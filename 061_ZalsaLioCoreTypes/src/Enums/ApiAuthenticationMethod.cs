@@ -12,5 +12,9 @@ namespace ZalsaLio.Core.Types.Enums
         ScramSha1 = 8,
         ScramSha256 = 9,
         Vapid = 10,
+        BasicAuth = Basic,
+        BasicAuthentication = Basic,
+        OAuth = Oauth,
+        OAuth2 = Oauth,
     }
 }

@@ -4,5 +4,7 @@ namespace ZalsaLio.Core.Types.Enums
     {
         Idle = 0,
         Working = 1,
+        Inactive = Idle,
+        Active = Working,
     }
 }

@@ -15,5 +15,25 @@ namespace ZalsaLio.Core.Types.Enums
         Articleorder = 10,
         InvoiceAccrual = 20,
         SalaryReport = 24,
+        PROJECT = Project,
+        ExportProject = Project,
+        CustomerInvoice = Invoice,
+        PreInvoice = Invoice, // the VB code writes object type 2 back to preinvoice
+        StandardCost = SupplierInvoice,
+        SUPPLIER = Supplier,
+        SupplierCreate = Supplier,
+        // 056 compares these two with ExternalSyncConfig.ResourceType: ExternalSyncType numbers.
+        Account = 278, // ImportVismaeEkonomiV2Accounts
+        Export = 281, // ExportVismaeEkonomiV2
+        // Nothing names a number for these; 11 and 12 are kept by 028 and so left alone.
+        TimeReport_VehicleImportedVoucher = 25,
+        ArticleWrite = 26,
+        CustomerWrite = 27,
+        PriceWrite = 28,
+        ProjectWrite = 29,
+        InvoiceType = 30,
+        WorkorderLine = 31,
+        InvoiceInvoice = 32,
+        Location = 33,
     }
 }

@@ -5,7 +5,7 @@ namespace ZalsaLio.Core.Types.Enums;
 /// declaration order. Changing a number changes which job an existing int stands for. C# accepts
 /// duplicate values in an enum without error, so check the whole list before adding a member. The
 /// numbers are scattered: 102 sits among the 40s, and 500 is the highest. Unused gaps include 316,
-/// 412, 413 and 447 to 499.
+/// 412, 413 and 467 to 499.
 /// </summary>
 public enum ExternalSyncType
 {
@@ -466,7 +466,39 @@ public enum ExternalSyncType
 	FlintlabImportTimeReports = 445,
 	AceveOcrSupplierInvoiceHistory = 446,
 	/// <summary>
-	/// 500 leaves 447 to 499 unused. A new member can take any number in that range but not 500.
+	/// 500 leaves 467 to 499 unused. A new member can take any number in that range but not 500.
 	/// </summary>
 	IfsImportCustomer = 500,
+
+	// Other names callers use for existing numbers.
+	VismaNetExport = ExportVismaNet,
+	KundfakturorVismaNetImport = ImportVismaNetCustomerInvoices,
+	IMPORT_ORDERS = ImportTelvaVioOrder,
+	IMPORT_REARRANGEMENT = ImportTelvaVioRearrangements,
+	ExportWorkorder = ExportMomentumWorkorder,
+	ExportMelroroWorkorderStatus = ExportRekylWorkorderStatus,
+	ExportMelroroTimereports = ExportRekylTimeReports,
+	UpdateServiceRequestStatus = UpdateEstatelogsServiceRequests,
+
+	// 024 HttpInvokeSync names these; nothing gives their numbers, so they take 447 onwards.
+	VatanSoftItem = 447,
+	VatanSoftWarehouseEntry = 448,
+	VatanSoftCurrentAccount = 449,
+	VatanSoftOtherReceiptWaybillInPersonnel = 450,
+	VatanSoftOtherReceiptWaybillInWarehouse = 451,
+	VatanSoftOtherIssuanceWaybillOutWarehouse = 452,
+	VatanSoftOtherIssuanceWaybillOutPersonnel = 453,
+	VatanSoftOtherWarehouseLoans = 454,
+	VatanSoftBank = 455,
+	VatanSoftBankReceipt = 456,
+	VatanSoftBankPayment = 457,
+	VatanSoftSalesInvoice = 458,
+	VatanSoftPurchaseInvoice = 459,
+	VatanSoftCash = 460,
+	VatanSoftCashReceiptVoucher = 461,
+	VatanSoftPaymentVoucher = 462,
+	VatanSoftCompensations = 463,
+	VatanSoftPromissoryNote = 464,
+	VatanSoftCheck = 465,
+	VatanSoftExchangeRate = 466,
 }

@@ -31,5 +31,23 @@ public enum HouseWorkType
 
 	SOLARCELLS = 21,
 	STORAGESELFPRODUCEDELECTRICTY = 22,
-	CHARGINGSTATIONELECTRICVEHICLE = 23
+	CHARGINGSTATIONELECTRICVEHICLE = 23,
+
+	// Visma eEkonomi names (056).
+	RutBabySitt = BabySitting,
+	RotConstructionWork = Construction,
+	RotElectricalWork = Electrical,
+	RutRemovalServices = RelocationServices,
+	RotGlassSheetMetalWork = GlassAndSheetMetal,
+	RutITServices = ItServices,
+	RutCareClothTextile = ClothingAndFabricCare,
+	RotGroundWork = GroundOrDrainage,
+	RotBrickWork = Masonry,
+	RotPaintDecorateWork = PaintingAndWallpapering,
+	RutOtherCare = PersonalCare,
+	RutHomeAppliances = DomesticApplianceRepair,
+	RutSnowRemove = SnowRemoval,
+	RutCleanJobWork = Cleaning,
+	RutGarden = Gardening,
+	RotPlumbWork = Hvac
 }

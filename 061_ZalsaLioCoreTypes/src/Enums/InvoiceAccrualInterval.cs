@@ -10,5 +10,7 @@ public enum InvoiceAccrualInterval
 	BiMonthly = 2,
 	Quarterly = 3,
 	Semiannually = 6,
-	Annualy = 12
+	Annualy = 12,
+	Bimonthly = BiMonthly,
+	Annually = Annualy
 }

@@ -10,4 +10,8 @@ public enum ProjectStatus
 	Billing = 4,
 	Cancelled = 5,
 	Invoiced = 6,
+	ProjectFinished = Completed,
+	OkToInvoice = Billing,
+	Approved = Invoiced,
+	NotApproved = 7, // nothing names its number
 }

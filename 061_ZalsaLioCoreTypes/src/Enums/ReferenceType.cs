@@ -7,5 +7,8 @@ public enum ReferenceType
 {
 	Unknown = 0,
 	Workorder = 1,
-	Project = 2
+	Project = 2,
+	WorkOrder = Workorder,
+	Workorders = Workorder,
+	OrderInformation = 3
 }

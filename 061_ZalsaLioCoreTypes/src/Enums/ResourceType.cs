@@ -25,4 +25,7 @@ public enum ResourceType
 	Tracking = 17,
 	Crm = 18,
 	ResourceGroup = 19,
+	WORKORDER = Workorder,
+	TIMEREPORT = Timereport,
+	TRACKING = Tracking,
 }

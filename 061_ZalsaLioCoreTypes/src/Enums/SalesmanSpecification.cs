@@ -5,5 +5,6 @@ namespace ZalsaLio.Core.Types.Enums;
 /// </summary>
 public enum SalesmanSpecification
 {
-	ImportByEmployeeNumber = 0
+	ImportByEmployeeNumber = 0,
+	Import = ImportByEmployeeNumber // ImportByEmployeeNumberFactory applies to it
 }

@@ -8,4 +8,5 @@ public enum SmsType
 	Text = 0,
 	Binary = 1,
 	Flash = 2,
+	OneWay = Text,
 }

@@ -16,4 +16,27 @@ public enum SupplierInvoiceStatus
 	Verifiering = 8,
 	Verified = 9,
 	OCR = 10,
+	// Other names callers use. 062 SetStatus stamps time_statusN for each; the VB code keeps
+	// int_status N with time_statusN, so each takes the number of its column.
+	ManareViewOcrSent = Locked,
+	None = Locked,
+	Created = Interpreted,
+	New = Interpreted,
+	Registered = Interpreted,
+	Imported = Interpreted,
+	Completed = ArrivalRegistered,
+	Saved = ArrivalRegistered,
+	WaitingForWO = DefinitiveBooked,
+	Finalized = DefinitiveBooked, // 002 treats the text "3" as finalized
+	InProgress = Canceled,
+	Cancelled = Canceled,
+	Approved = Waiting,
+	Stored = Certified,
+	Exported = Fail,
+	Deleted = Verifiering,
+	Error = Verified,
+	ExportError = Error,
+	ExportFailed = Error,
+	ErrorFromExternalSystem = Error,
+	UnprocessedOCR = OCR,
 }

@@ -8,4 +8,7 @@ public enum SyncStatus
 	Inactive = 0,
 	Active = 1,
 	Resync = 2,
+	Genomfört = Resync, // each caller reads it as a resync
+	Full_Provisioning = Resync,
+	Initial_Sync = Resync,
 }

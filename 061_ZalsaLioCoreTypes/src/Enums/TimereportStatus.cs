@@ -12,4 +12,5 @@ public enum TimereportStatus
 	Started = 3,
 	Canceled = 4, // Used for i-Auditor
 	Waiting = 5,
+	Approved = Certified,
 }

@@ -12,5 +12,9 @@ public enum VehicleHistoryEvent
 	NotInTraffic = 5,
 	Approved = 6,
 	Failed = 7,
-	UsageForbidden = 8
+	UsageForbidden = 8,
+	Created = RegisteredInRekyl,
+	ApprovedForTraffic = Approved,
+	InspectionHasFailed = Failed,
+	InspectionHasRedTag = UsageForbidden // 017 logs a usage ban for it
 }

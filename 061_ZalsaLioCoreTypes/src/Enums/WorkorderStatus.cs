@@ -13,5 +13,36 @@ public enum WorkorderStatus
 	Invoiced = 4,
 	Canceled = 5,
 	New = 6,
-	Undefined = 99
+	Undefined = 99,
+	// Other names callers use. Values 7 and up are new: no caller, SQL or column names one.
+	Planned = Ongoing, // 062 stamps time_status0, the column 049 reads as the first Ongoing time
+	NonStarted = Planned,
+	AwaitingPlanning = Planned,
+	ChangePending = Planned,
+	InProgress = Ongoing,
+	Paused = OnHold,
+	GoingOn = OnHold, // 049 sends the pause command for it
+	Finished = Completed,
+	HasBeenCompleted = Completed,
+	ConfirmedCompleted = Completed,
+	InvoiceReady = Billing,
+	ReadyForInvoice = Billing,
+	PartiallyInvoiced = Billing,
+	Locked = Invoiced,
+	Cancelled = Canceled,
+	Closed = Canceled, // VB closes the project on status 4 and 5
+	AdministrativeHandling = Canceled,
+	MakulateAsCreated = Canceled,
+	Registered = New,
+	Created = New,
+	Unplanned = New,
+	Removed = Undefined,
+	Deleted = Undefined,
+	Started = 7,
+	Report1 = Started,
+	Revementing = 8,
+	PendingComplete = 9,
+	DefinitiveConfirmedCompleted = 10,
+	Hidden = 11,
+	Signoff = 12
 }

@@ -5,7 +5,7 @@ namespace ZalsaLio.Core.Types.Extensions.String.ToDecimal
 {
 	public static class StringToDecimal
 	{
-		public static decimal ToDecimal(this string input, decimal fallbackValue, CultureInfo cultureInfo = null)
+		public static decimal ToDecimal(this string input, decimal fallbackValue = 0, CultureInfo cultureInfo = null)
 		{
 			return input.ToNullableDecimal(cultureInfo) ?? fallbackValue;
 		}

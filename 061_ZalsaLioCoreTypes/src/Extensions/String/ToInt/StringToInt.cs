@@ -9,7 +9,7 @@ namespace ZalsaLio.Core.Types.Extensions.String.ToInt
 		/// <param name="input">the string that should be converted</param>
 		/// <param name="_default">as fallback value if the string is empty or can't be converted</param>
 		/// <returns>the converted int value or the fallback value if something went wrong</returns>
-		public static int ToInt(this string input, int _default)
+		public static int ToInt(this string input, int _default = 0)
 		{
 			if (string.IsNullOrEmpty(input))
 				return _default;

@@ -9,7 +9,7 @@ namespace ZalsaLio.Core.Types.Extensions.String.ToLong
 		/// <param name="input">the string that should be converted</param>
 		/// <param name="_default">as fallback value if the string is empty or can't be converted</param>
 		/// <returns>the converted long value or the fallback value if something went wrong</returns>
-		public static long ToLong(this string input, long _default)
+		public static long ToLong(this string input, long _default = 0)
 		{
 			if (string.IsNullOrEmpty(input))
 				return _default;

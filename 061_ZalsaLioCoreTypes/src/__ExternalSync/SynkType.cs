@@ -1,0 +1,10 @@
+namespace ZalsaLio.Core.Types.__ExternalSync
+{
+	/// <summary>
+	/// external_sync_config.int_status as 056 reads it: 2 is a resync (ExternalSyncConfig.Resync).
+	/// </summary>
+	public enum SynkType
+	{
+		Resynk = 2,
+	}
+}
