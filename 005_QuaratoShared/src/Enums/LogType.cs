@@ -14,6 +14,14 @@ namespace Quarato.Shared.Enums
         IllegalOpening,
         AlotestStart,
         AlcotestFail,
-        AlcotestPass
+        AlcotestPass,
+        ConfigurationChanged,
+        KeyCheckedIn,
+        KeyCheckedOut,
+        ComputerSessionLogging,
+        ServiceDisconnected,
+        AlcoholTest,
+        SystemRestart,
+        SystemShutDown
     }
 }

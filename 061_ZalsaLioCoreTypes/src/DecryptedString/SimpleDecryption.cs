@@ -78,7 +78,7 @@ namespace ZalsaLio.Core.Types.DecryptedString
 
             try
             {
-                var enc = Encoding.Default;
+                var enc = Encoding.GetEncoding(System.Threading.Thread.CurrentThread.CurrentCulture.TextInfo.ANSICodePage); // as Chr: Encoding.Default is UTF-8 under Mono
                 var chars = new char[] { String };
                 var bytes = new byte[2];
 

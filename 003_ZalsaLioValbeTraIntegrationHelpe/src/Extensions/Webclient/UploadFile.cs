@@ -1,4 +1,4 @@
-using MimeMapping;
+using System.Web;
 using System;
 using System.IO;
 
@@ -19,7 +19,7 @@ namespace ZalsaLio.ValbeTra.IntegrationHelper.Extensions.Webclient
         /// </summary>
         public UploadFile(FileInfo fileInfo)
         {
-            ContentType = MimeUtility.GetMimeMapping(fileInfo.FullName);
+            ContentType = MimeMapping.GetMimeMapping(fileInfo.FullName);
             Filename = Path.GetFileName(fileInfo.FullName);
             Stream = File.OpenRead(fileInfo.FullName);
         }

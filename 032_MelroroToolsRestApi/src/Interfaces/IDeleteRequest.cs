@@ -1,0 +1,6 @@
+namespace Melroro.Tools.RestApi.Interfaces
+{
+    public interface IDeleteRequest : IRequest
+    {
+    }
+}

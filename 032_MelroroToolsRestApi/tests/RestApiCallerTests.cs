@@ -1,0 +1,43 @@
+using Melroro.Tools.RestApi.AuthorizationTypes;
+using Melroro.Tools.RestApi.Exceptions;
+using Melroro.Tools.RestApi.RequestTypes;
+using Melroro.Tools.RestApi.RestAPICallers;
+using Xunit;
+
+namespace Melroro.Tools.RestApi.Tests
+{
+    public class RestApiCallerTests
+    {
+        class Caller : RestApiCaller
+        {
+            public Caller(string baseUrl) : base(baseUrl) { }
+        }
+
+        class Item
+        {
+            public string Name { get; set; }
+        }
+
+        [Fact]
+        public void GetDataReadsJsonAndWrapsHttpErrors()
+        {
+            using (var server = new LocalServer(c =>
+            {
+                if (c.Request.Url.AbsolutePath == "/api/items/1" && c.Request.Headers["Authorization"] == "Bearer t")
+                    LocalServer.Reply(c, 200, "{\"name\":\"x\"}");
+                else
+                {
+                    c.Response.ContentType = "text/html";
+                    LocalServer.Reply(c, 500, "<html><body><p>broken</p></body></html>");
+                }
+            }))
+            {
+                var caller = new Caller(server.Url + "api/");
+                Assert.Equal("x", caller.GetData<Item>(new GetRequest("items/1", new HeaderAuthorization("Bearer", "t"))).Name);
+                var e = Assert.Throws<RequestException>(() => caller.GetData<Item>(new GetRequest("items/2", null)));
+                Assert.Contains("api/items/2", e.Message);
+                Assert.Equal("broken", ((string)e.Data["ResponseBody"]).Trim());
+            }
+        }
+    }
+}

@@ -1,0 +1,6 @@
+namespace ZalsaLio.Core.Infrastructure.GpsFee
+{
+    public interface IFeeDto
+    {
+    }
+}

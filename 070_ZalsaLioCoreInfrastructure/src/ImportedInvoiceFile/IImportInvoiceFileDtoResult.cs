@@ -1,0 +1,6 @@
+namespace ZalsaLio.Core.Infrastructure.ImportedInvoiceFile
+{
+    public interface IImportInvoiceFileDtoResult
+    {
+    }
+}

@@ -1,0 +1,5 @@
+namespace ZalsaLio.Core.Infrastructure.TimeReportSplitting;
+
+public interface ICreateTimeReportLineDto
+{
+}
