@@ -219,6 +219,14 @@ namespace Melroro.ApiClient.Client
 
             UriBuilder uriBuilder = new UriBuilder(baseUri);
 
+            // The Path setter escapes '?', so a query in the endpoint goes to Query.
+            var endpointParts = endpoint.Split(new[] { '?' }, 2);
+            endpoint = endpointParts[0];
+            if (endpointParts.Length > 1)
+            {
+                uriBuilder.Query = endpointParts[1];
+            }
+
             if (endpoint.StartsWith("/"))
             {
                 uriBuilder.Path += endpoint;

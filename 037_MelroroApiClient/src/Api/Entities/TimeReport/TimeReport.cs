@@ -20,7 +20,7 @@ internal class TimeReport : ITimeReportEndpoints
     {
         // Creates a vehicle voucher for a time report from the command's ids.
         return await _valbeTraClient.Post<VehicleVoucherResponse, CreateImportedVoucherCommand>(
-            path: "/v1/time-report/commands/create-imported-voucher",
-            dtoModel: command);
+            endpoint: "/v1/time-report/commands/create-imported-voucher",
+            request: command);
     }
 }

@@ -123,7 +123,7 @@ internal class Workorder : IWorkorderEndpoints
                 }
             }
 
-            return await _valbeTraClient.PostFile<AddFileResponse[]>(path: url, filesUploadRequest: content);
+            return await _valbeTraClient.PostFile<AddFileResponse[]>(endpoint: url, httpContent: content);
         }
     }
 
