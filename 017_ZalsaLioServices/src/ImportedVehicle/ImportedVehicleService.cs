@@ -150,7 +150,7 @@ public class ImportedVehicleService : IImportedVehicleService
             return;
         }
             
-        IChangeVehicleOwnerDto dto = new ChangeVehicleOwnerDto()
+        ChangeVehicleOwnerDto dto = new ChangeVehicleOwnerDto()
         {
             VehicleId = importedVehicle.Id,
             Owner = freshVehicleInformation.Owner,

@@ -1,6 +1,5 @@
 using ZalsaLio.Core.Infrastructure.Workorder;
 using ZalsaLio.Core.Types.DynamicMapping.ModelValueMapping;
-using ZalsaLio.Core.Types.DynamicMapping.ModelValueMapping.Projection;
 using ZalsaLio.Core.Types.ModelValueMapping;
 
 namespace ZalsaLio.Import.WorkorderImport

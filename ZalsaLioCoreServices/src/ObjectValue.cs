@@ -1,0 +1,6 @@
+namespace ZalsaLio.Core.Services.ObjectValue;
+
+public interface IObjectValueService
+{
+    string GetValueFromNo(string propertyName, int? no);
+}
