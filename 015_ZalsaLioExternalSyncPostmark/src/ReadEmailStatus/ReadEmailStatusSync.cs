@@ -5,6 +5,7 @@ using ZalsaLio.ExternalSync.Postmark.Interfaces;
 using Serilog;
 using System;
 using System.Linq;
+using EmailStatusTypeEnum = ZalsaLio.Core.Types.Enums.EmailLogStatus;
 
 namespace ZalsaLio.ExternalSync.Postmark.ReadEmailStatus
 {
@@ -34,7 +35,7 @@ namespace ZalsaLio.ExternalSync.Postmark.ReadEmailStatus
                     var createdFilter = DateTime.Now.AddDays(-7);
 
                     // GET EMAIL RECEIVES
-                    const int sendTryStatus = (int)EmailStatusTypeEnum.SendTry;
+                    const int sendTryStatus = (int)EmailStatusTypeEnum.Sent;
                     // Groups the pending receivers by e-mail, giving one entry per external
                     // message id with its receivers. The join key is the group's own e-mail id.
                     var mapEmailReceivers = (from emailLogReceiver in entities.email_log_receiver
@@ -50,7 +51,7 @@ namespace ZalsaLio.ExternalSync.Postmark.ReadEmailStatus
                         return;
                     }
 
-                    PostmarkApiClient postmarkApiClient = new PostmarkApiClient(postmarkApiKey, "https://api.postmarkapp.com", 30);
+                    PostmarkApiClient postmarkApiClient = new PostmarkApiClient(postmarkApiKey, entities.meta_setting.FirstOrDefault(x => x.str_property == "system_postmark_api_url")?.str_value ?? "https://api.postmarkapp.com", 30);
 
                     foreach (var mapEmailReceiver in mapEmailReceivers)
                     {
@@ -65,7 +66,7 @@ namespace ZalsaLio.ExternalSync.Postmark.ReadEmailStatus
                                 var emailReceiver = mapEmailReceiver.Receivers.FirstOrDefault(x => x.str_receiver == open.Recipient);
                                 if (emailReceiver != null)
                                 {
-                                    emailReceiver.int_status = (int)EmailStatusTypeEnum.Received;
+                                    emailReceiver.int_status = (int)EmailStatusTypeEnum.Read;
                                     emailReceiver.time_modified = DateTime.Now;
                                     entities.Entry(emailReceiver).State = System.Data.Entity.EntityState.Modified;
                                     // Saving per receiver keeps earlier updates even if a later
@@ -87,7 +88,7 @@ namespace ZalsaLio.ExternalSync.Postmark.ReadEmailStatus
                                 var emailReceiver = mapEmailReceiver.Receivers.FirstOrDefault(x => x.str_receiver == bounce.Email);
                                 if (emailReceiver != null)
                                 {
-                                    emailReceiver.int_status = (int)EmailStatusTypeEnum.Error;
+                                    emailReceiver.int_status = (int)EmailStatusTypeEnum.Failed;
                                     emailReceiver.time_modified = DateTime.Now;
                                     emailReceiver.str_error = bounce.Description;
                                     emailReceiver.int_error_code = (int)bounce.Type;

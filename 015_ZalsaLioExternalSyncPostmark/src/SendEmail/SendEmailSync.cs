@@ -6,6 +6,8 @@ using ZalsaLio.ExternalSync.Postmark.Interfaces;
 using Serilog;
 using System;
 using System.Linq;
+using EmailStatusTypeEnum = ZalsaLio.Core.Types.Enums.EmailLogStatus;
+using EmailReceiverTypeEnum = ZalsaLio.Core.Types.Enums.EmailLogReceiverType;
 
 namespace ZalsaLio.ExternalSync.Postmark.SendEmail
 {
@@ -57,7 +59,7 @@ namespace ZalsaLio.ExternalSync.Postmark.SendEmail
                     var attachments = entities.email_log_attachment.Where(x => emailIds.Contains(x.int_email_log_id)).ToList();
 
                     // SETUP API CLIENT
-                    PostmarkApiClient postmarkApiClient = new PostmarkApiClient(postmarkApiKey, "https://api.postmarkapp.com", 30);
+                    PostmarkApiClient postmarkApiClient = new PostmarkApiClient(postmarkApiKey, entities.meta_setting.FirstOrDefault(x => x.str_property == "system_postmark_api_url")?.str_value ?? "https://api.postmarkapp.com", 30);
 
                     foreach (var email in emails)
                     {
@@ -94,7 +96,7 @@ namespace ZalsaLio.ExternalSync.Postmark.SendEmail
                             // Success moves the receivers to SendTry, which is the state
                             // ReadEmailStatusSync polls.
                             var messageId = postmarkApiClient.SendMessage(message).GetAwaiter().GetResult();
-                            receivers4Email.ForEach(x => x.int_status = (int)EmailStatusTypeEnum.SendTry);
+                            receivers4Email.ForEach(x => x.int_status = (int)EmailStatusTypeEnum.Sent);
                             email.str_external_id = messageId.MessageID.ToString();
                             email.time_modified = DateTime.Now;
                             email.time_sent = messageId.SubmittedAt;
@@ -104,7 +106,7 @@ namespace ZalsaLio.ExternalSync.Postmark.SendEmail
                             string error = ex.ToMelroroJsonSafe();
                             // A failed send marks every receiver of this e-mail as Error, so it is
                             // never tried again.
-                            receivers4Email.ForEach(x => x.int_status = (int)EmailStatusTypeEnum.Error);
+                            receivers4Email.ForEach(x => x.int_status = (int)EmailStatusTypeEnum.Failed);
                             email.str_error = error;
                             email.time_modified = DateTime.Now;
 

@@ -1,0 +1,7 @@
+namespace ZalsaLio.ExternalSync.Postmark.Interfaces
+{
+    public interface ISync
+    {
+        void Run();
+    }
+}
