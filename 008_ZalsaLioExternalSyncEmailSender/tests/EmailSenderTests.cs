@@ -1,4 +1,5 @@
 using System;
+using Melroro.Tests;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
@@ -31,13 +32,10 @@ namespace ZalsaLio.ExternalSync.EmailSender.Tests
         [Fact]
         public void RunQueuesTheConfiguredMailWithItsDownloadedAttachment()
         {
-            var t = new TcpListener(IPAddress.Loopback, 0); t.Start(); var port = ((IPEndPoint)t.LocalEndpoint).Port; t.Stop();
-            using (var http = new HttpListener())
+            using (var http = new LocalServer(c => { c.Response.ContentType = "application/pdf"; c.Response.AddHeader("Content-Disposition", "attachment; filename=\"r.pdf\""); LocalServer.Reply(c, 200, new byte[] { 7, 8, 9 }); }))
             {
-                http.Prefixes.Add($"http://127.0.0.1:{port}/"); http.Start();
-                new Thread(() => { var c = http.GetContext(); c.Response.ContentType = "application/pdf"; c.Response.AddHeader("Content-Disposition", "attachment; filename=\"r.pdf\""); c.Response.OutputStream.Write(new byte[] { 7, 8, 9 }, 0, 3); c.Response.Close(); }) { IsBackground = true }.Start();
                 var subject = Guid.NewGuid().ToString("N");
-                var config = AddConfig(246, subject, $"http://127.0.0.1:{port}/files/1");
+                var config = AddConfig(246, subject, http.Url + "files/1");
 
                 SyncHandler.Run(Dsn, config);
 

@@ -1,3 +1,4 @@
+using Melroro.Tests;
 using System;
 using System.Net;
 using System.Net.Http;

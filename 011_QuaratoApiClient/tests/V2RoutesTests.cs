@@ -1,3 +1,4 @@
+using Melroro.Tests;
 using System;
 using System.Linq;
 using System.Net.Http;

@@ -1,4 +1,5 @@
 using System;
+using Melroro.Tests;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
@@ -20,23 +21,20 @@ namespace ZalsaLio.ExternalSync.Postmark.Tests
 
         // Stands in for Postmark on a free local port (handle: "METHOD /path?query", body -> status, JSON)
         // and points the system_postmark_api_url setting at it.
-        private static HttpListener Serve(Func<string, string, (int, string)> handle)
+        private static LocalServer Serve(Func<string, string, (int, string)> handle)
         {
-            var t = new TcpListener(IPAddress.Loopback, 0); t.Start(); var port = ((IPEndPoint)t.LocalEndpoint).Port; t.Stop();
-            var http = new HttpListener(); http.Prefixes.Add($"http://127.0.0.1:{port}/"); http.Start();
-            new Thread(() => { while (http.IsListening) try
+            var server = new LocalServer(c =>
             {
-                var c = http.GetContext();
-                var (status, json) = handle(c.Request.HttpMethod + " " + c.Request.Url.PathAndQuery, new StreamReader(c.Request.InputStream).ReadToEnd());
-                var b = Encoding.UTF8.GetBytes(json); c.Response.StatusCode = status; c.Response.OutputStream.Write(b, 0, b.Length); c.Response.Close();
-            } catch { } }) { IsBackground = true }.Start();
+                var (status, json) = handle(c.Request.HttpMethod + " " + c.Request.Url.PathAndQuery, LocalServer.Body(c));
+                LocalServer.Reply(c, status, json);
+            });
             using (var db = Entities.ConnectToSqlServer(Dsn))
             {
                 var row = db.meta_setting.FirstOrDefault(x => x.str_property == "system_postmark_api_url") ?? db.meta_setting.Add(new meta_setting { str_property = "system_postmark_api_url" });
-                row.str_value = $"http://127.0.0.1:{port}/";
+                row.str_value = server.Url;
                 db.SaveChanges();
             }
-            return http;
+            return server;
         }
 
         private static int AddEmail(string subject, string from, string externalId, params (string to, int type, int status)[] receivers)

@@ -1,3 +1,4 @@
+using Melroro.Tests;
 using Melroro.Tools.RestApi.AuthorizationTypes;
 using Melroro.Tools.RestApi.Exceptions;
 using Melroro.Tools.RestApi.RequestTypes;

@@ -1,3 +1,4 @@
+using Melroro.Tests;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;

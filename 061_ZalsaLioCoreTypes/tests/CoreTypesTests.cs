@@ -9,12 +9,6 @@ namespace ZalsaLio.Core.Types.Tests
 {
     public class CoreTypesTests
     {
-        // Encrypts as melroro.ini is written: SimpleEncryption with the key IniFileDecryption holds.
-        private class IniFileEncryption : SimpleEncryption
-        {
-            public IniFileEncryption() : base("INI_FILE_DECRYPTION_KEY") { }
-        }
-
         [Fact]
         public void IniFileStringDecryptsWhatTheIniKeyEncrypted()
         {

@@ -1,2 +1,11 @@
--- Seed rows for the SQL Server stand-in: T-SQL INSERTs run once, right after database/schema.sql, when a
--- database is first created (start.sh's SEED_FILE argument).
+-- Seed rows a run on this machine needs, loaded after database/schema.sql: meta_setting names the system
+-- and points api_central / api_admin at this machine's stand-ins (the code appends paths to them, so they
+-- end with "/"); the project format rows give 021's Options binding whole numbers and a boolean.
+INSERT INTO [dbo].[meta_setting] ([str_property], [str_value], [time_created], [time_modified]) VALUES
+  (N'systemid', N'1', GETDATE(), GETDATE()),
+  (N'system_name', N'Melroro', GETDATE(), GETDATE()),
+  (N'api_central', N'http://127.0.0.1:5081/', GETDATE(), GETDATE()),
+  (N'api_admin', N'http://127.0.0.1:5082/', GETDATE(), GETDATE()),
+  (N'project_format_0_length', N'2', GETDATE(), GETDATE()),
+  (N'project_format_1_length', N'3', GETDATE(), GETDATE()),
+  (N'project_format_without_dash', N'False', GETDATE(), GETDATE());

@@ -41,6 +41,55 @@ namespace ZalsaLio.Infrastructure.Comment
         }
 
         /// <summary>
+        /// The given comments, each paired with the manager of the workorder it was written on.
+        /// </summary>
+        public IEnumerable<ICommentToNotifyRepositoryDTOResult> GetCommentsToNotifyManager(List<int> commentsNotNotified)
+        {
+            using (Entities context = Entities.ConnectToSqlServer(_systemOptions.DatabaseConnectionString))
+            {
+                return (from comment in context.comment
+                        join workorder in context.Workorder on comment.int_reference equals (int?)workorder.Id
+                        join manager in context.salesman on workorder.ManagerId equals (int?)manager.id
+                        join author in context.salesman on comment.int_salesman equals (int?)author.id into authors
+                        from author in authors.DefaultIfEmpty()
+                        where commentsNotNotified.Contains(comment.id)
+                        select new CommentToNotifyDTOResult
+                        {
+                            Id = comment.id, Comment = comment.str_comment, WorkorderId = workorder.Id, WorkingSite = workorder.WorkingSite,
+                            SalesmanId = manager.id, SalesmanEmail = manager.str_email, CommentById = comment.int_salesman ?? 0,
+                            CommentBy = author.str_name, CommentDate = comment.time_date, Category = comment.int_category
+                        }).ToList();
+            }
+        }
+
+        /// <summary>
+        /// The given comments, each paired with every salesman resource (type 0) booked under the
+        /// workorder's open scheme (type 7).
+        /// </summary>
+        public IEnumerable<ICommentToNotifyRepositoryDTOResult> GetCommentsToNotifyResource(List<int> commentsNotNotified)
+        {
+            using (Entities context = Entities.ConnectToSqlServer(_systemOptions.DatabaseConnectionString))
+            {
+                return (from comment in context.comment
+                        join workorder in context.Workorder on comment.int_reference equals (int?)workorder.Id
+                        join workorderScheme in context.scheme on (int?)workorder.Id equals workorderScheme.int_resource
+                        join resourceScheme in context.scheme on (int?)workorderScheme.id equals resourceScheme.int_parent
+                        join resource in context.salesman on resourceScheme.int_resource equals (int?)resource.id
+                        join author in context.salesman on comment.int_salesman equals (int?)author.id into authors
+                        from author in authors.DefaultIfEmpty()
+                        where commentsNotNotified.Contains(comment.id)
+                              && workorderScheme.int_resourcetype == 7 && workorderScheme.time_start == null && workorderScheme.time_end == null && workorderScheme.int_deleted != 1
+                              && resourceScheme.int_resourcetype == 0 && resourceScheme.int_deleted != 1
+                        select new CommentToNotifyDTOResult
+                        {
+                            Id = comment.id, Comment = comment.str_comment, WorkorderId = workorder.Id, WorkingSite = workorder.WorkingSite,
+                            SalesmanId = resource.id, SalesmanEmail = resource.str_email, CommentById = comment.int_salesman ?? 0,
+                            CommentBy = author.str_name, CommentDate = comment.time_date, Category = comment.int_category
+                        }).ToList();
+            }
+        }
+
+        /// <summary>
         /// Setting the flag to 1 removes this comment from GetCommentsNotNotified results. Each
         /// call marks one comment and saves it in its own context.
         /// </summary>

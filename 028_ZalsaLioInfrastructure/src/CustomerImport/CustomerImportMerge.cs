@@ -7,6 +7,8 @@ using ZalsaLio.EntityFramework;
 
 namespace ZalsaLio.Infrastructure.CustomerImport
 {
+    using ImportedCustomer = ZalsaLio.EntityFramework.ImportedCustomer;
+
     /// <summary>
     /// Pure merge. No database, no clock, no logging.
     /// </summary>

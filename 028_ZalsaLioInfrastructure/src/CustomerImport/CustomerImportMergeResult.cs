@@ -5,6 +5,8 @@ using System.Linq;
 
 namespace ZalsaLio.Infrastructure.CustomerImport
 {
+    using ImportedCustomer = ZalsaLio.EntityFramework.ImportedCustomer;
+
     /// <summary>
     /// Result of merging a customer import: result statistics, plus the per-row changes
     /// (row, whether it was inserted, and the affected columns).
@@ -33,7 +35,7 @@ namespace ZalsaLio.Infrastructure.CustomerImport
 
     public sealed class CustomerImportChange
     {
-        public CustomerImportChange(ImportedCustomer row, bool isNew, IReadOnlyCollection<string> columns)
+        public CustomerImportChange(ImportedCustomer row, bool isNew, IReadOnlyCollection<string> columns = null)
         {
             Row = row;
             IsNew = isNew;

@@ -9,6 +9,8 @@ using ZalsaLio.EntityFramework;
 
 namespace ZalsaLio.Infrastructure.CustomerImport
 {
+    using ImportedCustomer = ZalsaLio.EntityFramework.ImportedCustomer;
+
     public class CustomerImporter : ICustomerImporter
     {
         /// <summary>

@@ -4,18 +4,15 @@ using System.Linq;
 using Melroro.Tools.Email;
 using Melroro.Tools.Email.Enums;
 using Melroro.Tools.Email.Models;
-using ZalsaLio.Core.Infrastructure.DynamicQuery.Extensions;
-using ZalsaLio.Core.Infrastructure.Paging.Extensions;
 using ZalsaLio.Core.Infrastructure.Edi;
 using ZalsaLio.Core.SharedKernel.Configuration;
-using ZalsaLio.Core.Types.Dto.Request.Paging;
-using ZalsaLio.Core.Types.Dto.Response.Paging;
-using ZalsaLio.Core.Types.Dto.Response.Payroll.Sourcetype;
 using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.EntityFramework;
 
 namespace ZalsaLio.Infrastructure.Edi
 {
+    using Workorder = ZalsaLio.EntityFramework.Workorder;
+
     /// <summary>
     /// Imports one delivery note with its lines and, when it could not be linked as requested,
     /// queues a notification email in the same database.

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Data.SqlClient;
 using ZalsaLio.Core.Infrastructure.ExternalSync;
+using ZalsaLio.Core.Services.ExternalSyncConfig;
 using ZalsaLio.Core.SharedKernel.Configuration;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.Core.Types.Enums;
@@ -14,7 +15,7 @@ namespace ZalsaLio.Infrastructure.ExternalSync
     /// Keeps scheduling and run state for external syncs in the external_sync_config table. Each
     /// method opens its own connection, so calls are not joined into one transaction.
     /// </summary>
-    public class ExternalSyncConfigRepository : IExternalSyncConfigRepository
+    public class ExternalSyncConfigRepository : IExternalSyncConfigRepository, IExternalSyncConfigService
     {
         #region Dependency injection
 

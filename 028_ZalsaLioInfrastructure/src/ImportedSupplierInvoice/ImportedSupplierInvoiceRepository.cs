@@ -43,12 +43,13 @@ namespace ZalsaLio.Infrastructure.ImportedSupplierInvoice
         /// Removes rows of one company and invoice guid whose (document number, project0, project1,
         /// project2) is not in keepRows. Rows flagged int_nodelete = 1 are kept.
         /// </summary>
-        public void DeleteOtherRows(int? companyId, Guid guid, IEnumerable<(int? documentNumber, int? project0, int? project1, int? project2)> keepRows)
+        public void DeleteOtherRows(int? companyId, Guid guid, IEnumerable<(int? Project0, int? Project1, int? Project2, int? DocumentNo)> keepRows)
         {
             // Value tuples compare field by field, and two nulls in the same field count as equal,
-            // so null segments in keepRows match null columns.
+            // so null segments in keepRows match null columns. The interface names the positions
+            // Project0..DocumentNo, but callers (056) pass (documentNo, project0, project1, project2).
             var keep = new HashSet<(int? documentNumber, int? project0, int? project1, int? project2)>(keepRows
-                .Select(x => (x.documentNumber, x.project0, x.project1, x.project2)));
+                .Select(x => (x.Item1, x.Item2, x.Item3, x.Item4)));
             using (var context = Entities.ConnectToSqlServer(_systemOptions.DatabaseConnectionString))
             {
                 // The company, guid and no-delete filter runs in SQL. The keep check runs in

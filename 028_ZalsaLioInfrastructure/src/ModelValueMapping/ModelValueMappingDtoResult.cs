@@ -1,5 +1,8 @@
 namespace ZalsaLio.Infrastructure.ModelValueMapping;
 
+using System;
+using System.Collections.Generic;
+using System.Linq;
 using System.Xml;
 using System.Xml.Linq;
 using Core.Types.Extensions.String.ToBoolean;

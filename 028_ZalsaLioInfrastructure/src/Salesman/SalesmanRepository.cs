@@ -214,8 +214,8 @@ namespace ZalsaLio.Infrastructure.Salesman
             {
                 // A missing company id becomes 0. That value is used both for matching and in the
                 // warning texts.
-                var companyId = salesmanImportDto.CompanyId.GetValueOrDefault() ?? 0;
-                var employeeNumber = salesmanImportDto.EmployeeNumber.GetValueOrDefault();
+                var companyId = salesmanImportDto.CompanyId.GetValueOrDefault(null) ?? 0;
+                var employeeNumber = salesmanImportDto.EmployeeNumber.GetValueOrDefault(null);
                 var match = SalesmanExternalMatch.Find(db.salesman, companyId, externalSystem, externalReference, employeeNumber);
 
                 if (match.Kind == SalesmanExternalMatchKind.Ambiguous)
@@ -255,7 +255,7 @@ namespace ZalsaLio.Infrastructure.Salesman
             return new ZalsaLio.EntityFramework.Salesman
             {
                 int_status = 0,
-                int_company = salesmanImportDto.CompanyId.GetValueOrDefault(),
+                int_company = salesmanImportDto.CompanyId.GetValueOrDefault(null),
                 time_created = DateTime.Now,
                 int_deleted = 0
             };
@@ -286,7 +286,7 @@ namespace ZalsaLio.Infrastructure.Salesman
 
             // The supervisor lookup only runs when the DTO names a supervisor. If the query finds
             // nobody, the current supervisor stays.
-            if (!string.IsNullOrEmpty(salesmanImportDto.Supervisor.GetValueOrDefault()))
+            if (!string.IsNullOrEmpty(salesmanImportDto.Supervisor.GetValueOrDefault(null)))
             {
                 salesman.int_supervisor = dynamicSalesmanQueryable
                     .Where(salesmanImportDto.SupervisorQuery)

@@ -34,6 +34,14 @@ namespace ZalsaLio.Infrastructure.TimeReportSplitting
             New = 0,
             Processed = 1
         }
+        /// <summary>
+        /// Values of the int switches on a time report splitting (int_overhead_splitsetting, int_skipgeofencing).
+        /// </summary>
+        private enum IsActive
+        {
+            No = 0,
+            Yes = 1
+        }
 
         public TimeReportSplittingRepository(ISystemOptions systemOptions, ILogger<TimeReportSplittingRepository> logger)
         {
@@ -444,7 +452,7 @@ namespace ZalsaLio.Infrastructure.TimeReportSplitting
             using (Entities db = Entities.ConnectToSqlServer(_systemOptions.DatabaseConnectionString))
             {
                 // A null Split counts the same as New. Only approved reports are returned.
-                return db.TimeReport.Where(x => x.WorkorderId == workorderId && (x.Split == (int)SplitEnum.New || x.Split == null) && x.Status == (int)ReportStatus.APPROVED).Select(x => new SourceTimeReportDtoResult
+                return db.TimeReport.Where(x => x.WorkorderId == workorderId && (x.Split == (int)SplitEnum.New || x.Split == null) && x.Status == (int)TimereportStatus.Approved).Select(x => new SourceTimeReportDtoResult
                 {
                     WorkorderId = x.WorkorderId,
                     TimeReportId = x.Id

@@ -1,7 +1,6 @@
 namespace ZalsaLio.Infrastructure.UpdatePreInvoice;
 using System.Data.Entity;
 using System.Linq;
-using Core.Infrastructure.UpdatePreInvoice;
 using Core.SharedKernel.Configuration;
 using EntityFramework;
 

@@ -1,5 +1,8 @@
 namespace ZalsaLio.Infrastructure.Vehicle;
 
+using System.Collections.Generic;
+using System.Linq;
+using System.Threading.Tasks;
 using System.Data.Entity;
 using Core.Infrastructure.Vehicle;
 using Core.SharedKernel.Configuration;

@@ -15,7 +15,6 @@ using ZalsaLio.Core.Infrastructure.Workorder;
 using ZalsaLio.Core.SharedKernel.Configuration;
 using ZalsaLio.Core.Types.ReferenceSegments;
 using ZalsaLio.EntityFramework;
-using ZalsaLio.EntityFramework.DtoResultProjection;
 using ZalsaLio.EntityFramework.Extensions;
 using ZalsaLio.EntityFramework.Queries;
 using ZalsaLio.Core.Types.Models;
@@ -28,6 +27,10 @@ using System.Xml.Serialization;
 
 namespace ZalsaLio.Infrastructure.Workorder
 {
+    using ExternalSync = ZalsaLio.EntityFramework.ExternalSync;
+    using ImportedCustomer = ZalsaLio.EntityFramework.ImportedCustomer;
+    using Salesman = ZalsaLio.EntityFramework.Salesman;
+
     /// <summary>
     /// Each public method opens its own context and disposes it before returning. Entities are
     /// never shared between calls.
@@ -115,7 +118,7 @@ namespace ZalsaLio.Infrastructure.Workorder
                 ImportedCustomer importedCustomer = null;
                 // "-" means no separate invoice customer. The lookup is skipped and a null
                 // customer is passed on together with the "-".
-                string custNoSep = workorderImport.CorporateNoSeparate ?? string.Empty;
+                string custNoSep = workorderImport.CorporateNoSeparate.GetValueOrDefault(null) ?? string.Empty;
                 if (custNoSep != "-")
                 {
                     // Tried only after the exact number fails: the first two characters are
@@ -175,98 +178,98 @@ namespace ZalsaLio.Infrastructure.Workorder
                 // current value is passed back. Any logic inside SetStatus therefore runs on every
                 // import.
                 workorder
-                    .SetStatus((WorkorderStatus) (workorderImport.Status ?? (int) workorder.Status));
+                    .SetStatus((WorkorderStatus) (workorderImport.Status.GetValueOrDefault(null) ?? (int) workorder.Status));
                 // Every field below follows the same rule. A null in the import keeps the stored
                 // value, so an import can set a field but never clear it to null.
-                workorder.Comment = workorderImport.Comment ?? workorder.Comment;
-                workorder.Description = workorderImport.Description ?? workorder.Description;
-                workorder.Postcode = workorderImport.Postcode ?? workorder.Postcode;
-                workorder.City = workorderImport.City ?? workorder.City;
-                workorder.ContactPerson = workorderImport.ContactPerson ?? workorder.ContactPerson;
-                workorder.ContactPhone = workorderImport.ContactPhone ?? workorder.ContactPhone;
-                workorder.ContactEmail = workorderImport.ContactEmail ?? workorder.ContactEmail;
-                workorder.WorkingSite = workorderImport.Workingsite ?? workorder.WorkingSite;
+                workorder.Comment = workorderImport.Comment.GetValueOrDefault(null) ?? workorder.Comment;
+                workorder.Description = workorderImport.Description.GetValueOrDefault(null) ?? workorder.Description;
+                workorder.Postcode = workorderImport.Postcode.GetValueOrDefault(null) ?? workorder.Postcode;
+                workorder.City = workorderImport.City.GetValueOrDefault(null) ?? workorder.City;
+                workorder.ContactPerson = workorderImport.ContactPerson.GetValueOrDefault(null) ?? workorder.ContactPerson;
+                workorder.ContactPhone = workorderImport.ContactPhone.GetValueOrDefault(null) ?? workorder.ContactPhone;
+                workorder.ContactEmail = workorderImport.ContactEmail.GetValueOrDefault(null) ?? workorder.ContactEmail;
+                workorder.WorkingSite = workorderImport.Workingsite.GetValueOrDefault(null) ?? workorder.WorkingSite;
                 workorder.InvoiceMarkingSeparate =
-                    workorderImport.InvoiceMarkingSeparate ?? workorder.InvoiceMarkingSeparate;
-                workorder.PriceListSeparate = workorderImport.PriceListSeperate ?? workorder.PriceListSeparate;
-                workorder.Start = (workorderImport.Start ?? workorder.Start)?.RemoveTimeStamp();
-                workorder.Time = workorderImport.Time ?? workorder.Time;
+                    workorderImport.InvoiceMarkingSeparate.GetValueOrDefault(null) ?? workorder.InvoiceMarkingSeparate;
+                workorder.PriceListSeparate = workorderImport.PriceListSeperate.GetValueOrDefault(null) ?? workorder.PriceListSeparate;
+                workorder.Start = (workorderImport.Start.GetValueOrDefault(null) ?? workorder.Start)?.RemoveTimeStamp();
+                workorder.Time = workorderImport.Time.GetValueOrDefault(null) ?? workorder.Time;
                 workorder.ManagerId = db.salesman.FirstOrDefault(_specificationStrategy
                     .Create<IWorkorderImportDto, Salesman>(workorderImport.ManagerSpecification, workorderImport)
                     .Criteria())?.id ?? workorder.ManagerId;
                 workorder.SalesmanId = db.salesman.FirstOrDefault(_specificationStrategy
                     .Create<IWorkorderImportDto, Salesman>(workorderImport.SalesmanSpecification, workorderImport)
                     .Criteria())?.id ?? workorder.SalesmanId;
-                workorder.OrderType = workorderImport.OrderType ?? workorder.OrderType;
-                workorder.DebitMethod = workorderImport.DebitMethod ?? workorder.DebitMethod;
-                workorder.ExternalSystem = workorderImport.ExternalSystem ?? workorder.ExternalSystem;
-                workorder.ExternalReference = workorderImport.ExternalReference ?? workorder.ExternalReference;
-                workorder.OrderMarking = workorderImport.OrderMarking ?? workorder.OrderMarking;
-                workorder.OfficeId = workorderImport.OfficeId ?? workorder.OfficeId;
-                workorder.Custom1 = workorderImport.Custom1 ?? workorder.Custom1;
-                workorder.Custom2 = workorderImport.Custom2 ?? workorder.Custom2;
-                workorder.Custom3 = workorderImport.Custom3 ?? workorder.Custom3;
-                workorder.Custom4 = workorderImport.Custom4 ?? workorder.Custom4;
-                workorder.Custom5 = workorderImport.Custom5 ?? workorder.Custom5;
-                workorder.Custom6 = workorderImport.Custom6 ?? workorder.Custom6;
-                workorder.Custom7 = workorderImport.Custom7 ?? workorder.Custom7;
-                workorder.Custom8 = workorderImport.Custom8 ?? workorder.Custom8;
-                workorder.Custom9 = workorderImport.Custom9 ?? workorder.Custom9;
-                workorder.Custom10 = workorderImport.Custom10 ?? workorder.Custom10;
-                workorder.Custom11 = workorderImport.Custom11 ?? workorder.Custom11;
-                workorder.Custom12 = workorderImport.Custom12 ?? workorder.Custom12;
-                workorder.Custom13 = workorderImport.Custom13 ?? workorder.Custom13;
-                workorder.Custom14 = workorderImport.Custom14 ?? workorder.Custom14;
-                workorder.Custom15 = workorderImport.Custom15 ?? workorder.Custom15;
-                workorder.Custom16 = workorderImport.Custom16 ?? workorder.Custom16;
-                workorder.Custom17 = workorderImport.Custom17 ?? workorder.Custom17;
-                workorder.Custom18 = workorderImport.Custom18 ?? workorder.Custom18;
-                workorder.Custom19 = workorderImport.Custom19 ?? workorder.Custom19;
-                workorder.Custom20 = workorderImport.Custom20 ?? workorder.Custom20;
-                workorder.Custom21 = workorderImport.Custom21 ?? workorder.Custom21;
-                workorder.Custom22 = workorderImport.Custom22 ?? workorder.Custom22;
-                workorder.Custom23 = workorderImport.Custom23 ?? workorder.Custom23;
-                workorder.Custom24 = workorderImport.Custom24 ?? workorder.Custom24;
-                workorder.Custom25 = workorderImport.Custom25 ?? workorder.Custom25;
-                workorder.Custom26 = workorderImport.Custom26 ?? workorder.Custom26;
-                workorder.Custom27 = workorderImport.Custom27 ?? workorder.Custom27;
-                workorder.Custom28 = workorderImport.Custom28 ?? workorder.Custom28;
-                workorder.Custom29 = workorderImport.Custom29 ?? workorder.Custom29;
-                workorder.Custom30 = workorderImport.Custom30 ?? workorder.Custom30;
-                workorder.CustomText1 = workorderImport.CustomText1 ?? workorder.CustomText1;
-                workorder.CustomText2 = workorderImport.CustomText2 ?? workorder.CustomText2;
-                workorder.CustomText3 = workorderImport.CustomText3 ?? workorder.CustomText3;
-                workorder.CustomText4 = workorderImport.CustomText4 ?? workorder.CustomText4;
-                workorder.CustomText5 = workorderImport.CustomText5 ?? workorder.CustomText5;
-                workorder.CustomText6 = workorderImport.CustomText6 ?? workorder.CustomText6;
-                workorder.CustomText7 = workorderImport.CustomText7 ?? workorder.CustomText7;
-                workorder.CustomText8 = workorderImport.CustomText8 ?? workorder.CustomText8;
-                workorder.CustomText9 = workorderImport.CustomText9 ?? workorder.CustomText9;
-                workorder.CustomText10 = workorderImport.CustomText10 ?? workorder.CustomText10;
-                workorder.CustomText11 = workorderImport.CustomText11 ?? workorder.CustomText11;
-                workorder.CustomText12 = workorderImport.CustomText12 ?? workorder.CustomText12;
-                workorder.CustomText13 = workorderImport.CustomText13 ?? workorder.CustomText13;
-                workorder.CustomText14 = workorderImport.CustomText14 ?? workorder.CustomText14;
-                workorder.CustomText15 = workorderImport.CustomText15 ?? workorder.CustomText15;
-                workorder.CustomText16 = workorderImport.CustomText16 ?? workorder.CustomText16;
-                workorder.CustomText17 = workorderImport.CustomText17 ?? workorder.CustomText17;
-                workorder.CustomText18 = workorderImport.CustomText18 ?? workorder.CustomText18;
-                workorder.CustomText19 = workorderImport.CustomText19 ?? workorder.CustomText19;
-                workorder.CustomText20 = workorderImport.CustomText20 ?? workorder.CustomText20;
-                workorder.CustomText21 = workorderImport.CustomText21 ?? workorder.CustomText21;
-                workorder.CustomText22 = workorderImport.CustomText22 ?? workorder.CustomText22;
-                workorder.CustomText23 = workorderImport.CustomText23 ?? workorder.CustomText23;
-                workorder.CustomText24 = workorderImport.CustomText24 ?? workorder.CustomText24;
-                workorder.CustomText25 = workorderImport.CustomText25 ?? workorder.CustomText25;
-                workorder.CustomText26 = workorderImport.CustomText26 ?? workorder.CustomText26;
-                workorder.CustomText27 = workorderImport.CustomText27 ?? workorder.CustomText27;
-                workorder.CustomText28 = workorderImport.CustomText28 ?? workorder.CustomText28;
-                workorder.CustomText29 = workorderImport.CustomText29 ?? workorder.CustomText29;
-                workorder.CustomText30 = workorderImport.CustomText30 ?? workorder.CustomText30;
-                workorder.InvoiceNameSeparate = workorderImport.InvoiceNameSeparate ?? workorder.InvoiceNameSeparate;
-                workorder.BuyerNameSeparate = workorderImport.BuyerNameSeparate ?? workorder.BuyerNameSeparate;
-                workorder.BuyerEmailSeparate = workorderImport.BuyerEmailSeparate ?? workorder.BuyerEmailSeparate;
-                workorder.BuyerPhoneSeparate = workorderImport.BuyerPhoneSeparate ?? workorder.BuyerPhoneSeparate;
+                workorder.OrderType = workorderImport.OrderType.GetValueOrDefault(null) ?? workorder.OrderType;
+                workorder.DebitMethod = workorderImport.DebitMethod.GetValueOrDefault(null) ?? workorder.DebitMethod;
+                workorder.ExternalSystem = workorderImport.ExternalSystem.GetValueOrDefault(null) ?? workorder.ExternalSystem;
+                workorder.ExternalReference = workorderImport.ExternalReference.GetValueOrDefault(null) ?? workorder.ExternalReference;
+                workorder.OrderMarking = workorderImport.OrderMarking.GetValueOrDefault(null) ?? workorder.OrderMarking;
+                workorder.OfficeId = workorderImport.OfficeId.GetValueOrDefault(null) ?? workorder.OfficeId;
+                workorder.Custom1 = workorderImport.Custom1.GetValueOrDefault(null) ?? workorder.Custom1;
+                workorder.Custom2 = workorderImport.Custom2.GetValueOrDefault(null) ?? workorder.Custom2;
+                workorder.Custom3 = workorderImport.Custom3.GetValueOrDefault(null) ?? workorder.Custom3;
+                workorder.Custom4 = workorderImport.Custom4.GetValueOrDefault(null) ?? workorder.Custom4;
+                workorder.Custom5 = workorderImport.Custom5.GetValueOrDefault(null) ?? workorder.Custom5;
+                workorder.Custom6 = workorderImport.Custom6.GetValueOrDefault(null) ?? workorder.Custom6;
+                workorder.Custom7 = workorderImport.Custom7.GetValueOrDefault(null) ?? workorder.Custom7;
+                workorder.Custom8 = workorderImport.Custom8.GetValueOrDefault(null) ?? workorder.Custom8;
+                workorder.Custom9 = workorderImport.Custom9.GetValueOrDefault(null) ?? workorder.Custom9;
+                workorder.Custom10 = workorderImport.Custom10.GetValueOrDefault(null) ?? workorder.Custom10;
+                workorder.Custom11 = workorderImport.Custom11.GetValueOrDefault(null) ?? workorder.Custom11;
+                workorder.Custom12 = workorderImport.Custom12.GetValueOrDefault(null) ?? workorder.Custom12;
+                workorder.Custom13 = workorderImport.Custom13.GetValueOrDefault(null) ?? workorder.Custom13;
+                workorder.Custom14 = workorderImport.Custom14.GetValueOrDefault(null) ?? workorder.Custom14;
+                workorder.Custom15 = workorderImport.Custom15.GetValueOrDefault(null) ?? workorder.Custom15;
+                workorder.Custom16 = workorderImport.Custom16.GetValueOrDefault(null) ?? workorder.Custom16;
+                workorder.Custom17 = workorderImport.Custom17.GetValueOrDefault(null) ?? workorder.Custom17;
+                workorder.Custom18 = workorderImport.Custom18.GetValueOrDefault(null) ?? workorder.Custom18;
+                workorder.Custom19 = workorderImport.Custom19.GetValueOrDefault(null) ?? workorder.Custom19;
+                workorder.Custom20 = workorderImport.Custom20.GetValueOrDefault(null) ?? workorder.Custom20;
+                workorder.Custom21 = workorderImport.Custom21.GetValueOrDefault(null) ?? workorder.Custom21;
+                workorder.Custom22 = workorderImport.Custom22.GetValueOrDefault(null) ?? workorder.Custom22;
+                workorder.Custom23 = workorderImport.Custom23.GetValueOrDefault(null) ?? workorder.Custom23;
+                workorder.Custom24 = workorderImport.Custom24.GetValueOrDefault(null) ?? workorder.Custom24;
+                workorder.Custom25 = workorderImport.Custom25.GetValueOrDefault(null) ?? workorder.Custom25;
+                workorder.Custom26 = workorderImport.Custom26.GetValueOrDefault(null) ?? workorder.Custom26;
+                workorder.Custom27 = workorderImport.Custom27.GetValueOrDefault(null) ?? workorder.Custom27;
+                workorder.Custom28 = workorderImport.Custom28.GetValueOrDefault(null) ?? workorder.Custom28;
+                workorder.Custom29 = workorderImport.Custom29.GetValueOrDefault(null) ?? workorder.Custom29;
+                workorder.Custom30 = workorderImport.Custom30.GetValueOrDefault(null) ?? workorder.Custom30;
+                workorder.CustomText1 = workorderImport.CustomText1.GetValueOrDefault(null) ?? workorder.CustomText1;
+                workorder.CustomText2 = workorderImport.CustomText2.GetValueOrDefault(null) ?? workorder.CustomText2;
+                workorder.CustomText3 = workorderImport.CustomText3.GetValueOrDefault(null) ?? workorder.CustomText3;
+                workorder.CustomText4 = workorderImport.CustomText4.GetValueOrDefault(null) ?? workorder.CustomText4;
+                workorder.CustomText5 = workorderImport.CustomText5.GetValueOrDefault(null) ?? workorder.CustomText5;
+                workorder.CustomText6 = workorderImport.CustomText6.GetValueOrDefault(null) ?? workorder.CustomText6;
+                workorder.CustomText7 = workorderImport.CustomText7.GetValueOrDefault(null) ?? workorder.CustomText7;
+                workorder.CustomText8 = workorderImport.CustomText8.GetValueOrDefault(null) ?? workorder.CustomText8;
+                workorder.CustomText9 = workorderImport.CustomText9.GetValueOrDefault(null) ?? workorder.CustomText9;
+                workorder.CustomText10 = workorderImport.CustomText10.GetValueOrDefault(null) ?? workorder.CustomText10;
+                workorder.CustomText11 = workorderImport.CustomText11.GetValueOrDefault(null) ?? workorder.CustomText11;
+                workorder.CustomText12 = workorderImport.CustomText12.GetValueOrDefault(null) ?? workorder.CustomText12;
+                workorder.CustomText13 = workorderImport.CustomText13.GetValueOrDefault(null) ?? workorder.CustomText13;
+                workorder.CustomText14 = workorderImport.CustomText14.GetValueOrDefault(null) ?? workorder.CustomText14;
+                workorder.CustomText15 = workorderImport.CustomText15.GetValueOrDefault(null) ?? workorder.CustomText15;
+                workorder.CustomText16 = workorderImport.CustomText16.GetValueOrDefault(null) ?? workorder.CustomText16;
+                workorder.CustomText17 = workorderImport.CustomText17.GetValueOrDefault(null) ?? workorder.CustomText17;
+                workorder.CustomText18 = workorderImport.CustomText18.GetValueOrDefault(null) ?? workorder.CustomText18;
+                workorder.CustomText19 = workorderImport.CustomText19.GetValueOrDefault(null) ?? workorder.CustomText19;
+                workorder.CustomText20 = workorderImport.CustomText20.GetValueOrDefault(null) ?? workorder.CustomText20;
+                workorder.CustomText21 = workorderImport.CustomText21.GetValueOrDefault(null) ?? workorder.CustomText21;
+                workorder.CustomText22 = workorderImport.CustomText22.GetValueOrDefault(null) ?? workorder.CustomText22;
+                workorder.CustomText23 = workorderImport.CustomText23.GetValueOrDefault(null) ?? workorder.CustomText23;
+                workorder.CustomText24 = workorderImport.CustomText24.GetValueOrDefault(null) ?? workorder.CustomText24;
+                workorder.CustomText25 = workorderImport.CustomText25.GetValueOrDefault(null) ?? workorder.CustomText25;
+                workorder.CustomText26 = workorderImport.CustomText26.GetValueOrDefault(null) ?? workorder.CustomText26;
+                workorder.CustomText27 = workorderImport.CustomText27.GetValueOrDefault(null) ?? workorder.CustomText27;
+                workorder.CustomText28 = workorderImport.CustomText28.GetValueOrDefault(null) ?? workorder.CustomText28;
+                workorder.CustomText29 = workorderImport.CustomText29.GetValueOrDefault(null) ?? workorder.CustomText29;
+                workorder.CustomText30 = workorderImport.CustomText30.GetValueOrDefault(null) ?? workorder.CustomText30;
+                workorder.InvoiceNameSeparate = workorderImport.InvoiceNameSeparate.GetValueOrDefault(null) ?? workorder.InvoiceNameSeparate;
+                workorder.BuyerNameSeparate = workorderImport.BuyerNameSeparate.GetValueOrDefault(null) ?? workorder.BuyerNameSeparate;
+                workorder.BuyerEmailSeparate = workorderImport.BuyerEmailSeparate.GetValueOrDefault(null) ?? workorder.BuyerEmailSeparate;
+                workorder.BuyerPhoneSeparate = workorderImport.BuyerPhoneSeparate.GetValueOrDefault(null) ?? workorder.BuyerPhoneSeparate;
                 // A new order is in the Added state, so it is not stamped here. An existing order
                 // is stamped only if change tracking found that an assignment above actually
                 // changed a value.
@@ -285,36 +288,36 @@ namespace ZalsaLio.Infrastructure.Workorder
                     // value below therefore wins over what the article supplied. A null ArticleNo
                     // falls back to the default the new line already carries.
                     preInvoiceLineManual.SetArticle(db.GetPreInvoiceLineManualArticle(
-                        workorder.CompanyId ?? 0, preInvoiceLineManualImport.ArticleNo ?? preInvoiceLineManual.str_article_no, "article_unit"));
+                        workorder.CompanyId ?? 0, preInvoiceLineManualImport.ArticleNo.GetValueOrDefault(null) ?? preInvoiceLineManual.str_article_no, "article_unit"));
                     preInvoiceLineManual.time_date =
-                        preInvoiceLineManualImport.Date ?? preInvoiceLineManual.time_date;
+                        preInvoiceLineManualImport.Date.GetValueOrDefault(null) ?? preInvoiceLineManual.time_date;
                     preInvoiceLineManual.dec_quantity =
-                        preInvoiceLineManualImport.Quantity ?? preInvoiceLineManual.dec_quantity;
+                        preInvoiceLineManualImport.Quantity.GetValueOrDefault(null) ?? preInvoiceLineManual.dec_quantity;
                     preInvoiceLineManual.dec_discount =
-                        preInvoiceLineManualImport.Discount ?? preInvoiceLineManual.dec_discount;
+                        preInvoiceLineManualImport.Discount.GetValueOrDefault(null) ?? preInvoiceLineManual.dec_discount;
                     preInvoiceLineManual.int_exclude =
-                        preInvoiceLineManualImport.Exclude ?? preInvoiceLineManual.int_exclude;
-                    preInvoiceLineManual.int_flags = preInvoiceLineManualImport.Flags ?? preInvoiceLineManual.int_flags;
+                        preInvoiceLineManualImport.Exclude.GetValueOrDefault(null) ?? preInvoiceLineManual.int_exclude;
+                    preInvoiceLineManual.int_flags = preInvoiceLineManualImport.Flags.GetValueOrDefault(null) ?? preInvoiceLineManual.int_flags;
                     preInvoiceLineManual.int_nocost =
-                        preInvoiceLineManualImport.NoCost ?? preInvoiceLineManual.int_nocost;
-                    preInvoiceLineManual.int_summaryextra = preInvoiceLineManualImport.SummaryExtra ??
+                        preInvoiceLineManualImport.NoCost.GetValueOrDefault(null) ?? preInvoiceLineManual.int_nocost;
+                    preInvoiceLineManual.int_summaryextra = preInvoiceLineManualImport.SummaryExtra.GetValueOrDefault(null) ??
                                                             preInvoiceLineManual.int_summaryextra;
-                    preInvoiceLineManual.str_name = preInvoiceLineManualImport.Name ?? preInvoiceLineManual.str_name;
+                    preInvoiceLineManual.str_name = preInvoiceLineManualImport.Name.GetValueOrDefault(null) ?? preInvoiceLineManual.str_name;
                     preInvoiceLineManual.str_article_no =
-                        preInvoiceLineManualImport.ArticleNo ?? preInvoiceLineManual.str_article_no;
+                        preInvoiceLineManualImport.ArticleNo.GetValueOrDefault(null) ?? preInvoiceLineManual.str_article_no;
                     preInvoiceLineManual.int_supplier =
-                        preInvoiceLineManualImport.Supplier ?? preInvoiceLineManual.int_supplier;
-                    preInvoiceLineManual.int_unit = preInvoiceLineManualImport.Unit ?? preInvoiceLineManual.int_unit;
-                    preInvoiceLineManual.str_unit = preInvoiceLineManualImport.UnitName ?? preInvoiceLineManual.str_unit;
+                        preInvoiceLineManualImport.Supplier.GetValueOrDefault(null) ?? preInvoiceLineManual.int_supplier;
+                    preInvoiceLineManual.int_unit = preInvoiceLineManualImport.Unit.GetValueOrDefault(null) ?? preInvoiceLineManual.int_unit;
+                    preInvoiceLineManual.str_unit = preInvoiceLineManualImport.UnitName.GetValueOrDefault(null) ?? preInvoiceLineManual.str_unit;
                     preInvoiceLineManual.dec_pricebuy =
-                        preInvoiceLineManualImport.PriceBuy ?? preInvoiceLineManual.dec_pricebuy;
-                    preInvoiceLineManual.dec_price = preInvoiceLineManualImport.Price ?? preInvoiceLineManual.dec_price;
+                        preInvoiceLineManualImport.PriceBuy.GetValueOrDefault(null) ?? preInvoiceLineManual.dec_pricebuy;
+                    preInvoiceLineManual.dec_price = preInvoiceLineManualImport.Price.GetValueOrDefault(null) ?? preInvoiceLineManual.dec_price;
                     preInvoiceLineManual.str_imported_articleno =
-                        preInvoiceLineManualImport.ImportedArticleNo ?? preInvoiceLineManual.str_imported_articleno;
+                        preInvoiceLineManualImport.ImportedArticleNo.GetValueOrDefault(null) ?? preInvoiceLineManual.str_imported_articleno;
                     preInvoiceLineManual.str_imported_name =
-                        preInvoiceLineManualImport.ImportedName ?? preInvoiceLineManual.str_imported_name;
+                        preInvoiceLineManualImport.ImportedName.GetValueOrDefault(null) ?? preInvoiceLineManual.str_imported_name;
                     preInvoiceLineManual.int_producttype =
-                        preInvoiceLineManualImport.ProductType ?? preInvoiceLineManual.int_producttype;
+                        preInvoiceLineManualImport.ProductType.GetValueOrDefault(null) ?? preInvoiceLineManual.int_producttype;
                     db.Entry(preInvoiceLineManual).State = EntityState.Added;
                 }
 
@@ -600,6 +603,55 @@ namespace ZalsaLio.Infrastructure.Workorder
                 });
                 db.comment.Add(comment);
                 db.SaveChanges();
+            }
+        }
+
+        /// <summary>
+        /// Type 8 comments not written by a sync (int_system other than 1) on the company's orders
+        /// of the external system, dated strictly after FetchFrom when given. Id is the order id.
+        /// </summary>
+        public IEnumerable<IExternalWorkorderCommentUpdatesDtoResult> GetExternalWorkorderCommentsUpdates(IExternalWorkorderCommentUpdatesDto dto)
+        {
+            using (var db = Entities.ConnectToSqlServer(_systemOptions.DatabaseConnectionString))
+            {
+                return (from comment in db.comment
+                        join workorder in db.Workorder on comment.int_reference equals (int?)workorder.Id
+                        join salesman in db.salesman on comment.int_salesman equals (int?)salesman.id into salesmen
+                        from salesman in salesmen.DefaultIfEmpty()
+                        where comment.int_type == 8 && comment.int_system != 1 && !comment.bit_deleted &&
+                              workorder.CompanyId == dto.CompanyId && workorder.ExternalSystem == dto.ExternalSystem &&
+                              (dto.FetchFrom == null || comment.time_date > dto.FetchFrom)
+                        orderby comment.time_date
+                        select new ExternalWorkorderCommentUpdatesDtoResult
+                        {
+                            Id = workorder.Id,
+                            ExternalReference = workorder.ExternalReference,
+                            Comment = comment.str_comment,
+                            CommentBy = salesman.str_name
+                        }).ToList();
+            }
+        }
+
+        /// <summary>
+        /// The newest system-generated (int_system 1) type 8 comment of the order, or null.
+        /// </summary>
+        public IExternalWorkorderCommentUpdatesDtoResult GetLatestSystemComment(int id)
+        {
+            using (var db = Entities.ConnectToSqlServer(_systemOptions.DatabaseConnectionString))
+            {
+                return (from comment in db.comment
+                        join workorder in db.Workorder on comment.int_reference equals (int?)workorder.Id
+                        join salesman in db.salesman on comment.int_salesman equals (int?)salesman.id into salesmen
+                        from salesman in salesmen.DefaultIfEmpty()
+                        where comment.int_reference == id && comment.int_type == 8 && comment.int_system == 1 && !comment.bit_deleted
+                        orderby comment.time_date descending, comment.id descending
+                        select new ExternalWorkorderCommentUpdatesDtoResult
+                        {
+                            Id = workorder.Id,
+                            ExternalReference = workorder.ExternalReference,
+                            Comment = comment.str_comment,
+                            CommentBy = salesman.str_name
+                        }).FirstOrDefault();
             }
         }
 

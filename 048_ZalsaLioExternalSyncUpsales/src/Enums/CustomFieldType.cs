@@ -31,5 +31,8 @@ namespace ZalsaLio.ExternalSync.Upsales.Enums
         ContactEmail = 36,
         ContactPhone = 37,
         InvoiceName = 46,
+        ProjectPrefix3 = 47,
+        Reserved3 = 48,
+        Reserved6 = 49,
     }
 }

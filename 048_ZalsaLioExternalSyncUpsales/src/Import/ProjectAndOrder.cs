@@ -6,7 +6,7 @@ using System.IO;
 using System.Linq;
 using System.Text;
 using ZalsaLio.Core.Types.Enums;
-using ZalsaLio.Core.Types.Extensions.Object;
+using ZalsaLio.Core.Types.Extensions.Object.ToXml;
 using ZalsaLio.Core.Types.Extensions.String.Truncate;
 using ZalsaLio.Core.Types.Extensions.String.ToInt;
 using ZalsaLio.EntityFramework;
@@ -23,8 +23,6 @@ using ZalsaLio.ValbeTra.IntegrationHelper.Extensions.Webclient;
 using Serilog;
 using File = ZalsaLio.ExternalSync.Upsales.Models.File;
 using ZalsaLio.ValbeTra.IntegrationHelper.v1;
-using ZalsaLio.ValbeTra.IntegrationHelper.v1.AdditionalWorkResource;
-using ZalsaLio.EntityFramework.Mapping.Resource;
 using System.Xml.Linq;
 using Newtonsoft.Json;
 
@@ -180,7 +178,7 @@ namespace ZalsaLio.ExternalSync.Upsales.Import {
 
                     foreach (var model in compareResult.Added) {
                         // Create an instance of the entity
-                        var workorder = Workorder.Create(null, null).MapToDbObject(model);
+                        var workorder = Mapping.MapToDbObject(Workorder.Create(null, null), model);
 
                         var project = new project {
                             int_company = workorder.CompanyId = syncConfig.int_company,
@@ -444,7 +442,7 @@ namespace ZalsaLio.ExternalSync.Upsales.Import {
                                     p.time_date = model.date;
                                     p.str_article_no = orderRow.productId.ToString();
                                     p.str_name = orderRow.product.name;
-                                    p.dec_quantity = orderRow.quantity;
+                                    p.dec_quantity = Convert.ToDecimal(orderRow.quantity);
                                     p.int_unit = article?.int_unit ?? defaultUnit?.int_no;
                                     // The linked article's buy price takes priority over the order
                                     // row's purchase cost.

@@ -1,5 +1,6 @@
 namespace ZalsaLio.Infrastructure.Workorder.SpecificationFactories.Project;
 
+using System;
 using Core.Infrastructure.Workorder;
 using EntityFramework;
 using Specifications;

@@ -3,16 +3,18 @@ using System.IO;
 using System.Net;
 using System.Net.Sockets;
 using System.Text;
-using System.Threading;
 
-namespace Quarato.ApiClient.Tests
+namespace Melroro.Tests
 {
     /// <summary>
-    /// HttpListener on a free loopback port; handle answers each request in turn.
+    /// HttpListener on a free loopback port; handle answers each request in turn. It waits with
+    /// BeginGetContext, not on a thread of its own, so no thread is left blocked when the test
+    /// domain unloads (Mono aborts on that).
     /// </summary>
     sealed class LocalServer : IDisposable
     {
         readonly HttpListener _listener = new HttpListener();
+        readonly Action<HttpListenerContext> _handle;
         public readonly string Url;
 
         public LocalServer(Action<HttpListenerContext> handle)
@@ -21,13 +23,22 @@ namespace Quarato.ApiClient.Tests
             tcp.Start();
             Url = $"http://127.0.0.1:{((IPEndPoint)tcp.LocalEndpoint).Port}/";
             tcp.Stop();
+            _handle = handle;
             _listener.Prefixes.Add(Url);
             _listener.Start();
-            new Thread(() =>
+            _listener.BeginGetContext(Serve, null);
+        }
+
+        void Serve(IAsyncResult ar)
+        {
+            try
             {
-                try { while (true) { var c = _listener.GetContext(); handle(c); c.Response.Close(); } }
-                catch (Exception) { }
-            }) { IsBackground = true }.Start();
+                var c = _listener.EndGetContext(ar);
+                try { _handle(c); } catch (Exception) { }
+                c.Response.Close();
+                _listener.BeginGetContext(Serve, null);
+            }
+            catch (Exception) { }
         }
 
         public static string Body(HttpListenerContext c) => new StreamReader(c.Request.InputStream).ReadToEnd();

@@ -1,0 +1,203 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Security;
+using System.Text;
+using System.Xml.Linq;
+using Xunit;
+using ZalsaLio.EntityFramework;
+
+namespace ZalsaLio.ExternalSync.Agresso.Tests
+{
+    /// <summary>Stands in for the ERP's SOAP services on a loopback port: answers each call by its SOAPAction.</summary>
+    sealed class FakeAgresso : IDisposable
+    {
+        readonly HttpListener _l = new HttpListener();
+        readonly Func<string, string> _reply;
+        public readonly string Url;
+        public readonly List<string> Requests = new List<string>();
+
+        /// <param name="reply">operation name to the inner XML of its &lt;{op}Response&gt; element</param>
+        public FakeAgresso(Func<string, string> reply)
+        {
+            _reply = reply;
+            var t = new TcpListener(IPAddress.Loopback, 0); t.Start();
+            Url = $"http://127.0.0.1:{((IPEndPoint)t.LocalEndpoint).Port}/service/"; t.Stop();
+            _l.Prefixes.Add(Url); _l.Start();
+            _l.BeginGetContext(Serve, null);
+        }
+
+        void Serve(IAsyncResult ar)
+        {
+            try
+            {
+                var c = _l.EndGetContext(ar); _l.BeginGetContext(Serve, null);
+                var action = c.Request.Headers["SOAPAction"].Trim('"');
+                var op = action.Substring(action.LastIndexOf('/') + 1);
+                var ns = action.Substring(0, action.LastIndexOf('/'));
+                lock (Requests) Requests.Add(new StreamReader(c.Request.InputStream).ReadToEnd());
+                var body = $"<s:Envelope xmlns:s=\"http://schemas.xmlsoap.org/soap/envelope/\"><s:Body><{op}Response xmlns=\"{ns}\">{_reply(op)}</{op}Response></s:Body></s:Envelope>";
+                c.Response.ContentType = "text/xml; charset=utf-8";
+                var b = Encoding.UTF8.GetBytes(body); c.Response.OutputStream.Write(b, 0, b.Length); c.Response.Close();
+            }
+            catch { }
+        }
+
+        /// <summary>Answers the four QueryEngine calls of a view lookup with one template, "V1", whose result is the given rows, and
+        /// DocArchive's check-outs with a document of the given content.</summary>
+        public static FakeAgresso View(string agressoQeRows, string fileContent = null) => new FakeAgresso(op =>
+            op == "CheckOut" ? $"<CheckOutResult><Revision><FileContent>{fileContent}</FileContent></Revision></CheckOutResult>"
+            : op == "CancelCheckOut" ? "<CancelCheckOutResult />" :
+            op == "GetTemplateList" ? "<GetTemplateListResult><TemplateHeaderList><TemplateHeader><TemplateId>42</TemplateId><Name>V1</Name></TemplateHeader></TemplateHeaderList></GetTemplateListResult>"
+            : op == "GetSearchCriteria" ? "<GetSearchCriteriaResult><SearchCriteriaPropertiesList><SearchCriteriaProperties><ColumnName>Description</ColumnName><DataType>10</DataType></SearchCriteriaProperties></SearchCriteriaPropertiesList></GetSearchCriteriaResult>"
+            : op == "GetTemplateResultOptions" ? "<GetTemplateResultOptionsResult><ShowDescriptions>false</ShowDescriptions><RemoveHiddenColumns>false</RemoveHiddenColumns></GetTemplateResultOptionsResult>"
+            : "<GetTemplateResultAsXMLResult><TemplateResult>" + SecurityElement.Escape("<Agresso>" + agressoQeRows + "</Agresso>") + "</TemplateResult></GetTemplateResultAsXMLResult>");
+
+        public void Dispose() => _l.Close();
+    }
+
+    public class AgressoTests
+    {
+        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL");
+        static Entities Db() => Entities.ConnectToSqlServer(Dsn ?? throw new Exception("MELRORO_TEST_SQL is not set"));
+        static readonly Random Rnd = new Random();
+
+        /// <summary>Saves a config of the given job type for a new company, runs the part's SyncHandler on it and returns it as stored.</summary>
+        static ExternalSyncConfig Run(int type, int company, Action<ExternalSyncConfig> set)
+        {
+            var c = new ExternalSyncConfig { int_company = company, int_resourcetype = type };
+            set(c);
+            using (var db = Db()) { db.ExternalSyncConfigs.Add(c); db.SaveChanges(); }
+            SyncHandler.Run(Dsn, c);
+            using (var db = Db()) return db.ExternalSyncConfigs.Single(x => x.id == c.id);
+        }
+
+        static ZalsaLio.EntityFramework.ExternalSync Queue(int company, int objectType, string data, string writeBackId = null)
+        {
+            var s = new ZalsaLio.EntityFramework.ExternalSync { int_company = company, int_objecttype = objectType, str_data = data, WriteBackId = writeBackId, int_attempts = 0, int_noretry = 0, time_created = DateTime.Now };
+            using (var db = Db()) { db.ExternalSyncs.Add(s); db.SaveChanges(); }
+            return s;
+        }
+
+        static string Folder() => Path.Combine(Path.GetTempPath(), "agresso-" + Guid.NewGuid().ToString("N"));
+
+        [Fact]
+        public void ExportWritesAQueuedWorkorderAsATabSeparatedFile()
+        {
+            int company = Rnd.Next(100000, int.MaxValue);
+            var dir = Folder();
+            var job = Queue(company, 7, "<id>55</id><str_no>C1</str_no><str_workingsite>Site</str_workingsite><str_project>P1</str_project><int_status>4</int_status>"
+                + "<time_created>2025-03-10T08:00:00</time_created><time_modified>2025-03-11T09:30:00</time_modified><int_custom2>2</int_custom2><int_custom3>3</int_custom3><int_custom5>5</int_custom5>");
+            Assert.NotNull(Run(206, company, c => { c.str_parameter1 = "CL"; c.str_parameter2 = "N"; c.str_parameter3 = "user1"; c.str_parameter4 = dir; c.str_parameter6 = "S"; }).time_sync);
+            var line = File.ReadAllLines(Path.Combine(dir, "S_55.txt"), Encoding.GetEncoding(1252))[1].Split('\t');
+            Assert.Equal(new[] { "CL", "Site", "55" }, line.Take(3));
+            Assert.Equal(new[] { "202502", DateTime.Now.ToString("yyyyMM"), "C", "user1", "5", "2", "3", "", "P1", "C1" }, line.Skip(4));
+            using (var db = Db()) Assert.NotNull(db.ExternalSyncs.Single(x => x.id == job.id).time_completed);
+        }
+
+        [Fact]
+        public void ArticleImportReadsTheViewIntoImportedArticles()
+        {
+            int company = Rnd.Next(100000, int.MaxValue);
+            using (var api = FakeAgresso.View("<AgressoQE><article>A1</article><art_descr>Screw</art_descr><last_update>2025-01-01T00:00:00</last_update></AgressoQE>"))
+            {
+                var r = Run(199, company, c => { c.str_parameter1 = api.Url; c.str_parameter5 = "V1"; }); Assert.Null(r.str_syncerror); Assert.NotNull(r.time_sync);
+                using (var db = Db()) Assert.Equal("Screw", db.imported_article.Single(x => x.int_company == company && x.str_no == "A1").str_name);
+                // The view's criteria and options go back whole, hidden columns switched off.
+                Assert.Contains("<DataType>10</DataType>", api.Requests.Last());
+                Assert.Contains("<RemoveHiddenColumns>true</RemoveHiddenColumns>", api.Requests.Last());
+            }
+        }
+
+        [Fact]
+        public void SyncIdNumbersThePreinvoiceAndQueuesItsWorkordersForExport()
+        {
+            int company = Rnd.Next(100000, int.MaxValue);
+            var pre = new PreInvoice();
+            using (var db = Db()) { db.PreInvoice.Add(pre); db.SaveChanges(); }
+            var wo = Workorder.Create(company, w => { w.PreInvoiceId = pre.id; w.ManagerId = 0; w.ProjectNumber = "P9"; });
+            using (var db = Db()) { db.Workorder.Add(wo); db.SaveChanges(); }
+            using (var api = FakeAgresso.View($"<AgressoQE><description>Melroro:{pre.id}</description><ext_inv_ref>777</ext_inv_ref></AgressoQE>"))
+                Assert.NotNull(Run(219, company, c => { c.str_parameter1 = api.Url; c.str_parameter5 = "V1"; }).time_sync);
+            using (var db = Db())
+            {
+                Assert.Equal(777, db.PreInvoice.Single(x => x.id == pre.id).int_documentno);
+                Assert.Equal(wo.Id.ToString(), db.ExternalSyncs.Single(x => x.int_company == company && x.int_objecttype == 7).WriteBackId);
+            }
+            // The queued row is what the export reads.
+            var dir = Folder();
+            Run(206, company, c => { c.str_parameter4 = dir; c.str_parameter6 = "S"; });
+            Assert.Equal("P9", File.ReadAllLines(Path.Combine(dir, $"S_{wo.Id}.txt"))[1].Split('\t')[12]);
+        }
+
+        [Fact]
+        public void TimereportExportPostsAnApprovedReportAsDebitAndCredit()
+        {
+            int company = Rnd.Next(100000, int.MaxValue);
+            var wo = Workorder.Create(company, w => w.Custom5 = 9);
+            using (var db = Db()) { db.Workorder.Add(wo); db.SaveChanges(); }
+            Queue(company, 8, $"<id>71</id><int_status>1</int_status><int_workorder>{wo.Id}</int_workorder><str_project>P7</str_project><time_date>{DateTime.Today:yyyy-MM-dd}</time_date>"
+                + "<row><str_name>Work</str_name><dec_quantity>2.5</dec_quantity><dec_pricebuy>400</dec_pricebuy><str_voucher_account>4010</str_voucher_account><str_voucher_counteraccount>2990</str_voucher_counteraccount></row>");
+            var dir = Folder();
+            Assert.NotNull(Run(215, company, c => { c.str_parameter4 = dir; c.str_parameter11 = "'TR'yyyyMMdd'##'"; c.str_parameter7 = "Dim1=WorkorderCustom5OrSalesmanCategory"; c.str_parameter8 = "Dim2=workorder.str_project"; }).time_sync);
+            XNamespace agr = "http://services.agresso.com/schema/ABWTransaction/2011/11/14", lib = "http://services.agresso.com/schema/ABWSchemaLib/2011/11/14";
+            var t = XDocument.Load(Directory.GetFiles(dir).Single()).Descendants(agr + "Transaction").ToList();
+            Assert.Equal(new[] { "1000", "-1000" }, t.Select(x => decimal.Parse(x.Element(agr + "Amounts").Element(lib + "Amount").Value).ToString("0")));
+            Assert.Equal(new[] { "4010", "2990" }, t.Select(x => x.Element(agr + "GLAnalysis").Element(lib + "Account").Value));
+            Assert.Equal("9", t[0].Element(agr + "GLAnalysis").Element(lib + "Dim1").Value);
+            Assert.Equal("P7", t[1].Element(agr + "GLAnalysis").Element(lib + "Dim2").Value);
+        }
+
+        [Fact]
+        public void ExportWritesAQueuedInvoiceAsAnAbwOrder()
+        {
+            int company = Rnd.Next(100000, int.MaxValue);
+            var pre = new PreInvoice();
+            using (var db = Db()) { db.PreInvoice.Add(pre); db.SaveChanges(); }
+            var job = Queue(company, 2, "<str_no>C1</str_no><str_assigner>Buyer AB</str_assigner><time_date>2025-03-10</time_date>"
+                + "<row><str_type_of_row>A</str_type_of_row><str_name>Screw</str_name><str_imported_articleno>A1</str_imported_articleno><dec_price>5</dec_price><dec_pricesum>50</dec_pricesum><dec_quantity>10</dec_quantity></row>"
+                + "<row><str_type_of_row>T</str_type_of_row><str_name>Note</str_name></row><row><str_type_of_row>T</str_type_of_row><str_name>More</str_name></row>", pre.id.ToString());
+            var dir = Folder();
+            Assert.NotNull(Run(206, company, c => { c.str_parameter1 = "CL"; c.str_parameter4 = dir; c.str_parameter7 = ""; c.str_parameter9 = "'LG'yyMMdd'##'"; c.str_parameter18 = "seller1"; }).time_sync);
+            XNamespace agr = "http://services.agresso.com/schema/ABWOrder/2011/11/14";
+            var order = XDocument.Load(Directory.GetFiles(dir).Single()).Root.Element(agr + "Order");
+            Assert.Equal((80100000 + pre.id).ToString(), order.Element(agr + "OrderNo").Value);
+            Assert.Equal("202503", order.Element(agr + "Period").Value);
+            Assert.Equal("seller1", order.Element(agr + "Header").Element(agr + "Seller").Element(agr + "Name").Value);
+            // The article row and one text detail holding both text rows.
+            var details = order.Element(agr + "Details").Elements(agr + "Detail").ToList();
+            Assert.Equal(new[] { "A1", "TXT" }, details.Select(x => x.Element(agr + "BuyerProductCode").Value));
+            Assert.Equal("More", details[1].Element(agr + "ProductSpecification").Element(agr + "Info").Value);
+            Assert.Equal("50", order.Element(agr + "Summary").Element(agr + "TotalExclTax").Value);
+            using (var db = Db()) Assert.NotNull(db.ExternalSyncs.Single(x => x.id == job.id).time_completed);
+        }
+
+        [Fact]
+        public void SupplierInvoiceImportStoresTheVoucherWithItsDocumentsAsOnePdf()
+        {
+            int company = Rnd.Next(100000, int.MaxValue), voucher = Rnd.Next(100000, int.MaxValue);
+            var wo = Workorder.Create(company);
+            using (var db = Db()) { db.Workorder.Add(wo); db.SaveChanges(); }
+            var pdf = new MemoryStream();
+            var doc = new PdfSharp.Pdf.PdfDocument(); doc.AddPage(); doc.Save(pdf);
+            // One view row serves both the invoice view and the document view.
+            using (var api = FakeAgresso.View($"<AgressoQE><account>4000</account><voucher_no>{voucher}</voucher_no><dim_4>{wo.Id}</dim_4><amount>125</amount><ext_inv_ref>F-1</ext_inv_ref>"
+                + "<voucher_date>2025-03-10T00:00:00</voucher_date><due_date>2025-04-10T00:00:00</due_date><doc_guid>G1</doc_guid><doc_type>LEVBILAGA</doc_type><file_name>f</file_name><file_suffix>pdf</file_suffix></AgressoQE>",
+                Convert.ToBase64String(pdf.ToArray())))
+            {
+                var c = Run(214, company, x => { x.str_parameter1 = api.Url; x.str_parameter5 = "V1"; x.str_parameter6 = "V1"; x.str_parameter9 = api.Url; });
+                Assert.Null(c.str_syncerror);
+                Assert.Contains(api.Requests, r => r.Contains("<DocId>G1</DocId>") && r.Contains("CheckOut"));
+            }
+            using (var db = Db())
+            {
+                var si = db.SupplierInvoices.Single(x => x.int_company == company && x.int_documentno == voucher);
+                Assert.Equal(125m, db.supplierinvoice_line.Single(x => x.int_supplierinvoice == si.id).dec_amount);
+                Assert.NotNull(db.SupplierInvoiceBlob.Single(x => x.SupplierInvoiceId == si.id).Invoice);
+            }
+        }
+    }
+}
