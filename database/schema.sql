@@ -136,7 +136,7 @@ CREATE TABLE [dbo].[external_sync] ([id] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
   [int_external_sync_config] INT NULL, [int_attempts] INT NULL, [str_error] NVARCHAR(MAX) NULL, [time_executed] DATETIME NULL,
   [time_completed] DATETIME NULL, [str_debugdata] NVARCHAR(MAX) NULL, [int_readback] INT NULL, [guid_id] UNIQUEIDENTIFIER NULL);
 CREATE TABLE [dbo].[external_sync_config] ([id] INT IDENTITY(1,1) NOT NULL PRIMARY KEY, [int_company] INT NULL,
-  [int_resourcetype] INT NULL, [int_status] INT NULL, [int_activity] INT NULL, [time_sync] DATETIME NULL,
+  [int_resourcetype] INT NULL, [int_api] INT NULL, [int_status] INT NULL, [int_activity] INT NULL, [time_sync] DATETIME NULL,
   [str_synckey] NVARCHAR(MAX) NULL, [str_parameter1] NVARCHAR(MAX) NULL, [int_group] INT NULL, [str_name] NVARCHAR(MAX) NULL,
   [str_parameter2] NVARCHAR(MAX) NULL, [str_parameter3] NVARCHAR(MAX) NULL, [str_parameter4] NVARCHAR(MAX) NULL,
   [str_parameter5] NVARCHAR(MAX) NULL, [str_parameter6] NVARCHAR(MAX) NULL, [str_parameter7] NVARCHAR(MAX) NULL,

@@ -5,7 +5,7 @@ using System.Text.RegularExpressions;
 
 namespace ZalsaLio.ExternalSync.Agresso
 {
-    public class Formatter
+    public static class Formatter
     {
         public static string DateAndSequenceFormat(string format, int seq, DateTime? date = null)
         {
@@ -34,7 +34,7 @@ namespace ZalsaLio.ExternalSync.Agresso
             return DateAndSequenceFormat(format, seq, date);
         }
 
-        public static string DateAndSequenceFormat(string format, DateTime? date = null)
+        public static string DateAndSequenceFormat(this string format, DateTime? date = null)
         {
             if (date == null)
             {

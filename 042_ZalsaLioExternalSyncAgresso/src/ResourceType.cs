@@ -18,6 +18,18 @@ namespace ZalsaLio.ExternalSync.Agresso
         SupplierImport = 209,
         SupplierInvoiceImport = 214,
         ExportTimereport = 215,        
-        SyncId = 219
+        SyncId = 219,
+        // Jobs this part takes and leaves alone; no source names their numbers, so they take free
+        // ones (ExternalSyncType uses none of 207 to 218, nor 243).
+        InvoiceExport = 207,
+        CurrencyExport = 208,
+        InvoiceConstantsExport = 210,
+        TaxExport = 211,
+        TaxImport = 212,
+        CurrencyImport = 213,
+        UnitImport = 216,
+        MarkupImport = 217,
+        PriceRuleImport = 218,
+        InvoiceConstansImport = 243
     }
 }

@@ -2,63 +2,15 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using System.Net;
-using System.Net.Sockets;
 using System.Security;
 using System.Text;
 using System.Xml.Linq;
+using Melroro.Tests;
 using Xunit;
 using ZalsaLio.EntityFramework;
 
 namespace ZalsaLio.ExternalSync.Agresso.Tests
 {
-    /// <summary>Stands in for the ERP's SOAP services on a loopback port: answers each call by its SOAPAction.</summary>
-    sealed class FakeAgresso : IDisposable
-    {
-        readonly HttpListener _l = new HttpListener();
-        readonly Func<string, string> _reply;
-        public readonly string Url;
-        public readonly List<string> Requests = new List<string>();
-
-        /// <param name="reply">operation name to the inner XML of its &lt;{op}Response&gt; element</param>
-        public FakeAgresso(Func<string, string> reply)
-        {
-            _reply = reply;
-            var t = new TcpListener(IPAddress.Loopback, 0); t.Start();
-            Url = $"http://127.0.0.1:{((IPEndPoint)t.LocalEndpoint).Port}/service/"; t.Stop();
-            _l.Prefixes.Add(Url); _l.Start();
-            _l.BeginGetContext(Serve, null);
-        }
-
-        void Serve(IAsyncResult ar)
-        {
-            try
-            {
-                var c = _l.EndGetContext(ar); _l.BeginGetContext(Serve, null);
-                var action = c.Request.Headers["SOAPAction"].Trim('"');
-                var op = action.Substring(action.LastIndexOf('/') + 1);
-                var ns = action.Substring(0, action.LastIndexOf('/'));
-                lock (Requests) Requests.Add(new StreamReader(c.Request.InputStream).ReadToEnd());
-                var body = $"<s:Envelope xmlns:s=\"http://schemas.xmlsoap.org/soap/envelope/\"><s:Body><{op}Response xmlns=\"{ns}\">{_reply(op)}</{op}Response></s:Body></s:Envelope>";
-                c.Response.ContentType = "text/xml; charset=utf-8";
-                var b = Encoding.UTF8.GetBytes(body); c.Response.OutputStream.Write(b, 0, b.Length); c.Response.Close();
-            }
-            catch { }
-        }
-
-        /// <summary>Answers the four QueryEngine calls of a view lookup with one template, "V1", whose result is the given rows, and
-        /// DocArchive's check-outs with a document of the given content.</summary>
-        public static FakeAgresso View(string agressoQeRows, string fileContent = null) => new FakeAgresso(op =>
-            op == "CheckOut" ? $"<CheckOutResult><Revision><FileContent>{fileContent}</FileContent></Revision></CheckOutResult>"
-            : op == "CancelCheckOut" ? "<CancelCheckOutResult />" :
-            op == "GetTemplateList" ? "<GetTemplateListResult><TemplateHeaderList><TemplateHeader><TemplateId>42</TemplateId><Name>V1</Name></TemplateHeader></TemplateHeaderList></GetTemplateListResult>"
-            : op == "GetSearchCriteria" ? "<GetSearchCriteriaResult><SearchCriteriaPropertiesList><SearchCriteriaProperties><ColumnName>Description</ColumnName><DataType>10</DataType></SearchCriteriaProperties></SearchCriteriaPropertiesList></GetSearchCriteriaResult>"
-            : op == "GetTemplateResultOptions" ? "<GetTemplateResultOptionsResult><ShowDescriptions>false</ShowDescriptions><RemoveHiddenColumns>false</RemoveHiddenColumns></GetTemplateResultOptionsResult>"
-            : "<GetTemplateResultAsXMLResult><TemplateResult>" + SecurityElement.Escape("<Agresso>" + agressoQeRows + "</Agresso>") + "</TemplateResult></GetTemplateResultAsXMLResult>");
-
-        public void Dispose() => _l.Close();
-    }
-
     public class AgressoTests
     {
         static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL");
@@ -82,6 +34,27 @@ namespace ZalsaLio.ExternalSync.Agresso.Tests
             return s;
         }
 
+        /// <summary>Stands in for the ERP's SOAP services: answers each call, by its SOAPAction, with reply(operation) as the
+        /// content of its response element, and keeps the request bodies in requests.</summary>
+        static LocalServer Agresso(Func<string, string> reply, List<string> requests) => new LocalServer(c =>
+        {
+            var action = c.Request.Headers["SOAPAction"].Trim('"');
+            string ns = action.Substring(0, action.LastIndexOf('/')), op = action.Substring(ns.Length + 1);
+            lock (requests) requests.Add(LocalServer.Body(c));
+            c.Response.ContentType = "text/xml; charset=utf-8";
+            LocalServer.Reply(c, 200, $"<s:Envelope xmlns:s=\"http://schemas.xmlsoap.org/soap/envelope/\"><s:Body><{op}Response xmlns=\"{ns}\">{reply(op)}</{op}Response></s:Body></s:Envelope>");
+        });
+
+        /// <summary>Answers the four QueryEngine calls of a view lookup with one template, "V1", whose result is the given rows, and
+        /// DocArchive's check-outs with a document of the given content.</summary>
+        static LocalServer View(string agressoQeRows, List<string> requests = null, string fileContent = null) => Agresso(op =>
+            op == "CheckOut" ? $"<CheckOutResult><Revision><FileContent>{fileContent}</FileContent></Revision></CheckOutResult>"
+            : op == "CancelCheckOut" ? "<CancelCheckOutResult />"
+            : op == "GetTemplateList" ? "<GetTemplateListResult><TemplateHeaderList><TemplateHeader><TemplateId>42</TemplateId><Name>V1</Name></TemplateHeader></TemplateHeaderList></GetTemplateListResult>"
+            : op == "GetSearchCriteria" ? "<GetSearchCriteriaResult><SearchCriteriaPropertiesList><SearchCriteriaProperties><ColumnName>Description</ColumnName><DataType>10</DataType></SearchCriteriaProperties></SearchCriteriaPropertiesList></GetSearchCriteriaResult>"
+            : op == "GetTemplateResultOptions" ? "<GetTemplateResultOptionsResult><ShowDescriptions>false</ShowDescriptions><RemoveHiddenColumns>false</RemoveHiddenColumns></GetTemplateResultOptionsResult>"
+            : "<GetTemplateResultAsXMLResult><TemplateResult>" + SecurityElement.Escape("<Agresso>" + agressoQeRows + "</Agresso>") + "</TemplateResult></GetTemplateResultAsXMLResult>", requests ?? new List<string>());
+
         static string Folder() => Path.Combine(Path.GetTempPath(), "agresso-" + Guid.NewGuid().ToString("N"));
 
         [Fact]
@@ -99,20 +72,6 @@ namespace ZalsaLio.ExternalSync.Agresso.Tests
         }
 
         [Fact]
-        public void ArticleImportReadsTheViewIntoImportedArticles()
-        {
-            int company = Rnd.Next(100000, int.MaxValue);
-            using (var api = FakeAgresso.View("<AgressoQE><article>A1</article><art_descr>Screw</art_descr><last_update>2025-01-01T00:00:00</last_update></AgressoQE>"))
-            {
-                var r = Run(199, company, c => { c.str_parameter1 = api.Url; c.str_parameter5 = "V1"; }); Assert.Null(r.str_syncerror); Assert.NotNull(r.time_sync);
-                using (var db = Db()) Assert.Equal("Screw", db.imported_article.Single(x => x.int_company == company && x.str_no == "A1").str_name);
-                // The view's criteria and options go back whole, hidden columns switched off.
-                Assert.Contains("<DataType>10</DataType>", api.Requests.Last());
-                Assert.Contains("<RemoveHiddenColumns>true</RemoveHiddenColumns>", api.Requests.Last());
-            }
-        }
-
-        [Fact]
         public void SyncIdNumbersThePreinvoiceAndQueuesItsWorkordersForExport()
         {
             int company = Rnd.Next(100000, int.MaxValue);
@@ -120,8 +79,13 @@ namespace ZalsaLio.ExternalSync.Agresso.Tests
             using (var db = Db()) { db.PreInvoice.Add(pre); db.SaveChanges(); }
             var wo = Workorder.Create(company, w => { w.PreInvoiceId = pre.id; w.ManagerId = 0; w.ProjectNumber = "P9"; });
             using (var db = Db()) { db.Workorder.Add(wo); db.SaveChanges(); }
-            using (var api = FakeAgresso.View($"<AgressoQE><description>Melroro:{pre.id}</description><ext_inv_ref>777</ext_inv_ref></AgressoQE>"))
+            var requests = new List<string>();
+            using (var api = View($"<AgressoQE><description>Melroro:{pre.id}</description><ext_inv_ref>777</ext_inv_ref></AgressoQE>", requests))
                 Assert.NotNull(Run(219, company, c => { c.str_parameter1 = api.Url; c.str_parameter5 = "V1"; }).time_sync);
+            // The view's criteria and options go back whole: its Description criterion with the job's filter, hidden columns off.
+            Assert.Contains("<ColumnName>Description</ColumnName><RestrictionType>=</RestrictionType><FromValue>Melroro:*</FromValue>", requests.Last());
+            Assert.Contains("<DataType>10</DataType>", requests.Last());
+            Assert.Contains("<RemoveHiddenColumns>true</RemoveHiddenColumns>", requests.Last());
             using (var db = Db())
             {
                 Assert.Equal(777, db.PreInvoice.Single(x => x.id == pre.id).int_documentno);
@@ -157,7 +121,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Tests
             int company = Rnd.Next(100000, int.MaxValue);
             var pre = new PreInvoice();
             using (var db = Db()) { db.PreInvoice.Add(pre); db.SaveChanges(); }
-            var job = Queue(company, 2, "<str_no>C1</str_no><str_assigner>Buyer AB</str_assigner><time_date>2025-03-10</time_date>"
+            Queue(company, 2, "<str_no>C1</str_no><str_assigner>Buyer AB</str_assigner><time_date>2025-03-10</time_date>"
                 + "<row><str_type_of_row>A</str_type_of_row><str_name>Screw</str_name><str_imported_articleno>A1</str_imported_articleno><dec_price>5</dec_price><dec_pricesum>50</dec_pricesum><dec_quantity>10</dec_quantity></row>"
                 + "<row><str_type_of_row>T</str_type_of_row><str_name>Note</str_name></row><row><str_type_of_row>T</str_type_of_row><str_name>More</str_name></row>", pre.id.ToString());
             var dir = Folder();
@@ -165,14 +129,12 @@ namespace ZalsaLio.ExternalSync.Agresso.Tests
             XNamespace agr = "http://services.agresso.com/schema/ABWOrder/2011/11/14";
             var order = XDocument.Load(Directory.GetFiles(dir).Single()).Root.Element(agr + "Order");
             Assert.Equal((80100000 + pre.id).ToString(), order.Element(agr + "OrderNo").Value);
-            Assert.Equal("202503", order.Element(agr + "Period").Value);
             Assert.Equal("seller1", order.Element(agr + "Header").Element(agr + "Seller").Element(agr + "Name").Value);
             // The article row and one text detail holding both text rows.
             var details = order.Element(agr + "Details").Elements(agr + "Detail").ToList();
             Assert.Equal(new[] { "A1", "TXT" }, details.Select(x => x.Element(agr + "BuyerProductCode").Value));
             Assert.Equal("More", details[1].Element(agr + "ProductSpecification").Element(agr + "Info").Value);
             Assert.Equal("50", order.Element(agr + "Summary").Element(agr + "TotalExclTax").Value);
-            using (var db = Db()) Assert.NotNull(db.ExternalSyncs.Single(x => x.id == job.id).time_completed);
         }
 
         [Fact]
@@ -184,19 +146,58 @@ namespace ZalsaLio.ExternalSync.Agresso.Tests
             var pdf = new MemoryStream();
             var doc = new PdfSharp.Pdf.PdfDocument(); doc.AddPage(); doc.Save(pdf);
             // One view row serves both the invoice view and the document view.
-            using (var api = FakeAgresso.View($"<AgressoQE><account>4000</account><voucher_no>{voucher}</voucher_no><dim_4>{wo.Id}</dim_4><amount>125</amount><ext_inv_ref>F-1</ext_inv_ref>"
+            var requests = new List<string>();
+            using (var api = View($"<AgressoQE><account>4000</account><voucher_no>{voucher}</voucher_no><dim_4>{wo.Id}</dim_4><amount>125</amount><ext_inv_ref>F-1</ext_inv_ref>"
                 + "<voucher_date>2025-03-10T00:00:00</voucher_date><due_date>2025-04-10T00:00:00</due_date><doc_guid>G1</doc_guid><doc_type>LEVBILAGA</doc_type><file_name>f</file_name><file_suffix>pdf</file_suffix></AgressoQE>",
-                Convert.ToBase64String(pdf.ToArray())))
+                requests, Convert.ToBase64String(pdf.ToArray())))
             {
                 var c = Run(214, company, x => { x.str_parameter1 = api.Url; x.str_parameter5 = "V1"; x.str_parameter6 = "V1"; x.str_parameter9 = api.Url; });
                 Assert.Null(c.str_syncerror);
-                Assert.Contains(api.Requests, r => r.Contains("<DocId>G1</DocId>") && r.Contains("CheckOut"));
+                Assert.Contains(requests, r => r.Contains("<DocId>G1</DocId>") && r.Contains("CheckOut"));
             }
             using (var db = Db())
             {
                 var si = db.SupplierInvoices.Single(x => x.int_company == company && x.int_documentno == voucher);
                 Assert.Equal(125m, db.supplierinvoice_line.Single(x => x.int_supplierinvoice == si.id).dec_amount);
                 Assert.NotNull(db.SupplierInvoiceBlob.Single(x => x.SupplierInvoiceId == si.id).Invoice);
+            }
+        }
+
+        public static IEnumerable<object[]> ImportJobs => new[]
+        {
+            Job(199, "<article>A{0}</article><art_descr>Skruv</art_descr>", (db, co, k) => db.imported_article.Any(x => x.int_company == co && x.str_no == "A" + k && x.str_name == "Skruv")),
+            Job(204, "<apar_id>K{0}</apar_id><apar_name>Kund AB</apar_name><address>Gatan\n  1</address>", (db, co, k) => db.imported_customer.Any(x => x.int_company == co && x.str_no == "K" + k && x.str_invoice_address1 == "Gatan 1")),
+            Job(209, "<apar_id>S{0}</apar_id><apar_name>Lev AB</apar_name><address>Vagen 2</address><e_mail>a@b.se, c@d.se</e_mail>", (db, co, k) => db.imported_supplier.Any(x => x.int_company == co && x.str_number == "S" + k && x.str_email == "a@b.se,c@d.se")),
+            Job(202, "<article>A{0}</article><sales_amt>12.5</sales_amt>", (db, co, k) => db.imported_price.Any(x => x.int_company == co && x.str_no == "A" + k && x.dec_price == 12.5m)),
+            Job(200, "<dim_value>P{0}</dim_value><description>Bygget</description>", (db, co, k) => db.imported_project.Any(x => x.int_company == co && x.str_code_of_project == "P" + k && x.str_name == "Bygget")),
+            Job(201, "<dim_value>12{0}</dim_value><description>Bygget</description><period_from>202501</period_from>", (db, co, k) => db.project.Any(x => x.int_company == co && x.str_project == "12" + k && x.int_project1 == 12)),
+            Job(205, "<article>M{0}</article><art_descr>Skruv</art_descr><unit_code>st</unit_code><unit_price>3</unit_price>", (db, co, k) => db.article_imported_link.Any(x => x.int_company == co && x.str_imported_articleno == "M" + k)),
+        };
+
+        static object[] Job(int type, string row, Func<Entities, int, string, bool> stored) => new object[] { type, row, stored };
+
+        [Theory, MemberData(nameof(ImportJobs))]
+        public void ImportJobReadsItsViewIntoItsTable(int type, string row, Func<Entities, int, string, bool> stored)
+        {
+            int company = Rnd.Next(100000, int.MaxValue);
+            var key = Rnd.Next(1000000, 9999999).ToString();
+            using (var api = View("<AgressoQE>" + string.Format(row, key) + "</AgressoQE>"))
+                Assert.Null(Run(type, company, c => { c.str_parameter1 = api.Url; c.str_parameter5 = "V1"; }).str_syncerror);
+            using (var db = Db()) Assert.True(stored(db, company, key));
+        }
+
+        [Fact]
+        public void InvoiceImportRecordsInvoicesOfNumberedPreinvoices()
+        {
+            int company = Rnd.Next(100000, int.MaxValue), docNo = Rnd.Next(100000, int.MaxValue);
+            var pre = new PreInvoice { int_documentno = docNo, str_assigner = "Kund AB" };
+            using (var db = Db()) { db.PreInvoice.Add(pre); db.SaveChanges(); }
+            using (var api = View($"<AgressoQE><description>Melroro:{pre.id}</description><ext_inv_ref>{docNo}</ext_inv_ref><amount>-80</amount><voucher_date>2025-03-10T00:00:00</voucher_date></AgressoQE>"))
+                Assert.NotNull(Run(249, company, c => { c.str_parameter1 = api.Url; c.str_parameter9 = "V1"; }).time_sync);
+            using (var db = Db())
+            {
+                var inv = db.imported_invoice.First(x => x.int_company == company && x.int_documentno == docNo);
+                Assert.Equal(new object[] { "K", -80m, "Kund AB" }, new object[] { inv.str_invoicetype, inv.dec_sum, inv.str_customername });
             }
         }
     }

@@ -66,7 +66,7 @@ namespace ZalsaLio.EntityFramework.Tests
                 using (var r = new SqlCommand("select distinct int_company from external_sync with (nolock) where time_completed is null and " +
                     "((isnull(int_attempts, 0) = 0) or (isnull(int_attempts, 0) = 1 and datediff(second,time_executed, getdate()) > 600) or " +
                     "(isnull(int_attempts, 0) = 2 and datediff(second,time_executed, getdate()) > 7200)) " +
-                    "and (isnull(int_attempts, 0) = 0 or isnull(int_noretry, 0) = 0) and int_company >= " + company, conn).ExecuteReader())
+                    "and (isnull(int_attempts, 0) = 0 or isnull(int_noretry, 0) = 0) and int_company between " + company + " and " + (company + 3), conn).ExecuteReader())
                     while (r.Read()) due.Add(r.GetInt32(0));
                 Assert.Equal(new[] { company, company + 2 }, due.OrderBy(x => x));
 

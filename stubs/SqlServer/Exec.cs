@@ -174,8 +174,13 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
             case PredicateSetStatement p:
                 if ((p.Options & SetOptions.NoCount) != 0) nocount = p.IsOn;
                 break;
+            case SetCommandStatement sc:
+                foreach (var g in sc.Commands.OfType<GeneralSetCommand>())
+                    if (g.CommandType == GeneralSetCommandType.DateFirst) DateFirst = int.Parse(((Literal)g.Parameter).Value);
+                    else if (g.CommandType == GeneralSetCommandType.Language) DateFirst = ((Literal)g.Parameter).Value.Trim('\'').ToLowerInvariant() is "us_english" or "english" ? 7 : 1;
+                break;
             case SetIdentityInsertStatement or SetTransactionIsolationLevelStatement or UseStatement or PrintStatement or SetRowCountStatement
-                or SetCommandStatement or GrantStatement or AlterTableSetStatement or DropIndexStatement or AlterTableConstraintModificationStatement or CreateSchemaStatement or SetOnOffStatement:
+                or GrantStatement or AlterTableSetStatement or DropIndexStatement or AlterTableConstraintModificationStatement or CreateSchemaStatement or SetOnOffStatement:
                 break;
             case BeginTransactionStatement: Begin(); break;
             case CommitTransactionStatement: Commit(); break;
@@ -215,6 +220,24 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
                 break;
             case IfStatement i:
                 return Convert.ToInt64(Scalar("SELECT CASE WHEN " + tr.Gen(i.Predicate) + " THEN 1 ELSE 0 END")) == 1 ? Stmt(i.ThenStatement) : i.ElseStatement == null || Stmt(i.ElseStatement);
+            case ExecuteStatement { ExecuteSpecification.ExecutableEntity: ExecutableProcedureReference pr }
+                when pr.ProcedureReference?.ProcedureReference?.Name.BaseIdentifier.Value.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) == true:
+                {
+                    var vals = pr.Parameters.Select(x => Scalar("SELECT " + tr.Gen(x.ParameterValue))).ToList();
+                    var decl = Regex.Matches(vals.Count > 1 ? vals[1] as string ?? "" : "", @"(@\w+)\s+(\w+(?:\s*\([^)]*\))?)");
+                    var (ov, ot) = (new Dictionary<string, object>(vars), new Dictionary<string, string>(vtypes));
+                    vars.Clear(); vtypes.Clear();
+                    for (int i = 0; i < decl.Count; i++)
+                    {
+                        var n = decl[i].Groups[1].Value.ToLowerInvariant();
+                        vtypes[n] = Regex.Replace(decl[i].Groups[2].Value.Trim().ToLowerInvariant(), @"[(), ]+", "_").TrimEnd('_');
+                        int at = pr.Parameters.Skip(2).ToList().FindIndex(x => x.Variable?.Name.Equals(n, StringComparison.OrdinalIgnoreCase) == true);
+                        vars[n] = at >= 0 ? vals[at + 2] : i + 2 < vals.Count && pr.Parameters[i + 2].Variable == null ? vals[i + 2] : null;
+                    }
+                    try { foreach (var b in Parse(vals[0] as string ?? "").Batches) foreach (var x in b.Statements) if (!Stmt(x)) break; }
+                    finally { vars.Clear(); vtypes.Clear(); foreach (var kv in ov) vars[kv.Key] = kv.Value; foreach (var kv in ot) vtypes[kv.Key] = kv.Value; }
+                    break;
+                }
             case WhileStatement wh:
                 while (Convert.ToInt64(Scalar("SELECT CASE WHEN " + tr.Gen(wh.Predicate) + " THEN 1 ELSE 0 END")) == 1)
                     if (!Stmt(wh.Statement)) return false;

@@ -23,6 +23,7 @@ sealed partial class Session
     int packetSize = 4096;
     byte packetId;
     public string Db = "master";
+    public int DateFirst = 7; // SET DATEFIRST / SET LANGUAGE: the weekday DATEPART(dw) counts from
     SqliteConnection con;
     readonly Dictionary<string, object> vars = new();
     readonly Dictionary<string, string> vtypes = new();

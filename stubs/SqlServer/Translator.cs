@@ -62,7 +62,8 @@ sealed class Tr : TSqlFragmentVisitor
             sb.Append(t.TokenType switch
             {
                 TSqlTokenType.QuotedIdentifier when t.Text.StartsWith('[') => Q(t.Text[1..^1].Replace("]]", "]")),
-                TSqlTokenType.UnicodeStringLiteral => t.Text[1..],
+                TSqlTokenType.UnicodeStringLiteral => t.Text[1..].Replace("\\\r\n", "").Replace("\\\n", ""),
+                TSqlTokenType.AsciiStringLiteral => t.Text.Replace("\\\r\n", "").Replace("\\\n", ""),
                 TSqlTokenType.Variable => t.Text.ToLowerInvariant(),
                 TSqlTokenType.HexLiteral => "X'" + t.Text[2..] + "'",
                 _ => t.Text
@@ -155,12 +156,12 @@ sealed class Tr : TSqlFragmentVisitor
         _ => "day"
     };
 
-    static string Part(string u, string d) => u switch
+    string Part(string u, string d) => u switch
     {
         "year" => $"CAST(strftime('%Y', {d}) AS INTEGER)", "month" => $"CAST(strftime('%m', {d}) AS INTEGER)",
         "quarter" => $"((CAST(strftime('%m', {d}) AS INTEGER) + 2) / 3)", "hour" => $"CAST(strftime('%H', {d}) AS INTEGER)",
         "minute" => $"CAST(strftime('%M', {d}) AS INTEGER)", "second" => $"CAST(strftime('%S', {d}) AS INTEGER)",
-        "ms" => $"CAST(substr(strftime('%f', {d}), 4) AS INTEGER)", "weekday" => $"(CAST(strftime('%w', {d}) AS INTEGER) + 1)",
+        "ms" => $"CAST(substr(strftime('%f', {d}), 4) AS INTEGER)", "weekday" => $"((CAST(strftime('%w', {d}) AS INTEGER) + 7 - {s.DateFirst % 7}) % 7 + 1)",
         "dayofyear" => $"CAST(strftime('%j', {d}) AS INTEGER)", "week" => $"(CAST(strftime('%W', {d}) AS INTEGER) + 1)",
         _ => $"CAST(strftime('%d', {d}) AS INTEGER)"
     };

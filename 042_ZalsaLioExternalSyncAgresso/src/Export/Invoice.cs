@@ -1,6 +1,9 @@
 using Newtonsoft.Json;
 using ZalsaLio.Core.Types.Extensions.DateTime;
 using ZalsaLio.Core.Types.Extensions.String;
+using ZalsaLio.Core.Types.Extensions.String.ToInt;
+using ZalsaLio.Core.Types.Extensions.String.Truncate;
+using ZalsaLio.Core.Types.Extensions.String.UniqueFilename;
 using ZalsaLio.EntityFramework;
 using ZalsaLio.EntityFramework.Common;
 using ZalsaLio.EntityFramework.Export.Models.Invoice;
@@ -110,7 +113,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Export
 
                     // Workorders already loaded are kept here, so later rows with the same id are
                     // not queried again.
-                    var updatedWorkorders = new List<Workorder>
+                    var updatedWorkorders = new List<EntityFramework.Workorder>
                     {
                         workorder
                     };

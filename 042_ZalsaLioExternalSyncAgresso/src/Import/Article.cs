@@ -61,7 +61,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                         exitProperly = comparer.Added.Count < 100;
                         foreach (var entry in comparer.Added.Take(100))
                         {
-                            var imported_article = new EntityFramework.ImportedArticle().MapToDbObject(entry);
+                            var imported_article = Mapping.MapToDbObject(new EntityFramework.ImportedArticle(), entry);
                             imported_article.int_company = syncConfig.int_company;
                             entities.imported_article.Add(imported_article);
                         }
@@ -71,7 +71,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                         exitProperly = exitProperly && comparer.Changes.Count < 100;
                         foreach (var change in comparer.Changes.Take(100))
                         {
-                            change.DbObject.MapToDbObject(change.Model);
+                            Mapping.MapToDbObject(change.DbObject, change.Model);
                         }
                         #endregion Change
 

@@ -104,7 +104,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                     RestrictionType = "="
                 });
 
-                var queryEngineXML = integrationHelper.GetViewDataAsXML(_aggressoViewName, filters: searchCriteria.ToArray());
+                var queryEngineXML = integrationHelper.GetViewDataAsXML(_aggressoViewName, searchCriterias: searchCriteria.ToArray());
                 // This prefix check is case-sensitive, unlike the one in SyncId.
                 invoices.AddRange(queryEngineXML.Root.Elements("AgressoQE").ToList().Deserialize<Models.Invoice>().Where(x => x.Description != null && x.Description.StartsWith("Melroro:")));
                 // Advances the field itself, so after the loop _fetchFrom no longer holds the

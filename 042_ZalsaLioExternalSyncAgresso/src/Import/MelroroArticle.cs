@@ -54,7 +54,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
 
                     // str_no against ArticleName is the only identity field. The other three maps
                     // are the values compared for changes.
-                    CompareResult<ExtendedArticle, Article> result = Comparer.CompareList(wrapper, agressoArticles, new List<PropertyMap>()
+                    CompareResult<ExtendedArticle, Models.Article> result = Comparer.CompareList(wrapper, agressoArticles, new List<PropertyMap>()
                     {
                         new PropertyMap()
                         {
@@ -79,7 +79,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                         }
                     });
 
-                    foreach (Article model in result.Added)
+                    foreach (Models.Article model in result.Added)
                     {
                         // Units are matched by exact, case-sensitive name. CreateUnit appends to
                         // articleUnitList, so later items with the same new code reuse that unit
@@ -110,7 +110,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                         melroroArticleList.Add(article);
                     }
 
-                    foreach (CompareChange<ExtendedArticle, Article> change in result.Changes)
+                    foreach (CompareChange<ExtendedArticle, Models.Article> change in result.Changes)
                     {
                         object_value unit = articleUnitList.FirstOrDefault(x => x.str_name.Equals(change.Model.Unit_code)) ?? CreateUnit(db, articleUnitList, articleUnitPropertyId, change.Model.Unit_code);
                         // Takes the entity from melroroArticleList, not the wrapper, so the

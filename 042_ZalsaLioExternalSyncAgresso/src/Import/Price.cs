@@ -63,7 +63,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                         exitProperly = comparer.Added.Count < 100;
                         foreach (var entry in comparer.Added.Take(100))
                         {
-                            var imported_price = new imported_price().MapToDbObject(entry);
+                            var imported_price = Mapping.MapToDbObject(new imported_price(), entry);
 
                             imported_price.int_company = syncConfig.int_company;
                             // Only new rows are given the customer_default_pricelist setting here;
@@ -81,7 +81,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                         exitProperly = exitProperly && comparer.Changes.Count < 100;
                         foreach (var change in comparer.Changes.Take(100))
                         {
-                            change.DbObject.MapToDbObject(change.Model);
+                            Mapping.MapToDbObject(change.DbObject, change.Model);
                         }
                         #endregion Change
 

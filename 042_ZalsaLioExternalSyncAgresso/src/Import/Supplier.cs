@@ -65,7 +65,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                         exitProperly = comparer.Added.Count < 100;
 						foreach (var entry in comparer.Added.Take(100))
                         {
-                            var imported_supplier = new imported_supplier().MapToDbObject(entry);
+                            var imported_supplier = Mapping.MapToDbObject(new imported_supplier(), entry);
 
                             imported_supplier.int_company = syncConfig.int_company;
                             imported_supplier.time_created = DateTime.Now;
@@ -97,7 +97,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                         exitProperly = exitProperly && comparer.Changes.Count < 100;
                         foreach (var change in comparer.Changes.Take(100))
                         {
-                            change.DbObject.MapToDbObject(change.Model);
+                            Mapping.MapToDbObject(change.DbObject, change.Model);
                             change.DbObject.time_modified = DateTime.Now;
                         }
                         #endregion Change

@@ -23,12 +23,12 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                 try
                 {
                     var integrationHelper = IntegrationHelper.Instance(syncConfig);
-                    var xml = integrationHelper.GetViewDataAsXML(syncConfig.str_parameter5, new SearchCriteriaProperties
+                    var xml = integrationHelper.GetViewDataAsXML(syncConfig.str_parameter5, new[] { new SearchCriteriaProperties
                     {
                         ColumnName = "Description",
                         FromValue = "Melroro:*",
                         RestrictionType = "="
-                    });
+                    } });
 
                     var ids = xml.Root.Elements("AgressoQE").ToList().Deserialize<Models.SyncId>();
                     var updated = false;
@@ -85,7 +85,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                                 {
                                     int_company = model.int_company,
                                     int_objecttype = (int)Core.Types.Enums.ExternalSyncObjectType.Workorder,
-                                    int_task = (int)Core.Types.Enums.ExternalSyncTaskType.Default,
+                                    int_task = (int)Core.Types.Enums.ExternalSyncTask.Insert,
                                     str_data = builder.ToString(),
                                     time_created = DateTime.Now,
                                     str_updateid = null,

@@ -157,7 +157,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import.Models
         /// element fails and a missing one gives 0.
         /// </summary>
         [XmlElement("unit_price")]
-        [MapTo("dec_pricebuy", Precision = 2)]
+        [MapTo("dec_pricebuy", decimalScale: 2)]
         public decimal Unit_price { get; set; }
 
         [XmlElement("unit_value")]

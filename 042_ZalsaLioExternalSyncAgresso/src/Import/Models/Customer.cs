@@ -22,14 +22,14 @@ namespace ZalsaLio.ExternalSync.Agresso.Import.Models
         /// becomes "Storgata 1 0150".
         /// </summary>
         [XmlElement("address")]
-        [MapTo("str_invoice_address1", Regex = @"\s+", Replacement = " ")]
+        [MapTo("str_invoice_address1", regexPattern: @"\s+", regexReplaceWith: " ")]
         public string Address { get; set; }
 
         /// <summary>
         /// Limited to 50 characters in str_assigner.
         /// </summary>
         [XmlElement("apar_name")]
-        [MapTo("str_assigner", Length = 50)]
+        [MapTo("str_assigner", maxLength: 50)]
         public string Apar_name { get; set; }
 
         [XmlElement("comp_reg_no")]

@@ -26,7 +26,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import.Models
         /// "Postboks 5 Oslo".
         /// </summary>
         [XmlElement("address")]
-        [MapTo("str_invoice_address1", Regex = @"\s+", Replacement = " ")]
+        [MapTo("str_invoice_address1", regexPattern: @"\s+", regexReplaceWith: " ")]
         public string Address { get; set; }
 
         [XmlElement("address_id")]

@@ -63,7 +63,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import.Models
         /// Written with two decimal places.
         /// </summary>
         [XmlElement("sales_amt")]
-        [MapTo("dec_price", Precision = 2)]
+        [MapTo("dec_price", decimalScale: 2)]
         public decimal Sales_amt { get; set; }
 
         [XmlElement("unit_code")]

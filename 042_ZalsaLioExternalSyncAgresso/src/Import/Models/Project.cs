@@ -24,7 +24,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import.Models
         /// Limited to 50 characters.
         /// </summary>
         [XmlElement("description")]
-        [MapTo("str_name", Length = 50)]
+        [MapTo("str_name", maxLength: 50)]
         public string Description { get; set; }
 
         /// <summary>

@@ -22,7 +22,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import.Models
         /// characters.
         /// </summary>
         [XmlElement("address")]
-        [MapTo("str_mailing_address", Regex = @"\s+", Replacement = " ", Length = 35)]
+        [MapTo("str_mailing_address", regexPattern: @"\s+", regexReplaceWith: " ", maxLength: 35)]
         public string Address { get; set; }
 
         [XmlElement("apar_gr_id")]
@@ -33,7 +33,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import.Models
         public string Apar_id { get; set; }
 
         [XmlElement("apar_name")]
-        [MapTo("str_name", Length = 50)]
+        [MapTo("str_name", maxLength: 50)]
         public string Apar_name { get; set; }
 
         [XmlElement("comp_reg_no")]
@@ -41,7 +41,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import.Models
         public string Comp_reg_no { get; set; }
 
         [XmlElement("e_mail")]
-        [MapTo("str_email", Replacement = ",", Regex = @",\s+|\s+", Length = 70)]
+        [MapTo("str_email", regexReplaceWith: ",", regexPattern: @",\s+|\s+", maxLength: 70)]
         public string E_mail { get; set; }
 
         [XmlElement("last_update")]

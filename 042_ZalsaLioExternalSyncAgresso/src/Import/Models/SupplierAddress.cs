@@ -26,7 +26,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import.Models
         /// becomes "Box 12 4001".
         /// </summary>
         [XmlElement("address")]
-        [MapTo("str_mailing_address", Regex = @"\s+", Replacement = " ")]
+        [MapTo("str_mailing_address", regexPattern: @"\s+", regexReplaceWith: " ")]
         public string Address { get; set; }
 
         [XmlElement("address_id")]

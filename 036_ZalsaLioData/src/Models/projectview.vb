@@ -1,0 +1,15 @@
+Namespace Models
+
+    Public Class projectview
+
+        Public Property id As Integer
+        Public Property int_project0 As Nullable(Of Integer)
+        Public Property int_project1 As Nullable(Of Integer)
+        Public Property int_project2 As Nullable(Of Integer)
+        Public Property int_company As Nullable(Of Integer)
+        Public Property int_status As Nullable(Of Integer)
+        Public Property int_edinote_exclude As Nullable(Of Integer)
+
+    End Class
+
+End Namespace
