@@ -38,12 +38,13 @@ namespace ZalsaLio.Container
             Data.Add("Options:SystemHash", _systemConfigurationService.GetSystemHash());
             // A null salesman stores a null value, so binding leaves that property at its default.
             Data.Add("Options:SystemSalesmanId", _systemConfigurationService.GetSystemSalesman()?.ToString());
-            Data.Add("Options:ProjectSegmentsOptions:ProjectFormat0Length", result.FirstOrDefault(x => x.Property == "project_format_0_length")?.Value ?? string.Empty);
-            Data.Add("Options:ProjectSegmentsOptions:ProjectFormat1Length", result.FirstOrDefault(x => x.Property == "project_format_1_length")?.Value ?? string.Empty);
+            // A missing row stores null, so binding leaves the length at 0 ("" would not bind to an int).
+            Data.Add("Options:ProjectSegmentsOptions:ProjectFormat0Length", result.FirstOrDefault(x => x.Property == "project_format_0_length")?.Value);
+            Data.Add("Options:ProjectSegmentsOptions:ProjectFormat1Length", result.FirstOrDefault(x => x.Property == "project_format_1_length")?.Value);
             IMetaSettingModelResult withoutDash = result.FirstOrDefault(x => x.Property == "project_format_without_dash");
             // Stored as "True" or "False"; a value that doesn't parse gives false, and a missing
-            // row gives "".
-            Data.Add("Options:ProjectSegmentsOptions:ProjectFormatWithoutDash", (withoutDash == null ? null : StringToBoolean.ToBoolean(withoutDash.Value, false).ToString()) ?? string.Empty);
+            // row gives null, which leaves the flag false.
+            Data.Add("Options:ProjectSegmentsOptions:ProjectFormatWithoutDash", withoutDash == null ? null : StringToBoolean.ToBoolean(withoutDash.Value, false).ToString());
         }
     }
 }
