@@ -1,4 +1,5 @@
 using System;
+using Melroro.Tests;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
@@ -16,33 +17,18 @@ namespace ZalsaLio.ExternalSync.Also.Tests
     /// <summary>Stands in for the distributor's REST service on a loopback port; reply null answers 500.</summary>
     sealed class FakeApi : IDisposable
     {
-        readonly HttpListener _l = new HttpListener();
-        public readonly string Url;
-        readonly Func<HttpListenerRequest, string> _reply;
+        readonly LocalServer _server;
+        public string Url => _server.Url;
         public readonly List<string> Requests = new List<string>();
 
-        public FakeApi(Func<HttpListenerRequest, string> reply)
+        public FakeApi(Func<HttpListenerRequest, string> reply) => _server = new LocalServer(c =>
         {
-            _reply = reply;
-            var t = new TcpListener(IPAddress.Loopback, 0); t.Start();
-            Url = $"http://127.0.0.1:{((IPEndPoint)t.LocalEndpoint).Port}/"; t.Stop();
-            _l.Prefixes.Add(Url); _l.Start();
-            _l.BeginGetContext(Serve, null);
-        }
+            string body;
+            lock (Requests) { Requests.Add(c.Request.Url.PathAndQuery); body = reply(c.Request); }
+            LocalServer.Reply(c, body == null ? 500 : 200, body ?? "");
+        });
 
-        void Serve(IAsyncResult ar)
-        {
-            try
-            {
-                var c = _l.EndGetContext(ar); _l.BeginGetContext(Serve, null); string body;
-                lock (Requests) { Requests.Add(c.Request.Url.PathAndQuery); body = _reply(c.Request); }
-                c.Response.StatusCode = body == null ? 500 : 200;
-                var b = Encoding.UTF8.GetBytes(body ?? ""); c.Response.OutputStream.Write(b, 0, b.Length); c.Response.Close();
-            }
-            catch { }
-        }
-
-        public void Dispose() => _l.Close();
+        public void Dispose() => _server.Dispose();
     }
 
     public class AlsoTests
