@@ -9,7 +9,7 @@ Imports Serilog
 Module InvoiceFileIntegration
 
   Sub SyncHandlerInvoiceFile()
-    If externalSyncConfig.ResourceType = ResourceType.JotDocumentOCR_PDF Then
+    If externalSyncConfig.ResourceType = ZalsaLio.Core.Types.__ExternalSync.ResourceType.JotDocumentOCR_PDF Then
       ' Forward slashes become backslashes so the file name split on "\" below works.
       Dim root = Replace(externalSyncConfig.Parameter1, "/", "\")
       Dim processedFolder As String = Path.Combine(root, "processed")
@@ -181,5 +181,15 @@ Module InvoiceFileIntegration
         Return documentNumber
     End Select
   End Function
+
+  ''' <summary>
+  ''' iTextSharp 5's PdfCopy.AddDocument, which the served 4.1.6 API lacks: copies every page.
+  ''' </summary>
+  <System.Runtime.CompilerServices.Extension>
+  Private Sub AddDocument(copy As PdfCopy, reader As PdfReader)
+    For i = 1 To reader.NumberOfPages
+      copy.AddPage(copy.GetImportedPage(reader, i))
+    Next
+  End Sub
 
 End Module

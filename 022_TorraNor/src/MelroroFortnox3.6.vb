@@ -15,7 +15,7 @@ Imports Newtonsoft.Json
 Imports Melroro.BO
 Imports Melroro.Tools.Pdf
 Imports ZalsaLio.Core.Infrastructure
-Imports ZalsaLio.EntityFramework.Entities
+Imports Entities = ZalsaLio.EntityFramework.Entities
 Imports Serilog
 Imports Directory = Melroro.BO.Directory
 Imports File = System.IO.File
@@ -49,7 +49,7 @@ Partial Module MelroroFortnox3
                 ExportFortnox3(externalSyncConfig)
 
             Case __ExternalSync.ResourceType.Fortnox3MelroroArticleImport
-                InvokeFortnox3MelroroArticleImport(externalSyncConfig)
+                InvokeFortnox3RekylArticleImport(externalSyncConfig)
 
             Case __ExternalSync.ResourceType.Fortnox3SuppliersImport
                 InvokeFortnox3SuppliersImport(externalSyncConfig)
@@ -125,7 +125,8 @@ Partial Module MelroroFortnox3
                 Dim watchdog As Stopwatch = Stopwatch.StartNew()
 
                 Dim objectType = rs2.Item("int_objecttype")
-                ' Supplier invoices are skipped when Parameter12 and Parameter13 are both "2".
+                ' ObjectType.Supplierinvoice (8, the timereports of processEntryFortnox) is skipped
+                ' when Parameter12 and Parameter13 are both "2".
                 ' Continue Do runs before the attempt counter is raised, so such entries stay
                 ' pending and are picked up again on every run.
                 If objectType = CInt(__ExternalSync.ObjectType.Supplierinvoice) AndAlso

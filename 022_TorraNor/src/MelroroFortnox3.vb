@@ -37,6 +37,16 @@ Partial Module MelroroFortnox3
 	Friend Const FortnoxProjectLeaderMaxLength As Integer = 50
 
 	''' <summary>
+	''' supplierinvoice.int_status as the export writes it back (020's literals 1, 2, 3 and 6).
+	''' </summary>
+	Friend Enum External_invoice_status
+		Not_Exported = 1
+		Exported_Unpaid = 2
+		Exported_Paid = 3
+		Paid = 6
+	End Enum
+
+	''' <summary>
 	''' Truncates the project comment non exceed Fortnox's limit
 	''' </summary>
 	''' <param name="comment">The comment</param>

@@ -5,6 +5,47 @@ Imports AdkNetWrapper
 
 Partial Module MelroroVisma
 
+    ''' <summary>
+    ''' Runs the Visma Administration resource type of __global__externalSyncConfig. Only the
+    ''' export (8) has its code here; the import types do nothing. The company stays open for the
+    ''' next run (openVismaPath); the sync loop closes it.
+    ''' </summary>
+    Public Sub syncHandlerVisma()
+        Select Case __global__externalSyncConfig.ResourceType
+            Case 8
+                ExportVisma()
+        End Select
+    End Sub
+
+    ' Parameter1 is the ADK (common files) path, as getVismaVariant takes it; Parameter2 the
+    ' company path, Parameter5 and Parameter6 the user and password.
+    Private Sub ExportVisma()
+        If Not externalSyncToProcessExists(__global__externalSyncConfig.Company) Then Return
+        If Not openVismaPath(__global__externalSyncConfig.Parameter1, __global__externalSyncConfig.Parameter2, __global__externalSyncConfig.Parameter5, __global__externalSyncConfig.Parameter6) Then Return
+
+        ' The object types processEntryVisma handles, on the retry schedule of the other exports.
+        query = New SqlCommand("select * from external_sync with (nolock) where time_completed is null and int_company = @company and int_objecttype in (0,1,2,3,4,6) and ( (isnull(int_attempts, 0) = 0) or (isnull(int_attempts, 0) = 1 and datediff(second,time_executed, getdate()) > 600) or (isnull(int_attempts, 0) = 2 and datediff(second,time_executed, getdate()) > 7200) or (isnull(int_attempts, 0) = 3 and datediff(second,time_executed, getdate()) > 72000) ) and (isnull(int_attempts, 0) = 0 or isnull(int_noretry, 0) = 0) order by int_company, id", conn2)
+        query.Parameters.AddWithValue("@company", __global__externalSyncConfig.Company)
+        rs2 = query.ExecuteReader
+        Do While rs2.Read()
+            id = rs2("id")
+            int_attempts = rs2("int_attempts")
+            Try
+                syncStatus = False
+                query = New SqlCommand(IncrementSyncAttemptsSql(id), conn3)
+                query.ExecuteNonQuery()
+                processEntryVisma()
+                query = New SqlCommand("update external_sync_config set time_sync = getdate(), str_synckey = @id where id = @config", conn3)
+                query.Parameters.AddWithValue("@id", id)
+                query.Parameters.AddWithValue("@config", __global__externalSyncConfig.Id)
+                query.ExecuteNonQuery()
+            Catch ex As Exception
+                Serilog.Log.Error(ex, ex.ToString)
+            End Try
+        Loop
+        rs2.Close()
+    End Sub
+
 
     ''' <summary>
     ''' Copies flagged rows from the XML in rs2 "str_data" into rRowData, then sets the head row

@@ -7,6 +7,9 @@ Imports System.Reflection
 
 Partial Module MelroroVisma
 
+    ' The ADK data struct (AdkCreateData handle) of the entry being exported.
+    Private pData As Integer
+
     Private Function AddEconomyCustomerConnectionToCrm(
                                   int_crm As String,
                                   customerNo As String

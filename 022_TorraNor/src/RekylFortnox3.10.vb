@@ -2,7 +2,7 @@ Imports ZalsaLio
 Imports ZalsaLio.ExternalSync
 Imports ZalsaLio.ExternalSync.Fortnox.APILibrary
 
-Partial Module RekylFortnox3
+Partial Module MelroroFortnox3
 
     ''' <summary>
     ''' Imports prices page by page into imported_price for the configured company.

@@ -1,6 +1,6 @@
 Imports Serilog
 
-Partial Module RekylFortnox3
+Partial Module MelroroFortnox3
     ''' <summary>
     ''' Pages through supplier invoices changed since the last sync, splits each invoice into
     ''' per-project sums and writes one imported_supplierinvoice row per document, company and

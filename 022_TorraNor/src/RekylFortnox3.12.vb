@@ -5,14 +5,14 @@ Imports ZalsaLio.ExternalSync.Fortnox.APILibrary.Connectors
 Imports ZalsaLio.ExternalSync.Fortnox.APILibrary.Entities
 
 
-Partial Module RekylFortnox3
+Partial Module MelroroFortnox3
 
 
     ' *** ARTICLE IMPORT *** 
     Private Sub InvokeFortnox3RekylArticleImport(externalSyncConfig As ZalsaLio.Core.Types.__ExternalSync.ExternalSyncConfig)
         Dim cmdSQL As SqlCommand
         Dim connector As ArticleConnector
-        Dim Articles As Articles
+        Dim Articles As Entities.Articles
         Dim numberOfItems, page, limit As Integer
 
         SetConnectionCredentials(externalSyncConfig)

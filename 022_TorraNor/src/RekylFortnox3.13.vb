@@ -1,6 +1,6 @@
 Imports Serilog
 
-Partial Module RekylFortnox3
+Partial Module MelroroFortnox3
 
     ''' <summary>
     ''' Maps a Fortnox housework type name to its internal code, 1 through 23. Matching is exact, so

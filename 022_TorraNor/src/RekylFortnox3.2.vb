@@ -12,7 +12,7 @@ Imports Serilog
 Imports Entities = ZalsaLio.ExternalSync.Fortnox.APILibrary.Entities
 Imports Utils = ZalsaLio.ExternalSync.Fortnox.APILibrary.Utils
 Imports File = System.IO.File
-Partial Module RekylFortnox3
+Partial Module MelroroFortnox3
 
     ''' <summary>
     ''' Returns a line for the debug text. Errors from the store are caught and reported here, never

@@ -15,18 +15,19 @@ Imports ZalsaLio.ExternalSync.Fortnox.SyncExtension
 Imports Serilog
 Imports ZalsaLio.Core.Types.Invoices
 Imports ZalsaLio.Core.Types
+Imports ZalsaLio.Core.Types.__ExternalSync
 Imports System.Data
 Imports ZalsaLio.Core.Types.Projects
 Imports ZalsaLio.InvokeSync.Services
 Imports Melroro.Tools.Pdf.AutoMerge
 Imports System.Linq
 
-Partial Module RekylFortnox3
+Partial Module MelroroFortnox3
 
     ''' <summary>
     ''' This limit also caps the project Description in ExportProject.
     ''' </summary>
-    Friend Const FortnoxProjectLeaderMaxLength As Integer = 50
+    ' (FortnoxProjectLeaderMaxLength = 50 is declared in MelroroFortnox3.vb.)
 
     Private Function GetAttachmentFile(attachmentId As Integer, invoiceDocumentNumber As String) As List(Of MergeDocument)
         Dim result As New List(Of MergeDocument)

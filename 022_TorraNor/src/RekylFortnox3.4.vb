@@ -16,7 +16,7 @@ Imports ZalsaLio.ExternalSync.Fortnox.APILibrary
 Imports ZalsaLio.ExternalSync.Fortnox.APILibrary.Connectors
 Imports Serilog
 
-Partial Module RekylFortnox3
+Partial Module MelroroFortnox3
     ''' <summary>
     ''' Used as the cut-off length for most text columns written below, not only for a project
     ''' leader.

@@ -7,7 +7,7 @@ Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Linq
 
-Partial Module RekylFortnox3
+Partial Module MelroroFortnox3
 
     Private Sub InvokeFortnox3ArticleImport(ByVal externalSyncConfig As ZalsaLio.Core.Types.__ExternalSync.ExternalSyncConfig)
 
@@ -18,7 +18,7 @@ Partial Module RekylFortnox3
         Dim lastModified As Date = initSync(externalSyncConfig, dbaseonly_temp, "imported_article")
 
         Dim articleConnector As New ArticleConnector With {.RequestXml = True, .ResponseXml = True}
-        Dim fortnoxItems As Articles, fortnoxItem As Article
+        Dim fortnoxItems As Entities.Articles, fortnoxItem As Article
         If dbaseonly_temp = False Then articleConnector.LastModified = ModiefiedTolerance(lastModified)
 
         Dim page As Integer = 1

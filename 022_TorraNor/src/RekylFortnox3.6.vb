@@ -3,11 +3,11 @@ Imports ZalsaLio.ExternalSync.Fortnox.APILibrary.Connectors
 Imports ZalsaLio.ExternalSync.Fortnox.APILibrary
 Imports Serilog
 
-Partial Module RekylFortnox3
+Partial Module MelroroFortnox3
 
     ' ###################################################################################################################
     ' ### Import Fortnox3 customer data
-    Private Sub InvokeFortnox3CustomerImport(ByVal externalSyncConfig As ZalsaLio.Core.Types.ExternalSync.ExternalSyncConfig)
+    Private Sub InvokeFortnox3CustomerImport(ByVal externalSyncConfig As ZalsaLio.Core.Types.__ExternalSync.ExternalSyncConfig)
         SetConnectionCredentials(externalSyncConfig)
         ' Status 2 means a full reset. No modified-since filter is set, the update step is skipped
         ' and every customer is inserted.

@@ -1,11 +1,11 @@
 Imports System.IO
 Imports ZalsaLio.Core.Services.ImportedSupplierInvoicePayment
-Imports ZalsaLio.Core.Types.ExternalSync
+Imports ZalsaLio.Core.Types.__ExternalSync
 Imports ZalsaLio.ExternalSync.Fortnox
 Imports ZalsaLio.ExternalSync.Fortnox.APILibrary.Connectors
 Imports ZalsaLio.Services
 
-Partial Module RekylFortnox3
+Partial Module MelroroFortnox3
 	
 	''' <summary>
 	''' Pages through invoices from Fortnox and writes one imported_invoice row per project on each
@@ -15,7 +15,7 @@ Partial Module RekylFortnox3
 	Private Sub InvokeFortnox3InvoiceImport(externalSyncConfig As ExternalSyncConfig)
 
         SetConnectionCredentials(externalSyncConfig)
-        dim isTest As Boolean = __global__externalSyncConfig.Status = EntityStatus.Test
+        dim isTest As Boolean = __global__externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync
         dim dtimeSync as date = initSync(isTest, "imported_invoice")
 
         Dim connector As New InvoiceConnector
@@ -342,7 +342,7 @@ Partial Module RekylFortnox3
 	Private Sub InvokeFortnox3SupplierinvoicePaymentImport(externalSyncConfig As ExternalSyncConfig)
 
         SetConnectionCredentials(externalSyncConfig)
-        dim isTest As Boolean = __global__externalSyncConfig.Status = EntityStatus.Test
+        dim isTest As Boolean = __global__externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync
         dim dtimeSync as date = initSync(isTest, "imported_supplierinvoice_payment")
 
 

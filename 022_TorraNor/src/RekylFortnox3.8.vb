@@ -3,7 +3,7 @@ Imports ZalsaLio.ExternalSync.Fortnox.APILibrary
 Imports ZalsaLio.ExternalSync.Fortnox.APILibrary.Connectors
 Imports ZalsaLio.ExternalSync.Fortnox.APILibrary.Entities
 
-Partial Module RekylFortnox3
+Partial Module MelroroFortnox3
 
 	Private Sub InvokeFortnox3InvoicePaymentImport(externalSyncConfig As ZalsaLio.Core.Types.__ExternalSync.ExternalSyncConfig)
 

@@ -14,7 +14,7 @@ Imports ZalsaLio.Core.Types.__ExternalSync
 Imports ZalsaLio.ExternalSync.Fortnox.SyncExtension.Export
 Imports Serilog
 Imports ZalsaLio.ExternalSync.Fortnox.SyncExtension
-Partial Module RekylFortnox3
+Partial Module MelroroFortnox3
 
 
     ''' <summary>

@@ -14,7 +14,7 @@ Imports ZalsaLio.ExternalSync.Fortnox.SyncExtension.Export
 Imports ZalsaLio.Core.Types.__ExternalSync
 Imports ZalsaLio.Core.Types.__ERP
 
-Partial Module RekylFortnox3
+Partial Module MelroroFortnox3
 
     ''' <summary>
     ''' Exports the current supplier invoice record (rs2) and returns the accumulated debug text.

@@ -2,7 +2,7 @@ Imports AdkNetWrapper.Api
 Imports TorraNor.RekylCommon
 Imports System.Data.SqlClient
 
-Partial Module RekylVisma
+Partial Module MelroroVisma
 
     ''' <summary>
     ''' Exports the one external_sync row in rs2 to Visma, chosen by int_objecttype: 0 customer,
@@ -799,6 +799,7 @@ Partial Module RekylVisma
                             adkerror = AdkFind2(pData_Supplierinvoice, True)
                             If adkerror.lRc Then handleAdkError(adkerror, CType(0, ADK_ERROR_TEXT_TYPE), "")
                             Dim noOfRows As Integer = getDoubleAsInteger(pData_Supplierinvoice, 37)
+                            Dim rData As Integer
 
                             For n = 0 To noOfRows - 1
                                 adkerror = AdkGetRowData(pData_Supplierinvoice, n, rData)

@@ -5,7 +5,7 @@ Imports System.Data.SqlClient
 Imports Serilog
 
 
-Partial Module RekylVisma
+Partial Module MelroroVisma
 
     Private Sub SetHouseWorkType(ByRef accountModel As ArticleAccounting, ByVal taxreductiontypes As Dictionary(Of String, TaxReductionType))
         ' Single quotes are stripped from the id. An empty result means the article has no tax
@@ -271,6 +271,11 @@ Public Class ArticleAccountingKind
     Public VatCode As String
     Public AccountService As String
 End Class
+
+' ADK field ids of the article record (ADK_DB_ARTICLE) that SetHouseWorkType reads.
+Public Enum Articles
+    str_taxreductiontype_id = 77 ' ADK_ARTICLE_TAX_REDUCTION_TYPES_ID
+End Enum
 
 Public Class TaxReductionType
     Public Id As String

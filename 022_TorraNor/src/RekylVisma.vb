@@ -8,7 +8,7 @@ Imports ZalsaLio.Types.Integration
 Imports ZalsaLio.Types.Core
 Imports ZalsaLio.Integration.Conflated.Intrastat
 
-Partial Module RekylVisma
+Partial Module MelroroVisma
 
     Public Function getVismaVariant(ByVal sync_visma_api_path)
         Try

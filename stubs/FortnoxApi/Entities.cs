@@ -295,7 +295,12 @@ namespace ZalsaLio.ExternalSync.Fortnox.APILibrary.Entities
     {
         public string Account { get; set; }
         public string AccountDescription { get; set; }
+        public string Code { get; set; }
         public string CostCenter { get; set; }
+        public string Credit { get; set; }
+        public string CreditCurrency { get; set; }
+        public string Debit { get; set; }
+        public string DebitCurrency { get; set; }
         public string Project { get; set; }
         public string Total { get; set; }
     }

@@ -24,6 +24,7 @@ namespace ZalsaLio.Core.Types.__ExternalSync
 		Fortnox3ProjectsImport = 80,
 		Fortnox3InvoicePaymentImport = 153,
 		Fortnox3SupplierinvoicePaymentImport = 154,
+		JotDocumentOCR_PDF = 175, // ImportInvoiceFile (022 InvoiceFileIntegration)
 		Fortnox3AllVoucherImport = 312,
 		ImportSupplierInvoicePaymentVismaEEkonomi = 279, // ImportVismaeEkonomiV2SupplierInvoicePayment
 		ImportArticleVismaEEkonomi = 284, // ImportVismaeEkonomiV2RekylArticle
