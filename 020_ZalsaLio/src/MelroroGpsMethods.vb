@@ -497,7 +497,7 @@ Module MelroroGpsMethods
 
         If (flags And NorwayPricelist.SmallVehicle) = NorwayPricelist.SmallVehicle Then
             ' Smallcar Setup
-            vehicleSize = VehicleSize.SmallCar
+            vehicleSize = VehicleSize.Small
             grossWeight = 6
             If (flags And NorwayPricelist.Gasoline) = NorwayPricelist.Gasoline Then
                 smallCarType = SmallCarType.Gasoline
@@ -506,13 +506,13 @@ Module MelroroGpsMethods
             ElseIf (flags And NorwayPricelist.Electric) = NorwayPricelist.Electric Then
                 smallCarType = SmallCarType.Electric
             ElseIf (flags And NorwayPricelist.PlugInHybrid) = NorwayPricelist.PlugInHybrid Then
-                smallCarType = SmallCarType.PluginHybrid
+                smallCarType = SmallCarType.ChargableHybrid
             ElseIf (flags And NorwayPricelist.Hydrogen) = NorwayPricelist.Hydrogen Then
                 smallCarType = SmallCarType.Hydrogen
             End If
         ElseIf (flags And NorwayPricelist.LargeVehicle) = NorwayPricelist.LargeVehicle Then
             ' Largecar Setup
-            vehicleSize = VehicleSize.LargeCar
+            vehicleSize = VehicleSize.Large
             grossWeight = 10
             If (flags And NorwayPricelist.EuroVI) = NorwayPricelist.EuroVI Then
                 largeCarType = LargeCarType.EuroVI
@@ -521,7 +521,7 @@ Module MelroroGpsMethods
             ElseIf (flags And NorwayPricelist.Electric) = NorwayPricelist.Electric Then
                 largeCarType = LargeCarType.Electric
             ElseIf (flags And NorwayPricelist.PlugInHybrid) = NorwayPricelist.PlugInHybrid Then
-                largeCarType = LargeCarType.Hybrid
+                largeCarType = LargeCarType.ChargableHybrid
             End If
         End If
         Return New VehicleDefinition(vehicleSize, smallCarType, largeCarType, grossWeight)

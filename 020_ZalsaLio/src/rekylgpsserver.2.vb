@@ -129,7 +129,7 @@ Partial Public Class rekylgpsserver
                     Dim str_servingcell As String = ""
                     Dim int_celltransmittimingvalue As Integer = 0
                     Dim conn As SqlConnection = New SqlConnection(DSN)
-                    insertNewCoordinate(conn, IMEI, int_gpsunit, int_vehicle, time_eventtime, dec_longitude, dec_latitude, dec_speed, str_gpsid, int_status, dec_course, str_battery, int_altitude, str_mobilenetwork, str_servingcell, int_satellite, int_svpflags, str_address, int_celltransmittimingvalue)
+                    insertNewCoordinate(conn, IMEI, int_gpsunit, int_vehicle, time_eventtime, dec_latitude, dec_longitude, dec_course, dec_speed, int_status, int_satellite, "null", "null", "null", "", 0, 0, "null", int_vehicleflags)
                     conn.Close()
                     conn = Nothing
 

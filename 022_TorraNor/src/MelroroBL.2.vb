@@ -4,6 +4,7 @@ Imports ZalsaLio.Container
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Text.RegularExpressions
 Imports System.Runtime.CompilerServices
+Imports ExternalSyncObject = ZalsaLio.Core.Types.Enums.ExternalSyncObjectType
 
 Partial Module MelroroBL
 

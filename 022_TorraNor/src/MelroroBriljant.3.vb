@@ -12,7 +12,7 @@ Imports Microsoft.VisualBasic
 Imports System.Globalization.CultureInfo
 Imports MelroroCommon
 Imports System.Security.AccessControl
-Imports Serilog
+Imports Serilog, Log = Serilog.Log
 Imports iTextSharp.text.pdf
 Imports Melroro.Tools.Pdf
 Imports ZalsaLio.Core.SharedKernel
@@ -119,7 +119,7 @@ Partial Module MelroroBriljant
                             ' A row is identified by document number, type, company, row
                             ' number and verification. Text values are cut to 50, 500 and 60
                             ' characters.
-                            updStr = ("update imported_voucher set time_date = '" & Left(TorraNor.toSQLstr(int_date), 50) & "', str_info = '" & Left(TorraNor.toSQLstr(str_info), 500) & "', dec_sum = '" & TorraNor.toSQLdec(dec_sum) & "', " & "str_account_number = '" & Replace(str_account_number, "'", "''") & "', " & "int_project0 = '" & TorraNor.toSQLint(int_project0) & "', " & "int_project1 = '" & TorraNor.toSQLint(int_project1) & "', " & "int_project2 = '" & TorraNor.toSQLint(int_project2) & "', " & "str_project = '" & TorraNor.toSQLstr(getProjectString(int_project0, int_project1, int_project2)) & "', " & "str_yearid = '" & "" & "', " & "int_deleted = '" & "0" & "' " & "where int_documentno " & rel & " " & "and str_type = '" & Left(TorraNor.toSQLstr(str_Type), 60) & "' " & "and int_company = " & int_company & " " & "and int_row = @int_row " & "and int_verification = '" & TorraNor.toSQLdec(int_verification) & "' ")
+                            updStr = ("update imported_voucher set time_date = '" & Left(MelroroCommon.toSQLstr(int_date), 50) & "', str_info = '" & Left(MelroroCommon.toSQLstr(str_info), 500) & "', dec_sum = '" & MelroroCommon.toSQLdec(dec_sum) & "', " & "str_account_number = '" & Replace(str_account_number, "'", "''") & "', " & "int_project0 = '" & MelroroCommon.toSQLint(int_project0) & "', " & "int_project1 = '" & MelroroCommon.toSQLint(int_project1) & "', " & "int_project2 = '" & MelroroCommon.toSQLint(int_project2) & "', " & "str_project = '" & MelroroCommon.toSQLstr(getProjectString(int_project0, int_project1, int_project2)) & "', " & "str_yearid = '" & "" & "', " & "int_deleted = '" & "0" & "' " & "where int_documentno " & rel & " " & "and str_type = '" & Left(MelroroCommon.toSQLstr(str_Type), 60) & "' " & "and int_company = " & int_company & " " & "and int_row = @int_row " & "and int_verification = '" & MelroroCommon.toSQLdec(int_verification) & "' ")
 
                             Dim comUpd As New SqlCommand(updStr, conn2)
                             If str_documentno <> "null" Then comUpd.Parameters.AddWithValue("@int_documentno", str_documentno)
@@ -129,7 +129,7 @@ Partial Module MelroroBriljant
                         ' No existing row matched, or this is a resync, so a new row is
                         ' written.
                         If updatedRows = 0 Then
-                            updStr = ("insert into imported_voucher (int_documentno, str_type, int_company, time_date, str_info, dec_sum, str_account_number, int_project0, int_project1, int_project2, str_project, str_yearid, int_deleted, int_verification, int_row) values (@int_documentno, '" & Left(TorraNor.toSQLstr(str_Type), 60) & "', " & int_company & ", '" & Left(TorraNor.toSQLstr(int_date), 50) & "', '" & Left(TorraNor.toSQLstr(str_info), 500) & "', '" & TorraNor.toSQLdec(dec_sum) & "', " & "'" & Replace(str_account_number, "'", "''") & "', " & TorraNor.toSQLint(int_project0) & ", " & TorraNor.toSQLint(int_project1) & ", " & TorraNor.toSQLint(int_project2) & ", " & "'" & TorraNor.toSQLstr(getProjectString(int_project0, int_project1, int_project2)) & "', " & "'', " & "'0', " & TorraNor.toSQLdec(int_verification) & ", @int_row)")
+                            updStr = ("insert into imported_voucher (int_documentno, str_type, int_company, time_date, str_info, dec_sum, str_account_number, int_project0, int_project1, int_project2, str_project, str_yearid, int_deleted, int_verification, int_row) values (@int_documentno, '" & Left(MelroroCommon.toSQLstr(str_Type), 60) & "', " & int_company & ", '" & Left(MelroroCommon.toSQLstr(int_date), 50) & "', '" & Left(MelroroCommon.toSQLstr(str_info), 500) & "', '" & MelroroCommon.toSQLdec(dec_sum) & "', " & "'" & Replace(str_account_number, "'", "''") & "', " & MelroroCommon.toSQLint(int_project0) & ", " & MelroroCommon.toSQLint(int_project1) & ", " & MelroroCommon.toSQLint(int_project2) & ", " & "'" & MelroroCommon.toSQLstr(getProjectString(int_project0, int_project1, int_project2)) & "', " & "'', " & "'0', " & MelroroCommon.toSQLdec(int_verification) & ", @int_row)")
 
                             Dim comIns As New SqlCommand(updStr, conn2)
                             ' DBNull is passed so that the null-document case stores a real

@@ -192,7 +192,7 @@ Partial Module MelroroBriljant
                 ' avsl must be exactly yyyyMMdd, or the project stays open with an empty closure
                 ' date. An end date of today counts as closed, because midnight is earlier than
                 ' Now. For example, "20200131" gives int_closed 1 and closure "20200131".
-                If DateTime.TryParseExact(reader("avsl"), "yyyyMMdd", Globalization.CultureInfo.CurrentCulture, DateTimeStyles.None, endDate) Then
+                If DateTime.TryParseExact(reader("avsl"), "yyyyMMdd", CultureInfo.CurrentCulture, DateTimeStyles.None, endDate) Then
                     If endDate < DateTime.Now Then
                         int_closed = 1
                     End If

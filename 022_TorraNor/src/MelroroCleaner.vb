@@ -113,7 +113,7 @@ Module MelroroCleaner
             Dim directoryInfo As DirectoryInfo
             Dim left, inDirectory, outDirectory As String
 
-            For Each dir In mergeDirs
+            For Each dir As String In mergeDirs
 
                 directoryInfo = New DirectoryInfo(dir)
 
@@ -174,7 +174,7 @@ Module MelroroCleaner
             Dim directoryInfo As DirectoryInfo
             Dim left, inDirectory, outDirectory As String
 
-            For Each dir In mergeDirs
+            For Each dir As String In mergeDirs
 
                 directoryInfo = New DirectoryInfo(dir)
 

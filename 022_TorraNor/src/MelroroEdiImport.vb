@@ -287,10 +287,10 @@ Public Module MelroroEdiImport
                 If Not IsNothing(s) Then
 
                     Dim validWorkorderStatus As New List(Of Integer)
-                    validWorkorderStatus.Add(ObjectEnums.WorkorderStatus.Ny)
-                    validWorkorderStatus.Add(ObjectEnums.WorkorderStatus.TolkningMaterialX)
-                    validWorkorderStatus.Add(ObjectEnums.WorkorderStatus.Påbörjad)
-                    validWorkorderStatus.Add(ObjectEnums.WorkorderStatus.Utleverad)
+                    validWorkorderStatus.Add(Enums.WorkorderStatus.New)
+                    validWorkorderStatus.Add(Enums.WorkorderStatus.OnHold)
+                    validWorkorderStatus.Add(Enums.WorkorderStatus.Ongoing)
+                    validWorkorderStatus.Add(Enums.WorkorderStatus.Completed)
 
                     Using context As New MelroroContext(dsn)
 

@@ -4,6 +4,7 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Net
 Imports Serilog
+Imports WorkorderStatus = ZalsaLio.Core.Types.Enums.WorkorderStatus
 
 
 Module MelroroImportExportGeneral

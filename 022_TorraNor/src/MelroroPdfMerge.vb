@@ -216,7 +216,8 @@ Module MelroroPdfMerge
 
             If stamper.AcroFields.Xfa.XfaPresent Then
                 ' E.g. generated from templates:
-                stamper.AcroFields.RemoveXfa()
+                reader.Catalog.GetAsDict(PdfName.ACROFORM).Remove(PdfName.XFA)
+                stamper.AcroFields.Xfa.XfaPresent = False
             End If
 
             ' IMPORTANT OR YOU GET the error:  getAsArray: Key NeedAppearances has already been used.

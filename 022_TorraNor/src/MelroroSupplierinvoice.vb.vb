@@ -341,7 +341,7 @@ Module MelroroSupplierinvoice
                             Dim domainData = supplierinvoiceService.GetDomainDataDictionary(tempConnection, strSupplierNumber)
 
                             Dim domainDataDict As Dictionary(Of String, String) = domainData.domainDataDict
-                            Dim domainDataDataTable As DataTable = domainData.domainData
+                            Dim domainDataDataTable As List(Of String) = domainData.domainData
 
                             strOCRData = supplierinvoiceService.ApplyDomainData(strOCRData, domainDataDict)
                             tempConnection.Close()
@@ -725,11 +725,11 @@ Module MelroroSupplierinvoice
                             req.ContentType = "application/x-www-form-urlencoded"
                             req.ContentLength = byt1.Length
                             Try
-                                Dim str4 As IO.Stream = req.GetRequestStream
+                                Dim str4 As System.IO.Stream = req.GetRequestStream
                                 str4.Write(byt1, 0, byt1.Length)
                                 str4.Close()
                                 Dim res As WebResponse = req.GetResponse()
-                                Dim responseReader As New IO.StreamReader(res.GetResponseStream())
+                                Dim responseReader As New System.IO.StreamReader(res.GetResponseStream())
                                 Dim responseData As String = responseReader.ReadToEnd
                                 res.Close()
                             Catch ex As Exception
@@ -1094,7 +1094,7 @@ Module MelroroSupplierinvoice
                     Dim trans_file As String = parsedData(29)
                     Dim invoicetype = IIf(invoicenet > 0, "F", "K")
                     Dim bytes As Byte()
-                    Dim fs As System.IO.FileStream = New System.IO.FileStream(share_folder & "/" & trans_file, IO.FileMode.Open, IO.FileAccess.Read)
+                    Dim fs As System.IO.FileStream = New System.IO.FileStream(share_folder & "/" & trans_file, System.IO.FileMode.Open, System.IO.FileAccess.Read)
                     Dim byteLen As Integer = Convert.ToInt32(fs.Length)
                     ReDim bytes(byteLen)
                     fs.Read(bytes, 0, byteLen)
@@ -1500,13 +1500,13 @@ Module MelroroSupplierinvoice
 
             While True
                 For Each filePath In System.IO.Directory.GetFiles(ftpaddress, "*.pdf")
-                    Dim request As System.Net.FtpWebRequest = System.Net.FtpWebRequest.Create(ftplocation & "/" & IO.Path.GetFileName(filePath))
+                    Dim request As System.Net.FtpWebRequest = System.Net.FtpWebRequest.Create(ftplocation & "/" & System.IO.Path.GetFileName(filePath))
                     request.Method = System.Net.WebRequestMethods.Ftp.UploadFile
                     request.Credentials = New System.Net.NetworkCredential(ftpusername, ftppassword)
 
                     Dim fileContents As Byte() = System.IO.File.ReadAllBytes(filePath)
                     request.ContentLength = fileContents.Length
-                    Dim requestStream As IO.Stream = request.GetRequestStream()
+                    Dim requestStream As System.IO.Stream = request.GetRequestStream()
                     requestStream.Write(fileContents, 0, fileContents.Length)
                     requestStream.Close()
 
@@ -1580,7 +1580,7 @@ Module MelroroSupplierinvoice
     End Sub
     Public Function TryGettingFileEncoding(ByVal pathToFile As String) As Encoding
         Dim allBytes As Byte() = File.ReadAllBytes(pathToFile)
-        Dim decoder = Text.Encoding.UTF8.GetDecoder()
+        Dim decoder = System.Text.Encoding.UTF8.GetDecoder()
 
         decoder.Fallback = New DecoderExceptionFallback()
 

@@ -112,7 +112,7 @@ Partial Module NavIntegration
         Dim expiredPrices As List(Of imported_price)
 
         Try
-            Using db As MelroroContext = CreateMelroroContext()
+            Using db As MelroroContext = CreateRekylContext()
                 ' An empty handler discards Entity Framework's SQL logging.
                 db.Database.Log = Sub(s)
                                   End Sub

@@ -12,7 +12,7 @@ Partial Module NavIntegration
         If RekylContextOverride Is Nothing And RekylContextFactory Is Nothing Then
             Return New ZalsaLio.Data.Models.RekylContext(RekylCommon.dsn)
         ElseIf RekylContextFactory IsNot Nothing Then
-            Return RekylContextFactory()
+            Return RekylContextFactory.Invoke()
         End If
         ' Reached only with an override and no factory; every call returns that same instance.
         Return RekylContextOverride

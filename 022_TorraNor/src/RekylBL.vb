@@ -2,7 +2,7 @@ Imports System.Data.OleDb
 Imports System.Data.SqlClient
 Imports Serilog
 
-Partial Module RekylBL
+Partial Module MelroroBL
 
     ''' <summary>
     ''' Writes the queue entry in rs2 into the accounting database on connbl, then records the

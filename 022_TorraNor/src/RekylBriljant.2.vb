@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Globalization
 Imports Serilog
 
-Partial Module RekylBriljant
+Partial Module MelroroBriljant
 
   ''' <summary>
   ''' Exports the current external_sync row (rs2) into one import file in Parameter5's folder,
@@ -1429,5 +1429,12 @@ where       I.id = {0}", si), conn4)
     ' type 0.
     syncStatus = True
   End Sub
+
+  ' Item element of the invoice file: an article row (Posttyp 2, or 9 for build service), not the
+  ' file head (6), invoice head (0) or a text row (1).
+  Private Function getIndex(line As String) As Boolean
+    Dim posttyp = line.Split(";"c)(0)
+    Return posttyp = "2" OrElse posttyp = "9"
+  End Function
 
 End Module

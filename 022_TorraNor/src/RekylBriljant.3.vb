@@ -1,11 +1,12 @@
 Imports System.Data.OleDb
 Imports Serilog
+Imports Data = System.Data
 Imports System.IO.Compression
 Imports ZalsaLio.ExternalSync.Agresso
 Imports ZalsaLio.ExternalSync.DatabaseExport
 Imports ZalsaLio.Services.TimbankService
 
-Partial Module RekylBriljant
+Partial Module MelroroBriljant
 
     Private Sub ImportBriljantSupplierinvoice()
         Try

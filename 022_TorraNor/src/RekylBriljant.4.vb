@@ -29,7 +29,7 @@ Imports ZalsaLio.ExternalSync.Upsales
 Imports ZalsaLio.ExternalSync.Agresso
 Imports ZalsaLio.ExternalSync.Also
 
-Partial Module RekylBriljant
+Partial Module MelroroBriljant
 
 	Private Sub ImportBriljantCustomer()
 		Try

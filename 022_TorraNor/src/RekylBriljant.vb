@@ -1,4 +1,4 @@
-Partial Module RekylBriljant
+Partial Module MelroroBriljant
 
 	Private _lastBriljantDsn As Object = ""
 
@@ -32,7 +32,7 @@ Partial Module RekylBriljant
             Case 91
                 Call ExportBriljant()
             Case 92
-                Call ImportBriljantRekylArticle()
+                Call ImportBriljantMelroroArticle()
             Case 93
                 Call ImportBriljantContacts()
             Case 94

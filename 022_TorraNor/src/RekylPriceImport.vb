@@ -286,7 +286,7 @@ Module RekylPriceImport
 
         If isEio Then
             ' IMPORTANT NOTE: ALWAYS SET CODE PAGE TO 1 FOR ELECTROSKANDIA EIO PRICE FILES !!!
-            Dim eioItems = New EioParser(priceFile).GetArticleItterator(VendorCode.Elektroskandia)
+            Dim eioItems = New EioParser(priceFile).GetArticleItterator(VendorCode.EScandia)
             Try
                 Dim eioArticles As New List(Of EioArticle)
                 ' A parse error part way through is logged, and the import continues with the

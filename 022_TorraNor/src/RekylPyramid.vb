@@ -2,6 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Net
 Imports System.Text
 Imports Serilog
+Imports SupplierInvoiceStatusEnum = ZalsaLio.Core.Types.Enums.SupplierInvoiceStatus
 
 ''' <summary>
 ''' Moves supplier invoices out to the accounting system's FTP folders and imports its supplier,
@@ -266,7 +267,7 @@ Module RekylPyramid
         Dim sync_pyramid_ftp_folder_out = __global__externalSyncConfig.Parameter6
 
         Select Case __global__externalSyncConfig.ResourceType
-            Case ExternalSyncResourceTypeEnum.pyramid_supplierinvoices
+            Case ZalsaLio.Core.Types.Enums.ExternalSyncType.ExportPyramidSupplierinvoice
                 Dim timesync = ""
                 If Not System.IO.Directory.Exists(UPLOAD_FOLDER & "pyramid\") Then
                     System.IO.Directory.CreateDirectory(UPLOAD_FOLDER & "pyramid\")
@@ -345,7 +346,7 @@ Module RekylPyramid
                     query.Parameters.AddWithValue("@time_sync", timesync)
                     query.ExecuteNonQuery()
                 End If
-            Case ExternalSyncResourceTypeEnum.pyramid_suppliers
+            Case ZalsaLio.Core.Types.Enums.ExternalSyncType.ImportPyramidSupplier
                 ' The download pulls every file in work/. Files with other prefixes stay in
                 ' pyramid\ until the case that handles their prefix runs.
                 If PyramidFTPDownload(__global__externalSyncConfig.Id, "ftp://" & sync_pyramid_ftp_hostname & "/" & sync_pyramid_ftp_folder_out & "/", New NetworkCredential(sync_pyramid_ftp_username, sync_pyramid_ftp_password), sync_pyramid_ftp_hostname, sync_pyramid_ftp_folder_out) = True Then
@@ -415,7 +416,7 @@ Module RekylPyramid
                         query.ExecuteNonQuery()
                     End If
                 End If
-            Case ExternalSyncResourceTypeEnum.pyramid_bas_accounts
+            Case ZalsaLio.Core.Types.Enums.ExternalSyncType.ImportPyramidAccount
                 If PyramidFTPDownload(__global__externalSyncConfig.Id, "ftp://" & sync_pyramid_ftp_hostname & "/" & sync_pyramid_ftp_folder_out & "/", New NetworkCredential(sync_pyramid_ftp_username, sync_pyramid_ftp_password), sync_pyramid_ftp_hostname, sync_pyramid_ftp_folder_out) = True Then
                     Dim timesync2 = ""
                     Dim filesImporttyp = System.IO.Directory.GetFiles(DOWNLOAD_FOLDER & "pyramid\")
@@ -472,7 +473,7 @@ Module RekylPyramid
                         query.ExecuteNonQuery()
                     End If
                 End If
-            Case ExternalSyncResourceTypeEnum.pyramid_departments
+            Case ZalsaLio.Core.Types.Enums.ExternalSyncType.ImportPyramidProfitcentre
                 If PyramidFTPDownload(__global__externalSyncConfig.Id, "ftp://" & sync_pyramid_ftp_hostname & "/" & sync_pyramid_ftp_folder_out & "/", New NetworkCredential(sync_pyramid_ftp_username, sync_pyramid_ftp_password), sync_pyramid_ftp_hostname, sync_pyramid_ftp_folder_out) = True Then
                     Dim timesync2 = ""
                     Dim filesImporttyp = System.IO.Directory.GetFiles(DOWNLOAD_FOLDER & "pyramid\")
@@ -528,7 +529,7 @@ Module RekylPyramid
                         query.ExecuteNonQuery()
                     End If
                 End If
-            Case ExternalSyncResourceTypeEnum.pyramid_projects
+            Case ZalsaLio.Core.Types.Enums.ExternalSyncType.ImportPyramidProject
                 If PyramidFTPDownload(__global__externalSyncConfig.Id, "ftp://" & sync_pyramid_ftp_hostname & "/" & sync_pyramid_ftp_folder_out & "/", New NetworkCredential(sync_pyramid_ftp_username, sync_pyramid_ftp_password), sync_pyramid_ftp_hostname, sync_pyramid_ftp_folder_out) = True Then
                     Dim timesync2 = ""
                     Dim filesImporttyp = System.IO.Directory.GetFiles(DOWNLOAD_FOLDER & "pyramid\")
@@ -580,7 +581,7 @@ Module RekylPyramid
                         query.ExecuteNonQuery()
                     End If
                 End If
-            Case ExternalSyncResourceTypeEnum.pyramid_supplierinvoices_update
+            Case ZalsaLio.Core.Types.Enums.ExternalSyncType.ImportPyramidSupplierinvoice
                 If PyramidFTPDownload(__global__externalSyncConfig.Id, "ftp://" & sync_pyramid_ftp_hostname & "/" & sync_pyramid_ftp_folder_out & "/", New NetworkCredential(sync_pyramid_ftp_username, sync_pyramid_ftp_password), sync_pyramid_ftp_hostname, sync_pyramid_ftp_folder_out) = True Then
                     Dim timesync2 = ""
                     Dim filesImporttyp = System.IO.Directory.GetFiles(DOWNLOAD_FOLDER & "pyramid\")

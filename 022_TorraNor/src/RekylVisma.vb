@@ -26,7 +26,7 @@ Partial Module MelroroVisma
             ' Also reached when lRc is nonzero, once handleAdkError has returned.
             Return technologyVariant
         Catch ex As Exception
-            Log.Error(ex, "getVismaVariant error: " & ex.Message)
+            Serilog.Log.Error(ex, "getVismaVariant error: " & ex.Message)
             ' The function has no declared return type, so it returns Object and callers get
             ' Nothing here, not the Integer 0.
             Return Nothing

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Text
 Imports RekylDTO
 Imports System.Xml
-Imports RekylEdiImport
+Imports RekylEdiImport = TorraNor.MelroroEdiImport.EdiHeader, TorraNor.MelroroEdiImport.EdiHeader
 Imports ZalsaLio.Data.Models
 Imports System.Text.RegularExpressions
 Imports System.ServiceModel.Channels

@@ -179,6 +179,7 @@ Partial Public Module SymbrioIntegration
         Public Property InvoiceId As String
         Public Property InvoiceType As String
         Public Property InvoiceStatus As String
+#If False Then ' repeats SymbrioInvoiceHead of SymbrioIntegration.5.vb
         ''' <summary>
         ''' These are Date values, not nullable. A date absent from the document stays
         ''' Date.MinValue.
@@ -225,6 +226,7 @@ Partial Public Module SymbrioIntegration
         ''' Invoice lines belonging to this head.
         ''' </summary>
         Public Property InvoiceLineList As List(Of SymbrioInvoicLine)
+#End If
     End Class
 
 #End Region

@@ -55,7 +55,7 @@ namespace ZalsaLio.EntityFramework.Tests
             {
                 conn.Open();
                 int Insert(string values) => Convert.ToInt32(new SqlCommand(
-                    "insert into external_sync (int_company, int_attempts, time_executed, int_noretry) values (" + values + "); select scope_identity()", conn).ExecuteScalar());
+                    "insert into external_sync (int_company, int_attempts, time_executed, int_noretry, int_writebackid) values (" + values + ", 'w'); select scope_identity()", conn).ExecuteScalar());
                 var first = Insert(company + ", null, null, null");
                 Assert.Equal(first + 1, Insert(company + 1 + ", 1, dateadd(minute, -5, getdate()), 0"));
                 Insert(company + 2 + ", 2, dateadd(hour, -3, getdate()), 0");

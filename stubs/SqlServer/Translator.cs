@@ -29,6 +29,7 @@ sealed class Tr : TSqlFragmentVisitor
                 aliases[t.Alias?.Value ?? t.SchemaObject.BaseIdentifier.Value] = t; break;
             case QueryDerivedTable d when d.Alias != null: aliases[d.Alias.Value] = d; break;
             case VariableTableReference v: aliases[v.Alias?.Value ?? v.Variable.Name] = v; break;
+            case Identifier i when i.Value != null && i.Value.EndsWith(" "): i.Value = i.Value.TrimEnd(' '); break; // as SQL Server does
         }
         if (f is NamedTableReference or VariableTableReference or QuerySpecification or FunctionCall or CastCall or ConvertCall
             or TryCastCall or TryConvertCall or LeftFunctionCall or RightFunctionCall or ParameterlessCall or GlobalVariableExpression

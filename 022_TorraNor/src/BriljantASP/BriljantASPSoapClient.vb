@@ -2,6 +2,13 @@ Imports System.CodeDom.Compiler
 Imports System.ServiceModel
 
 Namespace BriljantASP
+<GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0"), ServiceContract([Namespace]:="Briljant", ConfigurationName:="BriljantASP.BriljantASPSoap")>
+Public Interface BriljantASPSoap
+    <OperationContract(Action:="Briljant/GetData", ReplyAction:="*"), XmlSerializerFormat(SupportFaults:=True)>
+    Function GetData(ByVal strDb As String, ByVal iID As Integer, ByVal strSQL As String) As System.Data.DataTable
+    <OperationContract(Action:="Briljant/GetData", ReplyAction:="*")>
+    Function GetDataAsync(ByVal strDb As String, ByVal iID As Integer, ByVal strSQL As String) As System.Threading.Tasks.Task(Of System.Data.DataTable)
+End Interface
 ''' <summary>
 ''' WCF client proxy for the BriljantASPSoap contract. Every call is forwarded unchanged to the
 ''' channel that ClientBase opens.

@@ -112,7 +112,7 @@ Public Class Fortnox3IntegrationService
         ' Gå igenom alla sidor
         Dim counter = 0
         Dim articleBuffer = New List(Of imported_article)
-        Dim articleBufferObjects = New List(Of Article)
+        Dim articleBufferObjects = New List(Of Entities.Article)
         Do
             articleConnector.Page = page
             articleConnector.Limit = limit
@@ -137,7 +137,7 @@ Public Class Fortnox3IntegrationService
             Dim totalResources = articles.TotalResources
 
             For Each articleSubset As ArticleSubset In articles.ArticleSubset
-                Dim tempArticle As Article = Nothing
+                Dim tempArticle As Entities.Article = Nothing
                 Dim done = True
                 ' Loop as long as we dont have a successful get
                 Do

@@ -1,5 +1,6 @@
 Namespace Infrastructure
 Public Module Extensions
+    <System.Runtime.CompilerServices.Extension>
     Public Function ToNullableDate(value As String) As DateTime?
         Dim result As DateTime
         ' Unparseable text and DateTime.MinValue both return Nothing. Parsing follows the current

@@ -26,6 +26,21 @@ Public Class ExportConfiguration
 
     End Sub
 
+    ''' <summary>
+    ''' The same settings from the sync config the program runs (RekylFtp, resource type 174).
+    ''' </summary>
+    Sub New(ByVal externalSyncConfig As Core.Types.__ExternalSync.ExternalSyncConfig)
+        Me.FromFolder = externalSyncConfig.Parameter1
+        Me.ToFolder = externalSyncConfig.Parameter2
+        Me.Host = externalSyncConfig.Parameter3
+        Me.Username = externalSyncConfig.Parameter4
+        Me.Password = externalSyncConfig.Parameter5
+        Me.Predicate = externalSyncConfig.Parameter6
+        Me.LocalPostProcessAction = IIf(externalSyncConfig.Parameter9 = "1", RemoteFilePostProcessAction.Move, RemoteFilePostProcessAction.Delete)
+        Me.LocalFilePostProcessPath = externalSyncConfig.Parameter10
+        Me.ToUrl = If(String.IsNullOrEmpty(Me.ToFolder), Me.Host, $"{Me.Host}/{Me.ToFolder}")
+    End Sub
+
     Public Property ToUrl As String
     ''' <summary>
     ''' Local folder

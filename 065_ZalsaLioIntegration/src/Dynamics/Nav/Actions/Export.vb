@@ -39,6 +39,11 @@ Namespace Dynamics.Nav.Actions
         End Sub
 
 
+        Public Sub New(logger As Serilog.ILogger)
+            Me.New(AddressOf logger.Information)
+            _logger = logger
+        End Sub
+
         ''' <summary>
         ''' An injected handler is returned as is and the credential properties are ignored.
         ''' Otherwise each call builds a new handler from Domain, UserName and Password, and the

@@ -103,7 +103,8 @@ Public Class NavImporter
             _log($"url = {url}")
         End If
         Dim odataFeed As New Models.Feed
-        Dim httpClient As New System.Net.Http.HttpClient(GetHttpClientHandler)
+        ' An injected handler stays open for the next page, as in Export.MakeRequest.
+        Dim httpClient As New System.Net.Http.HttpClient(GetHttpClientHandler, _httpClientHandler Is Nothing)
         Using (httpClient)
             ' Large pages can take long to produce, hence the 30 minute limit.
             httpClient.Timeout = TimeSpan.FromMinutes(30)

@@ -1,0 +1,24 @@
+Imports System.Globalization
+
+' The SQL-literal helpers of 022's MelroroCommon that the GPS code calls; 020 cannot see 022's module.
+Module MelroroCommon
+
+    ''' <summary>Text for a quoted SQL string: quotes doubled, Nothing and DBNull give "".</summary>
+    Public Function toSQLstr(ByVal value As Object) As String
+        If value Is Nothing OrElse IsDBNull(value) Then Return ""
+        Return Replace(CStr(value), "'", "''")
+    End Function
+
+    ''' <summary>Text for an integer column: the whole part of a number, else 0.</summary>
+    Public Function toSQLint(ByVal value As Object) As String
+        If value Is Nothing OrElse IsDBNull(value) OrElse Not IsNumeric(value) Then Return "0"
+        Return Fix(CDec(value)).ToString(CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>Text for a decimal column, with a decimal point whatever the culture; else 0.</summary>
+    Public Function toSQLdec(ByVal value As Object) As String
+        If value Is Nothing OrElse IsDBNull(value) OrElse Not IsNumeric(value) Then Return "0"
+        Return CDec(value).ToString(CultureInfo.InvariantCulture)
+    End Function
+
+End Module
