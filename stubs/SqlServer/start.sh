@@ -11,6 +11,7 @@ dll="$here/bin/out/SqlServerStandIn.dll"
 if [ ! -f "$dll" ] || [ -n "$(find "$here" -maxdepth 1 \( -name '*.cs' -o -name '*.csproj' \) -newer "$dll")" ]; then
   dotnet build "$here/SqlServer.csproj" -c Release -o "$here/bin/out" -nologo -v q >&2
 fi
+if (exec 3<>"/dev/tcp/127.0.0.1/$port") 2>/dev/null; then echo "port $port is already in use" >&2; exit 1; fi
 mkdir -p "$data"
 nohup dotnet "$dll" --port "$port" --data "$data" --schema "$here/../../database/schema.sql" ${seed:+--seed "$seed"} >"$data/standin.log" 2>&1 &
 echo $! >"$data/standin.pid"

@@ -1,3 +1,4 @@
+using Ardalis.GuardClauses;
 using Newtonsoft.Json;
 using ZalsaLio.ExternalSync.Zenvatra.ApiClient.Import;
 using System;

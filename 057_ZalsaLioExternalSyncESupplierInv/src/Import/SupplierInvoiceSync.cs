@@ -9,7 +9,6 @@ using ZalsaLio.ExternalSync.ESupplierInvoice.MelroroCentralApi.InvoiceXmlDto;
 using ZalsaLio.ExternalSync.ESupplierInvoice.MelroroCentralApi.InvoiceMetaDtoResult;
 using ZalsaLio.Core.SharedKernel.ReferenceSegmentsParser;
 using ZalsaLio.Core.Types.ReferenceSegments;
-using ZalsaLio.Core.Types.SystemProvider;
 using ZalsaLio.Core.Services.Workorder;
 using ZalsaLio.Core.Services.Project;
 using ZalsaLio.Core.Types.Enums;
