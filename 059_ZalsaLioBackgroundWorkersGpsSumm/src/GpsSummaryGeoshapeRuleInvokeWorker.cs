@@ -61,9 +61,9 @@ namespace ZalsaLio.BackgroundWorkers.GpsSummaryGeoshapeRuleInvoke
                     }
                     else
                     {
-                        // Grows fourfold per consecutive failure: 60, 240, 960, 3840 seconds. A
-                        // single success resets it to 60.
-                        _currentInterval = TimeSpan.FromSeconds(_currentInterval.TotalSeconds * 4);
+                        // Grows fourfold per consecutive failure: 60, 240, 960, 3840 seconds, up to
+                        // the longest wait Thread.Sleep takes. A single success resets it to 60.
+                        _currentInterval = TimeSpan.FromMilliseconds(Math.Min(_currentInterval.TotalMilliseconds * 4, int.MaxValue));
                         _logger.LogWarning("TripsProcessGeoshapeRulesService did not conclude successfully. Waiting for {seconds} seconds.", _currentInterval.TotalSeconds);
                     }
                 }

@@ -219,7 +219,8 @@ namespace Melroro.ApiClient.Client
 
             UriBuilder uriBuilder = new UriBuilder(baseUri);
 
-            // The Path setter escapes '?', so a query in the endpoint goes to Query.
+            // The Path setter escapes '?', so a query in the endpoint goes to Query; a bare host's "/" path is
+            // not doubled.
             var endpointParts = endpoint.Split(new[] { '?' }, 2);
             endpoint = endpointParts[0];
             if (endpointParts.Length > 1)
@@ -229,11 +230,11 @@ namespace Melroro.ApiClient.Client
 
             if (endpoint.StartsWith("/"))
             {
-                uriBuilder.Path += endpoint;
+                uriBuilder.Path = uriBuilder.Path.TrimEnd('/') + endpoint;
             }
             else
             {
-                uriBuilder.Path = $"{uriBuilder.Path}/{endpoint}"; 
+                uriBuilder.Path = $"{uriBuilder.Path.TrimEnd('/')}/{endpoint}";
             }
 
             return uriBuilder.Uri.ToString();

@@ -30,9 +30,9 @@ namespace ZalsaLio.BackgroundWorkers.SpeedLimit.Api
                 using var connection = new SqlConnection(metaSetting.Value);
                 await connection.OpenAsync();
 
-                // All procedure calls start together on one connection. ConcurrentBag collects the
-                // results in no fixed order, so callers match them by Id.
-                await Task.WhenAll(coordinates.Select(async coordinate =>
+                // One procedure call at a time: the connection runs one command at a time. ConcurrentBag
+                // collects the results in no fixed order, so callers match them by Id.
+                foreach (var coordinate in coordinates)
                 {
                     var speedLimit = await RunStoredProcedure(connection, coordinate);
                     // A null result means no integer limit was read for this point, so it is left
@@ -41,7 +41,7 @@ namespace ZalsaLio.BackgroundWorkers.SpeedLimit.Api
                     {
                         speedLimits.Add(speedLimit);
                     }
-                }));
+                }
             }
             catch (Exception)
             {
