@@ -62,6 +62,9 @@ Module MelroroCommon
     Public customer_default_pricelist As String = ""
     Public filemanagerbasepath As String = ""
     Public adminEmailSystemManager As String = ""
+    Public smtpserver As String = ""
+    Public smtpserver_username As String = ""
+    Public smtpserver_password As String = ""
     Public project_format_0_length As Integer
     Public project_format_1_length As Integer
     Public project_format_without_dash As Boolean
@@ -134,6 +137,9 @@ Module MelroroCommon
         customer_default_pricelist = s("customer_default_pricelist", "")
         filemanagerbasepath = s("filemanagerbasepath", "")
         adminEmailSystemManager = s("adminEmailSystemManager", "")
+        smtpserver = s("smtpserver", "")
+        smtpserver_username = s("smtpserver_username", "")
+        smtpserver_password = s("smtpserver_password", "")
         project_format_0_length = Val(s("project_format_0_length", "0"))
         project_format_1_length = Val(s("project_format_1_length", "0"))
         project_format_without_dash = LCase(s("project_format_without_dash", "")) = "true" OrElse s("project_format_without_dash", "") = "1"

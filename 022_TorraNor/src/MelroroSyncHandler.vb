@@ -170,7 +170,7 @@ LabelStartAgain:
                                     InvoiceFileIntegration.SyncHandlerInvoiceFile()
 #End Region
 #Region " Ftp upload "
-                                    MelroroFtp.syncHandlerFtp(resyncedExternalSyncConfig)
+                                    RekylFtp.syncHandlerFtp(resyncedExternalSyncConfig)
 #End Region
 #Region " Symbrio "
                                     SymbrioIntegration.SyncHandlerSymbrio(False)
@@ -188,7 +188,7 @@ LabelStartAgain:
                                     MelroroFortnox3.syncHandlerFortnox3(resyncedExternalSyncConfig)
 #End Region
 #Region " Pyramid "
-                                    MelroroPyramid.syncHandlerPyramid()
+                                    RekylPyramid.syncHandlerPyramid()
 #End Region
 #Region " Ocabskador "
                                     MelroroOcabskador.syncHandlerOcabskador()
@@ -209,10 +209,10 @@ LabelStartAgain:
                                     MelroroAKCS.syncHandlerAkcs()
 #End Region
 #Region " Jalnevex "
-                                    MelroroJalnevex.syncHandlerJalnevex()
+                                    RekylJalnevex.syncHandlerJalnevex()
 #End Region
 #Region " Price import "
-                                    MelroroPriceImport.syncHandlerPriceImport()
+                                    RekylPriceImport.syncHandlerPriceImport()
 #End Region
 #Region " Import export general "
                                     MelroroImportExportGeneral.syncHandlerImportExportGeneral()

@@ -56,7 +56,6 @@ Public Class TorraNor
                 End
             End If
             ReadMelroroIniFile()
-            StartRegisterServiceIpThread(myCulture)
 
             Dim conn As SqlConnection = EnsureDbConnection()
             Dim host = Startup.Create(zalsaLioVersion)
@@ -73,6 +72,8 @@ Public Class TorraNor
                 dbname = conn.Database
             End If
             ReadSystemConfiguration(conn)
+            ' Started once api_central is read from the database.
+            StartRegisterServiceIpThread(myCulture)
 
             ResetSyncStatusesInGroup(conn, int_group)
 

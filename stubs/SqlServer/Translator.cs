@@ -425,7 +425,7 @@ sealed class Tr : TSqlFragmentVisitor
             var src = ins.InsertSource switch
             {
                 ValuesInsertSource { IsDefaultValues: true } => " DEFAULT VALUES",
-                ValuesInsertSource v => " VALUES " + string.Join(", ", v.RowValues.Select(r => "(" + string.Join(", ", r.ColumnValues.Select(Gen)) + ")")),
+                ValuesInsertSource v => " VALUES " + string.Join(", ", v.RowValues.Select(r => "(" + string.Join(", ", r.ColumnValues.Select((e, i) => i < ins.Columns.Count ? Val(tname, ins.Columns[i].MultiPartIdentifier.Identifiers[^1].Value, e) : Gen(e))) + ")")),
                 SelectInsertSource si => " " + Gen(si.Select),
                 _ => throw new SqlErr(50000, "INSERT ... EXEC is not supported by the SQL Server stand-in.")
             };
@@ -451,9 +451,13 @@ sealed class Tr : TSqlFragmentVisitor
         }
         if (spec is UpdateSpecification up)
             return "UPDATE " + real + " SET " + string.Join(", ", up.SetClauses.Cast<AssignmentSetClause>().Select(a =>
-                Q(a.Column.MultiPartIdentifier.Identifiers[^1].Value) + " = " + (a.AssignmentKind == AssignmentKind.Equals ? "" : Q(a.Column.MultiPartIdentifier.Identifiers[^1].Value) + (a.AssignmentKind == AssignmentKind.AddEquals ? " + " : " - ")) + Gen(a.NewValue))) + w + ret;
+                Q(a.Column.MultiPartIdentifier.Identifiers[^1].Value) + " = " + (a.AssignmentKind == AssignmentKind.Equals ? "" : Q(a.Column.MultiPartIdentifier.Identifiers[^1].Value) + (a.AssignmentKind == AssignmentKind.AddEquals ? " + " : " - ")) + Val(real == tgt ? tname : null, a.Column.MultiPartIdentifier.Identifiers[^1].Value, a.NewValue))) + w + ret;
         return "DELETE FROM " + real + w + ret;
     }
+
+    // A date written as text is stored in the form parameters are, so both compare equal, as datetimes do.
+    string Val(string table, string col, ScalarExpression e) =>
+        e is StringLiteral && (s.ColumnType(table, col) ?? "") is var t && (t.StartsWith("date") || t == "smalldatetime") ? "tsql_dt(" + Gen(e) + ")" : Gen(e);
 
     static IEnumerable<NamedTableReference> Tables(TableReference t) => t switch
     {

@@ -11,10 +11,9 @@ INSERT INTO [dbo].[meta_setting] ([str_property], [str_value], [time_created], [
   (N'project_format_without_dash', N'False', GETDATE(), GETDATE());
 -- The program's own settings for a run here: its report threads; its web folder beside (not in) the program's
 -- folder, which the configuration file watcher walks and which Mono can't walk with the program's "shared\pdfmerge\"
--- folder names in it; and its mail, web and Postmark URLs on the central stand-in (stubs/CentralApi), which
--- answers 404, so no thread calls the real hosts.
+-- folder names in it; and its Postmark URL on the central stand-in (stubs/CentralApi), which answers 404, so the
+-- mail threads never call the real host.
 INSERT INTO [dbo].[meta_setting] ([str_property], [str_value], [time_created], [time_modified]) VALUES
   (N'report_max_workers', N'1', GETDATE(), GETDATE()),
   (N'system_basepath_web', N'../web/', GETDATE(), GETDATE()),
-  (N'system_base_full_url', N'http://127.0.0.1:5081/web/', GETDATE(), GETDATE()),
   (N'system_postmark_api_url', N'http://127.0.0.1:5081/postmark', GETDATE(), GETDATE());
