@@ -128,7 +128,7 @@ namespace ZalsaLio.ExternalSync.NotificationOnComment
                         !string.IsNullOrEmpty(group.SalesmanEmail) &&
                         !emailLog.Receivers.Contains(group.SalesmanEmail)
                     ) {
-                        emailLog.AddReceivers(new List<String> { group.SalesmanEmail });
+                        emailLog.AddReceivers(new String[] { group.SalesmanEmail });
                         _emailLogService.Import(emailLog);
                     }
                     

@@ -3,6 +3,8 @@ using System.Threading.Tasks;
 
 namespace ZalsaLio.BackgroundWorkers.DatabaseMaintenance;
 
+// Second copy of DatabaseMaintenanceResult: DatabaseMaintenanceService.cs holds the one the service builds, so this one stays out of the build.
+#if false
 /// <summary>
 /// One row of a maintenance result: (Step, Status, Message).
 /// </summary>
@@ -24,6 +26,7 @@ public class DatabaseMaintenanceResult
     /// </summary>
     public override string ToString() => $"{Step} [{Status}] {Message}";
 }
+#endif
 
 public enum StepStatus
 {

@@ -1,7 +1,5 @@
 using Newtonsoft.Json;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.SharedKernel.WorkorderImport;
-using ZalsaLio.Core.SharedKernel.WorkorderImport.Supplier.Deliverator;
 using ZalsaLio.Core.Types.__ExternalSync;
 using System;
 using System.Collections.Generic;
@@ -142,6 +140,7 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Imports
         public TelvaVioProperties Item { get; set; }
     }
 
+#if OLD_TELVAVIO_PROPERTIES // an older copy of TelvaVioProperties.cs, left out of the build
     public class TelvaVioProperties
     {
         [JsonProperty("f_id")]
@@ -169,6 +168,7 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Imports
         [JsonProperty("pickupslotdate")]
         public string PickupSlotDate { get; set; }
     }
+#endif
     public class ImportedTelvaVioResult : IImportedTelvavioResult
     {
         public ErrorMessage Error { get; set; }

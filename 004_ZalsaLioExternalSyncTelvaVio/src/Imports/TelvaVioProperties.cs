@@ -1,7 +1,6 @@
 using System;
 using System.Linq;
 using Newtonsoft.Json;
-using ZalsaLio.Core.Types.Workorder.Properties;
 
 namespace ZalsaLio.ExternalSync.TelvaVio.Imports
 {

@@ -84,7 +84,7 @@ namespace ZalsaLio.ExternalSync.IAuditor.IAuditorWebApi
         {
             try
             {
-                return PostData<ActionListResponse>(new PostObjectRequest(endpoint, _authorization, data));
+                return Newtonsoft.Json.JsonConvert.DeserializeObject<ActionListResponse>(PostData<string>(new PostStringRequest(endpoint, _authorization, Newtonsoft.Json.JsonConvert.SerializeObject(data))));
             }
             catch (RequestException e)
             {

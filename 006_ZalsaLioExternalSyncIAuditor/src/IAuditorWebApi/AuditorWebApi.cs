@@ -2,7 +2,6 @@
 using System;
 using System.Collections.Generic;
 using Newtonsoft.Json;
-using ZalsaLio.Core.Services.WorkorderExport;
 using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.IAuditor.IAuditorWebApi

@@ -1,4 +1,4 @@
-using JsonProperty = Newtonsoft.Json.JsonPropertyAttribute;
+using JsonProperty = System.Text.Json.Serialization.JsonPropertyNameAttribute;
 using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.IAuditor.Exports;
 

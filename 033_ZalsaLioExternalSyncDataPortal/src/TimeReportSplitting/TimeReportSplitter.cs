@@ -1,3 +1,6 @@
+using System;
+using System.Linq;
+using System.Collections.Generic;
 using ZalsaLio.Core.Services.TimeReportSplitting;
 using ZalsaLio.ExternalSync.DataPortal.TimeReportSplitting.QuantityAggregation;
 using ZalsaLio.Core.Types.Extensions;

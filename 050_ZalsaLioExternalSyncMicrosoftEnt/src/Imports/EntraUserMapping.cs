@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using ZalsaLio.Core.Services.SalesmanImport;
+using ZalsaLio.Core.SharedKernel.Constants;
 using ZalsaLio.Core.Types.DynamicMapping.ImportDefaultMapping;
 using ZalsaLio.ExternalSync.MicrosoftEntra.Api.Models;
 
@@ -36,19 +37,19 @@ namespace ZalsaLio.ExternalSync.MicrosoftEntra.Imports
         /// username both take UserPrincipalName. A new list is built on each read.
         /// </summary>
         public IEnumerable<IDymanicMappingDefaultValue<UserModel>> DefaultMappings => [
-            new DymanicMappingDefaultValue<UserModel>(SalesmanImportService.MappingsKeys.XXsalesman_company, x => CompanyId),
-            new DymanicMappingDefaultValue<UserModel>(SalesmanImportService.MappingsKeys.XXsalesman_name, x => x.DisplayName),
-            new DymanicMappingDefaultValue<UserModel>(SalesmanImportService.MappingsKeys.XXsalesman_email, x => x.UserPrincipalName),
-            new DymanicMappingDefaultValue<UserModel>(SalesmanImportService.MappingsKeys.XXsalesman_mobile, x => x.MobilePhone),
-            new DymanicMappingDefaultValue<UserModel>(SalesmanImportService.MappingsKeys.XXsalesman_username, x => x.UserPrincipalName),
-            new DymanicMappingDefaultValue<UserModel>(SalesmanImportService.MappingsKeys.XXsalesman_status, x => x.AccountEnabled.GetValueOrDefault(true) ? 0 : 2),
-            new DymanicMappingDefaultValue<UserModel>(SalesmanImportService.MappingsKeys.XXsalesman_address1, x => x.StreetAddress),
-            new DymanicMappingDefaultValue<UserModel>(SalesmanImportService.MappingsKeys.XXsalesman_postcode, x => x.PostalCode),
-            new DymanicMappingDefaultValue<UserModel>(SalesmanImportService.MappingsKeys.XXsalesman_city, x => x.City),
-            new DymanicMappingDefaultValue<UserModel>(SalesmanImportService.MappingsKeys.XXsalesman_position, x => x.Jobtitle),
-            new DymanicMappingDefaultValue<UserModel>(SalesmanImportService.MappingsKeys.XXsalesman_employeenumber, x => x.EmployeeId),
-            new DymanicMappingDefaultValue<UserModel>(SalesmanImportService.MappingsKeys.XXsalesman_external_id, x => x.Id),
-            new DymanicMappingDefaultValue<UserModel>(SalesmanImportService.MappingsKeys.XXsalesman_external_system, x => ExternalSystem),
+            new DymanicMappingDefaultValue<UserModel>(PropertyName.Salesman.COMPANY, x => CompanyId),
+            new DymanicMappingDefaultValue<UserModel>(PropertyName.Salesman.NAME, x => x.DisplayName),
+            new DymanicMappingDefaultValue<UserModel>(PropertyName.Salesman.EMAIL, x => x.UserPrincipalName),
+            new DymanicMappingDefaultValue<UserModel>(PropertyName.Salesman.MOBILE, x => x.MobilePhone),
+            new DymanicMappingDefaultValue<UserModel>(PropertyName.Salesman.USERNAME, x => x.UserPrincipalName),
+            new DymanicMappingDefaultValue<UserModel>(PropertyName.Salesman.STATUS, x => x.AccountEnabled.GetValueOrDefault(true) ? 0 : 2),
+            new DymanicMappingDefaultValue<UserModel>(PropertyName.Salesman.ADDRESS1, x => x.StreetAddress),
+            new DymanicMappingDefaultValue<UserModel>(PropertyName.Salesman.POSTCODE, x => x.PostalCode),
+            new DymanicMappingDefaultValue<UserModel>(PropertyName.Salesman.CITY, x => x.City),
+            new DymanicMappingDefaultValue<UserModel>(PropertyName.Salesman.POSITION, x => x.Jobtitle),
+            new DymanicMappingDefaultValue<UserModel>(PropertyName.Salesman.EMPLOYEE_NUMBER, x => x.EmployeeId),
+            new DymanicMappingDefaultValue<UserModel>(PropertyName.Salesman.EXTERNAL_ID, x => x.Id),
+            new DymanicMappingDefaultValue<UserModel>(PropertyName.Salesman.EXTERNAL_SYSTEM, x => ExternalSystem),
         ];
     }
 }

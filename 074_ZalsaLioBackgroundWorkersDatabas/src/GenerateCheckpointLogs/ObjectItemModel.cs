@@ -2,7 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.Data.Common;
 using System.Linq;
-using ZalsaLio.BackgroundWorkers.DatabaseMaintenance.GenerateCheckpointLogs.Enums;
+using ZalsaLio.ExternalSync.RegenerateAllObjectItemLogs.Enums;
+using Enums = ZalsaLio.ExternalSync.RegenerateAllObjectItemLogs.Enums;
 
 namespace ZalsaLio.BackgroundWorkers.DatabaseMaintenance.GenerateCheckpointLogs
 {

@@ -2,14 +2,15 @@ using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.Services.WorkorderImport;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.TelvaVio.TelvaVioApi;
 
 
 namespace ZalsaLio.ExternalSync.TelvaVio.Imports.PickupFurniture
 {
 	/// <summary>
-	/// Builds pickup sync runs. It applies only to configs whose ResourceType equals the HÄMTAMÖBEL
-	/// code.
+	/// Builds pickup sync runs. It applies only to configs whose ResourceType equals the pickup-furniture
+	/// import type.
 	/// </summary>
 	public class ImportPickupSyncFactory : IExternalSyncFactory
 	{
@@ -24,7 +25,7 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Imports.PickupFurniture
 		}
 		public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
 		{
-			return externalSyncConfig.ResourceType == (int)HaArbetKoder.HÄMTAMÖBEL;
+			return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportTelvaVioPickUpFurniture;
 		}
 
 		public IExternalSync Create(ExternalSyncConfig syncConfig)

@@ -2,7 +2,7 @@ using ZalsaLio.Core.Services.WorkorderImport;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.TelvaVio.TelvaVioApi;
-using ZalsaLio.Core.Types.Enum;
+using ZalsaLio.Core.Types.Enums;
 using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.Services.Workorder;
 

@@ -23,7 +23,7 @@ namespace ZalsaLio.ExternalSync.Estatelogs.Exports.UpdateServiceRequestStatus
         /// ReportedToNext syncs restart from Created, which may be null. Other syncs resume from
         /// the last Sync time, then Created, then DateTime.MinValue if both are null.
         /// </summary>
-        public DateTime? FetchFrom => _syncConfig.Status == (int)ZalsaLio.Core.Types.ExternalSyncStatus.ReportedToNext 
+        public DateTime? FetchFrom => _syncConfig.Status == (int)ZalsaLio.Core.Types.Enums.ExternalSyncStatus.ReportedToNext 
             ? _syncConfig.Created : _syncConfig.Sync ?? _syncConfig.Created.GetValueOrDefault();
         /// <summary>
         /// Only the exact string "1" turns this on; "true", " 1" or null all read as false.

@@ -1,0 +1,9 @@
+namespace ZalsaLio.ExternalSync.IAuditor.IAuditorWebApi
+{
+    /// <summary>
+    /// One entry of the action list filters (ValuesFilter, RangeFilter).
+    /// </summary>
+    public interface IFilter
+    {
+    }
+}

@@ -1,0 +1,57 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Text;
+using Microsoft.Extensions.DependencyInjection;
+using Xunit;
+using ZalsaLio.Container;
+using ZalsaLio.Core.SharedKernel.ExternalSync;
+using ZalsaLio.Core.Types.Encryption;
+using ZalsaLio.EntityFramework;
+
+namespace ZalsaLio.ExternalSync.DataPortal.Tests
+{
+    /// <summary>Runs the splitting as the program does (the container's strategy, 017's service and 028's repository on the
+    /// database stand-in). Zone matching needs SQL Server geography, so this takes the split that skips geofencing.</summary>
+    public class TimeReportSplittingTests
+    {
+        [Fact]
+        public void AnApprovedReportIsCopiedToEachTargetWithItsShareRoundedUpToTheUnitPrecisionAndMarkedSplit()
+        {
+            var dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
+            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(dsn + Environment.NewLine + "1"), Encoding.Default);
+            int unit = new Random().Next(100000, int.MaxValue);
+            Workorder source = Workorder.Create(1), a = Workorder.Create(1), b = Workorder.Create(1);
+            var report = new TimeReport { Status = 1, Split = 0 };
+            var line = new timereport_line { dec_quantity = 8, int_unit = unit, str_article_no = "h033" };
+            using (var db = Entities.ConnectToSqlServer(dsn))
+            {
+                var property = db.object_property.FirstOrDefault(x => x.str_name == "article_unit") ?? db.object_property.Add(new object_property { str_name = "article_unit" });
+                var split = db.TimeReportSplitting.Add(new EntityFramework.TimeReportSplitting { Name = "h033", Active = 1, OverheadSplitSetting = 1, SkipGeofencing = 1 });
+                db.Workorder.AddRange(new[] { source, a, b });
+                db.SaveChanges();
+                db.object_value.Add(new object_value { int_property = property.id, int_no = unit, str_name = "tim", str_parameter = "type=hours&precision=0,25" });
+                db.TimeReportSplittingLink.AddRange(new[] { (source, 0, 0), (a, 1, 60), (b, 1, 40) }.Select(x =>
+                    new TimeReportSplittingLink { GroupId = split.Id, WorkorderId = x.Item1.Id, Type = x.Item2, PercentageShare = x.Item3 }));
+                db.GeoShapes.Add(new GeoShape { ResourceId = a.Id, Identifier = "h033", Created = DateTime.Now, Modified = DateTime.Now });
+                report.WorkorderId = source.Id;
+                db.TimeReport.Add(report);
+                db.SaveChanges();
+                line.int_timereport = report.Id;
+                db.timereport_line.Add(line);
+                db.SaveChanges();
+            }
+
+            var result = Startup.Create("test").Services.GetRequiredService<IExternalSyncStrategy>().Create(new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 298 }).Run();
+
+            Assert.True(result.Changes);
+            using (var db = Entities.ConnectToSqlServer(dsn))
+            {
+                Assert.Equal(1, db.TimeReport.Single(x => x.Id == report.Id).Split);
+                var copies = db.TimeReport.Where(x => x.SplitReference == report.Id).ToList();
+                Assert.Equal(new[] { $"{a.Id} 5.00", $"{b.Id} 3.25" }, copies.OrderBy(x => x.WorkorderId)
+                    .Select(x => $"{x.WorkorderId} {db.timereport_line.Single(l => l.int_timereport == x.Id).dec_quantity}"));
+            }
+        }
+    }
+}

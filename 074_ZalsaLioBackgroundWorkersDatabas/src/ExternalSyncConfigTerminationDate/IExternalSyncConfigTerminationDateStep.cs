@@ -1,0 +1,6 @@
+namespace ZalsaLio.BackgroundWorkers.DatabaseMaintenance.ExternalSyncConfigTerminationDate
+{
+    public interface IExternalSyncConfigTerminationDateStep : IDatabaseMaintenanceStep
+    {
+    }
+}

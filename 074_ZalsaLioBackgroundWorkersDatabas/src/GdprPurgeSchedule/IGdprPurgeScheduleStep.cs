@@ -1,0 +1,6 @@
+namespace ZalsaLio.BackgroundWorkers.DatabaseMaintenance.GdprPurgeSchedule
+{
+    public interface IGdprPurgeScheduleStep : IDatabaseMaintenanceStep
+    {
+    }
+}

@@ -1,0 +1,6 @@
+namespace ZalsaLio.BackgroundWorkers.DatabaseMaintenance.GenerateCheckpointLogs
+{
+    public interface IGenerateCheckpointLogsStep : IDatabaseMaintenanceStep
+    {
+    }
+}

@@ -1,0 +1,6 @@
+namespace ZalsaLio.BackgroundWorkers.DatabaseMaintenance.GpsUnitDeactivationDate
+{
+    public interface IGpsUnitDeactivationDateStep : IDatabaseMaintenanceStep
+    {
+    }
+}

@@ -1,0 +1,6 @@
+namespace ZalsaLio.BackgroundWorkers.DatabaseMaintenance.RebuildIndexes
+{
+    public interface IRebuildIndexesStep : IDatabaseMaintenanceStep
+    {
+    }
+}
