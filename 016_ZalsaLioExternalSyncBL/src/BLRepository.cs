@@ -3,7 +3,6 @@ using BlInfoApiWrapper.Dto;
 using Melroro.Tools.RestApi.RestAPICallers;
 using System;
 using System.Linq;
-using BlInfoApiWrapper.Response;
 
 namespace ZalsaLio.ExternalSync.BL
 {

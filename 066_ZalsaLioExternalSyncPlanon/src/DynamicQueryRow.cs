@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Text;
 using System.Text.RegularExpressions;
+using Operator = ZalsaLio.Core.Types.DynamicQuery.DynamicQueryOperator;
 
 namespace ZalsaLio.ExternalSync.Planon
 {

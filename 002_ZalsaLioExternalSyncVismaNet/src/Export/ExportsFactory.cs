@@ -15,6 +15,6 @@ namespace ZalsaLio.ExternalSync.VismaNet.Export
         /// Binds this factory to VismaNetExport configs, the same type CreateSupplierExport
         /// reports.
         /// </summary>
-        protected override int ExternalSyncType => (int) ZalsaLio.Core.Types.ExternalSyncType.VismaNetExport;
+        protected override int ExternalSyncType => (int) ZalsaLio.Core.Types.Enums.ExternalSyncType.VismaNetExport;
     }
 }

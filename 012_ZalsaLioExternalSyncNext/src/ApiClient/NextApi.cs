@@ -222,7 +222,7 @@ namespace ZalsaLio.ExternalSync.Next.ApiClient
                         // carries the server's error text in the exception data.
                         responseString = await response.Content.ReadAsStringAsync();
                         response.EnsureSuccessStatusCode();
-                        var paginatedResponse = JsonSerializer.Deserialize<PaginatedResponse<T>>(responseString, new()
+                        var paginatedResponse = JsonSerializer.Deserialize<PaginatedResponse<T>>(responseString, new JsonSerializerOptions()
                         {
                             PropertyNameCaseInsensitive = true
                         });

@@ -8,7 +8,7 @@ public static class HelperMethods
     /// <summary>
     /// Only codes "1" to "3" map to company VAT rates. Any other code, including null, gives 0.
     /// </summary>
-    public static decimal MapVat(CompanyResponse company, string vatCode)
+    public static decimal MapVat(this CompanyResponse company, string vatCode)
     {
         return vatCode switch
         {

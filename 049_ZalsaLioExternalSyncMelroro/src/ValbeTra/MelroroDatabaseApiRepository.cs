@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Data.SqlClient;
 using System.Linq;
 using System.Text;
-using ZalsaLio.Core.Types.Extensions.Enum;
 using ZalsaLio.ExternalSync.Melroro.ValbeTra;
 
 namespace ZalsaLio.ExternalSync.Melroro.ValbeTra

@@ -6,6 +6,7 @@ using Melroro.Tools.RestApi.Interfaces;
 using Melroro.Tools.RestApi.RequestTypes;
 using Melroro.Tools.RestApi.RestAPICallers;
 using ZalsaLio.Core.Types.Enums;
+using TimeReportStatus = ZalsaLio.Core.Types.Enums.TimereportStatus;
 using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;
@@ -56,7 +57,7 @@ namespace ZalsaLio.ExternalSync.Melroro.ValbeTra
                 foreach (DynamicQuery dtoQuery in dto.Queries)
                 {
                     // Every operator other than EqualTo becomes "ne".
-                    string relationalOperator = dtoQuery.Operator == DynamicQueryOperator.EqualTo ? "eq" : "ne";
+                    string relationalOperator = dtoQuery.Operator == Operator.Equals ? "eq" : "ne";
                     filter.Append(" and ");
                     // Example: Property "status", EqualTo, Values [1, 2] appends " and status eq 1
                     // or status eq 2". The or-terms are not wrapped in parentheses.

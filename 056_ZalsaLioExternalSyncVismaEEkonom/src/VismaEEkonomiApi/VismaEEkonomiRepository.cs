@@ -185,14 +185,14 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi
 			// ToString("d") sends each enum's numeric value as a string, which is the form
 			// VoucherType is compared in.
 			return Get(url, new ODataFilter<Voucher>(
-				DateGreaterThan<Voucher>.Value(v => v.ModifiedUtc, fetchFrom?.ToUniversalTime())
+				DateGreaterThan<Voucher>.Value(v => v.ModifiedUtc, fetchFrom?.ToUniversalTime()))
 					.And(ContainsAny<Voucher>.Value(v => v.VoucherType,
 						new[]
 						{
 							VismaVoucherTypes.BankTransactionDeposit.ToString("d"),
 							VismaVoucherTypes.BankTransactionWithdrawal.ToString("d")
 						})
-				)));
+				));
 		}
 		public Voucher GetVoucherWithId(Guid voucherId)
 		{

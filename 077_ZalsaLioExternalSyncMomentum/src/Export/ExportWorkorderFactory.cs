@@ -2,6 +2,7 @@ using System.IO.Abstractions;
 using ZalsaLio.Core.Services.Workorder;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Momentum.Export
 {
@@ -21,7 +22,7 @@ namespace ZalsaLio.ExternalSync.Momentum.Export
         /// </summary>
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return ExternalSyncType.ExportWorkorder == externalSyncConfig.ResourceType;
+            return (int)ExternalSyncType.ExportWorkorder == externalSyncConfig.ResourceType;
         }
 
         /// <summary>

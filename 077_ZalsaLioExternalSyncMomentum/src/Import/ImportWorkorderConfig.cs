@@ -1,5 +1,5 @@
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.ExternalSync;
+using ZalsaLio.Core.Types.__ExternalSync;
 
 namespace ZalsaLio.ExternalSync.Momentum.Import
 {

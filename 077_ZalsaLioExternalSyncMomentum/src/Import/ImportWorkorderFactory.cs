@@ -3,7 +3,7 @@ using System.IO.Abstractions;
 using ZalsaLio.Core.Services.WorkorderImport;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using Microsoft.Extensions.Logging;
-using ZalsaLio.Core.Types.ExternalSync;
+using ZalsaLio.Core.Types.__ExternalSync;
 
 namespace ZalsaLio.ExternalSync.Momentum.Import
 {

@@ -9,7 +9,7 @@ namespace ZalsaLio.ExternalSync.VismaNet.ApiClient.Export
     /// </summary>
     public class SupplierInvoiceUpdateRequest
     {
-        public IEnumerable<TaxDetailLine> taxDetailLines { get; set; }
+        public List<TaxDetailLine> taxDetailLines { get; set; }
     }
 
     public class TaxDetailLine

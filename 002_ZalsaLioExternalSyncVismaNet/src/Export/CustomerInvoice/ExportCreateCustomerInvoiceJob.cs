@@ -114,7 +114,7 @@ namespace ZalsaLio.ExternalSync.VismaNet.Export.CustomerInvoice
         }
     }
     
-    public class UpdateDocumentNumberModel : IUpdateDocumentNumberModel
+    public class UpdateDocumentNumberModel : ZalsaLio.Core.Services.PreInvoice.IUpdateDocumentNumberModel
     {
         public UpdateDocumentNumberModel(int id, int writeBackId)
         {

@@ -12,6 +12,7 @@ using System.Xml.Linq;
 
 namespace ZalsaLio.ExternalSync.VismaNet.Export.Projects
 {
+    using SegmentValue = ZalsaLio.ExternalSync.VismaNet.ApiClient.Export.SegmentValue;
     /// <summary>
     /// Builds subaccount dimension requests for projects. Both builders need an XML root and read
     /// the project number and working site from it.

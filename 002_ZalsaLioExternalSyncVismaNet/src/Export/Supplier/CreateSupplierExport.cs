@@ -11,7 +11,7 @@ namespace ZalsaLio.ExternalSync.VismaNet.Export.Supplier
 {
     public class CreateSupplierExport : BaseExport
     {
-        protected override int ExternalSyncType => (int) ZalsaLio.Core.Types.ExternalSyncType.VismaNetExport;
+        protected override int ExternalSyncType => (int) ZalsaLio.Core.Types.Enums.ExternalSyncType.VismaNetExport;
 
         public CreateSupplierExport()
         {

@@ -1,4 +1,4 @@
-using ZalsaLio.Core.Types.ExternalSync;
+using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
 using System;
 

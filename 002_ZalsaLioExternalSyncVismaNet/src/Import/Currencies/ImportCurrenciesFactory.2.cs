@@ -1,6 +1,6 @@
 using ZalsaLio.Core.Services.ImportedCurrency;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.ExternalSync;
+using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
 
 namespace ZalsaLio.ExternalSync.VismaNet.Import.Currencies

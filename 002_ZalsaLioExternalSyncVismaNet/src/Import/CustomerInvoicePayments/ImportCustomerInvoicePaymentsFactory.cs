@@ -1,6 +1,6 @@
 using ZalsaLio.Core.Services.ImportedInvoicePayment;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.ExternalSync;
+using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
 
 namespace ZalsaLio.ExternalSync.VismaNet.Import.CustomerInvoicePayments

@@ -4,6 +4,7 @@ using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.SharedKernel.ProjectSegments;
 using ZalsaLio.Core.Types;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
 
 namespace ZalsaLio.ExternalSync.VismaNet.Import.CustomerInvoices

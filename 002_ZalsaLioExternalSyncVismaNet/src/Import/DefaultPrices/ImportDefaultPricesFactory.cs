@@ -1,6 +1,7 @@
 using ZalsaLio.Core.Services.ImportedPrice;
 using ZalsaLio.Core.Services.ImportedPriceList;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
+using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
 
 namespace ZalsaLio.ExternalSync.VismaNet.Import.DefaultPrices

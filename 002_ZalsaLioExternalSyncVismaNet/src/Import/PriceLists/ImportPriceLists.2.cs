@@ -1,5 +1,6 @@
 using ZalsaLio.Core.Services.ImportedPriceList;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
+using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient.Import;
 

@@ -1,7 +1,7 @@
 using ZalsaLio.Core.Services.ImportedVoucher;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.SharedKernel.ProjectSegments;
-using ZalsaLio.Core.Types.ExternalSync;
+using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
 
 namespace ZalsaLio.ExternalSync.VismaNet.Import.Verifications

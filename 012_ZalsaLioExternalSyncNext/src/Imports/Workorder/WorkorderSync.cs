@@ -4,7 +4,6 @@ using System.Linq;
 using System.Threading.Tasks;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.Extensions;
-using ZalsaLio.Core.Types.Import.ImportDefaultMapping;
 using ZalsaLio.Core.Services.WorkorderImport;
 using ZalsaLio.ExternalSync.Next.ApiClient;
 using ZalsaLio.ExternalSync.Next.Imports.Status;

@@ -1,6 +1,7 @@
 using System;
 using ZalsaLio.Core.Services.ImportedInvoicePayment;
 using ZalsaLio.Core.Types.Extensions.String;
+using ZalsaLio.Core.Types.Extensions.String.ToDateTime;
 using ZalsaLio.ExternalSync.BL.ApiClient.Import;
 
 namespace ZalsaLio.ExternalSync.BL.Import.InvoicePayments

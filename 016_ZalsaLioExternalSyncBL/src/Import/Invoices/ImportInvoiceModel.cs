@@ -1,5 +1,6 @@
 using ZalsaLio.Core.Services.ImportedInvoice;
 using ZalsaLio.Core.Types.Extensions.String;
+using ZalsaLio.Core.Types.Extensions.String.ToDateTime;
 using ZalsaLio.Core.Types.ProjectSegments;
 using ZalsaLio.ExternalSync.BL.ApiClient.Import;
 

@@ -1,5 +1,4 @@
 using System;
-using ZalsaLio.Core.SharedKernel.Extensions;
 using Newtonsoft.Json;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.ApiClient.Import

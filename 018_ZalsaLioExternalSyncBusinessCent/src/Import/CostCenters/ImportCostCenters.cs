@@ -43,9 +43,9 @@ public class ImportCostCenters : BaseExternalSync
             endpoint = new Endpoint(_config.Url, "dimensions")
             {
                 OdataFilter = new ODataFilter<Dimension>(
-                    DateGreaterThan<Dimension>.Value(a => a.time_modified, _config.FetchFrom.ToUniversalTime())
+                    DateGreaterThan<Dimension>.Value(a => a.time_modified, _config.FetchFrom.ToUniversalTime()))
                         .And(Equals<Dimension>.Value(x => x.str_dimension, _config.Dimension))
-                ).Build()
+                .Build()
             };
 
             foreach (var dimension in _client.List<Dimension>(endpoint).Result)

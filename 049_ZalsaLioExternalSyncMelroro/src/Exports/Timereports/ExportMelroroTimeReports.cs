@@ -1,5 +1,4 @@
 using ZalsaLio.Core.Services.Workorder;
-using ZalsaLio.Core.SharedKernel.__ExternalSyncShared;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using System.Linq;
 using ZalsaLio.ExternalSync.Melroro.ValbeTra;

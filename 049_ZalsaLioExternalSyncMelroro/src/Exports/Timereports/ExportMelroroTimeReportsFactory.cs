@@ -1,6 +1,6 @@
 using ZalsaLio.Core.Services.Workorder;
 using ZalsaLio.Core.Types.__ExternalSync;
-using ZalsaLio.Core.Types.Enums.ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.ExternalSync.Melroro.ValbeTra;
 

@@ -1,6 +1,5 @@
 using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.Services.Workorder;
-using ZalsaLio.Core.SharedKernel.__ExternalSyncShared;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using System.Linq;
 using ZalsaLio.ExternalSync.Melroro.ValbeTra;

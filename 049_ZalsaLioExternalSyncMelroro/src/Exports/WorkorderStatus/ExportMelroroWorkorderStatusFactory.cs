@@ -1,8 +1,7 @@
 using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.Services.Workorder;
 using ZalsaLio.Core.Types.__ExternalSync;
-using ZalsaLio.Core.Types.Enums.ExternalSync;
-using ZalsaLio.Core.SharedKernel.__ExternalSyncShared;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.ExternalSync.Melroro.ValbeTra;
 

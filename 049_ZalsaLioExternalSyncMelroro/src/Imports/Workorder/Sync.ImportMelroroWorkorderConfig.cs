@@ -21,7 +21,7 @@ namespace ZalsaLio.ExternalSync.Melroro.Imports.Workorder
         /// </summary>
         public string ExternalMelroroSystemName => !string.IsNullOrEmpty(_syncConfig.Parameter4) ? _syncConfig.Parameter4 : Configuration.DefaultExternalSystem;
         public string DefaultProject => _syncConfig.Parameter5;
-        public bool AllowUpdate => ToBoolean(_syncConfig.Parameter6);
+        public bool AllowUpdate => _syncConfig.Parameter6.ToBoolean();
         /// <summary>
         /// A missing creation time becomes DateTime.MinValue.
         /// </summary>

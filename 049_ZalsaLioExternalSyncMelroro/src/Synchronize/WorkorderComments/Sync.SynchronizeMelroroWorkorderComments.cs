@@ -3,7 +3,6 @@ using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.Extensions.String;
 using ZalsaLio.ExternalSync.Melroro.ValbeTra;
 using System.Linq;
-using ZalsaLio.Core.Types.Extensions.Collections;
 
 namespace ZalsaLio.ExternalSync.Melroro.Synchronize.WorkorderComments
 {

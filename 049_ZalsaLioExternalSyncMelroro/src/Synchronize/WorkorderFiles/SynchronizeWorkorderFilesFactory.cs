@@ -1,7 +1,7 @@
 using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.Services.Workorder;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.ExternalSync;
+using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.Melroro.ValbeTra;
 
 namespace ZalsaLio.ExternalSync.Melroro.Synchronize.WorkorderFiles

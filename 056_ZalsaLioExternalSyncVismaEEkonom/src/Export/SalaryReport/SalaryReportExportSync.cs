@@ -45,7 +45,7 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.Export.SalaryReport
 
             // Not reached if Process throws. After a failed export the report keeps its previous
             // status.
-            _salaryReportRepository.SetStatus(salaryReport.Id, SalaryReportStatus.VismaEesReadyToConfirm);
+            _salaryReportRepository.SetStatus(salaryReport.Id, SalaryReportStatus.Exported);
 
             return new SalaryReportExportResult(result);
         }

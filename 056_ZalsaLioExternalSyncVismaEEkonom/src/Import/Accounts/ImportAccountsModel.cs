@@ -1,5 +1,4 @@
 using ZalsaLio.Core.Services.ImportedAccount;
-using ZalsaLio.Core.SharedKernel.Extensions;
 using ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi.Models.Import;
 using System;
 

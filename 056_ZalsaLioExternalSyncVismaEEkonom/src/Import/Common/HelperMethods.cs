@@ -4,7 +4,6 @@ using ZalsaLio.Core.Types.Enums;
 using System.Globalization;
 using System.Text.RegularExpressions;
 using ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi.Enums;
-using ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi.Extensions;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.Common
 {
@@ -24,7 +23,7 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.Common
         /// Takes the first run of digits, e.g. "A-0042B7" gives 42. Input with no digits gives 0.
         /// int.Parse throws OverflowException if that run exceeds the int range.
         /// </summary>
-        public static int ParseStrInfoToDocumentNo(string input)
+        public static int ParseStrInfoToDocumentNo(this string input)
         {
             return input.Any(char.IsDigit) ? int.Parse(Regex.Match(input, @"\d+").Value) : 0;
         }

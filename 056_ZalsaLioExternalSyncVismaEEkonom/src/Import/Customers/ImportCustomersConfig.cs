@@ -1,5 +1,4 @@
 using System;
-using ZalsaLio.Core.SharedKernel.Extensions;
 using ZalsaLio.Core.Types;
 using ZalsaLio.Core.Types.__ExternalSync;
 

@@ -1,5 +1,5 @@
 using System;
-using ZalsaLio.Core.Types.ExternalSync;
+using ZalsaLio.Core.Types.__ExternalSync;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.SupplierInvoices
 {

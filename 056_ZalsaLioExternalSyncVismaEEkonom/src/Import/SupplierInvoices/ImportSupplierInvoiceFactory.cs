@@ -2,7 +2,7 @@ using ZalsaLio.Core.Infrastructure.ExternalSyncToken;
 using ZalsaLio.Core.Services.ImportedSupplierInvoice;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.SharedKernel.ProjectSegments;
-using ZalsaLio.Core.Types.ExternalSync;
+using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi;
 using Microsoft.Extensions.Logging;
 

@@ -1,4 +1,4 @@
-using ZalsaLio.Core.Types.SupplierInvoice;
+using ZalsaLio.Core.Types.__SupplierInvoice;
 using ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi.Models.Import;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.SupplierInvoices

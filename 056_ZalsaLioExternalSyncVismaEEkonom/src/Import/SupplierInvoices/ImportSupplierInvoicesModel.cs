@@ -4,7 +4,7 @@ using System.Linq;
 using ZalsaLio.Core.Services.ImportedSupplierInvoice;
 using ZalsaLio.Core.Types.Extensions.String.ToDateTime;
 using ZalsaLio.Core.Types.ProjectSegments;
-using ZalsaLio.Core.Types.SupplierInvoice;
+using ZalsaLio.Core.Types.__SupplierInvoice;
 using ZalsaLio.ExternalSync.VismaEEkonomi.Import.Common;
 using ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi.Models.Import;
 
@@ -41,7 +41,7 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.SupplierInvoices
 		/// Covers only this group's rows, so the groups of one invoice sum to their share, while
 		/// Total and InvoiceTotal repeat the whole invoice amount in each.
 		/// </summary>
-		public decimal? Sum => InvoiceCurrencySum().ToLocalOrSame(_localRate);
+		public decimal? Sum => ImportedSupplierInvoiceLocalCurrency.ToLocalOrSame(InvoiceCurrencySum(), _localRate);
 		public string SupplierInvoiceNo => _supplierInvoice.InvoiceNumber;
 		public int? NoDelete => null;
 		public string? Paid => null;

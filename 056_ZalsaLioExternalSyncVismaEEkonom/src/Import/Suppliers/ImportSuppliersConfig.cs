@@ -1,5 +1,6 @@
 using System;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.Suppliers
 {

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Text.RegularExpressions;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.Core.Types.Extensions.String.ToInt;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.Vouchers

@@ -30,5 +30,9 @@ public enum VismaVoucherTypes
     CustomerQuickInvoiceCredit = 24,
     SupplierQuickInvoiceDebit = 25,
     SupplierQuickInvoiceCredit = 26,
-    IZettleVoucher = 27
+    IZettleVoucher = 27,
+    CashCustomerPayment = 28,
+    OutgoingCashReceiptPayment = 29,
+    CashSupplierPayment = 30,
+    BankReceiptPayment = 31
 }

@@ -37,6 +37,28 @@ namespace ZalsaLio.ExternalSync.Planon.Export.File
         }
 
         /// <summary>
+        /// Takes the orders linked to Planon under this system's name that changed since
+        /// FetchFrom and exports each one's files.
+        /// </summary>
+        public override IExternalSyncResult Run()
+        {
+            var workorders = _workorderService.GetExternalWorkordersByStatuses(new GetExternalWorkordersByStatusesModel
+            {
+                CompanyId = _config.CompanyId,
+                ExternalSystem = _config.SystemName,
+                FetchFrom = _config.FetchFrom
+            }).ToList();
+
+            var changes = false;
+            foreach (var workorder in workorders)
+            {
+                changes |= ExportWorkorderFiles(workorder).GetAwaiter().GetResult();
+            }
+
+            return Completed(changes);
+        }
+
+        /// <summary>
         /// Uploads workorder files whose filename is not yet among the Planon order's attachments.
         /// Returns true if any upload reported success.
         /// </summary>

@@ -11,7 +11,7 @@ namespace ZalsaLio.ExternalSync.Edi.Shared.EdiNote
         /// The patterns are tried in order and the first match decides. Null or unmatched text,
         /// such as a leading '+' or letters, gives fallbackvalue.
         /// </summary>
-        public static decimal ParseCultureIndependentDecimal(this string dec, decimal fallbackvalue)
+        public static decimal ParseCultureIndependentDecimal(this string dec, decimal fallbackvalue = 0m)
         {
             if (dec == null)
             {

@@ -39,17 +39,17 @@ namespace ZalsaLio.ExternalSync.BL.Export.Customer.Update
             // A missing element leaves its field null in the request.
             var customer = new PutCustomerRequestItem
             {
-                Id = model.Data.Element("str_no")?.Value,
-                OrganisationNumber = model.Data.Element("str_corporateno")?.Value,
-                Name = model.Data.Element("str_assigner")?.Value,
-                YourReference = model.Data.Element("str_invoice_name")?.Value,
-                Street = model.Data.Element("str_invoice_address1")?.Value,
-                Zip = model.Data.Element("str_invoice_postcode")?.Value,
-                City = model.Data.Element("str_invoice_city")?.Value,
-                Phone = model.Data.Element("str_invoice_phone")?.Value,
-                Mobile = model.Data.Element("str_invoice_mobile")?.Value,
-                Fax = model.Data.Element("str_invoice_fax")?.Value,
-                Email = model.Data.Element("str_invoice_email")?.Value,
+                Id = model.Data.Root.Element("str_no")?.Value,
+                OrganisationNumber = model.Data.Root.Element("str_corporateno")?.Value,
+                Name = model.Data.Root.Element("str_assigner")?.Value,
+                YourReference = model.Data.Root.Element("str_invoice_name")?.Value,
+                Street = model.Data.Root.Element("str_invoice_address1")?.Value,
+                Zip = model.Data.Root.Element("str_invoice_postcode")?.Value,
+                City = model.Data.Root.Element("str_invoice_city")?.Value,
+                Phone = model.Data.Root.Element("str_invoice_phone")?.Value,
+                Mobile = model.Data.Root.Element("str_invoice_mobile")?.Value,
+                Fax = model.Data.Root.Element("str_invoice_fax")?.Value,
+                Email = model.Data.Root.Element("str_invoice_email")?.Value,
             };
 
             this._repository.UpdateCustomer(customer);

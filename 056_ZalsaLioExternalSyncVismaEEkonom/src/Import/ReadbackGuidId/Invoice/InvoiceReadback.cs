@@ -31,7 +31,7 @@ public class InvoiceReadback : IReadbackProvider
     {
         // A null readback, or one without a draft id, returns a default result without calling the
         // API.
-        if (readback?.GuidId == null) return new ExternalSyncReadbackIdResult();
+        if (readback?.GuidId == null) return new ExternalSyncReadbackIdResult(false);
 
         var linked = false;
 

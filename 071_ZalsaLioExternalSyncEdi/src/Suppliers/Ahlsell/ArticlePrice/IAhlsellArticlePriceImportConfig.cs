@@ -1,11 +1,11 @@
-using ZalsaLio.ExternalSync.Edi.Shared.ArticlePrice;
+using ZalsaLio.ExternalSync.Edi.Suppliers.Elkedjan.ArticlePrice;
 
 namespace ZalsaLio.ExternalSync.Edi.Suppliers.Ahlsell.ArticlePrice
 {
     /// <summary>
     /// Adds separate article and discount file settings to the shared price import settings.
     /// </summary>
-    public interface IAhlsellArticlePriceImportConfig : IArticlePriceImportConfig
+    public interface IAhlsellArticlePriceImportConfig : IElkedjanArticlePriceImportConfig
     {
         string ArticleFile { get; }
         string DiscountFile { get; }
