@@ -75,9 +75,8 @@ public class ImportBiluppgifter : BaseExternalSync
 
             _importedVehicleService.AddNewVehiclesToVehicle(vehicleDataFromBiluppgifter);
 
-            // When the response has no vehicle list, null is passed here rather than an empty
-            // sequence.
-            var licensePlates = _importedVehicleService.GetNewFreshVehicles(data.Data?.Vehicle?.VehicleData?.Select(vehicle => vehicle.Attributes.LicensePlate)).ToList();
+            // When the response has no vehicle list, an empty sequence is passed here.
+            var licensePlates = _importedVehicleService.GetNewFreshVehicles(data.Data?.Vehicle?.VehicleData?.Select(vehicle => vehicle.Attributes.LicensePlate) ?? new List<string>()).ToList();
             _importedVehicleService.AddNewAutomaticallyAddedVehiclesToImport(licensePlates);
 
             // Fetched without a company id, so this list is loaded again for every company in the

@@ -3,7 +3,6 @@ using GraphQL.Client.Http;
 using GraphQL.Client.Serializer.Newtonsoft;
 using Microsoft.Extensions.Logging;
 using Newtonsoft.Json;
-using ZalsaLio.Core.SharedKernel.Extensions;
 using ZalsaLio.ExternalSync.Ordrestyring.Api;
 using System;
 using System.Collections.Generic;

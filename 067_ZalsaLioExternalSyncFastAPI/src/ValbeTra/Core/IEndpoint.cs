@@ -7,4 +7,8 @@ namespace ZalsaLio.ExternalSync.FastAPI.ValbeTra.Core
     {
         TCommand Commands { get; }
     }
+
+    public interface IEndpoint<TEntity>
+    {
+    }
 }
