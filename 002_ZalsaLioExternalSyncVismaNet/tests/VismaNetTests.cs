@@ -1,20 +1,16 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
 using System.Net.Http;
 using System.Net.Http.Headers;
-using System.Text;
 using System.Threading.Tasks;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.Services.ImportedVoucher;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.SharedKernel.Oauth2;
 using ZalsaLio.Core.SharedKernel.ProjectSegments;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.EntityFramework;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
 using ZalsaLio.ExternalSync.VismaNet.Import.Verifications;
@@ -27,15 +23,9 @@ namespace ZalsaLio.ExternalSync.VismaNet.Tests
     /// VismaNetApiClient over a local bearer instead of VismaConnect, against a LocalServer at the config's Parameter1.</summary>
     public class VismaNetTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
         static readonly Random Rnd = new Random();
-        static Entities Db() => Entities.ConnectToSqlServer(Dsn);
-        static IExternalSync Create(Config c) => Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(c);
+        static Entities Db() => Entities.ConnectToSqlServer(ProgramServices.Dsn);
+        static IExternalSync Create(Config c) => ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(c);
 
         class LocalBearer : IAuthenticationConfiguration, IAuthentication
         {
@@ -66,7 +56,7 @@ namespace ZalsaLio.ExternalSync.VismaNet.Tests
                 var config = new Config { ResourceType = 375, Company = company, Parameter1 = api.Url + "API", Parameter5 = "2640", Parameter6 = "5-15", Parameter10 = "2", Parameter11 = "1", Sync = DateTime.Now.AddDays(-1) };
                 Assert.IsType<ImportVerifications>(Create(config));
                 var job = new ImportVerifications(new ImportVerificationsConfig(config), new VismaNetApiClient(new LocalBearer()),
-                    Services.Value.GetRequiredService<IImportedVoucherService>(), Services.Value.GetRequiredService<IProjectSegmentsParser>());
+                    ProgramServices.Services.Value.GetRequiredService<IImportedVoucherService>(), ProgramServices.Services.Value.GetRequiredService<IProjectSegmentsParser>());
                 Assert.True(job.Run().Changes);
             }
             Assert.Equal(new[] { "/API/v2/journaltransaction?pageNumber=1 Bearer T" }, log);

@@ -1,14 +1,10 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
-using System.Text;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.EntityFramework;
 
@@ -18,14 +14,8 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Tests
     /// standing in for the web-shop API (form POSTs); every request is logged as "path body".</summary>
     public class TelvaVioTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
         static readonly Random Rnd = new Random();
-        static Entities Db() => Entities.ConnectToSqlServer(Dsn);
+        static Entities Db() => Entities.ConnectToSqlServer(ProgramServices.Dsn);
 
         /// <summary>Lists answer with the one item (order items with one article), edits with errorcode 0.</summary>
         static IExternalSyncResult Run(int type, int company, string item, List<string> log)
@@ -39,7 +29,7 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Tests
             }))
             {
                 var config = new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = type, Company = company, Parameter1 = api.Url, Parameter2 = "tok", Sync = DateTime.Today.AddDays(-1) };
-                return Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
+                return ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
             }
         }
 

@@ -1,15 +1,11 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
 using System.Net;
-using System.Text;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.EntityFramework;
 
@@ -19,14 +15,8 @@ namespace ZalsaLio.ExternalSync.Hantverksdata.Tests
     /// LocalServer standing in for the Hantverksdata auth and REST APIs; every request is logged as "METHOD path auth".</summary>
     public class HantverksdataTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
         static readonly Random Rnd = new Random();
-        static Entities Db() => Entities.ConnectToSqlServer(Dsn);
+        static Entities Db() => Entities.ConnectToSqlServer(ProgramServices.Dsn);
 
         static IExternalSyncResult Run(int type, int company, string data, List<string> log, Action<Core.Types.__ExternalSync.ExternalSyncConfig> set = null)
         {
@@ -41,7 +31,7 @@ namespace ZalsaLio.ExternalSync.Hantverksdata.Tests
                 var config = new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = type, Company = company, Parameter1 = "user" + Guid.NewGuid(), Parameter2 = "pw",
                     Parameter3 = api.Url.TrimEnd('/'), Parameter5 = api.Url };
                 set?.Invoke(config);
-                return Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
+                return ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
             }
         }
 

@@ -1,14 +1,10 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
-using System.Text;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.EntityFramework;
 
 namespace ZalsaLio.ExternalSync.Next.Tests
@@ -17,14 +13,8 @@ namespace ZalsaLio.ExternalSync.Next.Tests
     /// in for the Next API under /v1; every request is logged as "METHOD path?query auth body".</summary>
     public class NextTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
         static readonly Random Rnd = new Random();
-        static Entities Db() => Entities.ConnectToSqlServer(Dsn);
+        static Entities Db() => Entities.ConnectToSqlServer(ProgramServices.Dsn);
 
         static IExternalSyncResult Run(int type, int company, Dictionary<string, string> replies, List<string> log)
         {
@@ -34,7 +24,7 @@ namespace ZalsaLio.ExternalSync.Next.Tests
                 lock (log) log.Add($"{r.HttpMethod} {Uri.UnescapeDataString(r.Url.PathAndQuery)} {r.Headers["Authorization"]} {LocalServer.Body(c)}");
                 LocalServer.Reply(c, 200, replies[r.HttpMethod + " " + r.Url.AbsolutePath]);
             }))
-                return Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = type, Company = company,
+                return ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = type, Company = company,
                     Parameter1 = api.Url + "v1", Parameter2 = "key", Parameter3 = "db7", Parameter4 = "cid", Parameter5 = "sec", Sync = DateTime.Now.AddDays(-1) }).Run();
         }
 

@@ -1,17 +1,13 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Net.Http;
-using System.Text;
 using System.Threading.Tasks;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Newtonsoft.Json;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.Services.ImportedArticle;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BL.ApiClient;
@@ -25,11 +21,6 @@ namespace ZalsaLio.ExternalSync.BL.Tests
     /// answers each GET with the JSON for its path); exports go through the SDK stand-in to a LocalServer.</summary>
     public class BLTests : IBjornLundenApiClient
     {
-        static readonly Lazy<IServiceProvider> Services = new(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Db.Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
         readonly int _company = Db.Random.Next(1000000, int.MaxValue);
         readonly Dictionary<string, string> _api = new();
 
@@ -41,7 +32,7 @@ namespace ZalsaLio.ExternalSync.BL.Tests
         public Task<T> Post<T>(string url) => throw new NotSupportedException();
         public Task<T> Upload<T>(string url, byte[] bytes, string fileName) => throw new NotSupportedException();
 
-        static IExternalSync Create(ExternalSyncConfig config) => Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config);
+        static IExternalSync Create(ExternalSyncConfig config) => ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config);
 
         [Fact]
         public void ArticleImportStoresEachArticleWithTheCompanysRateForItsVatCode()
@@ -51,7 +42,7 @@ namespace ZalsaLio.ExternalSync.BL.Tests
             _api["details"] = "{\"vatInfo\":{\"vat1percentage\":\"25\",\"vatLess\":false}}";
             _api["article"] = "[{\"id\":\"A1\",\"name\":\"Skruv\",\"costPrice\":2.5,\"vatCode\":\"1\",\"account\":\"3001\"},{\"id\":\"A2\",\"vatCode\":\"9\",\"account\":\" \"}]";
 
-            Assert.True(new ImportArticlesIntegration(new ImportArticlesConfig(config), this, Services.Value.GetRequiredService<IImportedArticleService>()).Run().Changes);
+            Assert.True(new ImportArticlesIntegration(new ImportArticlesConfig(config), this, ProgramServices.Services.Value.GetRequiredService<IImportedArticleService>()).Run().Changes);
 
             object Col(string no, string column) => Db.Scalar($"select {column} from imported_article where int_company = @p0 and str_no = @p1", _company, no);
             Assert.Equal(("Skruv", 2.5m, 25m, "3001"), (Col("A1", "str_name"), Convert.ToDecimal(Col("A1", "dec_pricebuy")), Convert.ToDecimal(Col("A1", "dec_vatpercent")), Col("A1", "str_salesaccount")));

@@ -9,9 +9,7 @@ using System.Xml.Serialization;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.EntityFramework;
 
 namespace ZalsaLio.ExternalSync.BriljantAsp.Tests
@@ -20,12 +18,6 @@ namespace ZalsaLio.ExternalSync.BriljantAsp.Tests
     /// answering the SOAP GetData call: a 401 Basic challenge until credentials come, then the table for the asked database.</summary>
     public class BriljantAspTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
         static readonly Random Rnd = new Random();
         static readonly XNamespace B = "Briljant";
 
@@ -60,7 +52,7 @@ namespace ZalsaLio.ExternalSync.BriljantAsp.Tests
             {
                 var config = new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = type, Company = company, SyncKey = "40" };
                 set(config, api.Url + "briljant.asmx");
-                return Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
+                return ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
             }
         }
 
@@ -78,7 +70,7 @@ namespace ZalsaLio.ExternalSync.BriljantAsp.Tests
             Assert.Equal("57", result.SyncKey);
             Assert.StartsWith("dr 7 ", calls[0]);
             Assert.Contains("rtr.regunr > 40", calls[0]);
-            using (var db = Entities.ConnectToSqlServer(Dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 var row = db.imported_invoice.Single(x => x.int_company == company);
                 Assert.Equal((1001, 10, 100, 1500m, 1), (row.int_documentno, row.int_project0, row.int_project1, row.dec_sum, row.int_canceled));
@@ -95,7 +87,7 @@ namespace ZalsaLio.ExternalSync.BriljantAsp.Tests
             }, new List<string>(), (c, url) => { c.Parameter2 = url; c.Parameter3 = "user"; c.Parameter4 = "pw"; c.Parameter5 = "7"; });
 
             Assert.Equal("61", result.SyncKey);
-            using (var db = Entities.ConnectToSqlServer(Dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 var row = db.imported_supplierinvoice.Single(x => x.int_company == company);
                 Assert.Equal((2002, 200m, -250m, "K"), (row.int_documentno, row.dec_sum, row.dec_invoice_total, row.str_supplierinvoicetype));

@@ -1,20 +1,17 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
-using System.Text;
 using System.Text.Json;
 using Melroro.Tools.RestApi.Interfaces;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging.Abstractions;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.Services.ImportedVehicle;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.EntityFramework;
 using ZalsaLio.ExternalSync.Biluppgifter.Imports;
 using Api = ZalsaLio.ExternalSync.Biluppgifter.BiluppgifterApi.BiluppgifterApi;
+using Melroro.Tests;
 
 namespace ZalsaLio.ExternalSync.Biluppgifter.Tests
 {
@@ -22,12 +19,6 @@ namespace ZalsaLio.ExternalSync.Biluppgifter.Tests
     /// BiluppgifterApi with GetData answering canned JSON per request path ("{}" where none is given, as for an empty lookup).</summary>
     public class ImportBiluppgifterTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
 
         class FakeApi : Api
         {
@@ -48,7 +39,7 @@ namespace ZalsaLio.ExternalSync.Biluppgifter.Tests
             string orgnr = "55" + n, pnr = "19" + n + "00", plate = "R" + n, fresh = "F" + n, manual = "M" + n, skipped = "S" + n;
             company org = new company { str_corporateidno = orgnr, int_vehiclesyncflag = 1 }, person = new company { str_corporateidno = pnr, int_vehiclesyncflag = 1 },
                 noId = new company { str_corporateidno = "", int_vehiclesyncflag = 1 }, unflagged = new company { str_corporateidno = "66" + n, int_vehiclesyncflag = 0 };
-            using (var db = Entities.ConnectToSqlServer(Dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 db.company.AddRange(new[] { org, person, noId, unflagged });
                 db.SaveChanges();
@@ -69,13 +60,13 @@ namespace ZalsaLio.ExternalSync.Biluppgifter.Tests
             api.Json["vehicle/regno/" + plate + "?include=technical"] = "{\"data\":{\"technical\":{\"data\":{}}}}";
 
             var config = new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 294 };
-            Assert.IsType<ImportBiluppgifter>(Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config));
-            var result = new ImportBiluppgifterFactory(Services.Value.GetRequiredService<IImportedVehicleService>(), api, NullLogger<ImportBiluppgifter>.Instance).Create(config).Run();
+            Assert.IsType<ImportBiluppgifter>(ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config));
+            var result = new ImportBiluppgifterFactory(ProgramServices.Services.Value.GetRequiredService<IImportedVehicleService>(), api, NullLogger<ImportBiluppgifter>.Instance).Create(config).Run();
 
             Assert.True(result.Changes);
             Assert.Contains("person/pnr/" + pnr + "?limit=100", api.Log);
             Assert.DoesNotContain(api.Log, e => e.Contains("66" + n));
-            using (var db = Entities.ConnectToSqlServer(Dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 var added = db.vehicle.Single(v => v.str_licenseplate == plate);
                 Assert.Equal((org.id, "Volvo", 5, 3), (added.int_company, added.str_brand, added.int_seats, added.int_status));

@@ -1,14 +1,10 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
-using System.Text;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.EntityFramework;
 
@@ -18,14 +14,8 @@ namespace ZalsaLio.ExternalSync.Pythagoras.Tests
     /// LocalServer standing in for Pythagoras (api_key k) and the own API (/v/); requests are logged as "METHOD path body".</summary>
     public class PythagorasTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
         static readonly Random Rnd = new Random();
-        static Entities Db() => Entities.ConnectToSqlServer(Dsn);
+        static Entities Db() => Entities.ConnectToSqlServer(ProgramServices.Dsn);
 
         static IExternalSyncResult Run(int type, int company, Func<string, string> reply, List<string> log, Action<Core.Types.__ExternalSync.ExternalSyncConfig> set)
         {
@@ -40,7 +30,7 @@ namespace ZalsaLio.ExternalSync.Pythagoras.Tests
             {
                 var config = new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = type, Company = company, Parameter1 = api.Url, Parameter2 = "k", Parameter4 = api.Url + "v/", Parameter5 = "vk" };
                 set(config);
-                return Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
+                return ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
             }
         }
 

@@ -1,13 +1,10 @@
 using System;
-using System.IO;
 using System.Linq;
-using System.Text;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.EntityFramework;
+using Melroro.Tests;
 
 namespace ZalsaLio.ExternalSync.DataPortal.Tests
 {
@@ -18,13 +15,11 @@ namespace ZalsaLio.ExternalSync.DataPortal.Tests
         [Fact]
         public void AnApprovedReportIsCopiedToEachTargetWithItsShareRoundedUpToTheUnitPrecisionAndMarkedSplit()
         {
-            var dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(dsn + Environment.NewLine + "1"), Encoding.Default);
             int unit = new Random().Next(100000, int.MaxValue);
             Workorder source = Workorder.Create(1), a = Workorder.Create(1), b = Workorder.Create(1);
             var report = new TimeReport { Status = 1, Split = 0 };
             var line = new timereport_line { dec_quantity = 8, int_unit = unit, str_article_no = "h033" };
-            using (var db = Entities.ConnectToSqlServer(dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 var property = db.object_property.FirstOrDefault(x => x.str_name == "article_unit") ?? db.object_property.Add(new object_property { str_name = "article_unit" });
                 var split = db.TimeReportSplitting.Add(new EntityFramework.TimeReportSplitting { Name = "h033", Active = 1, OverheadSplitSetting = 1, SkipGeofencing = 1 });
@@ -42,10 +37,10 @@ namespace ZalsaLio.ExternalSync.DataPortal.Tests
                 db.SaveChanges();
             }
 
-            var result = Startup.Create("test").Services.GetRequiredService<IExternalSyncStrategy>().Create(new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 298 }).Run();
+            var result = ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 298 }).Run();
 
             Assert.True(result.Changes);
-            using (var db = Entities.ConnectToSqlServer(dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 Assert.Equal(1, db.TimeReport.Single(x => x.Id == report.Id).Split);
                 var copies = db.TimeReport.Where(x => x.SplitReference == report.Id).ToList();

@@ -1,14 +1,10 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
-using System.Text;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.EntityFramework;
 
 namespace ZalsaLio.ExternalSync.Zendesk.Tests
@@ -17,13 +13,7 @@ namespace ZalsaLio.ExternalSync.Zendesk.Tests
     /// LocalServer standing in for the helpdesk API.</summary>
     public class ZendeskTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
-        static Entities Db() => Entities.ConnectToSqlServer(Dsn);
+        static Entities Db() => Entities.ConnectToSqlServer(ProgramServices.Dsn);
 
         [Fact]
         public void ExportRefreshesTheTokenThenPostsEachProjectAndReportsTheOnesThatFail()
@@ -51,7 +41,7 @@ namespace ZalsaLio.ExternalSync.Zendesk.Tests
             }))
             {
                 var config = new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 299, Company = company, Parameter1 = api.Url, Parameter2 = "id", Parameter3 = "secret" };
-                result = Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
+                result = ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
             }
 
             Assert.True(result.Changes);

@@ -1,14 +1,12 @@
 using System;
-using System.IO;
 using System.Net.Http;
 using System.Text;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.ExternalSync.PrilaTra.Api.Authentication;
 using ZalsaLio.ExternalSync.PrilaTra.Imports;
+using Melroro.Tests;
 
 namespace ZalsaLio.ExternalSync.PrilaTra.Tests
 {
@@ -18,10 +16,8 @@ namespace ZalsaLio.ExternalSync.PrilaTra.Tests
         [Fact]
         public void CustomerImportRunsThroughTheProgramsStrategyAndImportsNothing()
         {
-            var dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(dsn + Environment.NewLine + "1"), Encoding.Default);
             var config = new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 439, Company = 1, Parameter1 = "tenant" };
-            var result = Startup.Create("test").Services.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
+            var result = ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
             Assert.Equal((false, null), (result.Changes, result.ReportError));
         }
 

@@ -2,13 +2,10 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using System.Text;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.EntityFramework;
 
 namespace ZalsaLio.ExternalSync.Ifs.Tests
@@ -17,15 +14,9 @@ namespace ZalsaLio.ExternalSync.Ifs.Tests
     /// standing in for the IFS realm and main API.</summary>
     public class IfsCustomerSyncTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
 
         static IExternalSyncResult Run(LocalServer api, int company, bool resync, string realm = "auth/realms/r") =>
-            Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(new Core.Types.__ExternalSync.ExternalSyncConfig
+            ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(new Core.Types.__ExternalSync.ExternalSyncConfig
             {
                 ResourceType = 500, Company = company, Status = resync ? 2 : 1, Sync = new DateTime(2024, 6, 9, 18, 16, 16, DateTimeKind.Utc),
                 Parameter1 = api.Url + realm, Parameter2 = "id", Parameter3 = "secret", Parameter4 = api.Url + "main", Parameter5 = "Rep"
@@ -59,7 +50,7 @@ namespace ZalsaLio.ExternalSync.Ifs.Tests
             Assert.True(result.Changes, result.ReportError);
             Assert.Single(log, x => x.Contains("openid-connect"));
             Assert.Equal(3, log.Count(x => x.EndsWith(" Bearer t")));
-            using (var db = Entities.ConnectToSqlServer(Dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
                 Assert.Equal(new[] { "1001 556677-8899 CUSTOMER", "O'N  " },
                     db.imported_customer.Where(x => x.int_company == company).OrderBy(x => x.str_no).ToList().Select(x => $"{x.str_no} {x.str_corporateno} {x.str_customer_category}"));
         }

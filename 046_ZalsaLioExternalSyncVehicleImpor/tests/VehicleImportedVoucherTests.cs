@@ -1,14 +1,10 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
-using System.Text;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.EntityFramework;
 
 namespace ZalsaLio.ExternalSync.VehicleImportedVoucher.Tests
@@ -17,12 +13,6 @@ namespace ZalsaLio.ExternalSync.VehicleImportedVoucher.Tests
     /// LocalServer standing in for the own API (API-KEY k).</summary>
     public class VehicleImportedVoucherTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
 
         [Fact]
         public void ExportAsksTheApiForVouchersOfEachQueuedTimeReportAndStoresTheOutcome()
@@ -30,7 +20,7 @@ namespace ZalsaLio.ExternalSync.VehicleImportedVoucher.Tests
             int company = new Random().Next(100000, int.MaxValue);
             ZalsaLio.EntityFramework.ExternalSync good = new ZalsaLio.EntityFramework.ExternalSync { int_company = company, int_objecttype = 25, str_data = "<id>123</id>" },
                 bad = new ZalsaLio.EntityFramework.ExternalSync { int_company = company, int_objecttype = 25, str_data = "<id>x</id>" };
-            using (var db = Entities.ConnectToSqlServer(Dsn)) { db.ExternalSyncs.Add(good); db.ExternalSyncs.Add(bad); db.SaveChanges(); }
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn)) { db.ExternalSyncs.Add(good); db.ExternalSyncs.Add(bad); db.SaveChanges(); }
             var log = new List<string>();
             IExternalSyncResult result;
             using (var api = new LocalServer(c =>
@@ -38,12 +28,12 @@ namespace ZalsaLio.ExternalSync.VehicleImportedVoucher.Tests
                 lock (log) log.Add(c.Request.HttpMethod + " " + c.Request.Url.PathAndQuery + " " + LocalServer.Body(c));
                 LocalServer.Reply(c, c.Request.Headers["API-KEY"] == "k" ? 200 : 401, "{\"vouchertask\":[]}");
             }))
-                result = Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 357, Company = company,
+                result = ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 357, Company = company,
                     Parameter1 = api.Url, Parameter2 = "k", Parameter3 = "1", Parameter4 = "0" }).Run();
 
             Assert.True(result.Changes);
             Assert.EndsWith("/v1/time-report/commands/create-imported-voucher {\"CompanyId\":" + company + ",\"ExternalSyncId\":" + good.id + ",\"TimeReportId\":123,\"VoucherType\":1}", log.Single());
-            using (var db = Entities.ConnectToSqlServer(Dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 var rows = db.ExternalSyncs.Where(x => x.int_company == company).ToList();
                 var done = rows.Single(x => x.id == good.id);

@@ -1,15 +1,11 @@
 using System;
 using System.Collections.Generic;
 using System.Data.SqlClient;
-using System.IO;
 using System.Linq;
-using System.Text;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.EntityFramework;
 
@@ -20,21 +16,15 @@ namespace ZalsaLio.ExternalSync.Melroro.Tests
     /// REST APIs are LocalServers.</summary>
     public class MelroroTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly string ExtDsn = new SqlConnectionStringBuilder(Dsn) { InitialCatalog = "melroro_ext" }.ConnectionString;
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
-        static Entities Db() => Entities.ConnectToSqlServer(Dsn);
+        static readonly string ExtDsn = new SqlConnectionStringBuilder(ProgramServices.Dsn) { InitialCatalog = "melroro_ext" }.ConnectionString;
+        static Entities Db() => Entities.ConnectToSqlServer(ProgramServices.Dsn);
 
         static IExternalSyncResult Run(int type, string system, Action<Core.Types.__ExternalSync.ExternalSyncConfig> set)
         {
             var config = new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = type, Company = 1, Status = 1, Parameter1 = ExtDsn, Parameter2 = "sa",
                 Parameter3 = "x", Parameter4 = system, Created = DateTime.Now.AddHours(-1) };
             set?.Invoke(config);
-            return Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
+            return ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
         }
 
         /// <summary>Runs sql on the other installation; returns the first column of the first row.</summary>

@@ -1,21 +1,18 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Http;
-using System.Text;
 using System.Threading;
 using System.Threading.Tasks;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.Services.SalesmanImport;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.EntityFramework;
 using ZalsaLio.ExternalSync.MicrosoftEntra.Api;
 using ZalsaLio.ExternalSync.MicrosoftEntra.Repository;
+using Melroro.Tests;
 
 namespace ZalsaLio.ExternalSync.MicrosoftEntra.Tests
 {
@@ -23,8 +20,6 @@ namespace ZalsaLio.ExternalSync.MicrosoftEntra.Tests
     /// and an HttpClient whose handler answers those URLs in-process (nothing leaves the machine).</summary>
     public class UsersSyncTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-
         class Graph : HttpMessageHandler
         {
             public readonly List<string> Log = new List<string>();
@@ -39,12 +34,11 @@ namespace ZalsaLio.ExternalSync.MicrosoftEntra.Tests
         [Fact]
         public void FullSyncImportsUsersDeletesRemovedOnesAndStoresTheNextLink()
         {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            var services = Startup.Create("test").Services;
+            var services = ProgramServices.Services.Value;
             int company = new Random().Next(100000, int.MaxValue);
             string u = "u" + Guid.NewGuid(), m = "m" + Guid.NewGuid(), gone = "g" + Guid.NewGuid(), next = "https://graph.microsoft.com/v1.0/users/delta?$skiptoken=" + company;
             var row = new EntityFramework.ExternalSyncConfig { int_company = company, int_resourcetype = 437 };
-            using (var db = Entities.ConnectToSqlServer(Dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 db.ExternalSyncConfigs.Add(row);
                 db.salesman.Add(new Salesman { int_company = company, str_external_id = gone, str_external_system = "MicrosoftEntra", int_deleted = 0 });
@@ -63,7 +57,7 @@ namespace ZalsaLio.ExternalSync.MicrosoftEntra.Tests
 
             Assert.Equal("POST https://login.microsoftonline.com/ten/oauth2/v2.0/token ", graph.Log[0]);
             Assert.All(graph.Log.Skip(1), x => Assert.EndsWith(" Bearer T", x));
-            using (var db = Entities.ConnectToSqlServer(Dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 var users = db.salesman.Where(x => x.int_company == company).ToList();
                 var ann = users.Single(x => x.str_external_id == u);

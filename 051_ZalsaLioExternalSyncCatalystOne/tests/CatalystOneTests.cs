@@ -1,14 +1,10 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
-using System.Text;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.EntityFramework;
 
 namespace ZalsaLio.ExternalSync.CatalystOne.Tests
@@ -17,13 +13,7 @@ namespace ZalsaLio.ExternalSync.CatalystOne.Tests
     /// LocalServer standing in for the HR API; its token is the client id the request sends.</summary>
     public class CatalystOneTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
-        static Entities Db() => Entities.ConnectToSqlServer(Dsn);
+        static Entities Db() => Entities.ConnectToSqlServer(ProgramServices.Dsn);
 
         static string Employee(string name, string no, string dept, string group) => "{\"@LAST_MODIFIED\":\"2026-01-01T00:00:00\",\"STANDARD_FIELDS\":{\"NAME\":{\"value\":\"" + name + "\"},\"EMAIL\":{\"value\":\"" + name + "@x\"}},"
             + "\"CUSTOM_FIELDS\":{\"FIELD\":[{\"NAME\":\"EmpNo\",\"VALUE\":{\"value\":\"" + no + "\"}},{\"NAME\":\"Dept\",\"VALUE\":{\"value\":\"" + dept + "\"}},{\"NAME\":\"Groups\",\"VALUES\":{\"VALUE\":[{\"value\":\"" + group + "\"}]}}]}}";
@@ -49,7 +39,7 @@ namespace ZalsaLio.ExternalSync.CatalystOne.Tests
             {
                 var config = new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 304, Company = company, Parameter1 = api.Url.TrimEnd('/'), Parameter2 = "imp", Parameter3 = "simp",
                     Parameter4 = "Groups", Parameter5 = "exp", Parameter6 = "sexp", Parameter7 = "Dept=Sales,IT", Parameter9 = "42:MelroroId", Parameter10 = "EmpNo", Parameter11 = fallback };
-                result = Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
+                result = ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
             }
 
             Assert.True(result.Changes);

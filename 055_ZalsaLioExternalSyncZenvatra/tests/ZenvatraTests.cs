@@ -1,21 +1,16 @@
 using System;
 using System.IO;
 using System.Linq;
-using System.Text;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.EntityFramework;
 
 namespace ZalsaLio.ExternalSync.Zenvatra.Tests
 {
     public class ZenvatraTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-
         static int Property(Entities db, string name)
         {
             if (!db.object_property.Any(x => x.str_name == name)) { db.object_property.Add(new object_property { str_name = name }); db.SaveChanges(); }
@@ -27,12 +22,11 @@ namespace ZalsaLio.ExternalSync.Zenvatra.Tests
         [Fact]
         public void EdiImportStoresTheNoteAndItsArticlesMovesTheFileAndLeavesAnUnreadableOne()
         {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            var strategy = Startup.Create("test").Services.GetRequiredService<IExternalSyncStrategy>();
+            var strategy = ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>();
             var rnd = new Random();
             int company = rnd.Next(100000, int.MaxValue), wholesaler = rnd.Next(100000, int.MaxValue), supplierNo = rnd.Next(100000, int.MaxValue), categoryNo = rnd.Next(100000, int.MaxValue);
             string article = "A" + wholesaler, order = "O" + wholesaler;
-            using (var db = Entities.ConnectToSqlServer(Dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 foreach (var (property, no) in new[] { ("article_supplier", supplierNo), ("article_category", categoryNo) })
                     db.object_value.Add(new object_value { int_property = Property(db, property), int_no = no, str_name = "Grossist " + no, str_parameter = "supplieridentification=" + wholesaler });
@@ -58,7 +52,7 @@ namespace ZalsaLio.ExternalSync.Zenvatra.Tests
             }
             Assert.Equal(new[] { "bad.xml" }, Directory.GetFiles(folder).Select(Path.GetFileName));
             Assert.Single(Directory.GetFiles(Path.Combine(folder, "history")));
-            using (var db = Entities.ConnectToSqlServer(Dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 var note = db.edinote.Single(x => x.int_company == company);
                 Assert.Equal((order, supplierNo), (note.str_ordernumber, note.int_supplier));

@@ -7,9 +7,7 @@ using System.Text;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.Core.Types.__ExternalSync;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Tests
@@ -21,7 +19,6 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.Tests
     /// </summary>
     public class VismaEEkonomiTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
         readonly int _company = BitConverter.ToInt32(Guid.NewGuid().ToByteArray(), 0) & int.MaxValue;
         readonly List<string> _requests = new List<string>();
 
@@ -29,7 +26,7 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.Tests
 
         object[] Row(string sql, params object[] values)
         {
-            using (var conn = new SqlConnection(Dsn))
+            using (var conn = new SqlConnection(ProgramServices.Dsn))
             {
                 conn.Open();
                 var cmd = new SqlCommand(sql, conn);
@@ -47,7 +44,6 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.Tests
 
         IExternalSyncResult Run(int resourceType, Func<HttpListenerContext, string> answer)
         {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
             Sql("insert into external_sync_token (int_company, str_name, str_data, time_created, time_modified) values (@c, 'vismaonline', @p0, @p1, @p1)",
                 "{\"access_token\":\"old\",\"refresh_token\":\"r1\",\"expires_in\":0}", DateTime.Now);
             using (var server = new LocalServer(c =>
@@ -59,7 +55,7 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.Tests
             {
                 var url = server.Url.TrimEnd('/');
                 var config = new ExternalSyncConfig { ResourceType = resourceType, Company = _company, Parameter1 = url, Parameter2 = "id", Parameter3 = "secret", Parameter4 = url };
-                var result = Startup.Create("test").Services.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
+                var result = ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
                 Assert.Contains("POST /connect/token Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes("id:secret")) + " grant_type=refresh_token&refresh_token=r1", _requests);
                 return result;
             }

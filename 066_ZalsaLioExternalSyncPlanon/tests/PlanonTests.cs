@@ -1,21 +1,17 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
 using System.Net.Http;
 using System.Net.Http.Headers;
-using System.Text;
 using System.Threading.Tasks;
 using Melroro.ApiClient.Client;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging.Abstractions;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.Services.Workorder;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.SharedKernel.Oauth2;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.EntityFramework;
 using ZalsaLio.ExternalSync.Planon.ApiClient;
@@ -33,14 +29,8 @@ namespace ZalsaLio.ExternalSync.Planon.Tests
     /// "METHOD path body"; Planon's as "METHOD path auth subscription-key planon-key body".</summary>
     public class PlanonTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
-        static Entities Db() => Entities.ConnectToSqlServer(Dsn);
-        static IWorkorderService Workorders => Services.Value.GetRequiredService<IWorkorderService>();
+        static Entities Db() => Entities.ConnectToSqlServer(ProgramServices.Dsn);
+        static IWorkorderService Workorders => ProgramServices.Services.Value.GetRequiredService<IWorkorderService>();
 
         class LocalBearer : IAuthenticationConfiguration, IAuthentication
         {
@@ -74,7 +64,7 @@ namespace ZalsaLio.ExternalSync.Planon.Tests
                 var config = new Config { ResourceType = type, Company = 1, Status = 1, Parameter1 = planonApi.Url.TrimEnd('/'), Parameter9 = ownApi.Url, Parameter10 = "apikey",
                     Parameter13 = system, Created = DateTime.Now.AddHours(-1) };
                 set?.Invoke(config);
-                Assert.IsType<T>(Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config));
+                Assert.IsType<T>(ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config));
                 return job(config, new ValbeTraClient(new Uri(config.Parameter9), new HttpClient(), "apikey", null)).Run();
             }
         }

@@ -1,14 +1,10 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
-using System.Text;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.EntityFramework;
 using ZalsaLio.ExternalSync.FastAPI.Api;
@@ -21,12 +17,6 @@ namespace ZalsaLio.ExternalSync.FastAPI.Tests
     /// FastAPI login are logged as "METHOD path token/API-KEY body".</summary>
     public class FastApiTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
         const string Ns = " xmlns=\"http://www.fi2.se/schemas/1.31\"";
 
         static string Parent(string tag, string item, string id) => $"<{tag} fi2item=\"{item}\"><fi2parent_ids><fi2_id>{id}</fi2_id></fi2parent_ids></{tag}>";
@@ -50,7 +40,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Tests
                 var config = new Config { ResourceType = type, Company = 1, Status = 1, Parameter1 = api.Url, Parameter2 = "u&1", Parameter3 = "p", Parameter4 = api.Url,
                     Parameter5 = "key", Parameter6 = "PR", Created = new DateTime(2026, 1, 2) };
                 set?.Invoke(config);
-                return Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
+                return ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
             }
         }
 
@@ -121,7 +111,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Tests
         public void OrderExportSetsEachChangedWorkordersStatusOnItsOrder()
         {
             var system = "fa" + Guid.NewGuid().ToString("N");
-            using (var db = Entities.ConnectToSqlServer(Dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 var wos = new[] { WorkorderStatus.Ongoing, WorkorderStatus.Completed, WorkorderStatus.Canceled, WorkorderStatus.New }.Select((s, i) =>
                 {

@@ -1,14 +1,10 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
-using System.Text;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.EntityFramework;
 
@@ -18,13 +14,7 @@ namespace ZalsaLio.ExternalSync.Estatelogs.Tests
     /// LocalServer standing in for the service-request API; every request is logged as "METHOD path auth body".</summary>
     public class EstatelogsTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
-        static Entities Db() => Entities.ConnectToSqlServer(Dsn);
+        static Entities Db() => Entities.ConnectToSqlServer(ProgramServices.Dsn);
 
         static IExternalSyncResult Run(int type, string system, List<string> log, Func<string, string> reply)
         {
@@ -37,7 +27,7 @@ namespace ZalsaLio.ExternalSync.Estatelogs.Tests
             {
                 var config = new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = type, Company = 1, Status = 1, Parameter1 = api.Url, Parameter2 = "tok",
                     Parameter4 = system, Parameter5 = system, Created = DateTime.Now.AddHours(-1) };
-                return Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
+                return ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
             }
         }
 

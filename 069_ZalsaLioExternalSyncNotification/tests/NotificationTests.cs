@@ -1,32 +1,26 @@
 using System;
-using System.IO;
 using System.Linq;
-using System.Text;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.EntityFramework;
+using Melroro.Tests;
 
 namespace ZalsaLio.ExternalSync.NotificationOnComment.Tests
 {
     public class NotificationTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-
         /// <summary>Through the container's strategy (config 421, managers): the manager gets a mail built from the template for a
         /// comment someone else wrote; his own comment is mailed to nobody; both are marked notified.</summary>
         [Fact]
         public void MailsTheManagerAboutOthersCommentsAndMarksAllNotified()
         {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            var services = Startup.Create("test").Services;
+            var services = ProgramServices.Services.Value;
             string tag = Guid.NewGuid().ToString("N");
             var manager = new Salesman { str_name = "Boss", str_email = tag + "@x.se" };
             var author = new Salesman { str_name = "Ann" };
             comment other, own;
-            using (var db = Entities.ConnectToSqlServer(Dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 db.salesman.Add(manager); db.salesman.Add(author); db.SaveChanges();
                 var wo = Workorder.Create(1, x => { x.WorkingSite = "Site " + tag; x.ManagerId = manager.id; });
@@ -39,7 +33,7 @@ namespace ZalsaLio.ExternalSync.NotificationOnComment.Tests
 
             Assert.True(services.GetRequiredService<IExternalSyncStrategy>().Create(config).Run().Changes);
 
-            using (var db = Entities.ConnectToSqlServer(Dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 var mail = db.email_log.Single(x => x.str_subject == "Subj " + tag);
                 Assert.Contains("At Site " + tag, mail.str_html);

@@ -1,14 +1,12 @@
 using System;
 using System.IO;
 using System.Linq;
-using System.Text;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ExternalSyncConfig = ZalsaLio.Core.Types.__ExternalSync.ExternalSyncConfig;
 using ZalsaLio.EntityFramework;
+using Melroro.Tests;
 
 namespace ZalsaLio.ExternalSync.Edi.Tests
 {
@@ -16,13 +14,11 @@ namespace ZalsaLio.ExternalSync.Edi.Tests
     /// folders hold the wholesaler's files and the DB stand-in takes the rows.</summary>
     public class EdiTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
         static readonly Random Rnd = new Random();
 
         static IExternalSyncStrategy Strategy()
         {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services.GetRequiredService<IExternalSyncStrategy>();
+            return ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>();
         }
 
         static string Folder()
@@ -42,7 +38,7 @@ namespace ZalsaLio.ExternalSync.Edi.Tests
         {
             int company = Rnd.Next(100000, int.MaxValue), supplierNo = Rnd.Next(100000, int.MaxValue);
             var order = "O" + company;
-            using (var db = Entities.ConnectToSqlServer(Dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 if (!db.object_property.Any(x => x.str_name == "article_supplier")) db.object_property.Add(new object_property { str_name = "article_supplier" });
                 db.SaveChanges();
@@ -58,7 +54,7 @@ namespace ZalsaLio.ExternalSync.Edi.Tests
 
             Assert.Equal(new[] { "other.edi" }, Directory.GetFiles(folder).Select(Path.GetFileName));
             Assert.Single(Directory.GetFiles(Path.Combine(folder, "history")));
-            using (var db = Entities.ConnectToSqlServer(Dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 var note = db.edinote.Single(x => x.int_company == company);
                 Assert.Equal((order, supplierNo, "M1", "Ahlsell Sverige AB", new DateTime(2026, 3, 1)), (note.str_ordernumber, note.int_supplier.Value, note.str_ordermarking, note.str_suppliername, note.time_date.Value));
@@ -82,7 +78,7 @@ namespace ZalsaLio.ExternalSync.Edi.Tests
 
             Assert.True(Strategy().Create(config).Run().Changes);
 
-            using (var db = Entities.ConnectToSqlServer(Dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 var supplierNo = db.object_value.Single(x => x.str_name == supplier).int_no;
                 var articles = db.article.Where(x => x.int_supplier == supplierNo).OrderBy(x => x.str_no).ToList().Select(x => (x.str_no, x.dec_price, x.dec_pricebuy));

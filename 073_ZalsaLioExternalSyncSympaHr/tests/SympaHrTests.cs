@@ -1,13 +1,9 @@
 using System;
-using System.IO;
 using System.Linq;
-using System.Text;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.EntityFramework;
 
 namespace ZalsaLio.ExternalSync.SympaHr.Tests
@@ -16,12 +12,6 @@ namespace ZalsaLio.ExternalSync.SympaHr.Tests
     /// LocalServer standing in for the HR API (Basic u:p).</summary>
     public class SympaHrTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
 
         static string Employee(string id, long? no) => "{\"sympaID\":\"" + id + "\",\"employeeNumber\":" + (no?.ToString() ?? "null") + ",\"firstName\":\"F" + no + "\",\"lastName\":\"L\",\"emailaddress\":\"e" + no + "@x\"}";
 
@@ -35,12 +25,12 @@ namespace ZalsaLio.ExternalSync.SympaHr.Tests
                 + Employee("10", no) + "," + Employee("11", no + 1) + "," + Employee("5", no + 2) + "," + Employee("x", no + 3) + "," + Employee("12", null) + "]}")))
             {
                 var config = new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 251, Company = company, SyncKey = "5", Parameter1 = api.Url, Parameter2 = "u", Parameter3 = "p", Parameter7 = "7," + (no + 1) };
-                result = Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
+                result = ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
             }
 
             Assert.True(result.Changes);
             Assert.Equal("10", result.SyncKey);
-            using (var db = Entities.ConnectToSqlServer(Dsn))
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 var salesman = db.salesman.Single(x => x.int_company == company);
                 Assert.Equal((no.ToString(), "F" + no + " L", "e" + no + "@x"), (salesman.str_employeenumber, salesman.str_name, salesman.str_email));

@@ -1,29 +1,20 @@
 using System;
 using System.Data.SqlClient;
-using System.IO;
-using System.Text;
 using System.Threading.Tasks;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging.Abstractions;
 using Xunit;
-using ZalsaLio.Container;
-using ZalsaLio.Core.Types.Encryption;
+using Melroro.Tests;
 
 namespace ZalsaLio.BackgroundWorkers.DatabaseMaintenance.Tests
 {
     /// <summary>The nightly maintenance as the container builds it, against the DB stand-in.</summary>
     public class DatabaseMaintenanceTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
 
         static object Sql(string sql)
         {
-            using var c = new SqlConnection(Dsn);
+            using var c = new SqlConnection(ProgramServices.Dsn);
             c.Open();
             return new SqlCommand(sql, c).ExecuteScalar();
         }
@@ -35,7 +26,7 @@ namespace ZalsaLio.BackgroundWorkers.DatabaseMaintenance.Tests
             var running = Convert.ToInt32(Sql($"insert into gpsunit (str_imei, int_status, int_deleted, time_contract_end) values ('{Guid.NewGuid()}', 1, 0, '{DateTime.Today.AddDays(1):yyyy-MM-dd}'); select scope_identity()"));
             var old = Convert.ToInt32(Sql($"insert into mcp_external_call (time_called) values ('{DateTime.Now.AddDays(-400):yyyy-MM-dd}'); select scope_identity()"));
 
-            var result = await Services.Value.GetRequiredService<IDatabaseMaintenanceService>().Run();
+            var result = await ProgramServices.Services.Value.GetRequiredService<IDatabaseMaintenanceService>().Run();
 
             Assert.Equal((8, "GpsUnitDeactivationDate", "RebuildIndexes"), (result.Steps.Count, result.Steps[0].Name, result.Steps[7].Name));
             Assert.Equal((0, 1), (Sql($"select int_status from gpsunit where id = {ended}"), Sql($"select int_status from gpsunit where id = {running}")));
@@ -56,7 +47,7 @@ namespace ZalsaLio.BackgroundWorkers.DatabaseMaintenance.Tests
         public void RunIfDueRunsOncePerDayInsideTheWindow()
         {
             Sql("delete from meta_setting where str_property = 'database_maintenance_last_run'");
-            var lastRun = Services.Value.GetRequiredService<ILastRunRepository>();
+            var lastRun = ProgramServices.Services.Value.GetRequiredService<ILastRunRepository>();
             var step = new Step();
             var clock = new Clock { Now = DateTime.Today.AddHours(3.99) };
             var service = new DatabaseMaintenanceService(clock, lastRun, NullLogger<DatabaseMaintenanceService>.Instance, step, step, step, step, step, step, step, step);

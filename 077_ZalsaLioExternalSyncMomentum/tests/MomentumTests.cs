@@ -1,29 +1,21 @@
 using System;
 using System.IO;
 using System.Linq;
-using System.Text;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.EntityFramework;
+using Melroro.Tests;
 
 namespace ZalsaLio.ExternalSync.Momentum.Tests
 {
     /// <summary>Runs each job as the program does (the container's strategy picks the factory) on a temp drop folder.</summary>
     public class MomentumTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
         static readonly Random Rnd = new Random();
-        static Entities Db() => Entities.ConnectToSqlServer(Dsn);
-        static IExternalSyncResult Run(int type, int company, string dir, string p2 = null, string p3 = null) => Services.Value.GetRequiredService<IExternalSyncStrategy>()
+        static Entities Db() => Entities.ConnectToSqlServer(ProgramServices.Dsn);
+        static IExternalSyncResult Run(int type, int company, string dir, string p2 = null, string p3 = null) => ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>()
             .Create(new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = type, Company = company, Parameter1 = dir, Parameter2 = p2, Parameter3 = p3, Sync = DateTime.Now.AddHours(-1) }).Run();
         static string Row(int nr, string status, string room, string unit) => $"<Orderrad><OrderRadNr>{nr}</OrderRadNr><Fastighet>F1</Fastighet><Adress>Road 1</Adress><UtrymmeText>{room}</UtrymmeText><EnhetText>{unit}</EnhetText><AtgardsText>fix</AtgardsText><OrderstatusKod>{status}</OrderstatusKod></Orderrad>";
 

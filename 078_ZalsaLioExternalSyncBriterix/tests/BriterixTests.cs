@@ -2,13 +2,10 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using System.Text;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
-using ZalsaLio.Container;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
-using ZalsaLio.Core.Types.Encryption;
 using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.EntityFramework;
 
@@ -17,15 +14,9 @@ namespace ZalsaLio.ExternalSync.Briterix.Tests
     /// <summary>Runs each job as the program does (the container's strategy picks the factory for the config).</summary>
     public class BriterixTests
     {
-        static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
-        static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
-        {
-            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
-            return Startup.Create("test").Services;
-        });
         static readonly Random Rnd = new Random();
-        static Entities Db() => Entities.ConnectToSqlServer(Dsn);
-        static IExternalSyncResult Run(Core.Types.__ExternalSync.ExternalSyncConfig config) => Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
+        static Entities Db() => Entities.ConnectToSqlServer(ProgramServices.Dsn);
+        static IExternalSyncResult Run(Core.Types.__ExternalSync.ExternalSyncConfig config) => ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
 
         [Fact]
         public void ReceiptImportMakesACompletedOrderWithOneLinePerFileAndMovesTheFiles()
