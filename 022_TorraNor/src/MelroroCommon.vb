@@ -217,74 +217,19 @@ Module MelroroCommon
     End Function
 
     ''' <summary>
-    ''' Finds a path such as "trigger[1]/condition[0]" by plain text search, where [n] picks the nth
-    ''' occurrence counting from zero. Returns returnvalueontagnotfound, Chr(0) by default, when the
-    ''' tag is absent. (The same as 020's rekylgpsserver.nodeContent.)
+    ''' 020's rekylgpsserver holds these helpers (the GPS server uses them too); the modules call them
+    ''' unqualified through this module. insertvalues takes "%%field%%" by default.
     ''' </summary>
     Public Function nodeContent(ByVal content, ByVal nodepath, Optional ByVal returnvalueontagnotfound = Chr(0))
-        Dim result = returnvalueontagnotfound
-        Dim path() = Split(nodepath, "/")
-        Dim elementnr As Integer = 0
-        If UBound(Split(path(0), "[")) = 1 Then
-            elementnr = Split(Split(path(0), "[")(1), "]")(0)
-        End If
-        Dim startpos As Integer = 0
-        For i = 0 To elementnr
-            Dim startpos1 = InStr(startpos + 1, content, "<" & Split(path(0), "[")(0) & ">")
-            Dim startpos2 = InStr(startpos + 1, content, "<" & Split(path(0), "[")(0) & " ")
-            startpos = InStr(startpos + 1, content, "<" & Split(path(0), "[")(0))
-            If startpos1 > 0 Then
-                startpos = startpos1
-            ElseIf startpos2 > 0 Then
-                startpos = startpos2
-            End If
-            If startpos = 0 Then
-                Exit For
-            End If
-        Next
-        Dim endpos As Integer = 0
-        endpos = InStr(startpos + 1, content, "</" & Split(path(0), "[")(0))
-        If startpos > 0 And endpos > startpos Then
-            Dim start2 As Integer = InStr(startpos, content, ">") + 1
-            If UBound(path) > 0 Then
-                result = nodeContent(Mid(content, start2, endpos - start2), Mid(nodepath, Len(path(0)) + 2), returnvalueontagnotfound)
-            Else
-                result = Replace(Replace(Replace(Mid(content, start2, endpos - start2), "&amp;", "&"), "&gt;", ">"), "&lt;", "<")
-            End If
-        End If
-        Return result
+        Return Global.ZalsaLio.rekylgpsserver.nodeContent(content, nodepath, returnvalueontagnotfound)
     End Function
 
-    ''' <summary>As 020's rekylgpsserver.HttpRequest: a GET with a timeout in milliseconds.</summary>
     Public Function HttpRequest(url As String, timeOut As Integer) As HttpWebResponse
-        Dim request As HttpWebRequest = HttpWebRequest.Create(url)
-        request.Timeout = timeOut
-        Return request.GetResponse
+        Return Global.ZalsaLio.rekylgpsserver.HttpRequest(url, timeOut)
     End Function
 
-    ''' <summary>
-    ''' As 020's rekylgpsserver.insertvalues: replaces each token-delimited field name with the
-    ''' reader's value, "%%field%%" by default.
-    ''' </summary>
     Public Function insertvalues(indata, indatars, Optional token = "%%")
-        Dim result = indata
-        Do While InStr(result, token) > 0
-            Dim startpos = InStr(result, token)
-            Dim endpos = InStr(startpos + 2, result, token)
-            Dim value = "[" & Mid(result, startpos + 2, endpos - startpos - 2) & " missing]"
-            Try
-                Dim fieldvalue = indatars(Mid(result, startpos + 2, endpos - startpos - 2))
-                If IsDBNull(fieldvalue) Then
-                    value = ""
-                Else
-                    value = fieldvalue
-                End If
-            Catch ex As Exception
-
-            End Try
-            result = Left(result, startpos - 1) & value & Mid(result, endpos + 2)
-        Loop
-        Return result
+        Return Global.ZalsaLio.rekylgpsserver.insertvalues(indata, indatars, token)
     End Function
 
     ''' <summary>
