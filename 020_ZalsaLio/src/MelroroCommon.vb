@@ -1,7 +1,7 @@
 Imports System.Globalization
 
-' The SQL-literal helpers of 022's MelroroCommon that the GPS code calls; 020 cannot see 022's module.
-Module MelroroCommon
+' The SQL-literal helpers the GPS code calls; 022's MelroroCommon passes its calls on to them.
+Public Module MelroroCommon
 
     ''' <summary>Text for a quoted SQL string: quotes doubled, Nothing and DBNull give "".</summary>
     Public Function toSQLstr(ByVal value As Object) As String

@@ -198,22 +198,17 @@ Module MelroroCommon
         Return "update external_sync set int_attempts = isnull(int_attempts, 0) + 1, time_executed = getdate() where id = " & toSQLint(syncId)
     End Function
 
-    ''' <summary>Text for a quoted SQL string: quotes doubled, Nothing and DBNull give "".</summary>
+    ''' <summary>The SQL-literal helpers are 020's (the GPS server uses them too).</summary>
     Public Function toSQLstr(ByVal value As Object) As String
-        If value Is Nothing OrElse IsDBNull(value) Then Return ""
-        Return Replace(CStr(value), "'", "''")
+        Return Global.ZalsaLio.MelroroCommon.toSQLstr(value)
     End Function
 
-    ''' <summary>Text for an integer column: the whole part of a number, else 0.</summary>
     Public Function toSQLint(ByVal value As Object) As String
-        If value Is Nothing OrElse IsDBNull(value) OrElse Not IsNumeric(value) Then Return "0"
-        Return Fix(CDec(value)).ToString(CultureInfo.InvariantCulture)
+        Return Global.ZalsaLio.MelroroCommon.toSQLint(value)
     End Function
 
-    ''' <summary>Text for a decimal column, with a decimal point whatever the culture; else 0.</summary>
     Public Function toSQLdec(ByVal value As Object) As String
-        If value Is Nothing OrElse IsDBNull(value) OrElse Not IsNumeric(value) Then Return "0"
-        Return CDec(value).ToString(CultureInfo.InvariantCulture)
+        Return Global.ZalsaLio.MelroroCommon.toSQLdec(value)
     End Function
 
     ''' <summary>
