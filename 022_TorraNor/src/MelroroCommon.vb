@@ -391,9 +391,13 @@ Module MelroroCommon
         Return Web.HttpUtility.HtmlDecode(If(IsDBNull(text), "", CStr(text & "")))
     End Function
 
-    ''' <summary>Text for an XML element: &amp;, &lt; and &gt; escaped.</summary>
+    ''' <summary>
+    ''' XML elements with the text between their tags escaped (&amp; that starts no entity, &lt;, &gt;); the tags
+    ''' stay, nested ones too.
+    ''' </summary>
     Public Function EscapeXmlContent(ByVal text As String) As String
-        Return System.Security.SecurityElement.Escape(text & "")
+        Dim parts = Regex.Split(text & "", "(</?[A-Za-z_][\w.:-]*(?:\s[^<>]*)?/?>)")
+        Return String.Concat(parts.Select(Function(part, i) If(i Mod 2 = 1, part, Regex.Replace(part, "&(?!#?\w+;)", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;"))))
     End Function
 
     ''' <summary>A report field: tabs and line breaks as spaces, so each row stays on one line.</summary>

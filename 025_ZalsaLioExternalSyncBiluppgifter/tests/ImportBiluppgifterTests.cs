@@ -1,37 +1,18 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using System.Text.Json;
-using Melroro.Tools.RestApi.Interfaces;
 using Microsoft.Extensions.DependencyInjection;
-using Microsoft.Extensions.Logging.Abstractions;
 using Xunit;
-using ZalsaLio.Core.Services.ImportedVehicle;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.EntityFramework;
-using ZalsaLio.ExternalSync.Biluppgifter.Imports;
-using Api = ZalsaLio.ExternalSync.Biluppgifter.BiluppgifterApi.BiluppgifterApi;
 using Melroro.Tests;
 
 namespace ZalsaLio.ExternalSync.Biluppgifter.Tests
 {
-    /// <summary>The API's host and token are fixed in the code, so the register is faked below the HTTP call: the part's own
-    /// BiluppgifterApi with GetData answering canned JSON per request path ("{}" where none is given, as for an empty lookup).</summary>
+    /// <summary>The API's host is fixed in the code: MELRORO_HOSTS points it at a LocalServer answering JSON per request
+    /// path ("{}" where none is given, as for an empty lookup).</summary>
     public class ImportBiluppgifterTests
     {
-
-        class FakeApi : Api
-        {
-            public readonly List<string> Log = new List<string>();
-            public readonly Dictionary<string, string> Json = new Dictionary<string, string>();
-            public FakeApi() : base(NullLogger<Api>.Instance) { }
-            public override T GetData<T>(IGetRequest request)
-            {
-                Log.Add(request.Endpoint);
-                return JsonSerializer.Deserialize<T>(Json.TryGetValue(request.Endpoint, out var j) ? j : "{}", new JsonSerializerOptions { PropertyNameCaseInsensitive = true });
-            }
-        }
-
         [Fact]
         public void ImportLooksUpFlaggedCompaniesByOrgnrOrPnrAndStoresVehiclesOwnerAndInspection()
         {
@@ -45,27 +26,35 @@ namespace ZalsaLio.ExternalSync.Biluppgifter.Tests
                 db.SaveChanges();
                 db.vehicle.Add(new vehicle { int_company = org.id, str_licenseplate = manual, int_deleted = 0 });
                 db.vehicle.Add(new vehicle { int_company = noId.id, str_licenseplate = skipped, int_deleted = 0 });
-                // Queued by an earlier run: the repository queues plates with unset (0001-01-01) dates that a DATETIME column can't give back.
-                var d = new DateTime(2020, 1, 1);
-                db.imported_vehicle.Add(new imported_vehicle { LicensePlate = plate, lastinspectiondate = d, inspectionvaliduntil = d, firstregistrationdate = d, firstdateintraffic = d });
+                // Queued by an earlier run, as the repository queues a plate: its dates unset (0001-01-01).
+                db.imported_vehicle.Add(new imported_vehicle { LicensePlate = plate });
                 db.SaveChanges();
             }
-            var api = new FakeApi();
+            var log = new List<string>();
+            var json = new Dictionary<string, string>();
             Func<string, string> vehicle = p => "{\"attributes\":{\"regno\":\"" + p + "\"},\"basic\":{\"data\":{\"make\":\"Volvo\"}},\"technical\":{\"data\":{\"number_of_passengers\":4}},\"status\":{\"data\":{\"status\":3}},\"inspection\":{\"data\":{}}}";
-            api.Json["company/orgnr/" + orgnr + "?limit=100"] = "{\"data\":{\"vehicles\":{\"data\":[" + vehicle(plate) + "," + vehicle(fresh) + "]}}}";
-            api.Json["vehicle/regno/" + plate + "?include=owner"] = "{\"data\":{\"owner\":{\"data\":{\"type\":\"company\",\"attributes\":{\"orgnr\":" + orgnr + "}}}}}";
-            api.Json["vehicle/regno/" + plate] = "{\"data\":{\"attributes\":{\"regno\":\"" + plate + "\",\"vin\":\"VIN" + n + "\"},\"basic\":{\"data\":{}},\"status\":{\"data\":{\"origin_code\":4,\"first_registered\":\"2014-05-01\",\"first_on_swedish_roads\":\"2014-05-01\"}}}}";
-            api.Json["vehicle/regno/" + plate + "?include=basic"] = "{\"data\":{\"basic\":{\"data\":{\"type\":\"PB\"}}}}";
-            api.Json["vehicle/regno/" + plate + "?include=inspection"] = "{\"data\":{\"inspection\":{\"data\":{\"latest_inspection\":\"2026-01-10\",\"inspection_valid_until\":\"2099-01-10\"}}}}";
-            api.Json["vehicle/regno/" + plate + "?include=technical"] = "{\"data\":{\"technical\":{\"data\":{}}}}";
+            json["company/orgnr/" + orgnr + "?limit=100"] = "{\"data\":{\"vehicles\":{\"data\":[" + vehicle(plate) + "," + vehicle(fresh) + "]}}}";
+            json["vehicle/regno/" + plate + "?include=owner"] = "{\"data\":{\"owner\":{\"data\":{\"type\":\"company\",\"attributes\":{\"orgnr\":" + orgnr + "}}}}}";
+            json["vehicle/regno/" + plate] = "{\"data\":{\"attributes\":{\"regno\":\"" + plate + "\",\"vin\":\"VIN" + n + "\"},\"basic\":{\"data\":{}},\"status\":{\"data\":{\"origin_code\":4,\"first_registered\":\"2014-05-01\",\"first_on_swedish_roads\":\"2014-05-01\"}}}}";
+            json["vehicle/regno/" + plate + "?include=basic"] = "{\"data\":{\"basic\":{\"data\":{\"type\":\"PB\"}}}}";
+            json["vehicle/regno/" + plate + "?include=inspection"] = "{\"data\":{\"inspection\":{\"data\":{\"latest_inspection\":\"2026-01-10\",\"inspection_valid_until\":\"2099-01-10\"}}}}";
+            json["vehicle/regno/" + plate + "?include=technical"] = "{\"data\":{\"technical\":{\"data\":{}}}}";
 
-            var config = new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 294 };
-            Assert.IsType<ImportBiluppgifter>(ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config));
-            var result = new ImportBiluppgifterFactory(ProgramServices.Services.Value.GetRequiredService<IImportedVehicleService>(), api, NullLogger<ImportBiluppgifter>.Instance).Create(config).Run();
+            IExternalSyncResult result;
+            using (var api = new LocalServer(c =>
+            {
+                var endpoint = c.Request.RawUrl.Substring("/api/v1/".Length);
+                lock (log) log.Add(endpoint);
+                LocalServer.Reply(c, 200, json.TryGetValue(endpoint, out var j) ? j : "{}");
+            }))
+            {
+                Environment.SetEnvironmentVariable("MELRORO_HOSTS", "api.biluppgifter.se=" + api.Url);
+                result = ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 294 }).Run();
+            }
 
             Assert.True(result.Changes);
-            Assert.Contains("person/pnr/" + pnr + "?limit=100", api.Log);
-            Assert.DoesNotContain(api.Log, e => e.Contains("66" + n));
+            Assert.Contains("person/pnr/" + pnr + "?limit=100", log);
+            Assert.DoesNotContain(log, e => e.Contains("66" + n));
             using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 var added = db.vehicle.Single(v => v.str_licenseplate == plate);

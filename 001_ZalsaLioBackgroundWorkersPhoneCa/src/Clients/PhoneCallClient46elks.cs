@@ -18,7 +18,7 @@ namespace ZalsaLio.BackgroundWorkers.PhoneCall.Clients
 {
     public class PhoneCallClient46elks : IPhoneCallClient46elks
     {
-        private const string API_BASE_ENDPOINT = "https://api.46elks.com/";
+        private static readonly string API_BASE_ENDPOINT = ZalsaLio.Core.Types.OutsideHost.Url("https://api.46elks.com/");
         private const string API_PHONECALL_ENDPOINT_SUFFIX = "/a1/calls";
         /// <summary>
         /// One client shared by all instances; each constructor call sets its base address and

@@ -10,7 +10,7 @@ namespace ZalsaLio.ExternalSync.Biluppgifter.BiluppgifterApi
 {
     public class BiluppgifterApi : RestApiCaller, IBiluppgifterApi
     {
-        const string API_BASE_ENDPOINT = "https://api.biluppgifter.se/api/v1/";
+        static readonly string API_BASE_ENDPOINT = ZalsaLio.Core.Types.OutsideHost.Url("https://api.biluppgifter.se/api/v1/");
         const string API_ACCESS_TOKEN = "YOUR_API_ACCESS_TOKEN";
 
         /// <summary>

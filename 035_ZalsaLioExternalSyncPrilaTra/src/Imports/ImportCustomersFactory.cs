@@ -1,4 +1,5 @@
 using Microsoft.Extensions.Logging;
+using ZalsaLio.Core.Infrastructure.CustomerImport;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
@@ -14,11 +15,13 @@ namespace ZalsaLio.ExternalSync.PrilaTra.Imports
     {
         private readonly ILogger<ImportCustomersSync> _logger;
         private readonly IHttpClientFactory _httpClientFactory;
+        private readonly ICustomerImporter _importer;
 
-        public ImportCustomersFactory(ILogger<ImportCustomersSync> logger, IHttpClientFactory httpClientFactory)
+        public ImportCustomersFactory(ILogger<ImportCustomersSync> logger, IHttpClientFactory httpClientFactory, ICustomerImporter importer)
         {
             _logger = logger;
             _httpClientFactory = httpClientFactory;
+            _importer = importer;
         }
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
@@ -34,7 +37,7 @@ namespace ZalsaLio.ExternalSync.PrilaTra.Imports
         {
             var config = new ImportCustomersConfig(syncConfig);
             var api = new PrilaTraApiClient(_httpClientFactory.CreateClient(), config);
-            return new ImportCustomersSync(_logger, config, api);
+            return new ImportCustomersSync(_logger, config, api, _importer);
         }
     }
 }

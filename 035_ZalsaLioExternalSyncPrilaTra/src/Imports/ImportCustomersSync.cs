@@ -1,8 +1,10 @@
 using Microsoft.Extensions.Logging;
+using ZalsaLio.Core.Infrastructure.CustomerImport;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types;
 using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
 using System;
+using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
 
@@ -13,12 +15,14 @@ namespace ZalsaLio.ExternalSync.PrilaTra.Imports
         private readonly ILogger<ImportCustomersSync> _logger;
         private readonly ImportCustomersConfig _config;
         private readonly IPrilaTraApiClient _api;
+        private readonly ICustomerImporter _importer;
 
-        public ImportCustomersSync(ILogger<ImportCustomersSync> logger, ImportCustomersConfig config, IPrilaTraApiClient api)
+        public ImportCustomersSync(ILogger<ImportCustomersSync> logger, ImportCustomersConfig config, IPrilaTraApiClient api, ICustomerImporter importer)
         {
             _logger = logger;
             _config = config;
             _api = api;
+            _importer = importer;
         }
 
         /// <summary>
@@ -54,9 +58,19 @@ namespace ZalsaLio.ExternalSync.PrilaTra.Imports
 
         private async Task<bool> ImportCustomers(MessageLogger ml, CancellationToken cancellationToken = default)
         {
-            var customers = await _api.GetCustomers();
+            var customers = (await _api.GetCustomers()).Where(c => !string.IsNullOrWhiteSpace(c.CustomerNumber)).ToList();
+            ml.Add($"Read from PrilaTra: {customers.Count}");
+            if (customers.Count == 0)
+            {
+                // A resync of no customers would deactivate every customer of the company.
+                if (_config.Resync)
+                    throw new InvalidOperationException("PrilaTra returned no customers. The resync did not deactivate any customer.");
+                return false;
+            }
 
-            return false;
+            var result = await _importer.Import(_config.CompanyId, customers.Select(c => new ExternalCustomer { No = c.CustomerNumber, Name = c.OrganizationName, CorporateNo = c.OrganizationNumber }).ToList(), _config.Resync, cancellationToken);
+            ml.Add(result.ToString());
+            return true;
         }
     }
 }

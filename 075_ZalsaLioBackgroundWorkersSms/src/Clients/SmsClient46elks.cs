@@ -23,7 +23,7 @@ namespace ZalsaLio.BackgroundWorkers.Sms.Clients
     
     public class SmsClient46elks : ISmsClient46elks
     {
-        private const string API_BASE_ENDPOINT = "https://api.46elks.com/";
+        private static readonly string API_BASE_ENDPOINT = ZalsaLio.Core.Types.OutsideHost.Url("https://api.46elks.com/");
         private const string API_SMS_ONEWAY_ENDPOINTSUFFIX = "/a1/sms";
         private const string API_SMS_TWOWAY_ENDPOINTSUFFIX = "/a1/conversations";
 

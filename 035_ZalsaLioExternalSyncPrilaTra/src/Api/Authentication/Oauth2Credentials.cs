@@ -15,7 +15,7 @@ namespace ZalsaLio.ExternalSync.PrilaTra.Api.Authentication
         public string ClientSecret { get; }
         public string TenantId { get; }
 
-        public string Authority => $"https://login.microsoftonline.com/{TenantId}/oauth2/v2.0/token";
+        public string Authority => ZalsaLio.Core.Types.OutsideHost.Url($"https://login.microsoftonline.com/{TenantId}/oauth2/v2.0/token");
         /// <summary>
         /// The .default scope requests the application permissions already granted to this client.
         /// </summary>

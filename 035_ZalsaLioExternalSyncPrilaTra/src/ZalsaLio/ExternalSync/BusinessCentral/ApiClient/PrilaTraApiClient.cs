@@ -1,4 +1,5 @@
 using Microsoft.Extensions.Logging;
+using Newtonsoft.Json;
 using ZalsaLio.ExternalSync.PrilaTra.Api.Authentication;
 using ZalsaLio.ExternalSync.PrilaTra.Api.Models;
 using System;
@@ -34,21 +35,36 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.ApiClient
         }
 
         /// <summary>
-        /// Always returns a new empty list for any url, so callers never receive null.
+        /// Reads every page of url (relative to the configured Url): each page's Items, then the
+        /// next page by its ContinuationToken until a page gives none. Never returns null.
         /// </summary>
         private async Task<List<T>> GetPages<T>(string url)
         {
-            return new List<T>();
+            var items = new List<T>();
+            string continuationToken = null;
+            do
+            {
+                var pageUrl = _configuration.Url.TrimEnd('/') + "/" + url;
+                if (!string.IsNullOrEmpty(continuationToken))
+                    pageUrl += (pageUrl.Contains("?") ? "&" : "?") + "continuationToken=" + Uri.EscapeDataString(continuationToken);
+                var page = await GetJson<PagedResponse<T>>(new HttpRequestMessage(HttpMethod.Get, pageUrl), CancellationToken.None);
+                items.AddRange(page?.Items ?? new List<T>());
+                continuationToken = page?.ContinuationToken;
+            } while (!string.IsNullOrEmpty(continuationToken));
+            return items;
         }
 
-        private Task<T> GetJson<T>(HttpRequestMessage request, CancellationToken cancellationToken) {
+        private async Task<T> GetJson<T>(HttpRequestMessage request, CancellationToken cancellationToken) {
             try
             {
-                return null;
+                var client = await _configuration.AuthenticationMethod.Authenticate(_httpClient);
+                var response = await client.SendAsync(request, cancellationToken);
+                response.EnsureSuccessStatusCode();
+                return JsonConvert.DeserializeObject<T>(await response.Content.ReadAsStringAsync());
             }
             catch (Exception ex)
             {
-                return null;
+                throw new HttpRequestException($"PrilaTra: {request.Method} {request.RequestUri} failed: {ex.Message}", ex);
             }        
         }
     }
