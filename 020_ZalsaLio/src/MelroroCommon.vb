@@ -6,7 +6,7 @@ Public Module MelroroCommon
     ''' <summary>Text for a quoted SQL string: quotes doubled, Nothing and DBNull give "".</summary>
     Public Function toSQLstr(ByVal value As Object) As String
         If value Is Nothing OrElse IsDBNull(value) Then Return ""
-        Return Replace(CStr(value), "'", "''")
+        Return CStr(value).Replace("'", "''")
     End Function
 
     ''' <summary>Text for an integer column: the whole part of a number, else 0.</summary>

@@ -16,7 +16,7 @@ class Biluppgifter : StandIn
     protected override async Task<bool> Handle(Call c)
     {
         if (!c.Is("GET", "api/v1/(company/orgnr|person/pnr|vehicle/regno)/([^/]+)")) return false;
-        if (!c.Header("Authorization").StartsWith("Bearer ")) { await c.Json(new { message = "Unauthenticated." }, 401); return true; }
+        if (!c.Header("Authorization").StartsWith("Bearer ", StringComparison.OrdinalIgnoreCase)) { await c.Json(new { message = "Unauthenticated." }, 401); return true; }
         string kind = c[1], key = c[2];
         var vehicles = Items("vehicles").OfType<JsonObject>().ToList();
         if (kind == "vehicle/regno")

@@ -4,11 +4,12 @@
 // A run hands it the tables as collections named "<iID>.<strDb>.<table>" (e.g. "7.dr.rkf": client 7, database dr,
 // table rkf) and the "users" (username, password) who may sign in; a call without credentials gets the 401 Basic
 // challenge, one with credentials it doesn't hold 401. GetData loads that client's tables of strDb into an in-memory
-// SQLite database and runs strSQL there, text in double quotes taken as in single (an SQL error becomes a SOAP
-// fault); integral columns come back as Int32 (or Int64), other numbers as Decimal, the rest as String.
+// SQLite database and runs strSQL there, text in double quotes taken as in single and "top n" as "limit n" (an SQL
+// error becomes a SOAP fault); integral columns come back as Int32 (or Int64), other numbers as Decimal, the rest as String.
 using System.Data;
 using System.Text;
 using System.Text.Json.Nodes;
+using System.Text.RegularExpressions;
 using System.Xml.Linq;
 using System.Xml.Serialization;
 using Microsoft.Data.Sqlite;
@@ -23,7 +24,7 @@ class BriljantAsp : StandIn
     {
         if (c.Method != "POST") return false;
         var auth = c.Header("Authorization");
-        var basic = auth.StartsWith("Basic ") ? Encoding.UTF8.GetString(Convert.FromBase64String(auth[6..])).Split(':', 2) : null;
+        var basic = auth.StartsWith("Basic ", StringComparison.OrdinalIgnoreCase) ? Encoding.UTF8.GetString(Convert.FromBase64String(auth[6..])).Split(':', 2) : null;
         if (basic is not { Length: 2 } || !Where("users", "username", basic[0]).Any(u => Text(u["password"]) == basic[1]))
         {
             c.Ctx.Response.Headers["WWW-Authenticate"] = "Basic realm=\"Briljant\"";
@@ -71,8 +72,11 @@ class BriljantAsp : StandIn
             }
         }
         using var cmd = db.CreateCommand();
-        // The service takes text in double quotes as well; SQLite only in single quotes.
-        cmd.CommandText = System.Text.RegularExpressions.Regex.Replace(sql, "\"([^\"]*)\"", m => "'" + m.Groups[1].Value.Replace("'", "''") + "'");
+        // The service takes text in double quotes as well, SQLite only in single quotes; its "select top n" is SQLite's
+        // "limit n" on the outer select and left out in a subquery (an exists test or a first value reads one row anyway).
+        sql = Regex.Replace(sql, "\"([^\"]*)\"", m => "'" + m.Groups[1].Value.Replace("'", "''") + "'");
+        var top = Regex.Match(sql, @"^\s*select\s+top\s+(\d+)\s", RegexOptions.IgnoreCase);
+        cmd.CommandText = Regex.Replace(sql, @"\btop\s+\d+\s", "", RegexOptions.IgnoreCase) + (top.Success ? " limit " + top.Groups[1].Value : "");
         using var reader = cmd.ExecuteReader();
         var values = new List<object?[]>();
         while (reader.Read())

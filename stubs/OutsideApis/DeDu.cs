@@ -19,7 +19,7 @@ class DeDu : StandIn
     {
         if (!c.Is("POST", "(.*/)?(CreateTask|UpdateTask)")) return false;
         var auth = c.Header("Authorization");
-        var basic = auth.StartsWith("Basic ") ? Encoding.UTF8.GetString(Convert.FromBase64String(auth[6..])).Split(':', 2) : null;
+        var basic = auth.StartsWith("Basic ", StringComparison.OrdinalIgnoreCase) ? Encoding.UTF8.GetString(Convert.FromBase64String(auth[6..])).Split(':', 2) : null;
         if (basic is not { Length: 2 } || !Where("users", "username", basic[0]).Any(u => Text(u["password"]) == basic[1])) { await c.Text("Unauthorized", status: 401); return true; }
         XElement task;
         try { task = XDocument.Parse(c.Body).Root!; if (task.Name.LocalName != "DeDuTask") throw new Exception("not a DeDuTask"); }

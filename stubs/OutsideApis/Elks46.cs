@@ -17,7 +17,7 @@ class Elks46 : StandIn
     {
         if (c.Is("GET", "a1/(sms|conversations|calls)")) { await c.Json(new JsonObject { ["data"] = Items(c[1]).DeepClone() }); return true; }
         if (!c.Is("POST", "a1/(sms|conversations|calls)")) return false;
-        if (!c.Header("Authorization").StartsWith("Basic ")) { await c.Text("Missing credentials", status: 401); return true; }
+        if (!c.Header("Authorization").StartsWith("Basic ", StringComparison.OrdinalIgnoreCase)) { await c.Text("Missing credentials", status: 401); return true; }
         var form = c.Form;
         if (!Regex.IsMatch(form.GetValueOrDefault("to", ""), @"^\+?\d{5,}$")) { await c.Text("Invalid to number", status: 400); return true; }
         var item = new JsonObject();

@@ -27,7 +27,7 @@ class Ifs : StandIn
         }
         if (!c.Is("GET", @"(.*/)?\w+\.svc/(\w+)(\(\))?")) return false;
         var bearer = c.Header("Authorization");
-        if (!bearer.StartsWith("Bearer ") || Where("tokens", "access_token", bearer[7..]).Count == 0) { await c.Json(new { error = "invalid_token" }, 401); return true; }
+        if (!bearer.StartsWith("Bearer ", StringComparison.OrdinalIgnoreCase) || Where("tokens", "access_token", bearer[7..]).Count == 0) { await c.Json(new { error = "invalid_token" }, 401); return true; }
         string set = c[2];
         if (!File.Exists(Path.Combine(Folder, set + ".json")) && Items(set).Count == 0) { await c.Json(new { error = new { message = "Resource not found for the segment '" + set + "'" } }, 404); return true; }
         var rows = OData.Filter(Items(set).OfType<JsonObject>().ToList(), c.Q("$filter")).ToList();

@@ -21,7 +21,7 @@ class Nav : StandIn
 
     protected override async Task<bool> Handle(Call c)
     {
-        if (!c.Header("Authorization").StartsWith("Basic ") && !c.Header("Authorization").StartsWith("NTLM ") && !c.Header("Authorization").StartsWith("Negotiate "))
+        if (!c.Header("Authorization").StartsWith("Basic ", StringComparison.OrdinalIgnoreCase) && !c.Header("Authorization").StartsWith("NTLM ", StringComparison.OrdinalIgnoreCase) && !c.Header("Authorization").StartsWith("Negotiate ", StringComparison.OrdinalIgnoreCase))
         {
             c.Ctx.Response.Headers["WWW-Authenticate"] = "Basic realm=\"NAV\"";
             await c.Text("", status: 401);

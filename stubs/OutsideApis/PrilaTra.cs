@@ -17,8 +17,8 @@ class PrilaTra : StandIn
     {
         if (c.Method != "GET") return false;
         var auth = c.Header("Authorization");
-        var basic = auth.StartsWith("Basic ") ? Encoding.UTF8.GetString(Convert.FromBase64String(auth[6..])).Split(':', 2) : null;
-        if (!(auth.StartsWith("Bearer ") || basic is { Length: 2 } && Where("users", "username", basic[0]).Any(u => Text(u["password"]) == basic[1])))
+        var basic = auth.StartsWith("Basic ", StringComparison.OrdinalIgnoreCase) ? Encoding.UTF8.GetString(Convert.FromBase64String(auth[6..])).Split(':', 2) : null;
+        if (!(auth.StartsWith("Bearer ", StringComparison.OrdinalIgnoreCase) || basic is { Length: 2 } && Where("users", "username", basic[0]).Any(u => Text(u["password"]) == basic[1])))
         { await c.Json(new { error = "Unauthorized" }, 401); return true; }
         var customers = Items("customers").OfType<JsonObject>().ToList();
         int from = int.TryParse(c.Q("continuationToken"), out var n) ? n : 0;

@@ -18,7 +18,7 @@ class Quarato : StandIn
     protected override async Task<bool> Handle(Call c)
     {
         if (!c.Path.StartsWith("v2/")) return false;
-        if (!c.Header("Authorization").StartsWith("Basic ")) { await c.Text("", status: 401); return true; }
+        if (!c.Header("Authorization").StartsWith("Basic ", StringComparison.OrdinalIgnoreCase)) { await c.Text("", status: 401); return true; }
         if (c.Is("GET", "v2/cabinets/([^/]+)/logs"))
         {
             string idcab = c[1];

@@ -29,7 +29,7 @@ class Zendesk : StandIn
         }
         if (!c.Path.StartsWith("api/v2/")) return false;
         var bearer = c.Header("Authorization");
-        if (!bearer.StartsWith("Bearer ") || Where("tokens", "access_token", bearer[7..]).Count == 0) { await c.Json(new { error = "Couldn't authenticate you" }, 401); return true; }
+        if (!bearer.StartsWith("Bearer ", StringComparison.OrdinalIgnoreCase) || Where("tokens", "access_token", bearer[7..]).Count == 0) { await c.Json(new { error = "Couldn't authenticate you" }, 401); return true; }
         if (c.Is("GET", @"api/v2/users\.json")) { await c.Json(new JsonObject { ["users"] = Items("users").DeepClone() }); return true; }
         if (!c.Is("POST", @"api/v2/organizations/create_or_update\.json")) return false;
         var org = c.JsonBody?["organization"]?.AsObject();
