@@ -393,11 +393,13 @@ Module MelroroCommon
 
     ''' <summary>
     ''' XML elements with the text between their tags escaped (&amp; that starts no entity, &lt;, &gt;); the tags
-    ''' stay, nested ones too.
+    ''' stay, nested ones too. A tag is one whose element is opened and closed in the text, so "&lt;x&gt;" alone is text.
     ''' </summary>
     Public Function EscapeXmlContent(ByVal text As String) As String
-        Dim parts = Regex.Split(text & "", "(</?[A-Za-z_][\w.:-]*(?:\s[^<>]*)?/?>)")
-        Return String.Concat(parts.Select(Function(part, i) If(i Mod 2 = 1, part, Regex.Replace(part, "&(?!#?\w+;)", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;"))))
+        text &= ""
+        Dim parts = Regex.Split(text, "(</?[A-Za-z_][\w.:-]*(?:\s[^<>]*)?/?>)")
+        Dim isTag = Function(part As String) part.EndsWith("/>") OrElse text.Contains("</" & Regex.Match(part, "[\w.:-]+").Value & ">")
+        Return String.Concat(parts.Select(Function(part, i) If(i Mod 2 = 1 AndAlso isTag(part), part, Regex.Replace(part, "&(?!#?\w+;)", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;"))))
     End Function
 
     ''' <summary>A report field: tabs and line breaks as spaces, so each row stays on one line.</summary>

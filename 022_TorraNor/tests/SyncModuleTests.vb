@@ -62,7 +62,7 @@ Public Class SyncModuleTests
             Dim wo = Run($"select id from workorder where int_company = {company}")
             ' str_data holds the work order's values as they are, so its text may carry "&" and "<".
             Dim queue = Function(taskNo As Integer, before As Integer, after As Integer) Run("insert into external_sync (int_company, int_objecttype, int_task, time_created, str_data) values " &
-                $"({company}, 7, {taskNo}, getdate(), '<id>{wo}</id><int_status_previous>{before}</int_status_previous><int_status>{after}</int_status><str_comment>Ring före & efter <3</str_comment><int_project0>500</int_project0><int_project1>1</int_project1><int_project2>0</int_project2>'); select max(id) from external_sync")
+                $"({company}, 7, {taskNo}, getdate(), '<id>{wo}</id><int_status_previous>{before}</int_status_previous><int_status>{after}</int_status><str_comment>Ring <före> & efter <3</str_comment><int_project0>500</int_project0><int_project1>1</int_project1><int_project2>0</int_project2>'); select max(id) from external_sync")
             Dim created = queue(0, 6, 6)
             DeDuIntegration.SyncHandlerDeDu(__global__externalSyncConfig)
             Dim updated = queue(1, 6, 0)
