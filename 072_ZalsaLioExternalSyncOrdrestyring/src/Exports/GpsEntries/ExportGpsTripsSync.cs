@@ -75,8 +75,9 @@ public class ExportGpsTripsSync : BaseExternalSync
             }
         }).ToArray());
 
-        // Only OsId and the case reference are resent for trips the service already has.
-        _ordrestyringApi.UpdateGpsTrips(exportedTrips.Select(x => new OsTrip
+        // Only OsId and the case reference are resent for trips the service already has; a trip
+        // without a numeric work-order reference has no case to link.
+        _ordrestyringApi.UpdateGpsTrips(exportedTrips.Where(x => ParseExternalId(x.Value.WorkorderExternalReference) != null).Select(x => new OsTrip
         {
             OsId = x.Key.OsId,
             CaseId = x.Value.WorkorderExternalReference.ToString(),
