@@ -7,7 +7,7 @@ namespace ZalsaLio.ExternalSync.SupplierFraud.DataReaders
 {
     public class SvenskHandelVarningslistanDataReader : IDataReader
     {
-        private const string URL = "https://www.svenskhandel.se/sakerhetscenter/varningslistan/getcsv/?sortOrder=latest";
+        private static readonly string URL = ZalsaLio.Core.Types.OutsideHost.Url("https://www.svenskhandel.se/sakerhetscenter/varningslistan/getcsv/?sortOrder=latest");
         public string GetString()
         {
             try

@@ -18,6 +18,6 @@ public class Oauth2Credentials : IOauth2Credentials
     /// This is the tenant's v2.0 token endpoint, so TenantId must be set for a token request to
     /// reach the right tenant.
     /// </summary>
-    public string Authority => $"https://login.microsoftonline.com/{TenantId}/oauth2/v2.0/token";
+    public string Authority => ZalsaLio.Core.Types.OutsideHost.Url($"https://login.microsoftonline.com/{TenantId}/oauth2/v2.0/token");
     public string[] Scope => new[] { $"api://{ClientId}/.default" };
 }
