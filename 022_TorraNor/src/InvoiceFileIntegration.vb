@@ -10,7 +10,7 @@ Module InvoiceFileIntegration
 
   Sub SyncHandlerInvoiceFile()
     If externalSyncConfig.ResourceType = ZalsaLio.Core.Types.__ExternalSync.ResourceType.JotDocumentOCR_PDF Then
-      ' Forward slashes become backslashes so the file name split on "\" below works.
+      ' Forward slashes become backslashes; the file name below is taken after either.
       Dim root = Replace(externalSyncConfig.Parameter1, "/", "\")
       Dim processedFolder As String = Path.Combine(root, "processed")
       Dim errorFolder As String = Path.Combine(root, "error")
@@ -20,7 +20,7 @@ Module InvoiceFileIntegration
       ' GetFiles is not recursive, so files already moved into processed or error are not read
       ' again.
       For Each file In Directory.GetFiles(root)
-        Dim filename = Mid(file, InStrRev(file, "\") + 1)
+        Dim filename = IO.Path.GetFileName(file)
 
 
         Try

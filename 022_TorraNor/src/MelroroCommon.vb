@@ -449,12 +449,12 @@ Module MelroroCommon
         Console.Write(text)
     End Sub
 
-    ''' <summary>Uploads a file's content; returns the server's status description.</summary>
+    ''' <summary>Uploads bytes, or the file at the path given; returns the server's status description.</summary>
     Public Function FTPUpload(ByVal content As Object, ByVal url As String, ByVal credential As NetworkCredential) As String
         Dim request = CType(WebRequest.Create(url), FtpWebRequest)
         request.Method = WebRequestMethods.Ftp.UploadFile
         request.Credentials = credential
-        Dim bytes As Byte() = If(TypeOf content Is Byte(), content, Encoding.Default.GetBytes(CStr(content)))
+        Dim bytes As Byte() = If(TypeOf content Is Byte(), content, IO.File.ReadAllBytes(CStr(content)))
         Using stream = request.GetRequestStream()
             stream.Write(bytes, 0, bytes.Length)
         End Using

@@ -19,8 +19,8 @@ Module MelroroOcabskador
             If InStrRev(filepath, ".") > 0 Then fileext = Mid(filepath, InStrRev(filepath, "."))
             Dim filename = ""
             ' For the example above, filename becomes "Report.pdf" and then "Report" after the
-            ' extension is cut. It stays empty when the path has no backslash.
-            If InStrRev(filepath, "\") > 0 Then filename = Mid(filepath, InStrRev(filepath, "\") + 1)
+            ' extension is cut. It stays empty when the path has no folder.
+            If InStrRev(filepath, "\") + InStrRev(filepath, "/") > 0 Then filename = IO.Path.GetFileName(filepath)
             filename = Left(filename, Len(filename) - Len(fileext))
             Log.Information("filepath: " & filepath)
             Dim str_from_project = str_project
@@ -384,7 +384,7 @@ Module MelroroOcabskador
         ' from an earlier run are sent along with the new ones. GetFiles returns no fixed order,
         ' so a document may arrive before or after its XML record.
         For Each Str As String In IO.Directory.GetFiles(UPLOAD_FOLDER & "ocabskador-" & syncid & "\")
-            Dim filename = Mid(Str, InStrRev(Str, "\") + 1)
+            Dim filename = IO.Path.GetFileName(Str)
             Dim uploadresponse = ""
             ' A file counts as sent only when the reply starts with "226". An exception's text
             ' never does, so it counts as a failure. There is no retry limit: the sync waits

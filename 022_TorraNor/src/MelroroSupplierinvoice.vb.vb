@@ -914,12 +914,12 @@ Module MelroroSupplierinvoice
             Try
                 For Each filePath As String In System.IO.Directory.GetFiles(share_folder, "*.pdf", SearchOption.AllDirectories)
                     If LCase(Left(filePath, Len(share_folder & "pdf\"))) <> LCase(share_folder & "pdf\") And LCase(Left(filePath, Len(share_folder & "txt\"))) <> LCase(share_folder & "txt\") Then
-                        Dim lcasefilename As String = LCase(Mid(filePath, InStrRev(filePath, "\") + 1))
+                        Dim lcasefilename As String = LCase(Path.GetFileName(filePath))
                         Try
                             FileSerial += 1
                             Dim filename As String = lcasefilename
                             System.IO.File.Move(filePath, share_folder & "pdf\" & filename)
-                            Dim filepathfolder = Left(filePath, InStrRev(filePath, "\"))
+                            Dim filepathfolder = Path.GetDirectoryName(filePath)
                             If (System.IO.Directory.GetFiles(filepathfolder)).Length = 0 Then
                                 System.IO.Directory.Delete(filepathfolder)
                             End If
@@ -938,7 +938,7 @@ Module MelroroSupplierinvoice
                 For Each pdfFile As String In System.IO.Directory.GetFiles(share_folder & "pdf\", "*.pdf", SearchOption.TopDirectoryOnly)
                     Try
                         FileSerial += 1
-                        Dim filename As String = LCase(Mid(pdfFile, InStrRev(pdfFile, "\") + 1))
+                        Dim filename As String = LCase(Path.GetFileName(pdfFile))
                         If run_txt2punchedtxt = "1" And Not (System.IO.File.Exists(share_folder & "txt\" & Replace(filename, ".pdf", ".txt"))) Then
                             Shell(share_folder & "pdftotxt """ & share_folder & "pdf\" & filename & """ """ & share_folder & "txt\" & Replace(filename, ".pdf", ".txt") & """", AppWinStyle.Hide, True)
                         End If
@@ -956,7 +956,7 @@ Module MelroroSupplierinvoice
                 arrFiles2 = Directory.GetFiles(share_folder & "txt\")
 
                 For Each strPath As String In arrFiles
-                    Dim pdfName As String = LCase(Mid(strPath, InStrRev(strPath, "\") + 1))
+                    Dim pdfName As String = LCase(Path.GetFileName(strPath))
                     Dim ftxt As String = Left(pdfName, InStrRev(pdfName, ".") - 1)
 
                     If Mid(pdfName, InStrRev(pdfName, ".") + 1) = "pdf" Then
@@ -1230,7 +1230,7 @@ Module MelroroSupplierinvoice
                         End Try
                     End If
                     connection.Close()
-                    Dim moveTransfile As String = Mid(dataFile, InStrRev(dataFile, "\") + 1)
+                    Dim moveTransfile As String = Path.GetFileName(dataFile)
                     Log.Information($"Move the processed file: {moveTransfile}")
                     If System.IO.File.Exists(processeddoc + moveTransfile) Then
                         File.Delete(processeddoc + moveTransfile)
@@ -1291,7 +1291,7 @@ Module MelroroSupplierinvoice
             Dim firstRun As Boolean = True
             Try
                 For Each filePath As String In System.IO.Directory.GetFiles(sharedFolder, filterString & "*")
-                    Dim lcasefilename As String = LCase(Mid(filePath, InStrRev(filePath, "\") + 1))
+                    Dim lcasefilename As String = LCase(Path.GetFileName(filePath))
                     Dim fileWithoutExtension As String = ""
                     Dim extension As String = ""
                     Try
@@ -1498,7 +1498,7 @@ Module MelroroSupplierinvoice
             Dim ftpusername As String = __global__externalSyncConfig.Parameter3
             Dim ftppassword As String = __global__externalSyncConfig.Parameter4
 
-            While True
+            While System.IO.Directory.GetFiles(ftpaddress, "*.pdf").Length > 0
                 For Each filePath In System.IO.Directory.GetFiles(ftpaddress, "*.pdf")
                     Dim request As System.Net.FtpWebRequest = System.Net.FtpWebRequest.Create(ftplocation & "/" & System.IO.Path.GetFileName(filePath))
                     request.Method = System.Net.WebRequestMethods.Ftp.UploadFile
@@ -1630,7 +1630,7 @@ Module MelroroSupplierinvoice
             Dim connection = New SqlConnection(dsn)
 
             For Each pdfFile As String In System.IO.Directory.GetFiles(str_invoicepath_in, "*.pdf")
-                Dim lcasefilename As String = LCase(Mid(pdfFile, InStrRev(pdfFile, "\") + 1))
+                Dim lcasefilename As String = LCase(Path.GetFileName(pdfFile))
                 Dim byteArray As Byte()
                 int_email = 0
                 If Regex.IsMatch(System.IO.Path.GetFileName(lcasefilename), "^" & filterString & "mail.*") Then

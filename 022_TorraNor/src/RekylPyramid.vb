@@ -207,7 +207,7 @@ Module RekylPyramid
 
         For Each Fil As String In buildFiles
             Log.Information("Path: " & Fil)
-            Dim namn = Mid(Fil, InStrRev(Fil, "\") + 1)
+            Dim namn = IO.Path.GetFileName(Fil)
             Log.Information("File: " & namn)
             Dim KORRLB = ""
             ' 226 is the FTP reply for a completed transfer. Any other reply is logged and the
@@ -353,7 +353,7 @@ Module RekylPyramid
                     Dim timesync2 = ""
                     Dim filesImporttyp = System.IO.Directory.GetFiles(DOWNLOAD_FOLDER & "pyramid\")
                     For Each FilImporttyp As String In filesImporttyp
-                        Dim namn = Mid(FilImporttyp, InStrRev(FilImporttyp, "\") + 1)
+                        Dim namn = IO.Path.GetFileName(FilImporttyp)
                         If namn.StartsWith("impsupplier_") Then
                             Dim rs1 = New System.IO.StreamReader(FilImporttyp, Encoding.Default)
                             Do Until rs1.EndOfStream
@@ -421,7 +421,7 @@ Module RekylPyramid
                     Dim timesync2 = ""
                     Dim filesImporttyp = System.IO.Directory.GetFiles(DOWNLOAD_FOLDER & "pyramid\")
                     For Each FilImporttyp As String In filesImporttyp
-                        Dim namn = Mid(FilImporttyp, InStrRev(FilImporttyp, "\") + 1)
+                        Dim namn = IO.Path.GetFileName(FilImporttyp)
                         If namn.StartsWith("impaccountrekyl_") Then
                             Dim rs1 = New System.IO.StreamReader(FilImporttyp, Encoding.Default)
                             Do Until rs1.EndOfStream
@@ -478,7 +478,7 @@ Module RekylPyramid
                     Dim timesync2 = ""
                     Dim filesImporttyp = System.IO.Directory.GetFiles(DOWNLOAD_FOLDER & "pyramid\")
                     For Each FilImporttyp As String In filesImporttyp
-                        Dim namn = Mid(FilImporttyp, InStrRev(FilImporttyp, "\") + 1)
+                        Dim namn = IO.Path.GetFileName(FilImporttyp)
                         If namn.StartsWith("impdepartmentrekyl_") Then
                             Dim rs1 = New System.IO.StreamReader(FilImporttyp, Encoding.Default)
                             Do Until rs1.EndOfStream
@@ -534,7 +534,7 @@ Module RekylPyramid
                     Dim timesync2 = ""
                     Dim filesImporttyp = System.IO.Directory.GetFiles(DOWNLOAD_FOLDER & "pyramid\")
                     For Each FilImporttyp As String In filesImporttyp
-                        Dim namn = Mid(FilImporttyp, InStrRev(FilImporttyp, "\") + 1)
+                        Dim namn = IO.Path.GetFileName(FilImporttyp)
                         If namn.StartsWith("impobjectrekyl_") Then
                             Dim rs1 = New System.IO.StreamReader(FilImporttyp, Encoding.Default)
                             Do Until rs1.EndOfStream
@@ -586,7 +586,7 @@ Module RekylPyramid
                     Dim timesync2 = ""
                     Dim filesImporttyp = System.IO.Directory.GetFiles(DOWNLOAD_FOLDER & "pyramid\")
                     For Each FilImporttyp As String In filesImporttyp
-                        Dim namn = Mid(FilImporttyp, InStrRev(FilImporttyp, "\") + 1)
+                        Dim namn = IO.Path.GetFileName(FilImporttyp)
                         If namn.StartsWith("impfinalbookingrekyl_") Then
                             Dim rs1 = New System.IO.StreamReader(FilImporttyp, Encoding.Default)
                             Do Until rs1.EndOfStream

@@ -96,7 +96,7 @@ Partial Public Module SymbrioIntegration
                         id = New SqlClient.SqlCommand($"select top 1 id from imported_pricelist where str_no = '{toSQLstr(priceListNumber)}' and int_company = {__global__externalSyncConfig.Company}", articlePriceListConn).ExecuteScalar()
 
                         If id Is Nothing Then
-                            Dim pricelistName = New SqlClient.SqlCommand($"select top 1 str_name from object_value, object_property where int_no = '{toSQLint(supNum)}' and int_property = object_property.id and object_property.str_name = 'article_supplier'", articlePriceListConn).ExecuteScalar()
+                            Dim pricelistName = New SqlClient.SqlCommand($"select top 1 object_value.str_name from object_value, object_property where int_no = '{toSQLint(supNum)}' and int_property = object_property.id and object_property.str_name = 'article_supplier'", articlePriceListConn).ExecuteScalar()
                             Dim iCmd As SqlClient.SqlCommand
                             iCmd = New SqlClient.SqlCommand($"insert into imported_pricelist (int_company, str_no, str_name, int_nodelete) values ({toSQLint(__global__externalSyncConfig.Company)}, '{toSQLstr(priceListNumber)}', '{toSQLstr(pricelistName)}', 1)", articlePriceListConn)
                             iCmd.ExecuteNonQuery()

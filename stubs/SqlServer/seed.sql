@@ -12,8 +12,9 @@ INSERT INTO [dbo].[meta_setting] ([str_property], [str_value], [time_created], [
 -- The program's own settings for a run here: its report threads; its web folder beside (not in) the program's
 -- folder, which the configuration file watcher walks and which Mono can't walk with the program's "shared\pdfmerge\"
 -- folder names in it; and its Postmark URL on the central stand-in (stubs/CentralApi), which answers 404, so the
--- mail threads never call the real host.
+-- mail threads never call the real host; and its SMTP server, the start command's SMTP stand-in (port 25 of 127.0.0.13).
 INSERT INTO [dbo].[meta_setting] ([str_property], [str_value], [time_created], [time_modified]) VALUES
   (N'report_max_workers', N'1', GETDATE(), GETDATE()),
+  (N'smtpserver', N'127.0.0.13', GETDATE(), GETDATE()),
   (N'system_basepath_web', N'../web/', GETDATE(), GETDATE()),
   (N'system_postmark_api_url', N'http://127.0.0.1:5081/postmark', GETDATE(), GETDATE());

@@ -44,7 +44,7 @@ namespace ZalsaLio.ExternalSync.FTP.Export
                     _logger.LogInformation($@"Ftp export - uploading file: {fileName}");
                     var client = new WebClient();
                     var uploadFileName = _config.FromUrl + "/" + file;
-                    client.UploadFile(uploadFileName, "POST", fileName);
+                    client.UploadFile(uploadFileName, "STOR", fileName);
                     PostProcessFtp(fileName, _config.PostProcessAction);
                 }
             }
@@ -61,7 +61,7 @@ namespace ZalsaLio.ExternalSync.FTP.Export
                     using (var sftp = new SftpClient(host, _config.Username, _config.Password))
                     {
                         sftp.Connect();
-                        sftp.UploadFile(File.OpenRead(_config.FromUrl + "/" + file), fileName);
+                        sftp.UploadFile(File.OpenRead(fileName), _config.ToFolder + "/" + file);
                         sftp.Disconnect();
                     }
 

@@ -68,7 +68,7 @@ namespace ZalsaLio.ExternalSync.FTP.Import
             using (var sftp = new SftpClient(host, _config.Username, _config.Password))
             {
                 sftp.Connect();
-                var files = sftp.ListDirectory(_config.FilePostProcessPath);
+                var files = sftp.ListDirectory(_config.FromFolder);
                 foreach (var file in files)
                 {
                     if (Regex.IsMatch(file.FullName, _config.Predicate.WildCardToRegular()))
