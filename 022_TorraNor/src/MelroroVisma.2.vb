@@ -6,15 +6,68 @@ Imports AdkNetWrapper
 Partial Module MelroroVisma
 
     ''' <summary>
-    ''' Runs the Visma Administration resource type of __global__externalSyncConfig. Only the
-    ''' export (8) has its code here; the import types do nothing. The company stays open for the
-    ''' next run (openVismaPath); the sync loop closes it.
+    ''' Runs the Visma Administration resource type of __global__externalSyncConfig: the export (8)
+    ''' or an import. The company stays open for the next run (openVismaPath); the sync loop closes it.
     ''' </summary>
     Public Sub syncHandlerVisma()
         Select Case __global__externalSyncConfig.ResourceType
             Case 8
                 ExportVisma()
+            Case 1 To 7, 9, 12, 14 To 18
+                ImportVisma()
         End Select
+    End Sub
+
+    ' The imports of the registers whose fields the export (processEntryVisma) names: customers
+    ' (ADK database 0), suppliers (12) and projects (10), each as "column=field", the key first.
+    ' The records changed since time_sync (all on a resync) come from getAdkRecords.
+    Private Sub ImportVisma()
+        Dim db As Integer, table As String, columns As String()
+        Select Case __global__externalSyncConfig.ResourceType
+            Case 2
+                db = 0 : table = "imported_customer"
+                columns = {"str_no=0", "str_assigner=1", "str_invoice_name=22", "str_invoice_address1=3", "str_invoice_address2=4", "str_invoice_postcode=6", "str_invoice_city=7", "str_invoice_phone=9", "str_invoice_mobile=88", "str_invoice_email=62", "str_pricelist=43", "str_corporateno=25"}
+            Case 14
+                db = 12 : table = "imported_supplier"
+                columns = {"str_number=0", "str_name=1", "str_mailing_address=3", "str_mailing_address2=4", "str_zipcode=6", "str_city=7", "str_organisation_number=14"}
+            Case 18
+                db = 10 : table = "imported_project"
+                columns = {"str_code_of_project=0", "str_name=1", "str_responsible_of_project=5", "str_customer_number=6", "str_customer_name=10", "str_note1=15"}
+            Case Else
+                Serilog.Log.Information("Visma import: no register for resource type " & __global__externalSyncConfig.ResourceType)
+                Return
+        End Select
+        If Not openVismaPath(__global__externalSyncConfig.Parameter1, __global__externalSyncConfig.Parameter2, __global__externalSyncConfig.Parameter5, __global__externalSyncConfig.Parameter6) Then Return
+
+        Dim names = columns.Select(Function(c) Split(c, "=")(0)).ToArray()
+        Dim update = "update " & table & " set " & Join(names.Skip(1).Select(Function(n) n & " = @" & n).ToArray(), ", ") & " where int_company = @int_company and " & names(0) & " = @" & names(0)
+        Dim insert = "insert into " & table & " (int_company, " & Join(names, ", ") & ") values (@int_company, @" & Join(names, ", @") & ")"
+        Dim pData As Object = 0, timestampField As Object = 0, count = 0
+        Try
+            adkError = getAdkRecords(pData, db, __global__externalSyncConfig.Sync, __global__externalSyncConfig.Resync, table, __global__externalSyncConfig.Company, timestampField, Nothing)
+            While adkError.lRc = 0
+                Dim cmd As New SqlCommand(update, conn3)
+                cmd.Parameters.AddWithValue("@int_company", __global__externalSyncConfig.Company)
+                For Each c In columns
+                    Dim value As String = ""
+                    adkError = Api.AdkGetStr(CInt(pData), CInt(Split(c, "=")(1)), value)
+                    If adkError.lRc <> 0 Then handleAdkError(adkError, Api.ADK_ERROR_TEXT_TYPE.ERR_TEXT_LANG)
+                    cmd.Parameters.AddWithValue("@" & Split(c, "=")(0), Trim(value))
+                Next
+                If cmd.ExecuteNonQuery() = 0 Then
+                    cmd.CommandText = insert
+                    cmd.ExecuteNonQuery()
+                End If
+                count += 1
+                adkError = Api.AdkNext(CInt(pData))
+            End While
+        Finally
+            If pData <> 0 Then Api.AdkDeleteStruct(CInt(pData))
+        End Try
+        Serilog.Log.Information("Visma import: " & count & " records into " & table)
+        query = New SqlCommand("update external_sync_config set time_sync = getdate() where id = @config", conn3)
+        query.Parameters.AddWithValue("@config", __global__externalSyncConfig.Id)
+        query.ExecuteNonQuery()
     End Sub
 
     ' Parameter1 is the ADK (common files) path, as getVismaVariant takes it; Parameter2 the

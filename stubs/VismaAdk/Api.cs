@@ -5,11 +5,16 @@
 // open/create/set/add/find/update/get work against that store. Its own rules: a field's type is
 // the type of the value it holds (unset fields are strings); AdkAdd numbers an empty field 0 as the
 // highest number + 1 and stamps field TimestampField; finds search field 0, or TimestampField
-// under SortOnDateStamp; lRc 79 means no (more) records.
+// under SortOnDateStamp; lRc 79 means no (more) records. A run hands it records as files in the
+// company folder (the path given to AdkOpen2): <db>.json, a JSON array of records, each an object
+// of field number -> value (text, number, true/false), e.g. 0.json [{"0":"1001","1":"Bygg AB"}].
+// At each open a new or changed file replaces that database's records, stamped with its time.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
+using System.IO;
 using System.Linq;
+using Newtonsoft.Json.Linq;
 
 namespace AdkNetWrapper
 {
@@ -37,6 +42,7 @@ namespace AdkNetWrapper
 
         static readonly Dictionary<string, Dictionary<int, List<Rec>>> companies = new Dictionary<string, Dictionary<int, List<Rec>>>(StringComparer.OrdinalIgnoreCase);
         static readonly Dictionary<int, object> handles = new Dictionary<int, object>();
+        static readonly Dictionary<string, DateTime> loaded = new Dictionary<string, DateTime>();
         static string open;
         static int lastHandle;
 
@@ -48,6 +54,19 @@ namespace AdkNetWrapper
         {
             open = companyPath ?? "";
             if (!companies.ContainsKey(open)) companies[open] = new Dictionary<int, List<Rec>>();
+            if (Directory.Exists(open))
+                foreach (var file in Directory.GetFiles(open, "*.json"))
+                {
+                    var stamp = File.GetLastWriteTime(file);
+                    if (!int.TryParse(Path.GetFileNameWithoutExtension(file), out var db) || loaded.TryGetValue(file, out var t) && t == stamp) continue;
+                    loaded[file] = stamp;
+                    companies[open][db] = JArray.Parse(File.ReadAllText(file)).OfType<JObject>().Select(o => new Rec
+                    {
+                        Db = db,
+                        F = o.Properties().Where(p => p.Value.Type != JTokenType.Null).ToDictionary(p => int.Parse(p.Name), p => p.Value.Type == JTokenType.Integer || p.Value.Type == JTokenType.Float
+                            ? p.Value.ToObject<double>() : p.Value.Type == JTokenType.Boolean ? (object)p.Value.ToObject<bool>() : p.Value.Type == JTokenType.Date ? p.Value.ToObject<DateTime>() : p.Value.ToString())
+                    }).Select(r => { if (!r.F.ContainsKey(TimestampField)) r.F[TimestampField] = stamp; return r; }).ToList();
+                }
             return E(0);
         }
 

@@ -151,7 +151,7 @@ namespace ZalsaLio.ExternalSync.FTP.Export
                         using (var sftp = new SftpClient(host, _config.Username, _config.Password))
                         {
                             sftp.Connect();
-                            sftp.Delete(fileName);
+                            File.Delete(fileName);
                             sftp.Disconnect();
                         }
 

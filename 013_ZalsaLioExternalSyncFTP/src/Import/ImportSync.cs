@@ -73,7 +73,7 @@ namespace ZalsaLio.ExternalSync.FTP.Import
                 {
                     if (Regex.IsMatch(file.FullName, _config.Predicate.WildCardToRegular()))
                     {
-                        var fileToDownload = _config.FromUrl + file.FullName;
+                        var fileToDownload = file.FullName;
                         _logger.LogError($@"SFTP import - downloading file: {fileToDownload}");
                         DownloadFileSftp(fileToDownload, _config.ToFolder ?? string.Empty, _config.Username, _config.Password);
                         PostProcessSftp(fileToDownload, _config.PostProcessAction);
@@ -237,7 +237,7 @@ namespace ZalsaLio.ExternalSync.FTP.Import
                 if (Directory.Exists(targetFolder))
                 {
                     using var localFile = new FileStream(Path.Combine(Path.GetFullPath(targetFolder), Path.GetFileName(fileName)), FileMode.Create);
-                    sftp.DownloadFile(Path.GetFileName(fileName), localFile);
+                    sftp.DownloadFile(fileName, localFile);
                 }
 
                 sftp.Disconnect();
