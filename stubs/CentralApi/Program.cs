@@ -1,7 +1,10 @@
 // A stand-in for the product's central and admin web APIs, for running the program on this machine. It is no
 // part of the product. One process answers on two loopback ports (the api_central / api_admin seed rows):
 //   central (--central, 5081): records each request and answers "OK" to the program's `?todo=...` calls
-//     (the hourly `todo=insertserviceip&sqlserver=..&database=..&group=..` registration); 404 to anything else.
+//     (the hourly `todo=insertserviceip&sqlserver=..&database=..&group=..` registration), and serves the central mail
+//     box (028 CentralMailRepository) from the mails a run drops in DATA/mails/<id>.eml: api.asp?action=getmails
+//     lists the ids not yet marked ("1,2,"), getmailblob&id= gives a mail's bytes, setprocessed/setrejected&id= move
+//     it to DATA/mails/processed/ or rejected/ (a mail marked both ends in rejected/); 404 to anything else.
 //   admin (--admin, 5082), as TorraNor.vb and 037 call it:
 //     GET  api/melroro-service/remote-commands?SystemId=1&Group=1&IsExecuted=false  the queued, unexecuted commands
 //     POST api/melroro-service/remote-commands?SystemId=1&Group=1&CommandType=1     queues a command (1 = shut down)
@@ -35,6 +38,23 @@ app.Run(async ctx =>
     if (isCentral)
     {
         if (req.Query.ContainsKey("todo")) { await ctx.Response.WriteAsync("OK"); return; }
+        string mails = Path.Combine(Path.GetFullPath(opt["--data"]), "mails"), id = Regex.Replace(Q("id"), @"\D", "");
+        string Mail(string id) => new[] { "", "processed", "rejected" }.Select(d => Path.Combine(mails, d, id + ".eml")).FirstOrDefault(File.Exists);
+        if (path == "api.asp" && Q("action") == "getmails")
+        {
+            var ids = Directory.Exists(mails) ? Directory.GetFiles(mails, "*.eml").Select(Path.GetFileNameWithoutExtension).Where(n => n.All(char.IsDigit)).OrderBy(int.Parse) : Enumerable.Empty<string>();
+            await ctx.Response.WriteAsync(string.Concat(ids.Select(n => n + ",")));
+            return;
+        }
+        if (path == "api.asp" && Q("action") == "getmailblob" && Mail(id) is string blob) { await ctx.Response.Body.WriteAsync(File.ReadAllBytes(blob)); return; }
+        if (path == "api.asp" && Q("action") is "setprocessed" or "setrejected" && Mail(id) is string file)
+        {
+            string to = Path.Combine(mails, Q("action")[3..], id + ".eml");
+            Directory.CreateDirectory(Path.GetDirectoryName(to)!);
+            if (file != to) File.Move(file, to, true);
+            await ctx.Response.WriteAsync("OK");
+            return;
+        }
     }
     else if (path == "api/melroro-service/remote-commands" && req.Method == "GET")
     {
