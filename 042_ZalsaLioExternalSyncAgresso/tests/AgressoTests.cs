@@ -63,10 +63,10 @@ namespace ZalsaLio.ExternalSync.Agresso.Tests
             int company = Rnd.Next(100000, int.MaxValue);
             var dir = Folder();
             var job = Queue(company, 7, "<id>55</id><str_no>C1</str_no><str_workingsite>Site</str_workingsite><str_project>P1</str_project><int_status>4</int_status>"
-                + "<time_created>2025-03-10T08:00:00</time_created><time_modified>2025-03-11T09:30:00</time_modified><int_custom2>2</int_custom2><int_custom3>3</int_custom3><int_custom5>5</int_custom5>");
+                + "<time_created>2025-03-10T08:00:00</time_created><time_modified>2025-03-11T21:30:00</time_modified><int_custom2>2</int_custom2><int_custom3>3</int_custom3><int_custom5>5</int_custom5>");
             Assert.NotNull(Run(206, company, c => { c.str_parameter1 = "CL"; c.str_parameter2 = "N"; c.str_parameter3 = "user1"; c.str_parameter4 = dir; c.str_parameter6 = "S"; }).time_sync);
             var line = File.ReadAllLines(Path.Combine(dir, "S_55.txt"), Encoding.GetEncoding(1252))[1].Split('\t');
-            Assert.Equal(new[] { "CL", "Site", "55" }, line.Take(3));
+            Assert.Equal(new[] { "CL", "Site", "55", "2025-03-11 21:30:00" }, line.Take(4));
             Assert.Equal(new[] { "202502", DateTime.Now.ToString("yyyyMM"), "C", "user1", "5", "2", "3", "", "P1", "C1" }, line.Skip(4));
             using (var db = Db()) Assert.NotNull(db.ExternalSyncs.Single(x => x.id == job.id).time_completed);
         }

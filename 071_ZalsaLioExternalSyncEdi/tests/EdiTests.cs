@@ -66,6 +66,31 @@ namespace ZalsaLio.ExternalSync.Edi.Tests
         }
 
         [Fact]
+        public void OnninenNoteImportReadsTheFoldedCp1252NoteWithAllItsContactsAndLeavesAnotherCustomersNote()
+        {
+            int company = Rnd.Next(100000, int.MaxValue);
+            var order = "N" + company;
+            string Onninen(string customer) => "UNA:+.? 'UNH+1+ORDRSP:D:96A:UN'BGM+231+1'DTM+137:20260302:102'RFF+VN:" + order + "'RFF+ON:M2'NAD+BY+\r\n"
+                + customer + "::9'NAD+SU+7300001::9++Onninen AB'CTA+OC+:Anna'CTA+OC+:Bo'LIN+1'PIA+5+K" + order + ":SA'IMD+F++:::Kabelrör 'QTY+21:4:M'PRI+AAA:2.25'UNS+S'UNT+12+1'";
+            var folder = Folder();
+            File.WriteAllText(Path.Combine(folder, "other.edi"), Onninen("C9"), System.Text.Encoding.GetEncoding(1252));
+            File.WriteAllText(Path.Combine(folder, "note.edi"), Onninen("C1"), System.Text.Encoding.GetEncoding(1252));
+            var config = new ExternalSyncConfig { ResourceType = 242, Company = company, Parameter1 = "c1", Parameter2 = folder };
+
+            Assert.True(Strategy().Create(config).Run().Changes);
+
+            Assert.Equal(new[] { "other.edi" }, Directory.GetFiles(folder).Select(Path.GetFileName));
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
+            {
+                var note = db.edinote.Single(x => x.int_company == company);
+                Assert.Equal((order, "M2", "Anna, Bo", "Onninen AB"), (note.str_ordernumber, note.str_ordermarking, note.str_reference, note.str_suppliername));
+                var line = db.edinote_line.Single(x => x.int_edinote == note.id);
+                Assert.Equal(("K" + order, "Kabelrör", (decimal?)4, (decimal?)2.25m, "M"), (line.str_article_no, line.str_name, line.dec_quantity, line.dec_pricebuy, line.str_unit));
+            }
+            Directory.Delete(folder, true);
+        }
+
+        [Fact]
         public void PriceImportStoresArticlesWithTheirDiscountAndTheSuppliersPriceList()
         {
             var company = Rnd.Next(100000, int.MaxValue);

@@ -34,7 +34,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Export
                     var workorder = xx.Root.Deserialize<ZalsaLio.EntityFramework.Export.Models.Workorder.Workorder>();
                     // FFF drops trailing zero fractions, so milliseconds may print with fewer than
                     // three digits.
-                    var dateTimeFormat = "yyyy-MM-dd hh:mm:ss.FFF";
+                    var dateTimeFormat = "yyyy-MM-dd HH:mm:ss.FFF";
                     var dateRangeFormat = "yyyyMM";
                     var delimiter = "\t";
                     var lineClient = syncConfig.str_parameter1;
