@@ -132,8 +132,8 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
             {
                 return new CloudConvertConverterV2(new CloudConvertV2Api(
                         Config.CloudConvertApikey,
-                        "https://api.cloudconvert.com/v2",
-                        "https://sync.api.cloudconvert.com/v2"
+                        ZalsaLio.Core.Types.OutsideHost.Url("https://api.cloudconvert.com/v2"),
+                        ZalsaLio.Core.Types.OutsideHost.Url("https://sync.api.cloudconvert.com/v2")
                 ));
             }
 

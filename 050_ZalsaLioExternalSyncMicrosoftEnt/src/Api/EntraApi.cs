@@ -18,7 +18,7 @@ namespace ZalsaLio.ExternalSync.MicrosoftEntra.Api;
 /// </summary>
 public class EntraApi : IEntraApi
 {
-    private const string BaseUrl = "https://graph.microsoft.com/v1.0/";
+    private static readonly string BaseUrl = ZalsaLio.Core.Types.OutsideHost.Url("https://graph.microsoft.com/v1.0/");
     /// <summary>
     /// Graph returns only the fields listed here, so any UserModel property outside this list stays
     /// null.
@@ -76,7 +76,7 @@ public class EntraApi : IEntraApi
 
     private string GetAuthenticationUrl()
     {
-        return $"https://login.microsoftonline.com/{_config.TenantId}/oauth2/v2.0/token";
+        return ZalsaLio.Core.Types.OutsideHost.Url($"https://login.microsoftonline.com/{_config.TenantId}/oauth2/v2.0/token");
     }
 
     private async Task<string> GetToken(CancellationToken cancellationToken)

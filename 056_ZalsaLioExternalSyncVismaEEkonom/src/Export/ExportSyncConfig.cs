@@ -9,8 +9,8 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.Export
         /// Fixed hosts, exposed separately from BaseUrl and IdentityBaseUrl, which come from the
         /// config parameters.
         /// </summary>
-        public const string SPIRIS_BASE_URL = "https://vlsapi.vismaonline.com";
-        public const string AUTH_BASE_URL = "https://identity.vismaonline.com";
+        public static readonly string SPIRIS_BASE_URL = ZalsaLio.Core.Types.OutsideHost.Url("https://vlsapi.vismaonline.com");
+        public static readonly string AUTH_BASE_URL = ZalsaLio.Core.Types.OutsideHost.Url("https://identity.vismaonline.com");
 
         private readonly ExternalSyncConfig _config;
 

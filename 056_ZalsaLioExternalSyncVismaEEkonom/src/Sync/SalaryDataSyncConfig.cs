@@ -6,8 +6,8 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.Sync
 {
     public class SalaryDataSyncConfig
     {
-        public const string API_BASE_URL = @"https://vlsapi.vismaonline.com";
-        public const string AUTH_BASE_URL = @"https://identity.vismaonline.com";
+        public static readonly string API_BASE_URL = ZalsaLio.Core.Types.OutsideHost.Url(@"https://vlsapi.vismaonline.com");
+        public static readonly string AUTH_BASE_URL = ZalsaLio.Core.Types.OutsideHost.Url(@"https://identity.vismaonline.com");
 
         /// <summary>
         /// Builds the config from the generic sync row. A missing company, client id or client
