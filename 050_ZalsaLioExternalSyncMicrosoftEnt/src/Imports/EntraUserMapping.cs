@@ -12,7 +12,7 @@ namespace ZalsaLio.ExternalSync.MicrosoftEntra.Imports
     /// id field both come from the user's Id, so repeated imports of the same user carry the same
     /// key.
     /// </summary>
-    internal class EntraUserMapping : ISalesmanDynamicMappingModel<UserModel>
+    internal class EntraUserMapping : ISalesmanDynamicMappingModel<UserModel>, ISalesmanExternalReferenceLookup
     {
         public EntraUserMapping(UserModel salesman)
         {
