@@ -896,3 +896,11 @@ SELECT v.id, v.int_documentno, v.str_type, v.int_company, v.time_date, v.str_inf
   v.str_project, v.str_dim3, v.str_dim4, v.str_dim5, v.str_dim6, v.str_dim7, v.str_verification
 FROM [dbo].[imported_voucher] v;
 GO
+-- Distance in meters between two positions (degrees) along the earth's surface (haversine, mean radius 6371 km);
+-- 020's trip summariser measures trips with it.
+CREATE FUNCTION [dbo].[distance_meters] (@lat1 FLOAT, @lon1 FLOAT, @lat2 FLOAT, @lon2 FLOAT) RETURNS FLOAT
+AS
+BEGIN
+  RETURN 2 * 6371000 * ASIN(SQRT(POWER(SIN(RADIANS(@lat2 - @lat1) / 2), 2) + COS(RADIANS(@lat1)) * COS(RADIANS(@lat2)) * POWER(SIN(RADIANS(@lon2 - @lon1) / 2), 2)))
+END
+GO

@@ -42,7 +42,7 @@ Partial Public Class rekylgpsserver
             Using client = New WebClient()
                 client.Encoding = Encoding.UTF8
                 client.Headers.Add(HttpRequestHeader.Authorization, $"Basic {credentialString}")
-                Dim result = JObject.Parse(client.DownloadString(String.Format("https://admin.gps-timezone.example/api/gps/utc-offset?latitude={0}&longitude={1}&timestamp={2}", Replace(dec_latitude, ",", "."), Replace(dec_longitude, ",", "."), time_timestamp)))
+                Dim result = JObject.Parse(client.DownloadString(String.Format(ZalsaLio.Core.Types.OutsideHost.Url("https://admin.gps-timezone.example/api/gps/utc-offset?latitude={0}&longitude={1}&timestamp={2}"), Replace(dec_latitude, ",", "."), Replace(dec_longitude, ",", "."), time_timestamp)))
                 offset = CInt(result.Item("offset"))
             End Using
         Catch
@@ -109,10 +109,10 @@ Partial Public Class rekylgpsserver
 
                     Dim str_address As String = "null"
                     Dim dec_latitude As String = "0"
-                    If str(13) <> "" Then dec_latitude = Replace(str(13), ".", ",")
+                    If str(13) <> "" Then dec_latitude = Val(str(13))
                     Dim dec_longitude As String = "0"
-                    If str(14) <> "" Then dec_longitude = Replace(str(14), ".", ",")
-                    Dim dec_speed As String = str(11)
+                    If str(14) <> "" Then dec_longitude = Val(str(14))
+                    Dim dec_speed As String = If(str(11) <> "", CStr(Val(str(11))), "")
                     Dim dec_course As String = "0"
                     Dim str_battery As String = "null"
                     Dim int_altitude As String = "-" & str(8)

@@ -12,6 +12,30 @@ Partial Public Class rekylgpsserver
     Private Shared minimumcoordinateradiusmeters As Decimal
     Private Shared lastDeleteStopwatch As Stopwatch = Stopwatch.StartNew()
 
+    ''' <summary>
+    ''' Gives the server the settings the program reads with its others (022's
+    ''' ReadSystemConfiguration) and empty unit, rejection and trigger tables. The program then runs
+    ''' GPSServer and AddressLookup on threads of their own and calls StopServer when it ends.
+    ''' </summary>
+    Public Sub New(dsn As String, systemid As String, port As Integer, adminEmail As String, smtpserver As String, smtpserver_username As String, smtpserver_password As String, exportcoords As Boolean, adjustmenttolerancemeters As Integer, addressCacheCoordOffset As Decimal, maximumaverageheadingdeviation As Decimal, minimumcoordinateradiusmeters As Decimal)
+        rekylgpsserver.DSN = dsn
+        rekylgpsserver.systemid = systemid
+        GPS_PORT = port
+        rekylgpsserver.adminEmail = adminEmail
+        rekylgpsserver.smtpserver = smtpserver
+        rekylgpsserver.smtpserver_username = smtpserver_username
+        rekylgpsserver.smtpserver_password = smtpserver_password
+        rekylgpsserver.exportcoords = exportcoords
+        rekylgpsserver.adjustmenttolerancemeters = adjustmenttolerancemeters
+        rekylgpsserver.addressCacheCoordOffset = addressCacheCoordOffset
+        rekylgpsserver.maximumaverageheadingdeviation = maximumaverageheadingdeviation
+        rekylgpsserver.minimumcoordinateradiusmeters = minimumcoordinateradiusmeters
+        gpsunitdata = New Hashtable()
+        rejectedgpslist = New Hashtable()
+        triggerList = New Hashtable()
+        Stopped = False
+    End Sub
+
     ''' <summary>One byte; a unit that closed the connection ends the read with a SocketException.</summary>
     Public Shared Function readByteInteger(ByRef socket As Socket) As Integer
         Dim b(0) As Byte
@@ -80,6 +104,10 @@ Partial Public Class rekylgpsserver
         Finally
             conn.Close()
         End Try
+        ' A vehicle's fix also goes to the Zennoto export (045) when the server exports coordinates.
+        If exportcoords AndAlso int_vehicle > 0 AndAlso IsNumeric(dec_latitude) AndAlso IsNumeric(dec_longitude) AndAlso IsDate(timestamp) Then
+            ZalsaLio.ExternalSync.Zennoto.Service.Instance.Add(CDbl(dec_longitude), CDbl(dec_latitude), If(IsNumeric(dec_speed), CDbl(dec_speed), 0), If(IsNumeric(dec_heading), CDbl(dec_heading), 0), CStr(int_vehicle), CDate(timestamp))
+        End If
     End Sub
 
     Private Shared Function sqlNumber(value As String) As Object

@@ -72,6 +72,14 @@ Module MelroroCommon
     Public report_query_timeout As Integer = 300
     Public report_query_timeout_chat As Integer = 60
     Public report_result_path As String = ""
+    ' The GPS server (020's rekylgpsserver): its port (0 leaves it off), its Zennoto export and its
+    ' trip rules; the heading default rejects no trip.
+    Public gps_port As Integer
+    Public gps_exportcoords As Boolean
+    Public gps_adjustmenttolerancemeters As Integer
+    Public gps_addresscachecoordoffset As Decimal
+    Public gps_maximumaverageheadingdeviation As Decimal = 180
+    Public gps_minimumcoordinateradiusmeters As Decimal
     ' A field, since it is passed by reference to Interlocked and Volatile.
     Public activeWorkers As Integer
 
@@ -148,6 +156,12 @@ Module MelroroCommon
         report_query_timeout_chat = Val(s("report_query_timeout_chat", report_query_timeout_chat))
         report_result_path = s("report_result_path", report_result_path)
         sync_debug = s("sync_debug", "0") = "1"
+        gps_port = Val(s("gps_port", "0"))
+        gps_exportcoords = s("gps_exportcoords", "0") = "1"
+        gps_adjustmenttolerancemeters = Val(s("gps_adjustmenttolerancemeters", "0"))
+        gps_addresscachecoordoffset = Val(s("gps_addresscachecoordoffset", "0"))
+        gps_maximumaverageheadingdeviation = Val(s("gps_maximumaverageheadingdeviation", "180"))
+        gps_minimumcoordinateradiusmeters = Val(s("gps_minimumcoordinateradiusmeters", "0"))
         Using cmd As New SqlCommand("select top 1 str_quicklogin_hash from salesman where str_username = @name", connection)
             cmd.Parameters.AddWithValue("@name", "system")
             system_hash = If(TryCast(cmd.ExecuteScalar(), String), "")

@@ -32,9 +32,10 @@ End Class
 ''' </summary>
 Public Class TorraNor
     Dim melroroSyncServiceThread As Thread
+    Dim gpsServer As ZalsaLio.rekylgpsserver
     Private Sub TorraNor_FormClosed(sender As Object, e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
         ' Closing the window runs the same shutdown as the button: flush the log, stop the sync
-        ' thread, close Adk, end the process.
+        ' thread and the GPS server, close Adk, end the process.
         Avsluta_Click(Nothing, Nothing)
     End Sub
     Private Sub TorraNor_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -132,6 +133,19 @@ Public Class TorraNor
                 }
                 ct_cleaner.Start()
                 Log.Information("Started cleanermainloop")
+                ' The GPS server (020) when a port is set: its accept loop and its trip summariser.
+                If gps_port > 0 Then
+                    gpsServer = New ZalsaLio.rekylgpsserver(dsn, systemid, gps_port, adminEmailSystemManager, smtpserver, smtpserver_username, smtpserver_password, gps_exportcoords, gps_adjustmenttolerancemeters, gps_addresscachecoordoffset, gps_maximumaverageheadingdeviation, gps_minimumcoordinateradiusmeters)
+                    For Each loopBody In New ThreadStart() {AddressOf gpsServer.GPSServer, AddressOf gpsServer.AddressLookup}
+                        Dim ctGps As New Thread(loopBody) With {
+                            .CurrentCulture = myCulture,
+                            .CurrentUICulture = myCulture,
+                            .IsBackground = True
+                        }
+                        ctGps.Start()
+                    Next
+                    Log.Information("Started GPS server")
+                End If
 
                 ' Run Background workers 
                 ZalsaLio.ExternalSync.Postmark.Startup.Run(dsn)
@@ -276,6 +290,7 @@ Public Class TorraNor
             melroroSyncServiceThread.Abort()
             melroroSyncServiceThread.Join()
         End If
+        If gpsServer IsNot Nothing Then gpsServer.StopServer()
         ' Adk close errors are ignored so End is always reached.
         Try
             AdkNet4Wrapper.Api.AdkClose()

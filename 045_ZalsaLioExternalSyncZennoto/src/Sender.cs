@@ -15,7 +15,7 @@ namespace ZalsaLio.ExternalSync.Zennoto
         /// <summary>
         /// The producer and channel ids are appended as path segments to build the POST address.
         /// </summary>
-        private const string BASE_URL = "http://datayard.zennoto.se/datayard/api/data/save/";
+        private static readonly string BASE_URL = ZalsaLio.Core.Types.OutsideHost.Url("http://datayard.zennoto.se/datayard/api/data/save/");
         private const string PRODUCER_ID = "<PRODUCER_ID>";
         private const string CHANNEL_UID = "<CHANNEL_UID>";
         private const string SUCCESS_CODE = "SUCCESS";

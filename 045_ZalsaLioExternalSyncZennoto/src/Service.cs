@@ -26,9 +26,9 @@ namespace ZalsaLio.ExternalSync.Zennoto
 
         private Service()
         {
-            // Exports go to the local log file; the REST Sender is used only if it is constructed
-            // here.
-            _sender = new LogFileSender();
+            // Exports go to zennoto's REST api; LogFileSender is the debug sender that writes them to
+            // a local file instead.
+            _sender = new Sender();
             _store = new Store();
             _isRunning = false;
         }

@@ -215,6 +215,13 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
                 foreach (var n in d.Objects) Run1("DROP " + (d is DropTableStatement ? "TABLE" : "VIEW") + " IF EXISTS " + Tr.Name(n));
                 schema.Clear();
                 break;
+            case CreateFunctionStatement f when f.ReturnType is ScalarFunctionReturnType && f.StatementList?.Statements is [ReturnStatement { Expression: { } ret }]:
+                // A scalar function that returns one expression: kept translated, with its parameters, for calls to inline.
+                Run1("CREATE TABLE IF NOT EXISTS __tsql_functions(name TEXT COLLATE NOCASE PRIMARY KEY, params TEXT, body TEXT)");
+                using (var c = Cmd("INSERT OR REPLACE INTO __tsql_functions VALUES (@__n, @__p, @__b)", ("@__n", f.Name.BaseIdentifier.Value),
+                    ("@__p", string.Join(",", f.Parameters.Select(x => x.VariableName.Value.ToLowerInvariant()))), ("@__b", tr.Gen(ret))))
+                    c.ExecuteNonQuery();
+                break;
             case TruncateTableStatement t:
                 Run1("DELETE FROM " + Tr.Name(t.TableName));
                 break;
@@ -270,6 +277,14 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
             };
         }
         Result(names, types, rows);
+    }
+
+    /// <summary>A scalar function of the schema: its parameters and its translated expression, or null.</summary>
+    public (string[] pars, string body)? Function(string name)
+    {
+        if (Scalar("SELECT count(*) FROM sqlite_master WHERE name = '__tsql_functions'") is not 1L) return null;
+        var r = Rows("SELECT params, body FROM __tsql_functions WHERE name = @__n", out _, out _, ("@__n", name));
+        return r.Count == 0 ? null : (((string)r[0][0]).Split(','), (string)r[0][1]);
     }
 
     public string VarType(string name) => vtypes.TryGetValue(name.ToLowerInvariant(), out var t) ? t : null;
@@ -370,6 +385,8 @@ static class Funcs
         c.CreateFunction("tsql_format", (object v, string f) =>
             v is null or DBNull ? null : v is long l ? l.ToString(f, Inv) : v is double d ? d.ToString(f, Inv) : ParseDate(v, -1) is { } dt ? dt.ToString(f, Inv)
             : double.TryParse(v.ToString(), NumberStyles.Float, Inv, out var n) ? n.ToString(f, Inv) : v.ToString());
+        c.CreateFunction("tsql_dtsub", (object a, object b) => ParseDate(a, -1) is not { } d || b is null or DBNull ? null : Session.Fmt(d - (Num(b, out var n) ? TimeSpan.FromDays(n)
+            : TimeSpan.TryParse(b.ToString(), Inv, out var t) ? t : ParseDate(b, -1) is { } e ? e - new DateTime(1900, 1, 1) : TimeSpan.Zero)));
         c.CreateFunction("tsql_replicate", (string s, long n) => s == null ? null : string.Concat(Enumerable.Repeat(s, (int)Math.Max(0, n))));
         c.CreateFunction("tsql_isnumeric", (object v) => Num(v, out _) ? 1L : 0L);
         c.CreateFunction("newid", () => Guid.NewGuid().ToString().ToUpperInvariant());

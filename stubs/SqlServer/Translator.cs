@@ -33,7 +33,7 @@ sealed class Tr : TSqlFragmentVisitor
         }
         if (f is NamedTableReference or VariableTableReference or QuerySpecification or FunctionCall or CastCall or ConvertCall
             or TryCastCall or TryConvertCall or LeftFunctionCall or RightFunctionCall or ParameterlessCall or GlobalVariableExpression
-            or ColumnReferenceExpression or BinaryExpression { BinaryExpressionType: BinaryExpressionType.Add } && f.FirstTokenIndex >= 0)
+            or ColumnReferenceExpression or BinaryExpression { BinaryExpressionType: BinaryExpressionType.Add or BinaryExpressionType.Subtract } && f.FirstTokenIndex >= 0)
         {
             rw.Add(f);
             if (!starts.TryGetValue(f.FirstTokenIndex, out var l)) starts[f.FirstTokenIndex] = l = new();
@@ -105,6 +105,8 @@ sealed class Tr : TSqlFragmentVisitor
             case BinaryExpression b:
                 {
                     string l = Gen(b.FirstExpression), r = Gen(b.SecondExpression), tl = TypeOf(b.FirstExpression), tr = TypeOf(b.SecondExpression);
+                    // date - x: x as a datetime from 1900-01-01 (a number is days, '00:00:30' thirty seconds)
+                    if (b.BinaryExpressionType == BinaryExpressionType.Subtract) return IsDate(tl) ? "tsql_dtsub(" + l + ", " + r + ")" : l + " - " + r;
                     if (IsStr(tl) || IsStr(tr)) return "(" + l + ") || (" + r + ")";
                     if (tl != null && tr != null) return l + " + " + r;
                     return "tsql_add(" + l + ", " + r + ")";
@@ -239,6 +241,9 @@ sealed class Tr : TSqlFragmentVisitor
                     "engineedition" => "3", "productversion" => "'11.0.7001.0'", "edition" => "'Developer Edition (64-bit)'", "productlevel" => "'SP4'", _ => "NULL"
                 };
         }
+        // dbo.f(...): a scalar function of the schema, inlined with its arguments in place of its parameters
+        if (fc.CallTarget != null && s.Function(fc.FunctionName.Value) is { } uf)
+            return "(" + System.Text.RegularExpressions.Regex.Replace(uf.body, @"@\w+", m => Array.IndexOf(uf.pars, m.Value) is var i and >= 0 ? "(" + A(i) + ")" : m.Value) + ")";
         return Raw(fc);
     }
 
@@ -297,6 +302,7 @@ sealed class Tr : TSqlFragmentVisitor
         return (p[0], p.Length > 1 && p[1] != "" ? p[1] : null, p.Length > 2 ? p[2] : null);
     }
 
+    static bool IsDate(string t) => t != null && Split(t).n is "datetime" or "datetime2" or "smalldatetime" or "date";
     static bool IsStr(string t) => t != null && Split(t).n is "char" or "varchar" or "nchar" or "nvarchar" or "text" or "ntext" or "xml" or "uniqueidentifier";
 
     public static bool Known(string t) => t != null && t is not ("INTEGER" or "REAL" or "TEXT" or "BLOB" or "NUMERIC") && t.Length > 0;
@@ -328,6 +334,7 @@ sealed class Tr : TSqlFragmentVisitor
             case BinaryExpression b:
                 {
                     string l = TypeOf(b.FirstExpression), r = TypeOf(b.SecondExpression);
+                    if (b.BinaryExpressionType == BinaryExpressionType.Subtract && IsDate(l)) return l;
                     if (IsStr(l) || IsStr(r)) return "nvarchar_max";
                     if (l == null || r == null) return l ?? r;
                     int il = Array.IndexOf(Prec, Split(l).n), ir = Array.IndexOf(Prec, Split(r).n);

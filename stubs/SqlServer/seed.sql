@@ -17,3 +17,8 @@ INSERT INTO [dbo].[meta_setting] ([str_property], [str_value], [time_created], [
   (N'report_max_workers', N'1', GETDATE(), GETDATE()),
   (N'system_basepath_web', N'../web/', GETDATE(), GETDATE()),
   (N'system_postmark_api_url', N'http://127.0.0.1:5081/postmark', GETDATE(), GETDATE());
+-- The GPS server's port on this machine (the start command moves it with the other ports) and its export of
+-- vehicles' positions to Zennoto (stubs/OutsideApis).
+INSERT INTO [dbo].[meta_setting] ([str_property], [str_value], [time_created], [time_modified]) VALUES
+  (N'gps_port', N'5090', GETDATE(), GETDATE()),
+  (N'gps_exportcoords', N'1', GETDATE(), GETDATE());
