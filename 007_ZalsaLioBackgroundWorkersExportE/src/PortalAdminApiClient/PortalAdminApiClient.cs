@@ -5,6 +5,7 @@ using System.Text;
 using System.Threading.Tasks;
 using Microsoft.Extensions.Logging;
 using Newtonsoft.Json;
+using ZalsaLio.Core.Types;
 using ZalsaLio.BackgroundWorkers.ExportEnvironments.PortalAdminApiClient.Request;
 using ZalsaLio.BackgroundWorkers.ExportEnvironments.PortalAdminApiClient.Response;
 
@@ -170,7 +171,7 @@ public class PortalAdminApiClient : IPortalAdminApiClient
 
     private async Task<TResponse> Get<TResponse>(string url)
     {
-        var request = new HttpRequestMessage(HttpMethod.Get, url);
+        var request = new HttpRequestMessage(HttpMethod.Get, OutsideHost.Url(url));
         request.Headers.Add("X-Requesting-System", "REKYL");
         request.Headers.Add("accept", "application/json");
         request.Headers.Authorization = new System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", _token);
@@ -220,7 +221,7 @@ public class PortalAdminApiClient : IPortalAdminApiClient
 
     private async Task<TResponse> Post<T, TResponse>(string url, T request)
     {
-        var message = new HttpRequestMessage(HttpMethod.Post, url);
+        var message = new HttpRequestMessage(HttpMethod.Post, OutsideHost.Url(url));
         var requestContent = JsonConvert.SerializeObject(request);
         message.Content = new StringContent(requestContent, Encoding.UTF8, "application/json");
         message.Headers.Add("X-Requesting-System", "REKYL");
@@ -274,7 +275,7 @@ public class PortalAdminApiClient : IPortalAdminApiClient
 
     private async Task PutWithoutResponse<T>(string url, T request)
     {
-        var message = new HttpRequestMessage(HttpMethod.Put, url);
+        var message = new HttpRequestMessage(HttpMethod.Put, OutsideHost.Url(url));
         var requestContent = JsonConvert.SerializeObject(request);
         message.Content = new StringContent(requestContent, Encoding.UTF8, "application/json");
         message.Headers.Add("X-Requesting-System", "REKYL");
@@ -328,7 +329,7 @@ public class PortalAdminApiClient : IPortalAdminApiClient
 
     private async Task PostWithoutResponse<T>(string url, T request)
     {
-        var message = new HttpRequestMessage(HttpMethod.Post, url);
+        var message = new HttpRequestMessage(HttpMethod.Post, OutsideHost.Url(url));
         var requestContent = JsonConvert.SerializeObject(request);
         message.Content = new StringContent(requestContent, Encoding.UTF8, "application/json");
         message.Headers.Add("X-Requesting-System", "REKYL");
@@ -385,7 +386,7 @@ public class PortalAdminApiClient : IPortalAdminApiClient
     /// </summary>
     private async Task Delete(string url)
     {
-        var request = new HttpRequestMessage(HttpMethod.Delete, url);
+        var request = new HttpRequestMessage(HttpMethod.Delete, OutsideHost.Url(url));
         request.Headers.Add("X-Requesting-System", "REKYL");
         request.Headers.Authorization = new System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", _token);
 
