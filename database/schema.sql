@@ -711,7 +711,7 @@ CREATE TABLE [dbo].[vehicle] ([id] INT IDENTITY(1,1) NOT NULL PRIMARY KEY, [str_
   [str_customtext24] NVARCHAR(MAX) NULL, [str_customtext25] NVARCHAR(MAX) NULL, [str_customtext26] NVARCHAR(MAX) NULL,
   [str_customtext27] NVARCHAR(MAX) NULL, [str_customtext28] NVARCHAR(MAX) NULL, [str_customtext29] NVARCHAR(MAX) NULL,
   [str_customtext30] NVARCHAR(MAX) NULL, [str_external_id] NVARCHAR(MAX) NULL, [str_external_system] NVARCHAR(MAX) NULL,
-  [dec_autopass_discount] DECIMAL(18,2) NULL, [int_gps_fee_pricelist_norway] INT NULL);
+  [dec_autopass_discount] DECIMAL(18,2) NULL, [int_gps_fee_pricelist_norway] INT NULL, [int_co2perkm] INT NULL);
 CREATE TABLE [dbo].[workorder] ([Id] INT IDENTITY(1,1) NOT NULL PRIMARY KEY, [int_project0] INT NULL, [int_project1] INT NULL,
   [int_project2] INT NULL, [int_company] INT NULL, [str_workingsite] NVARCHAR(MAX) NULL, [str_comment] NVARCHAR(MAX) NULL,
   [int_status] INT NOT NULL, [time_start] DATETIME NULL, [time_end] NVARCHAR(MAX) NULL, [time_created] DATETIME NULL,

@@ -177,7 +177,7 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
             case SetCommandStatement sc:
                 foreach (var g in sc.Commands.OfType<GeneralSetCommand>())
                     if (g.CommandType == GeneralSetCommandType.DateFirst) DateFirst = int.Parse(((Literal)g.Parameter).Value);
-                    else if (g.CommandType == GeneralSetCommandType.Language) DateFirst = ((Literal)g.Parameter).Value.Trim('\'').ToLowerInvariant() is "us_english" or "english" ? 7 : 1;
+                    else if (g.CommandType == GeneralSetCommandType.Language) DateFirst = (Language = ((Literal)g.Parameter).Value.Trim('\'').ToLowerInvariant()) is "us_english" or "english" ? 7 : 1;
                 break;
             case SetIdentityInsertStatement or SetTransactionIsolationLevelStatement or UseStatement or PrintStatement or SetRowCountStatement
                 or GrantStatement or AlterTableSetStatement or DropIndexStatement or AlterTableConstraintModificationStatement or CreateSchemaStatement or SetOnOffStatement:
@@ -215,7 +215,7 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
                 foreach (var n in d.Objects) Run1("DROP " + (d is DropTableStatement ? "TABLE" : "VIEW") + " IF EXISTS " + Tr.Name(n));
                 schema.Clear();
                 break;
-            case CreateFunctionStatement f when f.ReturnType is ScalarFunctionReturnType && f.StatementList?.Statements is [ReturnStatement { Expression: { } ret }]:
+            case CreateFunctionStatement f when f.ReturnType is ScalarFunctionReturnType && Returned(f.StatementList) is { } ret:
                 // A scalar function that returns one expression: kept translated, with its parameters, for calls to inline.
                 Run1("CREATE TABLE IF NOT EXISTS __tsql_functions(name TEXT COLLATE NOCASE PRIMARY KEY, params TEXT, body TEXT)");
                 using (var c = Cmd("INSERT OR REPLACE INTO __tsql_functions VALUES (@__n, @__p, @__b)", ("@__n", f.Name.BaseIdentifier.Value),
@@ -278,6 +278,8 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
         }
         Result(names, types, rows);
     }
+
+    static ScalarExpression Returned(StatementList l) => l?.Statements is [ReturnStatement r] ? r.Expression : l?.Statements is [BeginEndBlockStatement b] ? Returned(b.StatementList) : null;
 
     /// <summary>A scalar function of the schema: its parameters and its translated expression, or null.</summary>
     public (string[] pars, string body)? Function(string name)

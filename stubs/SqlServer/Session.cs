@@ -24,6 +24,7 @@ sealed partial class Session
     byte packetId;
     public string Db = "master";
     public int DateFirst = 7; // SET DATEFIRST / SET LANGUAGE: the weekday DATEPART(dw) counts from
+    public string Language = "us_english"; // SET LANGUAGE: the weekday names of DATENAME(dw)
     SqliteConnection con;
     readonly Dictionary<string, object> vars = new();
     readonly Dictionary<string, string> vtypes = new();

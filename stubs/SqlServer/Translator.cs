@@ -33,7 +33,8 @@ sealed class Tr : TSqlFragmentVisitor
         }
         if (f is NamedTableReference or VariableTableReference or QuerySpecification or FunctionCall or CastCall or ConvertCall
             or TryCastCall or TryConvertCall or LeftFunctionCall or RightFunctionCall or ParameterlessCall or GlobalVariableExpression
-            or ColumnReferenceExpression or BinaryExpression { BinaryExpressionType: BinaryExpressionType.Add or BinaryExpressionType.Subtract } && f.FirstTokenIndex >= 0)
+            or ColumnReferenceExpression or BinaryExpression { BinaryExpressionType: BinaryExpressionType.Add or BinaryExpressionType.Subtract }
+            or BooleanComparisonExpression { FirstExpression: StringLiteral } or BooleanComparisonExpression { SecondExpression: StringLiteral } && f.FirstTokenIndex >= 0)
         {
             rw.Add(f);
             if (!starts.TryGetValue(f.FirstTokenIndex, out var l)) starts[f.FirstTokenIndex] = l = new();
@@ -110,6 +111,13 @@ sealed class Tr : TSqlFragmentVisitor
                     if (IsStr(tl) || IsStr(tr)) return "(" + l + ") || (" + r + ")";
                     if (tl != null && tr != null) return l + " + " + r;
                     return "tsql_add(" + l + ", " + r + ")";
+                }
+            case BooleanComparisonExpression c:
+                {
+                    // A date compared with a date written as text compares as dates do, in the form dates are stored.
+                    string Side(ScalarExpression e, ScalarExpression other) => e is StringLiteral && IsDate(TypeOf(other)) ? "tsql_dt(" + Gen(e) + ")" : Gen(e);
+                    return Side(c.FirstExpression, c.SecondExpression) + " " + string.Concat(Enumerable.Range(c.FirstExpression.LastTokenIndex + 1,
+                        c.SecondExpression.FirstTokenIndex - c.FirstExpression.LastTokenIndex - 1).Select(i => toks[i].Text)).Trim() + " " + Side(c.SecondExpression, c.FirstExpression);
                 }
             case CastCall c: return Cast(c.Parameter, c.DataType, null);
             case ConvertCall c: return Cast(c.Parameter, c.DataType, c.Style);
@@ -206,6 +214,9 @@ sealed class Tr : TSqlFragmentVisitor
                     } + ")";
                 }
             case "DATEPART": return Part(Unit(p[0]), "tsql_dt(" + A(1) + ")");
+            case "DATENAME" when Unit(p[0]) == "weekday":
+                return "(CASE strftime('%w', tsql_dt(" + A(1) + ")) " + string.Concat((s.Language is "swedish" or "svenska" ? "söndag måndag tisdag onsdag torsdag fredag lördag"
+                    : "Sunday Monday Tuesday Wednesday Thursday Friday Saturday").Split(' ').Select((n, i) => $"WHEN '{i}' THEN '{n}' ")) + "END)";
             case "DATENAME": return "CAST(" + Part(Unit(p[0]), "tsql_dt(" + A(1) + ")") + " AS TEXT)";
             case "YEAR" or "MONTH" or "DAY": return Part(fc.FunctionName.Value.ToLowerInvariant(), "tsql_dt(" + A(0) + ")");
             case "EOMONTH": return "date(tsql_dt(" + A(0) + "), 'start of month', '+1 month', '-1 day')";
@@ -360,7 +371,7 @@ sealed class Tr : TSqlFragmentVisitor
                         "SCOPE_IDENTITY" or "IDENT_CURRENT" => "decimal_38_0",
                         "NEWID" => "uniqueidentifier",
                         "COL_LENGTH" => "smallint",
-                        "POWER" or "SQRT" or "LOG" or "EXP" or "RAND" => "float",
+                        "POWER" or "SQRT" or "LOG" or "EXP" or "RAND" or "SIN" or "COS" or "ASIN" or "ACOS" or "RADIANS" => "float",
                         "SERVERPROPERTY" => null,
                         _ => "nvarchar_max"
                     };
@@ -382,13 +393,22 @@ sealed class Tr : TSqlFragmentVisitor
 
     public string TypeByName(string col) => aliases.Values.Select(t => SourceType(t, col)).FirstOrDefault(t => t != null) ?? s.TargetType?.Invoke(col);
 
-    string SourceType(TSqlFragment t, string col) => t switch
+    string SourceType(TSqlFragment t, string col)
     {
-        NamedTableReference n => s.ColumnType(n.SchemaObject.BaseIdentifier.Value, col),
-        VariableTableReference v => s.ColumnType(v.Variable.Name.ToLowerInvariant(), col),
-        QueryDerivedTable d => OutType(d.QueryExpression, -1, col),
-        _ => null
-    };
+        // A derived table's own unqualified columns are looked up in the tables under it, not in itself again.
+        if (t is QueryDerivedTable d)
+        {
+            if (!busy.Add(d)) return null;
+            try { return OutType(d.QueryExpression, -1, col); } finally { busy.Remove(d); }
+        }
+        return t switch
+        {
+            NamedTableReference n => s.ColumnType(n.SchemaObject.BaseIdentifier.Value, col),
+            VariableTableReference v => s.ColumnType(v.Variable.Name.ToLowerInvariant(), col),
+            _ => null
+        };
+    }
+    readonly HashSet<TSqlFragment> busy = new();
 
     // Type of the output column at position i (or named col) of a query.
     public string OutType(QueryExpression q, int i, string col)
