@@ -217,9 +217,10 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
                 break;
             case CreateFunctionStatement f when f.ReturnType is ScalarFunctionReturnType && Returned(f.StatementList) is { } ret:
                 // A scalar function that returns one expression: kept translated, with its parameters, for calls to inline.
-                Run1("CREATE TABLE IF NOT EXISTS __tsql_functions(name TEXT COLLATE NOCASE PRIMARY KEY, params TEXT, body TEXT)");
-                using (var c = Cmd("INSERT OR REPLACE INTO __tsql_functions VALUES (@__n, @__p, @__b)", ("@__n", f.Name.BaseIdentifier.Value),
-                    ("@__p", string.Join(",", f.Parameters.Select(x => x.VariableName.Value.ToLowerInvariant()))), ("@__b", tr.Gen(ret))))
+                Run1("CREATE TABLE IF NOT EXISTS __tsql_functions(name TEXT COLLATE NOCASE PRIMARY KEY, params TEXT, body TEXT, type TEXT)");
+                using (var c = Cmd("INSERT OR REPLACE INTO __tsql_functions VALUES (@__n, @__p, @__b, @__t)", ("@__n", f.Name.BaseIdentifier.Value),
+                    ("@__p", string.Join(",", f.Parameters.Select(x => x.VariableName.Value.ToLowerInvariant()))), ("@__b", tr.Gen(ret)),
+                    ("@__t", Tr.TypeText(((ScalarFunctionReturnType)f.ReturnType).DataType))))
                     c.ExecuteNonQuery();
                 break;
             case TruncateTableStatement t:
@@ -281,12 +282,12 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
 
     static ScalarExpression Returned(StatementList l) => l?.Statements is [ReturnStatement r] ? r.Expression : l?.Statements is [BeginEndBlockStatement b] ? Returned(b.StatementList) : null;
 
-    /// <summary>A scalar function of the schema: its parameters and its translated expression, or null.</summary>
-    public (string[] pars, string body)? Function(string name)
+    /// <summary>A scalar function of the schema: its parameters, its translated expression and its type, or null.</summary>
+    public (string[] pars, string body, string type)? Function(string name)
     {
         if (Scalar("SELECT count(*) FROM sqlite_master WHERE name = '__tsql_functions'") is not 1L) return null;
-        var r = Rows("SELECT params, body FROM __tsql_functions WHERE name = @__n", out _, out _, ("@__n", name));
-        return r.Count == 0 ? null : (((string)r[0][0]).Split(','), (string)r[0][1]);
+        var r = Rows("SELECT params, body, type FROM __tsql_functions WHERE name = @__n", out _, out _, ("@__n", name));
+        return r.Count == 0 ? null : (((string)r[0][0]).Split(','), (string)r[0][1], (string)r[0][2]);
     }
 
     public string VarType(string name) => vtypes.TryGetValue(name.ToLowerInvariant(), out var t) ? t : null;

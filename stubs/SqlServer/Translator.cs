@@ -357,6 +357,7 @@ sealed class Tr : TSqlFragmentVisitor
             case ParameterlessCall p: return p.ParameterlessCallType == ParameterlessCallType.CurrentTimestamp ? "datetime" : "nvarchar_128";
             case FunctionCall f:
                 {
+                    if (f.CallTarget != null && s.Function(f.FunctionName.Value) is { } uf) return uf.type;
                     var p = f.Parameters;
                     string P(int i) => p.Count > i ? TypeOf(p[i]) : null;
                     return f.FunctionName.Value.ToUpperInvariant() switch
