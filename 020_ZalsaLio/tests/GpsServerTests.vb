@@ -2,7 +2,6 @@ Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Reflection
 Imports Xunit
 Imports ZalsaLio
 
@@ -13,16 +12,14 @@ Public Class GpsServerTests
 
     ''' <summary>
     ''' A Teltonika unit's connection through the server's handler: IMEI handshake, one codec 8
-    ''' record, the record-count acknowledgement and the gps row. Nothing in the tree sets the
-    ''' server's settings, so the test gives it the database and the unit table.
+    ''' record, the record-count acknowledgement and the gps row, with the server made as the
+    ''' program makes it.
     ''' </summary>
     <Fact>
     Public Sub TeltonikaCodec8Packet_IsAcceptedStoredAsAGpsRowAndAcknowledged()
         Dim dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
         If dsn Is Nothing Then Throw New Exception("MELRORO_TEST_SQL is not set")
-        For Each setting In {("DSN", CObj(dsn)), ("gpsunitdata", New Hashtable())}
-            GetType(rekylgpsserver).GetField(setting.Item1, BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, setting.Item2)
-        Next
+        Dim server As New rekylgpsserver(dsn, "1", 0, "", "", "", "", False, 0, 0, 180, 0)
         Dim imei = "35" & New Random().Next(100000000, 999999999) & "0000", unit As Integer
         Using connection As New SqlConnection(dsn)
             connection.Open()

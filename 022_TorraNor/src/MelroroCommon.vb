@@ -5,6 +5,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Text
 Imports System.Text.RegularExpressions
+Imports System.Threading
 Imports Serilog
 Imports ZalsaLio.Core.Types.DecryptedString
 Imports ZalsaLio.Core.Types.__ExternalSync
@@ -167,6 +168,24 @@ Module MelroroCommon
             system_hash = If(TryCast(cmd.ExecuteScalar(), String), "")
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Starts 020's GPS server with the gps_* settings: its accept loop and its trip summariser, each
+    ''' on a thread of its own in the given culture. The caller stops it with StopServer.
+    ''' </summary>
+    Public Function StartGpsServer(ByVal culture As CultureInfo) As ZalsaLio.rekylgpsserver
+        Dim server As New ZalsaLio.rekylgpsserver(dsn, systemid, gps_port, adminEmailSystemManager, smtpserver, smtpserver_username, smtpserver_password, gps_exportcoords, gps_adjustmenttolerancemeters, gps_addresscachecoordoffset, gps_maximumaverageheadingdeviation, gps_minimumcoordinateradiusmeters)
+        For Each loopBody In New ThreadStart() {AddressOf server.GPSServer, AddressOf server.AddressLookup}
+            Dim gpsThread As New Thread(loopBody) With {
+                .CurrentCulture = culture,
+                .CurrentUICulture = culture,
+                .IsBackground = True
+            }
+            gpsThread.Start()
+        Next
+        Log.Information("Started GPS server")
+        Return server
+    End Function
 
     ''' <summary>
     ''' Sets the group's configs that were left working (int_activity 1) by a stopped run back to idle.

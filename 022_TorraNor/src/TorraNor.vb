@@ -133,19 +133,8 @@ Public Class TorraNor
                 }
                 ct_cleaner.Start()
                 Log.Information("Started cleanermainloop")
-                ' The GPS server (020) when a port is set: its accept loop and its trip summariser.
-                If gps_port > 0 Then
-                    gpsServer = New ZalsaLio.rekylgpsserver(dsn, systemid, gps_port, adminEmailSystemManager, smtpserver, smtpserver_username, smtpserver_password, gps_exportcoords, gps_adjustmenttolerancemeters, gps_addresscachecoordoffset, gps_maximumaverageheadingdeviation, gps_minimumcoordinateradiusmeters)
-                    For Each loopBody In New ThreadStart() {AddressOf gpsServer.GPSServer, AddressOf gpsServer.AddressLookup}
-                        Dim ctGps As New Thread(loopBody) With {
-                            .CurrentCulture = myCulture,
-                            .CurrentUICulture = myCulture,
-                            .IsBackground = True
-                        }
-                        ctGps.Start()
-                    Next
-                    Log.Information("Started GPS server")
-                End If
+                ' The GPS server (020) when a port is set.
+                If gps_port > 0 Then gpsServer = StartGpsServer(myCulture)
 
                 ' Run Background workers 
                 ZalsaLio.ExternalSync.Postmark.Startup.Run(dsn)
