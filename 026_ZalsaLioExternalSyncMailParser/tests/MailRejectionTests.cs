@@ -6,8 +6,7 @@ using ZalsaLio.ExternalSync.MailParser.Interfaces;
 
 namespace ZalsaLio.ExternalSync.MailParser.Tests
 {
-    // The part has no mail reader, parser or sync (type 252 is claimed by no factory), so only the
-    // rejection mails are built here, with the test standing in for the mail reader.
+    // The rejection mails' text, with the test standing in for the mail reader.
     public class MailRejectionTests : IMailReader
     {
         public string GetBodyText(byte[] mailBytes) => Encoding.UTF8.GetString(mailBytes);
