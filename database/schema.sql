@@ -711,7 +711,7 @@ CREATE TABLE [dbo].[vehicle] ([id] INT IDENTITY(1,1) NOT NULL PRIMARY KEY, [str_
   [str_customtext24] NVARCHAR(MAX) NULL, [str_customtext25] NVARCHAR(MAX) NULL, [str_customtext26] NVARCHAR(MAX) NULL,
   [str_customtext27] NVARCHAR(MAX) NULL, [str_customtext28] NVARCHAR(MAX) NULL, [str_customtext29] NVARCHAR(MAX) NULL,
   [str_customtext30] NVARCHAR(MAX) NULL, [str_external_id] NVARCHAR(MAX) NULL, [str_external_system] NVARCHAR(MAX) NULL,
-  [dec_autopass_discount] DECIMAL(18,2) NULL, [int_gps_fee_pricelist_norway] INT NULL);
+  [dec_autopass_discount] DECIMAL(18,2) NULL, [int_gps_fee_pricelist_norway] INT NULL, [int_co2perkm] INT NULL);
 CREATE TABLE [dbo].[workorder] ([Id] INT IDENTITY(1,1) NOT NULL PRIMARY KEY, [int_project0] INT NULL, [int_project1] INT NULL,
   [int_project2] INT NULL, [int_company] INT NULL, [str_workingsite] NVARCHAR(MAX) NULL, [str_comment] NVARCHAR(MAX) NULL,
   [int_status] INT NOT NULL, [time_start] DATETIME NULL, [time_end] NVARCHAR(MAX) NULL, [time_created] DATETIME NULL,
@@ -895,4 +895,12 @@ SELECT v.id, v.int_documentno, v.str_type, v.int_company, v.time_date, v.str_inf
   v.int_project2, v.str_yearid, v.int_verification, v.int_row, v.int_nodelete, v.str_account_number, v.int_deleted, v.guid_id,
   v.str_project, v.str_dim3, v.str_dim4, v.str_dim5, v.str_dim6, v.str_dim7, v.str_verification
 FROM [dbo].[imported_voucher] v;
+GO
+-- Distance in meters between two positions (degrees) along the earth's surface (haversine, mean radius 6371 km);
+-- 020's trip summariser measures trips with it.
+CREATE FUNCTION [dbo].[distance_meters] (@lat1 FLOAT, @lon1 FLOAT, @lat2 FLOAT, @lon2 FLOAT) RETURNS FLOAT
+AS
+BEGIN
+  RETURN 2 * 6371000 * ASIN(SQRT(POWER(SIN(RADIANS(@lat2 - @lat1) / 2), 2) + COS(RADIANS(@lat1)) * COS(RADIANS(@lat2)) * POWER(SIN(RADIANS(@lon2 - @lon1) / 2), 2)))
+END
 GO

@@ -32,9 +32,10 @@ End Class
 ''' </summary>
 Public Class TorraNor
     Dim melroroSyncServiceThread As Thread
+    Dim gpsServer As ZalsaLio.rekylgpsserver
     Private Sub TorraNor_FormClosed(sender As Object, e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
         ' Closing the window runs the same shutdown as the button: flush the log, stop the sync
-        ' thread, close Adk, end the process.
+        ' thread and the GPS server, close Adk, end the process.
         Avsluta_Click(Nothing, Nothing)
     End Sub
     Private Sub TorraNor_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -132,6 +133,8 @@ Public Class TorraNor
                 }
                 ct_cleaner.Start()
                 Log.Information("Started cleanermainloop")
+                ' The GPS server (020) when a port is set.
+                If gps_port > 0 Then gpsServer = StartGpsServer(myCulture)
 
                 ' Run Background workers 
                 ZalsaLio.ExternalSync.Postmark.Startup.Run(dsn)
@@ -276,6 +279,7 @@ Public Class TorraNor
             melroroSyncServiceThread.Abort()
             melroroSyncServiceThread.Join()
         End If
+        If gpsServer IsNot Nothing Then gpsServer.StopServer()
         ' Adk close errors are ignored so End is always reached.
         Try
             AdkNet4Wrapper.Api.AdkClose()

@@ -177,7 +177,7 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
             case SetCommandStatement sc:
                 foreach (var g in sc.Commands.OfType<GeneralSetCommand>())
                     if (g.CommandType == GeneralSetCommandType.DateFirst) DateFirst = int.Parse(((Literal)g.Parameter).Value);
-                    else if (g.CommandType == GeneralSetCommandType.Language) DateFirst = ((Literal)g.Parameter).Value.Trim('\'').ToLowerInvariant() is "us_english" or "english" ? 7 : 1;
+                    else if (g.CommandType == GeneralSetCommandType.Language) DateFirst = (Language = ((Literal)g.Parameter).Value.Trim('\'').ToLowerInvariant()) is "us_english" or "english" ? 7 : 1;
                 break;
             case SetIdentityInsertStatement or SetTransactionIsolationLevelStatement or UseStatement or PrintStatement or SetRowCountStatement
                 or GrantStatement or AlterTableSetStatement or DropIndexStatement or AlterTableConstraintModificationStatement or CreateSchemaStatement or SetOnOffStatement:
@@ -214,6 +214,14 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
             case DropObjectsStatement d when d is DropTableStatement or DropViewStatement:
                 foreach (var n in d.Objects) Run1("DROP " + (d is DropTableStatement ? "TABLE" : "VIEW") + " IF EXISTS " + Tr.Name(n));
                 schema.Clear();
+                break;
+            case CreateFunctionStatement f when f.ReturnType is ScalarFunctionReturnType && Returned(f.StatementList) is { } ret:
+                // A scalar function that returns one expression: kept translated, with its parameters, for calls to inline.
+                Run1("CREATE TABLE IF NOT EXISTS __tsql_functions(name TEXT COLLATE NOCASE PRIMARY KEY, params TEXT, body TEXT, type TEXT)");
+                using (var c = Cmd("INSERT OR REPLACE INTO __tsql_functions VALUES (@__n, @__p, @__b, @__t)", ("@__n", f.Name.BaseIdentifier.Value),
+                    ("@__p", string.Join(",", f.Parameters.Select(x => x.VariableName.Value.ToLowerInvariant()))), ("@__b", tr.Gen(ret)),
+                    ("@__t", Tr.TypeText(((ScalarFunctionReturnType)f.ReturnType).DataType))))
+                    c.ExecuteNonQuery();
                 break;
             case TruncateTableStatement t:
                 Run1("DELETE FROM " + Tr.Name(t.TableName));
@@ -270,6 +278,16 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
             };
         }
         Result(names, types, rows);
+    }
+
+    static ScalarExpression Returned(StatementList l) => l?.Statements is [ReturnStatement r] ? r.Expression : l?.Statements is [BeginEndBlockStatement b] ? Returned(b.StatementList) : null;
+
+    /// <summary>A scalar function of the schema: its parameters, its translated expression and its type, or null.</summary>
+    public (string[] pars, string body, string type)? Function(string name)
+    {
+        if (Scalar("SELECT count(*) FROM sqlite_master WHERE name = '__tsql_functions'") is not 1L) return null;
+        var r = Rows("SELECT params, body, type FROM __tsql_functions WHERE name = @__n", out _, out _, ("@__n", name));
+        return r.Count == 0 ? null : (((string)r[0][0]).Split(','), (string)r[0][1], (string)r[0][2]);
     }
 
     public string VarType(string name) => vtypes.TryGetValue(name.ToLowerInvariant(), out var t) ? t : null;
@@ -370,6 +388,8 @@ static class Funcs
         c.CreateFunction("tsql_format", (object v, string f) =>
             v is null or DBNull ? null : v is long l ? l.ToString(f, Inv) : v is double d ? d.ToString(f, Inv) : ParseDate(v, -1) is { } dt ? dt.ToString(f, Inv)
             : double.TryParse(v.ToString(), NumberStyles.Float, Inv, out var n) ? n.ToString(f, Inv) : v.ToString());
+        c.CreateFunction("tsql_dtsub", (object a, object b) => ParseDate(a, -1) is not { } d || b is null or DBNull ? null : Session.Fmt(d - (Num(b, out var n) ? TimeSpan.FromDays(n)
+            : TimeSpan.TryParse(b.ToString(), Inv, out var t) ? t : ParseDate(b, -1) is { } e ? e - new DateTime(1900, 1, 1) : TimeSpan.Zero)));
         c.CreateFunction("tsql_replicate", (string s, long n) => s == null ? null : string.Concat(Enumerable.Repeat(s, (int)Math.Max(0, n))));
         c.CreateFunction("tsql_isnumeric", (object v) => Num(v, out _) ? 1L : 0L);
         c.CreateFunction("newid", () => Guid.NewGuid().ToString().ToUpperInvariant());
