@@ -10,7 +10,7 @@ Partial Module MelroroBL
 
     Public Sub syncHandlerBL()
         Dim accessType As String = "Access"
-        If __global__externalSyncConfig.Parameter1.ToString.Contains("SQLOLEDB") Then
+        If (__global__externalSyncConfig.Parameter1 & "").Contains("SQLOLEDB") Then
             accessType = "SQL"
         End If
         Select Case __global__externalSyncConfig.ResourceType

@@ -109,7 +109,7 @@ namespace ZalsaLio.BackgroundWorkers.GpsSummaryGeoshapeRuleInvoke
 
             _systemHash = await GetSystemHash(sqlConnection, token);
 
-            _systemUri = new Uri($"https://api.example/{systemId}/");
+            _systemUri = new Uri(ZalsaLio.Core.Types.OutsideHost.Url($"https://api.example/{systemId}/"));
         }
 
         private ValbeTraClient CreateApiClient()

@@ -10,7 +10,7 @@ using ZalsaLio.Core.SharedKernel.Configuration;
 
 namespace ZalsaLio.BackgroundWorkers.GpsSummaryGeoshapeRuleInvoke.Tests
 {
-    // The API host is named in the code with no setting, so the factory's clients answer in-process
+    // The API host is named in the code (MELRORO_HOSTS is unset here), so the factory's clients answer in-process
     // (status for each path) instead of sending.
     public class TripsProcessGeoshapeRulesServiceTests : HttpMessageHandler, IHttpClientFactory
     {

@@ -1,75 +1,28 @@
-// A stand-in for the product's central and admin web APIs, for running the program on this machine. It is no
-// part of the product. One process answers on two loopback ports (the api_central / api_admin seed rows):
-//   central (--central, 5081): records each request and answers "OK" to the program's `?todo=...` calls
-//     (the hourly `todo=insertserviceip&sqlserver=..&database=..&group=..` registration); 404 to anything else.
-//   admin (--admin, 5082), as TorraNor.vb and 037 call it:
-//     GET  api/melroro-service/remote-commands?SystemId=1&Group=1&IsExecuted=false  the queued, unexecuted commands
-//     POST api/melroro-service/remote-commands?SystemId=1&Group=1&CommandType=1     queues a command (1 = shut down)
-//     POST api/melroro-service/remote-commands/{id}/executed                        marks a command executed
-//     GET  api/MelroroSystem/{id}/api-url                                           {"systemBaseApiUrl": this port + "v1/"}
-//   Anything else gets 404 (the start command points the Postmark and Fortnox URLs here, so nothing leaves the machine).
-// Every request is appended to DATA/requests.log ("central|admin METHOD path?query"). Commands live in memory.
-// Usage: dotnet CentralApiStandIn.dll [--central 5081] [--admin 5082] [--data DIR]
-using System.Text.RegularExpressions;
-
-var opt = new Dictionary<string, string> { ["--central"] = "5081", ["--admin"] = "5082", ["--data"] = "." };
+// A stand-in for the product's own services, for running the program on this machine. It is no part of the product.
+// One process answers on two loopback ports (the api_central / api_admin seed rows); each is a StandIn (the frame
+// of stubs/OutsideApis, StandIn.cs): it records every request in DATA/<central|admin>/requests.log, keeps its
+// collections in DATA/<central|admin>/<collection>.json and takes data from a run by POST /_stub/<collection>.
+//   central (--central, 5081): Central.cs: the `?todo=` registration, the central mail calls (api.asp), the metrics
+//     post (063), and the product's web pages (system_base_full_url = <central>/system/).
+//   admin (--admin, 5082): Admin.cs: remote commands, the api-url lookup, e-supplier invoices (057), OAuth
+//     identities (039); and ProductApi.cs: the product's REST API (`[{systemId}/]v1/...`), whose base the api-url
+//     lookup answers. It reads and stamps the stand-in database given by --sql, as the product's API would.
+// Hosts fixed in code that it stands in for (Central.Hosts, Admin.Hosts) are written to DATA/hosts as host=url,...,
+// which the start command adds to MELRORO_HOSTS.
+// Usage: dotnet CentralApiStandIn.dll [--central 5081] [--admin 5082] [--data DIR] [--sql CONNECTION_STRING]
+var opt = new Dictionary<string, string> { ["--central"] = "5081", ["--admin"] = "5082", ["--data"] = ".", ["--sql"] = "" };
 for (int i = 0; i + 1 < args.Length; i += 2) opt[args[i]] = args[i + 1];
-int central = int.Parse(opt["--central"]), admin = int.Parse(opt["--admin"]);
-Directory.CreateDirectory(opt["--data"]);
-string log = Path.Combine(Path.GetFullPath(opt["--data"]), "requests.log");
-var commands = new List<Command>();
+int centralPort = int.Parse(opt["--central"]), adminPort = int.Parse(opt["--admin"]);
+string data = Path.GetFullPath(opt["--data"]);
+var central = new Central();
+var admin = new Admin(opt["--sql"]);
+central.Init(Path.Combine(data, central.Name), $"http://127.0.0.1:{centralPort}");
+admin.Init(Path.Combine(data, admin.Name), $"http://127.0.0.1:{adminPort}");
+File.WriteAllText(Path.Combine(data, "hosts"), string.Join(",", new StandIn[] { central, admin }.SelectMany(s => s.Hosts.Select(h => $"{h}={s.Url}"))));
 
 var builder = WebApplication.CreateSlimBuilder();
 builder.Logging.ClearProviders();
-builder.WebHost.UseUrls($"http://127.0.0.1:{central}", $"http://127.0.0.1:{admin}");
+builder.WebHost.UseUrls(central.Url, admin.Url);
 var app = builder.Build();
-app.Run(async ctx =>
-{
-    var req = ctx.Request;
-    bool isCentral = ctx.Connection.LocalPort == central;
-    // 037 joins "api_admin" + "/api/...", giving a double slash: paths are compared with slashes collapsed.
-    string path = Regex.Replace(req.Path.Value ?? "", "/+", "/").Trim('/');
-    lock (commands) File.AppendAllText(log, $"{DateTime.Now:s} {(isCentral ? "central" : "admin")} {req.Method} /{path}{req.QueryString}\n");
-    string Q(string k) => req.Query[k].ToString();
-    Match m;
-    if (isCentral)
-    {
-        if (req.Query.ContainsKey("todo")) { await ctx.Response.WriteAsync("OK"); return; }
-    }
-    else if (path == "api/melroro-service/remote-commands" && req.Method == "GET")
-    {
-        List<Command> list;
-        lock (commands) list = commands.Where(c => c.Executed == null && c.SystemId == Q("SystemId") && c.Group.ToString() == Q("Group")).ToList();
-        await ctx.Response.WriteAsJsonAsync(list);
-        return;
-    }
-    else if (path == "api/melroro-service/remote-commands" && req.Method == "POST")
-    {
-        Command c;
-        lock (commands) commands.Add(c = new Command { Id = commands.Count + 1, SystemId = Q("SystemId"), Group = int.Parse(Q("Group")), CommandType = int.Parse(Q("CommandType")), Created = DateTime.Now });
-        await ctx.Response.WriteAsJsonAsync(c);
-        return;
-    }
-    else if ((m = Regex.Match(path, @"^api/melroro-service/remote-commands/(\d+)/executed$")).Success && req.Method == "POST")
-    {
-        lock (commands) foreach (var c in commands.Where(c => c.Id == int.Parse(m.Groups[1].Value))) c.Executed = DateTime.Now;
-        return;
-    }
-    else if (Regex.IsMatch(path, @"^api/MelroroSystem/[^/]+/api-url$"))
-    {
-        await ctx.Response.WriteAsJsonAsync(new { systemBaseApiUrl = $"http://127.0.0.1:{admin}/v1/" });
-        return;
-    }
-    ctx.Response.StatusCode = 404;
-});
+app.Run(ctx => (ctx.Connection.LocalPort == centralPort ? (StandIn)central : admin).Serve(ctx));
 app.Run();
-
-class Command
-{
-    public int Id { get; set; }
-    public string SystemId { get; set; }
-    public int Group { get; set; }
-    public int CommandType { get; set; }
-    public DateTime Created { get; set; }
-    public DateTime? Executed { get; set; }
-}

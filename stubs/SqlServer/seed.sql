@@ -11,9 +11,20 @@ INSERT INTO [dbo].[meta_setting] ([str_property], [str_value], [time_created], [
   (N'project_format_without_dash', N'False', GETDATE(), GETDATE());
 -- The program's own settings for a run here: its report threads; its web folder beside (not in) the program's
 -- folder, which the configuration file watcher walks and which Mono can't walk with the program's "shared\pdfmerge\"
--- folder names in it; and its Postmark URL on the central stand-in (stubs/CentralApi), which answers 404, so the
--- mail threads never call the real host.
+-- folder names in it; and its Postmark URL on the Postmark stand-in (stubs/OutsideApis, offset 0).
 INSERT INTO [dbo].[meta_setting] ([str_property], [str_value], [time_created], [time_modified]) VALUES
   (N'report_max_workers', N'1', GETDATE(), GETDATE()),
   (N'system_basepath_web', N'../web/', GETDATE(), GETDATE()),
-  (N'system_postmark_api_url', N'http://127.0.0.1:5081/postmark', GETDATE(), GETDATE());
+  (N'system_postmark_api_url', N'http://127.0.0.1:5100', GETDATE(), GETDATE());
+-- Rows every real system holds: its web pages' address (read once at start, ends in "/"; the product's pages on
+-- the central stand-in), its mail sender, the "system" user whose quick-login hash the product's API and pages take
+-- as key, and the article properties the imports look their values up by.
+INSERT INTO [dbo].[meta_setting] ([str_property], [str_value], [time_created], [time_modified]) VALUES
+  (N'system_base_full_url', N'http://127.0.0.1:5081/system/', GETDATE(), GETDATE()),
+  (N'system_email', N'melroro@system.example', GETDATE(), GETDATE());
+INSERT INTO [dbo].[salesman] ([str_name], [str_username], [str_quicklogin_hash], [int_deleted], [time_created], [time_modified]) VALUES
+  (N'system', N'system', N'a3f1c2e4b5d6978812ab34cd56ef7890', 0, GETDATE(), GETDATE());
+INSERT INTO [dbo].[object_property] ([str_name], [str_displayname], [str_table], [str_field], [str_fieldtype], [int_propertysort]) VALUES
+  (N'article_supplier', N'Leverantör', N'article', N'int_supplier', N'property', 1),
+  (N'article_category', N'Kategori', N'article', N'int_category', N'property', 2),
+  (N'article_unit', N'Enhet', N'article', N'int_unit', N'property', 3);

@@ -13,7 +13,7 @@ namespace ZalsaLio.Services.ActiveUser
     {
         private const string USERNAME = "<username>";
         private const string PASSWORD = "<password>";
-        private const string URI = "https://metrics.example/api/metrics/users-logged-in";
+        private static readonly string URI = ZalsaLio.Core.Types.OutsideHost.Url("https://metrics.example/api/metrics/users-logged-in");
         private readonly ISystemOptions _systemOptions;
         private readonly ILogger _logger;
         private readonly IActiveUserRepository _activeUserRepository;

@@ -1,0 +1,176 @@
+// The product's REST API, as the program calls it (a stand-in, no part of the product), on the admin port at
+// [{systemId}/]v1/... (the api-url answer, 059's api.example/{systemId}/, and the configs' base URLs of 031, 046,
+// 066, 067). Every call needs header API-KEY with a key the product takes (Admin.Keys), else 401.
+//   POST v1/sync/commands/invoke-sync {Id}: as the product runs the sync, stamps that external_sync_config row's run
+//     in the database (time_lastrun, time_lastruncompleted, idle, no error; a resync drops back to active) and
+//     answers {SyncKey (the row's), Changes: false, Error: null}; 404 for no such row. Kept in "invocations".
+//   POST v1/object-item/commands/generate-logs-for-items {ObjectItemIds, Regenerate}: kept in "logrequests";
+//     {Items: the count asked, LogsCreated: 0} (it makes no logs)
+//   POST v1/time-report/commands/create-imported-voucher {CompanyId, ExternalSyncId, TimeReportId, VoucherType}:
+//     kept in "voucherrequests"; {"vouchertask": the "vouchertasks" items handed with that TimeReportId}
+//   POST v1/trips/ProcessGeoshapeRules, v1/trips/ProcessSpeedLimit[?maxToProcess]: kept in "trips"
+//   Work orders ("workorders": imported or handed, Id given on create):
+//     POST v1/workorder/commands/import {CompanyId, ExternalSystem, UpdateIfExists, Data, ...}: the work order of that
+//       ExternalSystem whose Data has the same value in the field an "importkeys" item names for it ({ExternalSystem,
+//       Field}; without one, the same Data) is Unmodified (2 = Modified when UpdateIfExists and Data differs), else a
+//       new one is Created: {ImportResult, Data: {Id, ...}}
+//     GET v1/workorder?page&rows&$filter&$select: $filter of "field op value" joined by "and" (eq ne gt ge lt le;
+//       'text', numbers, null, dates) over the items' fields, case-insensitively -> {rows, page, pageCount, totalCount}
+//     POST|PUT v1/workorder/{id}/comments {content}: kept in "comments" (PUT adds only new content)
+//     POST|PUT v1/workorder/{id}/files/{path} (multipart "files"): kept in "files" (PUT adds only new paths);
+//       GET v1/workorder/{id}/files/{path} the bytes; GET .../files/query/folder-structure?path the folder's files
+using System.Globalization;
+using System.Text.Json.Nodes;
+using System.Text.RegularExpressions;
+using Microsoft.AspNetCore.WebUtilities;
+using Microsoft.Net.Http.Headers;
+
+partial class Admin
+{
+    async Task<bool> Product(Call c)
+    {
+        var m = Regex.Match(c.Path, @"^(?:\d+/)?(v1/.*)$", RegexOptions.IgnoreCase);
+        if (!m.Success) return false;
+        if (!Keys().Contains(c.Header("API-KEY")))
+        {
+            await c.Json(new { Message = "Invalid API-KEY" }, 401);
+            return true;
+        }
+        c.Path = m.Groups[1].Value;
+        var body = (c.Ctx.Request.ContentType ?? "").Contains("json") ? c.JsonBody as JsonObject : null;
+        if (c.Is("POST", "v1/sync/commands/invoke-sync"))
+        {
+            var id = (int)body!["Id"]!;
+            var row = Query(@"update external_sync_config set str_syncerror = '', int_activity = 0, time_lastrun = getdate(), time_lastruncompleted = getdate(),
+                int_status = case when int_status = 2 then 1 else int_status end where id = @id; select str_synckey from external_sync_config where id = @id", ("@id", id)).FirstOrDefault();
+            if (row == null) { await c.Json(new { Message = $"Sync {id} not found" }, 404); return true; }
+            Add("invocations", new JsonObject { ["SyncId"] = id, ["Time"] = DateTime.Now.ToString("s") });
+            await c.Json(new { SyncKey = row[0] as string, Changes = false, Error = (string?)null });
+        }
+        else if (c.Is("POST", "v1/object-item/commands/generate-logs-for-items"))
+        {
+            Add("logrequests", body!);
+            await c.Json(new { Items = body!["ObjectItemIds"]!.AsArray().Count, LogsCreated = 0 });
+        }
+        else if (c.Is("POST", "v1/time-report/commands/create-imported-voucher"))
+        {
+            Add("voucherrequests", body!);
+            await c.Json(new JsonObject { ["vouchertask"] = new JsonArray(Where("vouchertasks", "TimeReportId", Text(body!["TimeReportId"])!).Select(x => (JsonNode)x.DeepClone()).ToArray()) });
+        }
+        else if (c.Is("POST", "v1/trips/(ProcessGeoshapeRules|ProcessSpeedLimit)"))
+        {
+            Add("trips", new JsonObject { ["Command"] = c[1], ["MaxToProcess"] = c.Q("maxToProcess"), ["Time"] = DateTime.Now.ToString("s") });
+            await c.Text("");
+        }
+        else return await Workorders(c, body);
+        return true;
+    }
+
+    async Task<bool> Workorders(Call c, JsonObject? body)
+    {
+        if (c.Is("POST", "v1/workorder/commands/import"))
+        {
+            var system = Text(body!["ExternalSystem"]);
+            var field = Text(Where("importkeys", "ExternalSystem", system ?? "").FirstOrDefault()?["Field"]);
+            string? Key(JsonNode? data) => field == null ? data?.ToJsonString() : Text((data as JsonObject)?.FirstOrDefault(p => string.Equals(p.Key, field, StringComparison.OrdinalIgnoreCase)).Value);
+            int result;
+            JsonObject workorder;
+            lock (Lock)
+            {
+                workorder = Where("workorders", "ExternalSystem", system ?? "").FirstOrDefault(x => Key(x["Data"]) == Key(body["Data"]))!;
+                if (workorder == null)
+                {
+                    workorder = Add("workorders", new JsonObject { ["ExternalSystem"] = system, ["CompanyId"] = body["CompanyId"]?.DeepClone(), ["Created"] = DateTime.Now.ToString("s"), ["Data"] = body["Data"]?.DeepClone() });
+                    result = 3;
+                }
+                else if ((bool?)body["UpdateIfExists"] == true && workorder["Data"]?.ToJsonString() != body["Data"]?.ToJsonString())
+                {
+                    workorder["Data"] = body["Data"]?.DeepClone();
+                    workorder["Modified"] = DateTime.Now.ToString("s");
+                    Save("workorders");
+                    result = 2;
+                }
+                else result = 1;
+            }
+            await c.Json(new JsonObject { ["ImportResult"] = result, ["Data"] = workorder.DeepClone() });
+            return true;
+        }
+        if (c.Is("GET", "v1/workorder"))
+        {
+            var rows = Filter(Items("workorders").OfType<JsonObject>(), c.Q("$filter")).ToList();
+            int page = int.TryParse(c.Q("page"), out var p) && p > 0 ? p : 1, size = int.TryParse(c.Q("rows"), out var r) && r > 0 ? r : 100;
+            var select = c.Q("$select").Split(',', StringSplitOptions.RemoveEmptyEntries | StringSplitOptions.TrimEntries);
+            var pageRows = rows.Skip((page - 1) * size).Take(size).Select(x => select.Length == 0 ? x.DeepClone() : new JsonObject(x.Where(f => f.Key == "Id" || select.Contains(f.Key, StringComparer.OrdinalIgnoreCase)).Select(f => KeyValuePair.Create(f.Key, f.Value?.DeepClone()))));
+            await c.Json(new JsonObject { ["rows"] = new JsonArray(pageRows.ToArray()), ["page"] = page, ["pageCount"] = (rows.Count + size - 1) / size, ["totalCount"] = rows.Count });
+            return true;
+        }
+        if (c.Is(c.Method, @"v1/workorder/(\d+)/comments") && (c.Method == "POST" || c.Method == "PUT"))
+        {
+            var content = Text(body!["content"]);
+            var comment = c.Method == "PUT" ? Where("comments", "reference", c[1]).FirstOrDefault(x => Text(x["content"]) == content) : null;
+            comment ??= Add("comments", new JsonObject { ["reference"] = int.Parse(c[1]), ["content"] = content, ["isSystemComment"] = false, ["created"] = DateTime.Now.ToString("s") }, "commentId");
+            await c.Json(comment);
+            return true;
+        }
+        if (c.Is("GET", @"v1/workorder/(\d+)/files/query/folder-structure"))
+        {
+            var path = c.Q("path").Trim('/');
+            var files = Where("files", "ResourceId", c[1]).Where(f => (Text(f["Path"]) ?? "").StartsWith(path)).Select(f => { var x = f.DeepClone().AsObject(); x.Remove("Content"); return (JsonNode)x; });
+            await c.Json(new JsonObject { ["Id"] = int.Parse(c[1]), ["Name"] = path, ["Path"] = path, ["HasWriteAccess"] = true, ["Files"] = new JsonArray(files.ToArray()) });
+            return true;
+        }
+        if (c.Is("GET", @"v1/workorder/(\d+)/files/(.+)"))
+        {
+            var file = Where("files", "ResourceId", c[1]).FirstOrDefault(f => Text(f["Path"]) == c[2]);
+            if (file == null) { await c.Json(new { Message = "No file " + c[2] }, 404); return true; }
+            await c.Ctx.Response.Body.WriteAsync(Convert.FromBase64String(Text(file["Content"])!));
+            return true;
+        }
+        if (c.Is(c.Method, @"v1/workorder/(\d+)/files/?(.*)") && (c.Method == "POST" || c.Method == "PUT"))
+        {
+            var results = new JsonArray();
+            var reader = new MultipartReader(HeaderUtilities.RemoveQuotes(MediaTypeHeaderValue.Parse(c.Ctx.Request.ContentType).Boundary).Value!, new MemoryStream(c.Bytes));
+            for (var section = await reader.ReadNextSectionAsync(); section != null; section = await reader.ReadNextSectionAsync())
+            {
+                var name = section.GetContentDispositionHeader()?.FileName.Value?.Trim('"') ?? "";
+                var bytes = new MemoryStream();
+                await section.Body.CopyToAsync(bytes);
+                var path = (c[2].Trim('/') + "/" + name).TrimStart('/');
+                var existing = Where("files", "ResourceId", c[1]).FirstOrDefault(f => Text(f["Path"]) == path);
+                var info = c.Method == "PUT" && existing != null ? existing : Add("files", new JsonObject
+                {
+                    ["ResourceId"] = int.Parse(c[1]), ["Resource"] = "workorder", ["Filename"] = name, ["Path"] = path, ["Size"] = bytes.Length,
+                    ["Modified"] = DateTime.Now.ToString("s"), ["Url"] = $"{Url}/v1/workorder/{c[1]}/files/{path}", ["Content"] = Convert.ToBase64String(bytes.ToArray()),
+                });
+                var fileInfo = info.DeepClone().AsObject();
+                fileInfo.Remove("Content");
+                results.Add(new JsonObject { ["Filename"] = name, ["Success"] = info != existing, ["Error"] = info == existing ? "The file exists" : null, ["FileInfo"] = fileInfo });
+            }
+            await c.Json(results);
+            return true;
+        }
+        return false;
+    }
+
+    /// <summary>The items that meet every "field op value" condition of an OData $filter joined by "and".</summary>
+    static IEnumerable<JsonObject> Filter(IEnumerable<JsonObject> items, string filter)
+    {
+        foreach (var condition in Regex.Split(filter.Trim(), @"\s+and\s+", RegexOptions.IgnoreCase).Where(x => x != ""))
+        {
+            var m = Regex.Match(condition, @"^(\w+)\s+(eq|ne|gt|ge|lt|le)\s+(.+)$", RegexOptions.IgnoreCase);
+            if (!m.Success) throw new ArgumentException("filter not understood: " + condition);
+            string field = m.Groups[1].Value, op = m.Groups[2].Value.ToLowerInvariant(), literal = m.Groups[3].Value.Trim();
+            string? value = literal == "null" ? null : literal.Trim('\'');
+            items = items.Where(x =>
+            {
+                var have = Text(x.FirstOrDefault(p => string.Equals(p.Key, field, StringComparison.OrdinalIgnoreCase)).Value);
+                if (have == null || value == null) return op == "eq" ? have == value : op == "ne" && have != value;
+                int cmp = decimal.TryParse(have, CultureInfo.InvariantCulture, out var a) && decimal.TryParse(value, CultureInfo.InvariantCulture, out var b) ? a.CompareTo(b)
+                    : DateTime.TryParse(have, CultureInfo.InvariantCulture, out var d1) && DateTime.TryParse(value, CultureInfo.InvariantCulture, out var d2) ? d1.CompareTo(d2)
+                    : string.Compare(have, value, StringComparison.OrdinalIgnoreCase);
+                return op switch { "eq" => cmp == 0, "ne" => cmp != 0, "gt" => cmp > 0, "ge" => cmp >= 0, "lt" => cmp < 0, _ => cmp <= 0 };
+            }).ToList();
+        }
+        return items;
+    }
+}
