@@ -4,8 +4,10 @@ Imports ZalsaLio.Core.Types.__ExternalSync
 
 ''' <summary>
 ''' The sync loop's fallback chain as the program holds it (its modules are the built program's own, reached by
-''' reflection): a config no factory takes passes each legacy handler in turn.
+''' reflection; the tests that set its module state share one collection, so they run one at a time): a config no
+''' factory takes passes each legacy handler in turn.
 ''' </summary>
+<Collection("The program's module state")>
 Public Class FallbackChainTests
     <Fact>
     Public Sub SyncHandlerBL_PassesAConfigWithANullParameter1OnToTheNextHandler()

@@ -1,0 +1,49 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Imports System.Reflection
+Imports System.Text
+Imports Xunit
+Imports ZalsaLio.Core.Types.__ExternalSync
+
+''' <summary>
+''' Supplier-invoice type 42 as the program holds it (the built program's MelroroSupplierinvoice), with a LocalWeb
+''' standing in for the central mail calls (api.asp at api_central).
+''' </summary>
+<Collection("The program's module state")>
+Public Class SupplierInvoiceMailTests
+    Private Const Pdf As String = "JVBERi0xLjQKJSVFT0YK"
+
+    <Fact>
+    Public Sub Type42_StoresTheMailedPdfInTheSharedFolderAndRejectsAMailWithoutOne()
+        Dim sql = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        If sql Is Nothing Then Throw New Exception("MELRORO_TEST_SQL is not set")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Dim root = Path.Combine(Path.GetTempPath(), "si" & company) & "/"
+        Dim mails As New Dictionary(Of String, String) From {
+            {"1", "From: a@supplier.example" & vbCrLf & "To: invoices@system.example" & vbCrLf & "Subject: Faktura" & vbCrLf & "MIME-Version: 1.0" & vbCrLf &
+                  "Content-Type: multipart/mixed; boundary=""b""" & vbCrLf & vbCrLf & "--b" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf & "Se bilaga." & vbCrLf &
+                  "--b" & vbCrLf & "Content-Type: application/pdf; name=""f.pdf""" & vbCrLf & "Content-Disposition: attachment; filename=""f.pdf""" & vbCrLf &
+                  "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf & Pdf & vbCrLf & "--b--" & vbCrLf},
+            {"2", "From: b@supplier.example" & vbCrLf & "To: invoices@system.example" & vbCrLf & "Subject: Hej" & vbCrLf & vbCrLf & "Ingen bilaga." & vbCrLf}}
+        Using central As New LocalWeb(Function(request) Encoding.UTF8.GetBytes(
+                If(request.QueryString("action") = "getmails", "1,2", If(request.QueryString("action") = "getmailblob", mails(request.QueryString("id")), "OK"))))
+            Using connection As New SqlConnection(sql)
+                connection.Open()
+                Dim program = Assembly.Load("Melroro.TorraNor")
+                Dim common = program.GetType("TorraNor.MelroroCommon")
+                common.GetField("dsn").SetValue(Nothing, sql)
+                common.GetField("systemid").SetValue(Nothing, "1")
+                common.GetField("api_central").SetValue(Nothing, central.Url)
+                common.GetField("conn3").SetValue(Nothing, connection)
+                common.GetField("__global__externalSyncConfig").SetValue(Nothing, New ExternalSyncConfig With {.Id = 7, .ResourceType = 42, .Company = company,
+                    .Parameter1 = root & "in/", .Parameter2 = root & "shared/", .Parameter3 = "invoices@system.example", .Parameter6 = root & "archive/"})
+                program.GetType("TorraNor.MelroroSupplierinvoice").GetMethod("syncHandlerSupplierinvoice").Invoke(Nothing, Nothing)
+            End Using
+            Assert.Equal({"getmails ", "getmailblob 1", "setprocessed 1", "getmailblob 2", "setprocessed 2", "setrejected 2"},
+                         central.Requests.Select(Function(r) New Uri("http://x" & r.Substring(4))).Select(Function(u) Web.HttpUtility.ParseQueryString(u.Query)).Select(Function(q) q("action") & " " & q("id")))
+        End Using
+        Dim stored = Assert.Single(Directory.GetFiles(root & "shared/"))
+        Assert.StartsWith($"1-{company}-7-mail", Path.GetFileName(stored))
+        Assert.Equal(Convert.FromBase64String(Pdf), File.ReadAllBytes(stored))
+    End Sub
+End Class
