@@ -4,6 +4,9 @@ Imports System.Text
 Imports Xunit
 Imports ZalsaLio.Core.Types.Encryption
 
+' The program's modules hold one state (the config being run, its connections): its tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class StartTests
     <Fact>
     Public Sub ReadMelroroIniFile_ReadsTheConnectionStringAndGroupTheStartCommandWrote()
