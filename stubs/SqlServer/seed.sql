@@ -11,12 +11,13 @@ INSERT INTO [dbo].[meta_setting] ([str_property], [str_value], [time_created], [
   (N'project_format_without_dash', N'False', GETDATE(), GETDATE());
 -- The program's own settings for a run here: its report threads; its web folder beside (not in) the program's
 -- folder, which the configuration file watcher walks and which Mono can't walk with the program's "shared\pdfmerge\"
--- folder names in it; its Postmark URL on the Postmark stand-in (stubs/OutsideApis, offset 0); and its SMTP server, the
--- start command's SMTP stand-in (port 25 of 127.0.0.13).
+-- folder names in it, also the file manager's folder whose size 054 measures; its Postmark URL on the Postmark
+-- stand-in (stubs/OutsideApis, offset 0); and its SMTP server, the start command's SMTP stand-in (port 25 of 127.0.0.13).
 INSERT INTO [dbo].[meta_setting] ([str_property], [str_value], [time_created], [time_modified]) VALUES
   (N'report_max_workers', N'1', GETDATE(), GETDATE()),
   (N'smtpserver', N'127.0.0.13', GETDATE(), GETDATE()),
   (N'system_basepath_web', N'../web/', GETDATE(), GETDATE()),
+  (N'filemanagerbasepath', N'../web/', GETDATE(), GETDATE()),
   (N'system_postmark_api_url', N'http://127.0.0.1:5100', GETDATE(), GETDATE());
 -- The GPS server's port on this machine (the start command moves it with the other ports) and its export of
 -- vehicles' positions to Zennoto (stubs/OutsideApis).
