@@ -896,3 +896,44 @@ SELECT v.id, v.int_documentno, v.str_type, v.int_company, v.time_date, v.str_inf
   v.str_project, v.str_dim3, v.str_dim4, v.str_dim5, v.str_dim6, v.str_dim7, v.str_verification
 FROM [dbo].[imported_voucher] v;
 GO
+
+-- Procedures and functions the code calls.
+-- RebuildIndexes (074's RebuildIndexesStep): rebuilds each index over 30 % fragmentation and reorganizes each over 5 %,
+-- one row per index: tableName, indexName, fragmentation, command, durationMs.
+CREATE PROCEDURE [dbo].[RebuildIndexes]
+AS
+BEGIN
+    SET NOCOUNT ON;
+    DECLARE @log TABLE ([id] INT IDENTITY(1,1) PRIMARY KEY, [tableName] NVARCHAR(128), [indexName] NVARCHAR(128), [fragmentation] FLOAT,
+        [command] NVARCHAR(MAX), [durationMs] INT);
+    DECLARE @id INT, @cmd NVARCHAR(MAX), @start DATETIME2;
+
+    INSERT INTO @log ([tableName], [indexName], [fragmentation], [command])
+    SELECT t.name, i.name, s.avg_fragmentation_in_percent, 'ALTER INDEX ' + QUOTENAME(i.name) + ' ON [dbo].' + QUOTENAME(t.name)
+        + CASE WHEN s.avg_fragmentation_in_percent > 30 THEN ' REBUILD' ELSE ' REORGANIZE' END
+    FROM sys.dm_db_index_physical_stats(DB_ID(), NULL, NULL, NULL, 'LIMITED') s
+    JOIN sys.indexes i ON i.object_id = s.object_id AND i.index_id = s.index_id
+    JOIN sys.tables t ON t.object_id = i.object_id
+    WHERE s.avg_fragmentation_in_percent > 5 AND i.name IS NOT NULL
+    ORDER BY t.name, i.name;
+
+    WHILE EXISTS (SELECT 1 FROM @log WHERE [durationMs] IS NULL)
+    BEGIN
+        SELECT TOP 1 @id = [id], @cmd = [command] FROM @log WHERE [durationMs] IS NULL ORDER BY [id];
+        SET @start = SYSDATETIME();
+        EXEC (@cmd);
+        UPDATE @log SET [durationMs] = DATEDIFF(MILLISECOND, @start, SYSDATETIME()) WHERE [id] = @id;
+    END
+
+    SELECT [tableName], [indexName], [fragmentation], [command], [durationMs] FROM @log ORDER BY [id];
+END
+GO
+-- distance_meters (020's GPS trips): the great-circle distance in meters between two latitude/longitude points.
+CREATE FUNCTION [dbo].[distance_meters] (@lat1 FLOAT, @lon1 FLOAT, @lat2 FLOAT, @lon2 FLOAT)
+RETURNS FLOAT
+AS
+BEGIN
+    RETURN 6371000 * 2 * ASIN(SQRT(POWER(SIN(RADIANS(@lat2 - @lat1) / 2), 2)
+        + COS(RADIANS(@lat1)) * COS(RADIANS(@lat2)) * POWER(SIN(RADIANS(@lon2 - @lon1) / 2), 2)))
+END
+GO

@@ -10,6 +10,7 @@ namespace SqlServerStandIn;
 sealed partial class Session
 {
     string lastSql;
+    long ret;
 
     void Open()
     {
@@ -26,7 +27,8 @@ sealed partial class Session
                 try
                 {
                     Run1("CREATE TABLE IF NOT EXISTS __tsql_types(tbl TEXT COLLATE NOCASE, col TEXT COLLATE NOCASE, type TEXT, PRIMARY KEY(tbl, col))");
-                    foreach (var f in new[] { Program.Schema, Program.Seed })
+                    Run1("CREATE TABLE IF NOT EXISTS __tsql_procs(name TEXT COLLATE NOCASE PRIMARY KEY, body TEXT)");
+                    foreach (var f in Program.Dbs.TryGetValue(Db, out var own) ? new[] { own } : new[] { Program.Schema, Program.Seed })
                         if (f != null && File.Exists(f)) Script(File.ReadAllText(f), f); else if (f != null) Console.Error.WriteLine("missing " + f);
                 }
                 catch { con.Dispose(); SqliteConnection.ClearAllPools(); foreach (var x in new[] { "", "-wal", "-shm" }) File.Delete(path + x); throw; }
@@ -35,7 +37,11 @@ sealed partial class Session
   CASE type WHEN 'table' THEN 'BASE TABLE' ELSE 'VIEW' END AS TABLE_TYPE FROM main.sqlite_master WHERE type IN ('table','view') AND name NOT LIKE 'sqlite%' AND substr(name, 1, 7) <> '__tsql_';
 CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA, m.name COLLATE NOCASE AS TABLE_NAME, p.name COLLATE NOCASE AS COLUMN_NAME, p.cid + 1 AS ORDINAL_POSITION,
   CASE p.""notnull"" WHEN 1 THEN 'NO' ELSE 'YES' END AS IS_NULLABLE, CASE WHEN instr(p.type, '_') > 0 THEN substr(p.type, 1, instr(p.type, '_') - 1) ELSE lower(p.type) END AS DATA_TYPE
-  FROM main.sqlite_master m JOIN pragma_table_info(m.name) p WHERE m.type IN ('table','view');");
+  FROM main.sqlite_master m JOIN pragma_table_info(m.name) p WHERE m.type IN ('table','view');
+CREATE TEMP VIEW ""sys.tables"" AS SELECT rowid AS object_id, name COLLATE NOCASE AS name FROM main.sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite%' AND substr(name, 1, 7) <> '__tsql_';
+CREATE TEMP VIEW ""sys.indexes"" AS SELECT t.rowid AS object_id, i.rowid AS index_id, i.name COLLATE NOCASE AS name FROM main.sqlite_master i JOIN main.sqlite_master t ON t.type = 'table' AND t.name = i.tbl_name WHERE i.type = 'index' AND i.name NOT LIKE 'sqlite%';
+-- SQLite keeps no fragmentation per index: every index reports the share of free pages in the database file.
+CREATE TEMP VIEW ""sys.dm_db_index_physical_stats"" AS SELECT object_id, index_id, (SELECT freelist_count FROM pragma_freelist_count) * 100.0 / (SELECT page_count FROM pragma_page_count) AS avg_fragmentation_in_percent FROM ""sys.indexes"";");
         }
     }
 
@@ -61,13 +67,14 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
         return script;
     }
 
-    void Exec(string sql)
+    void Exec(string sql, Func<long> call = null)
     {
         bool failed = false;
         long mark = o.Length;
         try
         {
-            foreach (var b in Parse(sql).Batches)
+            if (call != null) ret = call();
+            else foreach (var b in Parse(sql).Batches)
                 foreach (var st in b.Statements) { mark = o.Length; if (!Stmt(st)) goto end; }
         }
         catch (Exception e)
@@ -88,7 +95,7 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
             Error(n, msg);
         }
     end:
-        if (rpc) { w.Write((byte)0x79); w.Write(0); Done(0xFE, failed ? 2 : 0, 0xE0, 0); }
+        if (rpc) { w.Write((byte)0x79); w.Write(call != null ? (int)ret : 0); Done(0xFE, failed ? 2 : 0, 0xE0, 0); }
         else Done(0xFD, failed ? 2 : 0, 0, 0);
     }
 
@@ -165,8 +172,8 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
                     var v = Scalar("SELECT " + tr.Gen(s.Expression));
                     vars[n] = s.AssignmentKind switch
                     {
-                        AssignmentKind.AddEquals => Scalar("SELECT tsql_add(@__a, @__b)", v),
-                        AssignmentKind.SubtractEquals => Scalar("SELECT @__a - @__b", v),
+                        AssignmentKind.AddEquals => Scalar("SELECT tsql_add(@__a, @__b)", vars.GetValueOrDefault(n), v),
+                        AssignmentKind.SubtractEquals => Scalar("SELECT @__a - @__b", vars.GetValueOrDefault(n), v),
                         _ => v
                     };
                     break;
@@ -238,6 +245,22 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
                     finally { vars.Clear(); vtypes.Clear(); foreach (var kv in ov) vars[kv.Key] = kv.Value; foreach (var kv in ot) vtypes[kv.Key] = kv.Value; }
                     break;
                 }
+            case ExecuteStatement { ExecuteSpecification.ExecutableEntity: ExecutableStringList sl }:
+                Nested(new(), Parse(string.Concat(sl.Strings.Select(x => Scalar("SELECT " + tr.Gen(x))))).Batches.SelectMany(b => b.Statements));
+                break;
+            case ExecuteStatement { ExecuteSpecification: { ExecutableEntity: ExecutableProcedureReference pr } es }:
+                {
+                    var r = Call(pr.ProcedureReference.ProcedureReference.Name.BaseIdentifier.Value, pr.Parameters.Select(x => (x.Variable?.Name, Scalar("SELECT " + tr.Gen(x.ParameterValue)))).ToList());
+                    if (es.Variable != null) vars[es.Variable.Name.ToLowerInvariant()] = r;
+                    break;
+                }
+            case ProcedureStatementBodyBase p:
+                Scalar("INSERT OR REPLACE INTO __tsql_procs VALUES (@__a, @__b)", ((p as ProcedureStatementBody)?.ProcedureReference.Name ?? ((FunctionStatementBody)p).Name).BaseIdentifier.Value,
+                    string.Concat(st.ScriptTokenStream.Skip(st.FirstTokenIndex).Take(st.LastTokenIndex - st.FirstTokenIndex + 1).Select(t => t.Text)));
+                break;
+            case AlterIndexStatement ai:
+                Run1("REINDEX " + (ai.All ? Tr.Name(ai.OnName) : Tr.Q(ai.Name.Value)));
+                break;
             case WhileStatement wh:
                 while (Convert.ToInt64(Scalar("SELECT CASE WHEN " + tr.Gen(wh.Predicate) + " THEN 1 ELSE 0 END")) == 1)
                     if (!Stmt(wh.Statement)) return false;
@@ -245,7 +268,8 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
             case BeginEndBlockStatement b:
                 foreach (var s in b.StatementList.Statements) if (!Stmt(s)) return false;
                 break;
-            case ReturnStatement:
+            case ReturnStatement r:
+                ret = r.Expression == null ? 0 : Convert.ToInt64(Scalar("SELECT " + tr.Gen(r.Expression)) ?? 0L);
                 return false;
             default:
                 throw new SqlErr(50000, $"{st.GetType().Name} is not supported by the SQL Server stand-in.");
@@ -270,6 +294,38 @@ CREATE TEMP VIEW ""INFORMATION_SCHEMA.COLUMNS"" AS SELECT 'dbo' AS TABLE_SCHEMA,
             };
         }
         Result(names, types, rows);
+    }
+
+    // A procedure or function made by CREATE PROCEDURE/FUNCTION, parsed from its text; null when there is none.
+    public TSqlStatement Routine(string name) =>
+        Scalar("SELECT body FROM __tsql_procs WHERE name = @__a", name) is string t ? Parse(t).Batches[0].Statements[0] : null;
+
+    // Runs a stored procedure in a scope of its own, with its arguments by name or in order (else the parameters'
+    // defaults), and gives its RETURN value.
+    long Call(string name, List<(string name, object v)> args)
+    {
+        if (Routine(name) is not ProcedureStatementBody p) throw new SqlErr(2812, $"Could not find stored procedure '{name}'.");
+        var bound = new Dictionary<string, (object, string)>();
+        for (int i = 0; i < p.Parameters.Count; i++)
+        {
+            var x = p.Parameters[i];
+            int at = args.FindIndex(a => string.Equals(a.name, x.VariableName.Value, StringComparison.OrdinalIgnoreCase));
+            if (at < 0 && i < args.Count && args[i].name == null) at = i;
+            bound[x.VariableName.Value.ToLowerInvariant()] = (at >= 0 ? args[at].v : x.Value == null ? null : Scalar("SELECT " + new Tr(this, p).Gen(x.Value)), Tr.TypeText(x.DataType));
+        }
+        ret = 0;
+        Nested(bound, p.StatementList.Statements);
+        return ret;
+    }
+
+    // Statements run with only the given variables, as EXEC runs a procedure or a string; the caller's come back after.
+    void Nested(Dictionary<string, (object v, string t)> args, IEnumerable<TSqlStatement> body)
+    {
+        var (ov, ot) = (new Dictionary<string, object>(vars), new Dictionary<string, string>(vtypes));
+        vars.Clear(); vtypes.Clear();
+        foreach (var a in args) { vars[a.Key] = a.Value.v; vtypes[a.Key] = a.Value.t; }
+        try { foreach (var x in body) if (!Stmt(x)) break; }
+        finally { vars.Clear(); vtypes.Clear(); foreach (var kv in ov) vars[kv.Key] = kv.Value; foreach (var kv in ot) vtypes[kv.Key] = kv.Value; }
     }
 
     public string VarType(string name) => vtypes.TryGetValue(name.ToLowerInvariant(), out var t) ? t : null;
@@ -373,5 +429,10 @@ static class Funcs
         c.CreateFunction("tsql_replicate", (string s, long n) => s == null ? null : string.Concat(Enumerable.Repeat(s, (int)Math.Max(0, n))));
         c.CreateFunction("tsql_isnumeric", (object v) => Num(v, out _) ? 1L : 0L);
         c.CreateFunction("newid", () => Guid.NewGuid().ToString().ToUpperInvariant());
+        // LIKE with [...] sets, which SQLite's LIKE lacks: the pattern as a regular expression, without case.
+        c.CreateFunction("tsql_like", (string v, string p) => v == null || p == null ? null : (object)(Regex.IsMatch(v, "^" + Regex.Replace(p, @"\[[^\]]*\]|%|_|[^\[%_]+",
+            m => m.Value == "%" ? ".*" : m.Value == "_" ? "." : m.Value[0] == '[' ? "[" + m.Value[1..^1].Replace("\\", "\\\\") + "]" : Regex.Escape(m.Value)) + "$",
+            RegexOptions.IgnoreCase | RegexOptions.Singleline) ? 1L : 0L));
+        Geography.Register(c);
     }
 }

@@ -5,7 +5,8 @@
 // one database file per database name; a database that does not exist is made from the schema file
 // (and the seed file) on first login.
 // SQLSTANDIN_TRACE=1 prints every SQLite statement to stderr.
-// Usage: dotnet SqlServerStandIn.dll --port 14330 --data DIR [--schema database/schema.sql] [--seed seed.sql]
+// Usage: dotnet SqlServerStandIn.dll --port 14330 --data DIR [--schema database/schema.sql] [--seed seed.sql] [--db NAME=FILE ...]
+// (--db: a database of that name is made from FILE alone, as the ISA database of isa.sql is)
 using System.Net;
 using System.Net.Sockets;
 
@@ -14,6 +15,7 @@ namespace SqlServerStandIn;
 static class Program
 {
     public static string Dir, Schema, Seed;
+    public static readonly Dictionary<string, string> Dbs = new(StringComparer.OrdinalIgnoreCase);
     public static readonly bool Trace = Environment.GetEnvironmentVariable("SQLSTANDIN_TRACE") == "1";
 
     static int Main(string[] args)
@@ -26,6 +28,7 @@ static class Program
                 case "--data": Dir = Path.GetFullPath(args[i + 1]); break;
                 case "--schema": Schema = Path.GetFullPath(args[i + 1]); break;
                 case "--seed": Seed = Path.GetFullPath(args[i + 1]); break;
+                case "--db": Dbs[args[i + 1].Split('=')[0]] = Path.GetFullPath(args[i + 1].Split('=', 2)[1]); break;
             }
         if (port == 0 || Dir == null) { Console.Error.WriteLine("usage: --port N --data DIR [--schema FILE] [--seed FILE]"); return 2; }
         Directory.CreateDirectory(Dir);

@@ -175,7 +175,7 @@ sealed partial class Session
         }
         if (!proc.EndsWith("sp_executesql", StringComparison.OrdinalIgnoreCase))
         {
-            Error(2812, $"Could not find stored procedure '{proc}'."); w.Write((byte)0x79); w.Write(0); Done(0xFE, 2, 0, 0); return;
+            Exec(null, () => Call(proc.Split('.')[^1].Trim('[', ']'), prms.Select(x => ((string)x.name, x.v)).ToList())); return;
         }
         foreach (var x in prms.Skip(2)) { vars[x.name.ToLowerInvariant()] = x.v; vtypes[x.name.ToLowerInvariant()] = x.t; }
         Exec((string)prms[0].v);
@@ -253,6 +253,8 @@ sealed partial class Session
                 int ll = BitConverter.ToInt32(m, p); p += 4;
                 return Decode(ty == 0x22 ? (byte)0xA5 : ty == 0x23 ? (byte)0xA7 : (byte)0xE7, ll < 0 ? null : m[p..(p += ll)], 0, 0);
             case 0xF1: p++; return Decode(0xE7, Plp(m, ref p), 0, 0);
+            case 0xF0: for (int k = 0; k < 3; k++) p += 1 + m[p] * 2; return Decode(0xF0, Plp(m, ref p), 0, 0); // a UDT: database, schema, type name, value
+
             default: throw new SqlErr(50000, $"Parameter type 0x{ty:X2} is not supported by the SQL Server stand-in.");
         }
         int len = m[p++];
@@ -279,7 +281,7 @@ sealed partial class Session
             0x26 => b == null ? "int" : b.Length switch { 1 => "tinyint", 2 => "smallint", 8 => "bigint", _ => "int" },
             0x68 => "bit", 0x6D => b?.Length == 4 ? "real" : "float", 0x6E => "money", 0x6F => "datetime", 0x28 => "date", 0x29 => "time_7",
             0x2A => "datetime2_7", 0x2B => "datetimeoffset_7", 0x6A or 0x6C => $"decimal_{prec}_{scale}", 0x24 => "uniqueidentifier",
-            0xA5 or 0xAD => "varbinary_max", 0xA7 or 0xAF => "varchar_max", _ => "nvarchar_max"
+            0xA5 or 0xAD => "varbinary_max", 0xF0 => "geography", 0xA7 or 0xAF => "varchar_max", _ => "nvarchar_max"
         };
         if (b == null) return (null, t);
         object v = ty switch
@@ -296,7 +298,7 @@ sealed partial class Session
             0x2B => Fmt(Time(DateTime.MinValue.AddDays(Le(b.Length - 5, 3)), b.Length - 5)),
             0x6A or 0x6C => (double)((decimal)new BigInteger(b.AsSpan(1), true) / (decimal)Math.Pow(10, scale) * (b[0] == 1 ? 1 : -1)),
             0x24 => new Guid(b).ToString().ToUpperInvariant(),
-            0xA5 or 0xAD => b,
+            0xA5 or 0xAD or 0xF0 => b,
             0xA7 or 0xAF => Encoding.Latin1.GetString(b),
             _ => Encoding.Unicode.GetString(b)
         };
@@ -326,6 +328,9 @@ sealed partial class Session
                 case "time": w.Write((byte)0x29); w.Write((byte)7); break;
                 case "uniqueidentifier": w.Write((byte)0x24); w.Write((byte)16); break;
                 case "varbinary" or "binary" or "image" or "timestamp" or "rowversion": w.Write((byte)0xA5); w.Write((ushort)0xFFFF); break;
+                case "geography" or "geometry": // a UDT, as SQL Server names it: the value is its serialization (Geography.cs)
+                    w.Write((byte)0xF0); w.Write((ushort)0xFFFF); BVar(w, Db); BVar(w, "sys"); BVar(w, n);
+                    USVar(w, $"Microsoft.SqlServer.Types.Sql{char.ToUpperInvariant(n[0])}{n[4..]}, Microsoft.SqlServer.Types, Version=11.0.0.0, Culture=neutral, PublicKeyToken=89845dcd8080cc91"); break;
                 default: w.Write((byte)0xE7); w.Write((ushort)0xFFFF); w.Write(Collation); break;
             }
             BVar(w, names[i]);
@@ -392,7 +397,7 @@ sealed partial class Session
                     if (v == null) { w.Write((byte)0); return; }
                     w.Write((byte)16); w.Write((v is byte[] g && g.Length == 16 ? new Guid(g) : Guid.Parse(v.ToString())).ToByteArray());
                     return;
-                case "varbinary" or "binary" or "image" or "timestamp" or "rowversion":
+                case "varbinary" or "binary" or "image" or "timestamp" or "rowversion" or "geography" or "geometry":
                     PlpOut(v == null ? null : v as byte[] ?? Encoding.UTF8.GetBytes(Convert.ToString(v, Inv)));
                     return;
                 default:

@@ -13,6 +13,7 @@ sealed class Tr : TSqlFragmentVisitor
     readonly Dictionary<int, List<TSqlFragment>> starts = new();
     readonly HashSet<TSqlFragment> rw = new();
     readonly Dictionary<string, TSqlFragment> aliases = new(StringComparer.OrdinalIgnoreCase);
+    Dictionary<string, string> subst; // a user function's parameters -> the caller's arguments
     static readonly string[] Prec = { "datetimeoffset", "datetime2", "datetime", "smalldatetime", "date", "time", "float", "real", "decimal", "numeric", "money", "smallmoney", "bigint", "int", "smallint", "tinyint", "bit" };
     public const string Now = "strftime('%Y-%m-%d %H:%M:%f','now','localtime')";
 
@@ -33,7 +34,9 @@ sealed class Tr : TSqlFragmentVisitor
         }
         if (f is NamedTableReference or VariableTableReference or QuerySpecification or FunctionCall or CastCall or ConvertCall
             or TryCastCall or TryConvertCall or LeftFunctionCall or RightFunctionCall or ParameterlessCall or GlobalVariableExpression
-            or ColumnReferenceExpression or BinaryExpression { BinaryExpressionType: BinaryExpressionType.Add } && f.FirstTokenIndex >= 0)
+            or ColumnReferenceExpression or BinaryExpression { BinaryExpressionType: BinaryExpressionType.Add } or SchemaObjectFunctionTableReference
+            or BooleanComparisonExpression { FirstExpression: StringLiteral } or BooleanComparisonExpression { SecondExpression: StringLiteral }
+            or LikePredicate { SecondExpression: StringLiteral } && f.FirstTokenIndex >= 0)
         {
             rw.Add(f);
             if (!starts.TryGetValue(f.FirstTokenIndex, out var l)) starts[f.FirstTokenIndex] = l = new();
@@ -65,7 +68,7 @@ sealed class Tr : TSqlFragmentVisitor
                 TSqlTokenType.QuotedIdentifier when t.Text.StartsWith('[') => Q(t.Text[1..^1].Replace("]]", "]")),
                 TSqlTokenType.UnicodeStringLiteral => t.Text[1..].Replace("\\\r\n", "").Replace("\\\n", ""),
                 TSqlTokenType.AsciiStringLiteral => t.Text.Replace("\\\r\n", "").Replace("\\\n", ""),
-                TSqlTokenType.Variable => t.Text.ToLowerInvariant(),
+                TSqlTokenType.Variable => subst != null && subst.TryGetValue(t.Text.ToLowerInvariant(), out var a) ? a : t.Text.ToLowerInvariant(),
                 TSqlTokenType.HexLiteral => "X'" + t.Text[2..] + "'",
                 _ => t.Text
             });
@@ -77,6 +80,7 @@ sealed class Tr : TSqlFragmentVisitor
     {
         var sch = n.SchemaIdentifier?.Value;
         if (string.Equals(sch, "INFORMATION_SCHEMA", StringComparison.OrdinalIgnoreCase)) return Q("INFORMATION_SCHEMA." + n.BaseIdentifier.Value.ToUpperInvariant());
+        if (string.Equals(sch, "sys", StringComparison.OrdinalIgnoreCase)) return Q("sys." + n.BaseIdentifier.Value.ToLowerInvariant());
         return Q(n.BaseIdentifier.Value);
     }
 
@@ -86,6 +90,23 @@ sealed class Tr : TSqlFragmentVisitor
         {
             case NamedTableReference t: return Name(t.SchemaObject) + (t.Alias != null ? " AS " + Q(t.Alias.Value) : "");
             case VariableTableReference v: return Q(v.Variable.Name.ToLowerInvariant()) + (v.Alias != null ? " AS " + Q(v.Alias.Value) : "");
+            case SchemaObjectFunctionTableReference t: return Name(t.SchemaObject) + (t.Alias != null ? " AS " + Q(t.Alias.Value) : ""); // the sys views of Session.Open
+            case LikePredicate l when ((StringLiteral)l.SecondExpression).Value.Contains('['):
+                return (l.NotDefined ? "NOT " : "") + "tsql_like(" + Gen(l.FirstExpression) + ", " + Gen(l.SecondExpression) + ")";
+            case BooleanComparisonExpression b:
+                {
+                    // A datetime compares with a text as a date (the text is made one), not as text.
+                    bool Dt(ScalarExpression x) => Split(TypeOf(x) ?? "").n is "datetime" or "datetime2" or "smalldatetime" or "datetimeoffset";
+                    string l = Gen(b.FirstExpression), r = Gen(b.SecondExpression);
+                    if (b.FirstExpression is StringLiteral && Dt(b.SecondExpression)) l = "tsql_dt(" + l + ")";
+                    else if (b.SecondExpression is StringLiteral && Dt(b.FirstExpression)) r = "tsql_dt(" + r + ")";
+                    else return Raw(f);
+                    return l + " " + b.ComparisonType switch
+                    {
+                        BooleanComparisonType.GreaterThan => ">", BooleanComparisonType.LessThan => "<", BooleanComparisonType.GreaterThanOrEqualTo or BooleanComparisonType.NotLessThan => ">=",
+                        BooleanComparisonType.LessThanOrEqualTo or BooleanComparisonType.NotGreaterThan => "<=", BooleanComparisonType.NotEqualToBrackets or BooleanComparisonType.NotEqualToExclamation => "<>", _ => "="
+                    } + " " + r;
+                }
             case QuerySpecification q: return Query(q);
             case ColumnReferenceExpression c:
                 if (c.ColumnType == ColumnType.Wildcard) return "*";
@@ -172,6 +193,17 @@ sealed class Tr : TSqlFragmentVisitor
         var p = fc.Parameters;
         string A(int i) => Gen(p[i]);
         string Str(int i) => p[i] is StringLiteral l ? Lit(l.Value.Split('.')[^1].Trim('[', ']')) : A(i);
+        // dbo.f(...): a user function made by CREATE FUNCTION, its RETURN expression with the arguments in place of its
+        // parameters; x.Method(...) and GEOGRAPHY::Method(...): the geography functions of Geography.cs.
+        if (fc.CallTarget is MultiPartIdentifierCallTarget mt && s.Routine(fc.FunctionName.Value) is FunctionStatementBody fn)
+        {
+            var ret = fn.StatementList.Statements.SelectMany(x => x is BeginEndBlockStatement b ? b.StatementList.Statements : new[] { x }).OfType<ReturnStatement>().First();
+            var t = new Tr(s, fn) { subst = fn.Parameters.Select((x, i) => (x.VariableName.Value.ToLowerInvariant(), "(" + A(i) + ")")).ToDictionary(x => x.Item1, x => x.Item2) };
+            return "(" + t.Gen(ret.Expression) + ")";
+        }
+        if (fc.CallTarget != null)
+            return "geo_" + fc.FunctionName.Value.ToLowerInvariant() + "(" + string.Join(", ", (fc.CallTarget is MultiPartIdentifierCallTarget m
+                ? new[] { string.Join(".", m.MultiPartIdentifier.Identifiers.Select(i => Q(i.Value))) } : Array.Empty<string>()).Concat(p.Select(Gen))) + ")";
         switch (fc.FunctionName.Value.ToUpperInvariant())
         {
             case "ISNULL": return "ifnull(" + A(0) + ", " + A(1) + ")";
@@ -233,6 +265,8 @@ sealed class Tr : TSqlFragmentVisitor
             case "COL_LENGTH": return "(SELECT CASE WHEN count(*) > 0 THEN 1 END FROM pragma_table_info(" + Str(0) + ") WHERE name = " + A(1) + " COLLATE NOCASE)";
             case "OBJECT_ID": return "(SELECT rowid FROM sqlite_master WHERE name = " + Str(0) + " COLLATE NOCASE)";
             case "DB_NAME": return Lit(s.Db);
+            case "DB_ID": return "1";
+            case "QUOTENAME": return "('[' || replace(" + A(0) + ", ']', ']]') || ']')";
             case "SERVERPROPERTY":
                 return (p[0] is StringLiteral sp ? sp.Value.ToLowerInvariant() : "") switch
                 {
@@ -337,6 +371,9 @@ sealed class Tr : TSqlFragmentVisitor
             case GlobalVariableExpression g: return g.Name.ToUpperInvariant() == "@@IDENTITY" ? "decimal_38_0" : g.Name.ToUpperInvariant() == "@@VERSION" ? "nvarchar_max" : "int";
             case LeftFunctionCall or RightFunctionCall: return "nvarchar_max";
             case ParameterlessCall p: return p.ParameterlessCallType == ParameterlessCallType.CurrentTimestamp ? "datetime" : "nvarchar_128";
+            case FunctionCall { CallTarget: not null } f:
+                return s.Routine(f.FunctionName.Value) is FunctionStatementBody fn ? (fn.ReturnType as ScalarFunctionReturnType)?.DataType is { } rt ? TypeText(rt) : null
+                    : f.FunctionName.Value.ToUpperInvariant() switch { "STINTERSECTS" or "STISVALID" => "bit", "ENVELOPEANGLE" or "STDISTANCE" => "float", "STASTEXT" => "nvarchar_max", _ => "geography" };
             case FunctionCall f:
                 {
                     var p = f.Parameters;
@@ -353,7 +390,7 @@ sealed class Tr : TSqlFragmentVisitor
                         "SCOPE_IDENTITY" or "IDENT_CURRENT" => "decimal_38_0",
                         "NEWID" => "uniqueidentifier",
                         "COL_LENGTH" => "smallint",
-                        "POWER" or "SQRT" or "LOG" or "EXP" or "RAND" => "float",
+                        "POWER" or "SQRT" or "LOG" or "EXP" or "RAND" or "SIN" or "COS" or "TAN" or "ASIN" or "ACOS" or "ATAN" or "ATN2" or "RADIANS" or "DEGREES" or "PI" or "SQUARE" => "float",
                         "SERVERPROPERTY" => null,
                         _ => "nvarchar_max"
                     };
