@@ -15,6 +15,7 @@ namespace Melroro.Tests
         public static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL") ?? throw new Exception("MELRORO_TEST_SQL is not set");
         public static readonly Lazy<IServiceProvider> Services = new Lazy<IServiceProvider>(() =>
         {
+            ZalsaLio.EntityFramework.SqlServerTypes.SqlProviderServicesUtility.SetSqlServerTypesAssemblyName(AppDomain.CurrentDomain.BaseDirectory); // as the program's start does
             File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "melroro.ini"), new IniFileEncryption().Encrypt(Dsn + Environment.NewLine + "1"), Encoding.Default);
             return Startup.Create("test").Services;
         });

@@ -20,6 +20,8 @@ namespace ZalsaLio.EntityFramework.SqlServerTypes
             // EF then uses the full name, version included, of the assembly actually holding
             // SqlGeography.
             SqlProviderServices.SqlServerTypesAssemblyName = typeof (SqlGeography).Assembly.FullName;
+            // Where the native library is missing, geography text is read by NetTopologySuite instead.
+            ManagedGeography.Register();
         }
     }
 }

@@ -45,10 +45,10 @@ namespace ZalsaLio.ExternalSync.DataPortal.Imports.Dataportal
             var zipFileName = _configuration.FileNameWithoutExtension + ".zip";
             var jsonFileName = _configuration.FileNameWithoutExtension + ".json";
 
-            _fileManager.Download(_configuration.Url, Path.Combine(tempPath, _configuration.FileNameWithoutExtension + ".json"));
+            _fileManager.Download(_configuration.Url, Path.Combine(tempPath, zipFileName));
 
-            // A non-zipped download is allowed. Any exception from extraction, including the
-            // folder check, is logged at debug level and the run goes on to read the JSON.
+            // A non-zipped download is allowed: it is the JSON itself. Any exception from extraction,
+            // including the folder check, is logged at debug level and the run goes on to read the download.
             try
             {
                 _fileManager.Extract(Path.Combine(tempPath, zipFileName), jsonFileName, tempPath);
@@ -56,12 +56,11 @@ namespace ZalsaLio.ExternalSync.DataPortal.Imports.Dataportal
             catch
             {
                 _logger.LogDebug($"File is not a valid zip. Perhaps just not zipped.");
+                jsonFileName = zipFileName;
             }
-            // With DataportalFileManager this also passes when no zip exists, since File.Delete
-            // ignores a missing file in an existing folder.
-            _fileManager.Delete(Path.Combine(tempPath, zipFileName));
 
             var jsonString = _fileManager.Read(Path.Combine(tempPath, jsonFileName));
+            _fileManager.Delete(Path.Combine(tempPath, zipFileName));
             var shapes = _geoShapeParser.ParseGeoShapes(jsonString, _configuration.IdentityColumn1);
 
             // The JSON is removed before the empty check, so a failed import leaves no file

@@ -1,6 +1,6 @@
 namespace ZalsaLio.ExternalSync.DataPortal.Imports.GoogleMaps
 {
-    public interface IImportGoogleMapsSyncConfig
+    public interface IImportGoogleMapsSyncConfig : Dataportal.IImportDataportalSyncConfig
     {
         string IdentityColumn { get; }
         string Url { get; }

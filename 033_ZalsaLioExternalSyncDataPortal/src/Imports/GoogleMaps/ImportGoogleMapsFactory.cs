@@ -2,6 +2,7 @@ using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.Services.Geofencing;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.ExternalSync.DataPortal.FileManagers;
 using ZalsaLio.ExternalSync.DataPortal.Imports.Interfaces;
 
 namespace ZalsaLio.ExternalSync.DataPortal.Imports.GoogleMaps
@@ -33,7 +34,7 @@ namespace ZalsaLio.ExternalSync.DataPortal.Imports.GoogleMaps
         {
             var config = new ImportGoogleMapsSyncConfig(externalSyncConfig);
 
-            return null;
+            return new ImportGoogleMapsSync(config, new GoogleMapsFileManager(), new KmlParser(), _geofencingService, _logger);
         }
     }
 }

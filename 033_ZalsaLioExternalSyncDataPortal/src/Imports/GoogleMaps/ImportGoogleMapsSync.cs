@@ -41,7 +41,13 @@ namespace ZalsaLio.ExternalSync.DataPortal.Imports.GoogleMaps
                 fileName += ".zip";
             }
             _fileManager.Download(_configuration.Url, fileName);
-            _fileManager.Extract(fileName, "ldkf", Environment.CurrentDirectory);
+            // A KMZ is a zip of its KML, doc.kml; a .kml is read as it is.
+            if (_configuration.FileExtension == "kmz")
+            {
+                _fileManager.Extract(fileName, "ldkf", Environment.CurrentDirectory);
+                _fileManager.Delete(fileName);
+                fileName = "doc.kml";
+            }
             var kmlString = _fileManager.Read(fileName);
             // The downloaded file is removed once its text is in memory.
             _fileManager.Delete(fileName);
@@ -55,6 +61,8 @@ namespace ZalsaLio.ExternalSync.DataPortal.Imports.GoogleMaps
                 _logger.LogWarning($"No geo shapes found in ImportGoogleMapsSync.");
                 throw new NoGeoShapesFoundException("No geo shapes found in KML/KMZ!");
             }
+
+            _geofencingService.AddGeoShapes(new GeoShapeModel(shapes, _configuration));
 
             return Completed(true);
         }

@@ -1,3 +1,6 @@
+using System.Collections.Generic;
+using System.Linq;
+using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 
 namespace ZalsaLio.ExternalSync.DataPortal.Imports.GoogleMaps
@@ -6,7 +9,7 @@ namespace ZalsaLio.ExternalSync.DataPortal.Imports.GoogleMaps
     /// Maps numbered generic parameters to named settings. Each property reads the wrapped config
     /// on every access.
     /// </summary>
-    public class ImportGoogleMapsSyncConfig : IImportGoogleMapsSyncConfig
+    public class ImportGoogleMapsSyncConfig : BaseExternalSyncConfig, IImportGoogleMapsSyncConfig
     {
         private readonly ExternalSyncConfig _config;
 
@@ -14,8 +17,13 @@ namespace ZalsaLio.ExternalSync.DataPortal.Imports.GoogleMaps
         public string FileNameWithoutExtension => _config.Parameter1;
         public string FileExtension => _config.Parameter2;
         public string IdentityColumn => _config.Parameter4;
+        // The resources the zones go to, as the Dataportal import names them.
+        public string IdentityColumn1 => IdentityColumn;
+        public IEnumerable<string> MappingFields => _config.Parameter5.Split(',').Select(x => x.Trim());
+        public string IdentityColumnName => _config.Parameter9;
+        public string IdentityValue => _config.Parameter10;
 
-        public ImportGoogleMapsSyncConfig(ExternalSyncConfig config)
+        public ImportGoogleMapsSyncConfig(ExternalSyncConfig config) : base(config)
         {
             _config = config;
         }
