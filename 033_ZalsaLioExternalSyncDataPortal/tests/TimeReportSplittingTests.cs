@@ -1,4 +1,6 @@
 using System;
+using System.Data.Entity.Spatial;
+using ZalsaLio.Core.Types.Enums;
 using System.Linq;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
@@ -9,7 +11,7 @@ using Melroro.Tests;
 namespace ZalsaLio.ExternalSync.DataPortal.Tests
 {
     /// <summary>Runs the splitting as the program does (the container's strategy, 017's service and 028's repository on the
-    /// database stand-in). Zone matching needs SQL Server geography, so this takes the split that skips geofencing.</summary>
+    /// database stand-in, its geography included).</summary>
     public class TimeReportSplittingTests
     {
         [Fact]
@@ -46,6 +48,56 @@ namespace ZalsaLio.ExternalSync.DataPortal.Tests
                 var copies = db.TimeReport.Where(x => x.SplitReference == report.Id).ToList();
                 Assert.Equal(new[] { $"{a.Id} 5.00", $"{b.Id} 3.25" }, copies.OrderBy(x => x.WorkorderId)
                     .Select(x => $"{x.WorkorderId} {db.timereport_line.Single(l => l.int_timereport == x.Id).dec_quantity}"));
+            }
+        }
+
+        [Fact]
+        public void ATrackedReportGoesToTheTargetWhoseZoneHoldsItsPositionsAndTheTimeOutsideToOverhead()
+        {
+            var strategy = ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>(); // the program's start, geography included
+            int unit = new Random().Next(100000, int.MaxValue);
+            Workorder source = Workorder.Create(1), a = Workorder.Create(1), b = Workorder.Create(1);
+            var report = new TimeReport { Status = 1, Split = 0 };
+            var line = new timereport_line { dec_quantity = 1, dec_trackingquantity = 1, int_unit = unit, str_article_no = "h033g" };
+            var start = DateTime.Today.AddHours(12);
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
+            {
+                var property = db.object_property.FirstOrDefault(x => x.str_name == "article_unit") ?? db.object_property.Add(new object_property { str_name = "article_unit" });
+                var split = db.TimeReportSplitting.Add(new EntityFramework.TimeReportSplitting { Name = "h033g", Active = 1, OverheadSplitSetting = 1, SkipGeofencing = 0 });
+                db.Workorder.AddRange(new[] { source, a, b });
+                db.SaveChanges();
+                db.object_value.Add(new object_value { int_property = property.id, int_no = unit, str_name = "tim", str_parameter = "type=hours&precision=0,25" });
+                db.TimeReportSplittingLink.AddRange(new[] { (source, 0, 0), (a, 1, 50), (b, 1, 50) }.Select(x =>
+                    new TimeReportSplittingLink { GroupId = split.Id, WorkorderId = x.Item1.Id, Type = x.Item2, PercentageShare = x.Item3 }));
+                foreach (var (w, x) in new[] { (a, 18), (b, 19) })
+                    db.GeoShapes.Add(new GeoShape { ResourceId = w.Id, ResourceType = (int)ResourceType.WORKORDER, Identifier = "h033g", Created = DateTime.Now, Modified = DateTime.Now,
+                        GeographyShape = DbGeography.FromText($"POLYGON (({x} 59, {x}.1 59, {x}.1 59.1, {x} 59.1, {x} 59))") });
+                report.WorkorderId = source.Id;
+                db.TimeReport.Add(report);
+                db.SaveChanges();
+                line.int_timereport = report.Id;
+                db.timereport_line.Add(line);
+                db.SaveChanges();
+                var button = db.object_property.FirstOrDefault(x => x.str_name == "timereport_button") ?? db.object_property.Add(new object_property { str_name = "timereport_button" });
+                db.SaveChanges();
+                db.object_value.Add(new object_value { int_property = button.id, int_no = unit, str_name = "tid", str_parameter = "timehours" });
+                var track = db.tracking.Add(new tracking { int_resource = line.id, int_resourcetype = (int)ResourceType.TIMEREPORT, int_button = unit });
+                db.SaveChanges();
+                // 40 minutes in a's zone, then 20 minutes on the road (in no zone)
+                for (var m = 0; m <= 60; m += 10)
+                    db.gps.Add(new gps { int_resource = track.id, int_resourcetype = (int)ResourceType.TRACKING, time_timestamp = start.AddMinutes(m), dec_latitude = 59.05m, dec_longitude = m <= 40 ? 18.05m : 20m });
+                db.SaveChanges();
+            }
+
+            var result = strategy.Create(new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 298 }).Run();
+
+            Assert.True(result.Changes);
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
+            {
+                var copies = db.TimeReport.Where(x => x.SplitReference == report.Id).ToList();
+                // only a's zone holds positions: its zone time and the time outside (overhead) go to a, nothing to b
+                Assert.Equal(new[] { $"{a.Id}: 1.00 1.00" }, copies.OrderBy(x => x.WorkorderId)
+                    .Select(x => $"{x.WorkorderId}: {string.Join(" ", db.timereport_line.Where(l => l.int_timereport == x.Id).Select(l => l.dec_quantity).ToList())}"));
             }
         }
     }

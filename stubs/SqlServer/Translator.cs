@@ -13,6 +13,7 @@ sealed class Tr : TSqlFragmentVisitor
     readonly Dictionary<int, List<TSqlFragment>> starts = new();
     readonly HashSet<TSqlFragment> rw = new();
     readonly Dictionary<string, TSqlFragment> aliases = new(StringComparer.OrdinalIgnoreCase);
+    readonly List<QuerySpecification> specs = new();
     Dictionary<string, string> subst; // a user function's parameters -> the caller's arguments
     static readonly string[] Prec = { "datetimeoffset", "datetime2", "datetime", "smalldatetime", "date", "time", "float", "real", "decimal", "numeric", "money", "smallmoney", "bigint", "int", "smallint", "tinyint", "bit" };
     public const string Now = "strftime('%Y-%m-%d %H:%M:%f','now','localtime')";
@@ -30,11 +31,12 @@ sealed class Tr : TSqlFragmentVisitor
                 aliases[t.Alias?.Value ?? t.SchemaObject.BaseIdentifier.Value] = t; break;
             case QueryDerivedTable d when d.Alias != null: aliases[d.Alias.Value] = d; break;
             case VariableTableReference v: aliases[v.Alias?.Value ?? v.Variable.Name] = v; break;
+            case QuerySpecification q: specs.Add(q); break;
             case Identifier i when i.Value != null && i.Value.EndsWith(" "): i.Value = i.Value.TrimEnd(' '); break; // as SQL Server does
         }
         if (f is NamedTableReference or VariableTableReference or QuerySpecification or FunctionCall or CastCall or ConvertCall
             or TryCastCall or TryConvertCall or LeftFunctionCall or RightFunctionCall or ParameterlessCall or GlobalVariableExpression
-            or ColumnReferenceExpression or BinaryExpression { BinaryExpressionType: BinaryExpressionType.Add } or SchemaObjectFunctionTableReference
+            or ColumnReferenceExpression or BinaryExpression { BinaryExpressionType: BinaryExpressionType.Add } or SchemaObjectFunctionTableReference or InlineDerivedTable
             or BooleanComparisonExpression { FirstExpression: StringLiteral } or BooleanComparisonExpression { SecondExpression: StringLiteral }
             or LikePredicate { SecondExpression: StringLiteral } && f.FirstTokenIndex >= 0)
         {
@@ -90,6 +92,9 @@ sealed class Tr : TSqlFragmentVisitor
         {
             case NamedTableReference t: return Name(t.SchemaObject) + (t.Alias != null ? " AS " + Q(t.Alias.Value) : "");
             case VariableTableReference v: return Q(v.Variable.Name.ToLowerInvariant()) + (v.Alias != null ? " AS " + Q(v.Alias.Value) : "");
+            case InlineDerivedTable d: // (VALUES ...) AS x(a, b): SQLite names the columns column1, column2, ...
+                return "(SELECT " + string.Join(", ", d.Columns.Select((c, i) => "column" + (i + 1) + " AS " + Q(c.Value))) + " FROM (VALUES "
+                    + string.Join(", ", d.RowValues.Select(r => "(" + string.Join(", ", r.ColumnValues.Select(Gen)) + ")")) + ")) AS " + Q(d.Alias.Value);
             case SchemaObjectFunctionTableReference t: return Name(t.SchemaObject) + (t.Alias != null ? " AS " + Q(t.Alias.Value) : ""); // the sys views of Session.Open
             case LikePredicate l when ((StringLiteral)l.SecondExpression).Value.Contains('['):
                 return (l.NotDefined ? "NOT " : "") + "tsql_like(" + Gen(l.FirstExpression) + ", " + Gen(l.SecondExpression) + ")";
@@ -162,12 +167,13 @@ sealed class Tr : TSqlFragmentVisitor
         return sb.ToString();
     }
 
-    public string Select(SelectStatement st)
+    public string Select(SelectStatement st) => With(st.WithCtesAndXmlNamespaces) + Gen(st.QueryExpression);
+
+    string With(WithCtesAndXmlNamespaces w)
     {
-        var with = st.WithCtesAndXmlNamespaces?.CommonTableExpressions;
-        var pre = with == null || with.Count == 0 ? "" : "WITH " + string.Join(", ", with.Select(c => Q(c.ExpressionName.Value)
+        var with = w?.CommonTableExpressions;
+        return with == null || with.Count == 0 ? "" : "WITH " + string.Join(", ", with.Select(c => Q(c.ExpressionName.Value)
             + (c.Columns.Count > 0 ? "(" + string.Join(", ", c.Columns.Select(x => Q(x.Value))) + ")" : "") + " AS (" + Gen(c.QueryExpression) + ")")) + " ";
-        return pre + Gen(st.QueryExpression);
     }
 
     static string Unit(ScalarExpression e) => (e is ColumnReferenceExpression c ? c.MultiPartIdentifier.Identifiers[0].Value : e is Literal l ? l.Value : "day").ToLowerInvariant() switch
@@ -202,8 +208,12 @@ sealed class Tr : TSqlFragmentVisitor
             return "(" + t.Gen(ret.Expression) + ")";
         }
         if (fc.CallTarget != null)
-            return "geo_" + fc.FunctionName.Value.ToLowerInvariant() + "(" + string.Join(", ", (fc.CallTarget is MultiPartIdentifierCallTarget m
-                ? new[] { string.Join(".", m.MultiPartIdentifier.Identifiers.Select(i => Q(i.Value))) } : Array.Empty<string>()).Concat(p.Select(Gen))) + ")";
+            return "geo_" + fc.FunctionName.Value.ToLowerInvariant() + "(" + string.Join(", ", (fc.CallTarget switch
+            {
+                MultiPartIdentifierCallTarget m => new[] { string.Join(".", m.MultiPartIdentifier.Identifiers.Select(i => Q(i.Value))) },
+                ExpressionCallTarget e => new[] { Gen(e.Expression) },
+                _ => Array.Empty<string>()
+            }).Concat(p.Select(Gen))) + ")";
         switch (fc.FunctionName.Value.ToUpperInvariant())
         {
             case "ISNULL": return "ifnull(" + A(0) + ", " + A(1) + ")";
@@ -406,7 +416,10 @@ sealed class Tr : TSqlFragmentVisitor
         var col = ids[^1].Value;
         if (ids.Count >= 2)
             return aliases.TryGetValue(ids[^2].Value, out var t) ? SourceType(t, col) : s.TargetType?.Invoke(col);
-        foreach (var t in aliases.Values) if (SourceType(t, col) is { } r) return r;
+        // the tables of the innermost query that holds the column first, then the statement's others
+        var q = specs.Where(x => x.FromClause != null && x.FirstTokenIndex <= c.FirstTokenIndex && c.LastTokenIndex <= x.LastTokenIndex).OrderBy(x => x.LastTokenIndex - x.FirstTokenIndex).FirstOrDefault();
+        var own = q == null ? aliases.Values : aliases.Values.Where(t => t.FirstTokenIndex >= q.FromClause.FirstTokenIndex && t.LastTokenIndex <= q.FromClause.LastTokenIndex);
+        foreach (var t in own.Concat(aliases.Values)) if (SourceType(t, col) is { } r) return r;
         return s.TargetType?.Invoke(col);
     }
 
@@ -416,9 +429,12 @@ sealed class Tr : TSqlFragmentVisitor
     {
         NamedTableReference n => s.ColumnType(n.SchemaObject.BaseIdentifier.Value, col),
         VariableTableReference v => s.ColumnType(v.Variable.Name.ToLowerInvariant(), col),
-        QueryDerivedTable d => OutType(d.QueryExpression, -1, col),
+        QueryDerivedTable d when resolving.Add(d) => Resolved(d, OutType(d.QueryExpression, -1, col)), // not again while its own columns are looked up
         _ => null
     };
+
+    readonly HashSet<TSqlFragment> resolving = new();
+    string Resolved(TSqlFragment d, string type) { resolving.Remove(d); return type; }
 
     // Type of the output column at position i (or named col) of a query.
     public string OutType(QueryExpression q, int i, string col)
@@ -466,7 +482,7 @@ sealed class Tr : TSqlFragmentVisitor
                 SelectInsertSource si => " " + Gen(si.Select),
                 _ => throw new SqlErr(50000, "INSERT ... EXEC is not supported by the SQL Server stand-in.")
             };
-            return "INSERT INTO " + tgt + cols + src + ret;
+            return With((st as DataModificationStatement)?.WithCtesAndXmlNamespaces) + "INSERT INTO " + tgt + cols + src + ret;
         }
         var from = (spec as UpdateSpecification)?.FromClause ?? (spec as DeleteSpecification)?.FromClause;
         var where = (spec as UpdateSpecification)?.WhereClause ?? (spec as DeleteSpecification)?.WhereClause;
