@@ -1,4 +1,5 @@
 using System;
+using System.Linq;
 using System.Data.SqlClient;
 using System.Threading.Tasks;
 using Microsoft.Extensions.DependencyInjection;
@@ -25,10 +26,20 @@ namespace ZalsaLio.BackgroundWorkers.DatabaseMaintenance.Tests
             var ended = Convert.ToInt32(Sql($"insert into gpsunit (str_imei, int_status, int_deleted, time_contract_end) values ('{Guid.NewGuid()}', 1, 0, '{DateTime.Today.AddDays(-1):yyyy-MM-dd}'); select scope_identity()"));
             var running = Convert.ToInt32(Sql($"insert into gpsunit (str_imei, int_status, int_deleted, time_contract_end) values ('{Guid.NewGuid()}', 1, 0, '{DateTime.Today.AddDays(1):yyyy-MM-dd}'); select scope_identity()"));
             var old = Convert.ToInt32(Sql($"insert into mcp_external_call (time_called) values ('{DateTime.Now.AddDays(-400):yyyy-MM-dd}'); select scope_identity()"));
+            // an unused discussion a year old, with a message and an action on a work order, and a salesman who is there
+            var salesman = Sql("insert into salesman (str_name) values ('h074'); select scope_identity()");
+            var discussion = Sql($"insert into chatbot_discussion (int_salesman, time_created, time_modified) values ({salesman}, '{DateTime.Now.AddDays(-366):yyyy-MM-dd}', '{DateTime.Now.AddDays(-366):yyyy-MM-dd}'); select scope_identity()");
+            var action = Sql($"insert into chatbot_message (int_discussion) values ({discussion}); insert into chatbot_action (int_discussion, int_status) values ({discussion}, 2); select scope_identity()");
+            Sql($"insert into chatbot_action_workorder (int_action, int_workorder) values ({action}, 1); insert into purge_rule (bit_active, int_intervalmonths) values (1, null)");
 
             var result = await ProgramServices.Services.Value.GetRequiredService<IDatabaseMaintenanceService>().Run();
 
-            Assert.Equal((8, "GpsUnitDeactivationDate", "RebuildIndexes"), (result.Steps.Count, result.Steps[0].Name, result.Steps[7].Name));
+            Assert.Equal((8, "GpsUnitDeactivationDate", "RebuildIndexes", 0), (result.Steps.Count, result.Steps[0].Name, result.Steps[7].Name, result.FailedSteps));
+            Assert.Contains("Active rules with an interval: 0", result.Steps.Single(x => x.Name == "GdprPurgeSchedule").Lines);
+            Assert.Contains(result.Steps.Single(x => x.Name == "ChatbotPurge").Lines, x => x.StartsWith("Deleted ") && x.EndsWith(" batch.") && !x.StartsWith("Deleted 0 "));
+            Assert.StartsWith("Indexes: ", result.Steps[7].Lines[0]);
+            Assert.Equal(0, Sql($"select count(*) from chatbot_message where int_discussion = {discussion}") is int n ? n : -1);
+            Assert.Null(Sql($"select id from chatbot_action_workorder where int_action = {action}"));
             Assert.Equal((0, 1), (Sql($"select int_status from gpsunit where id = {ended}"), Sql($"select int_status from gpsunit where id = {running}")));
             Assert.Null(Sql($"select id from mcp_external_call where id = {old}"));
         }

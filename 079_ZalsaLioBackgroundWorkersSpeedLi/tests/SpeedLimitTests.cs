@@ -12,20 +12,13 @@ using ZalsaLio.Core.SharedKernel.Configuration;
 
 namespace ZalsaLio.BackgroundWorkers.SpeedLimit.Tests
 {
-    // The speed-limit database is another server with its own stored procedure, so its place is
-    // taken below the lookup; the gps rows are the stand-in's.
-    public class SpeedLimitTests : ISpeedLimitApi, ISpeedLimitService, ISystemConfigurationService, IMetaSettingModelResult
+    // The speed-limit database is the ISA stand-in database "isa" beside the test database (stubs/SqlServer/isa.sql):
+    // its procedure get_speed_limit_at_coordinate answers from the limit boxes a test gives it.
+    public class SpeedLimitTests : ISpeedLimitService, ISystemConfigurationService, IMetaSettingModelResult
     {
-        readonly List<ICoordinateDto> _looked = new List<ICoordinateDto>();
         IMetaSettingModelResult _setting;
         readonly ManualResetEventSlim _processed = new ManualResetEventSlim();
         string _active;
-
-        public Task<IEnumerable<ISpeedLimitDtoResult>> GetSpeedLimitAsync(IMetaSettingModelResult metaSetting, IEnumerable<ICoordinateDto> coordinates)
-        {
-            _looked.AddRange(coordinates);
-            return Task.FromResult(coordinates.Select(c => (ISpeedLimitDtoResult)new SpeedLimitDtoResult(c.Id, (int)(c.Id % 100) + 1)));
-        }
 
         public Task ProcessCoordinatesAsync(IMetaSettingModelResult connectionString, int chunkSize)
         {
@@ -38,7 +31,7 @@ namespace ZalsaLio.BackgroundWorkers.SpeedLimit.Tests
         public string GetSystemHash() => null;
         public int? GetSystemSalesman() => null;
         public string Property => "system_isa_connectionstring";
-        public string Value => "isa";
+        public string Value => Db.Dsn.Replace("melroro_test", "isa");
 
         class Setting : IMetaSettingModelResult
         {
@@ -50,17 +43,21 @@ namespace ZalsaLio.BackgroundWorkers.SpeedLimit.Tests
         [Fact]
         public async Task GpsPointsWithoutASpeedLimitGetTheOneLookedUpForTheirCoordinate()
         {
+            using (var isa = new System.Data.SqlClient.SqlConnection(Value))
+            {
+                isa.Open();
+                new System.Data.SqlClient.SqlCommand("delete from speed_limit; insert into speed_limit (dec_latitude_min, dec_latitude_max, dec_longitude_min, dec_longitude_max, int_speed_limit) "
+                    + "values (59, 60, 18, 19, 70), (59.1, 59.2, 18.5, 18.6, 30)", isa).ExecuteNonQuery();
+            }
             long Add(decimal lat, decimal lon) => (long)Db.Insert("gps", "dec_latitude, dec_longitude", lat, lon);
-            var point = Add(59.12345m, 18.54321m);
+            var town = Add(59.12345m, 18.54321m);
+            var road = Add(59.5m, 18.1m);
+            var sea = Add(57m, 10m);
             var zero = Add(0m, 18m);
 
-            await new SpeedLimitService(this, new SystemOptions { DatabaseConnectionString = Db.Dsn }).ProcessCoordinatesAsync(this, 1000);
+            await new SpeedLimitService(new SpeedLimitApi(NullLogger<SpeedLimitApi>.Instance), new SystemOptions { DatabaseConnectionString = Db.Dsn }).ProcessCoordinatesAsync(this, 1000);
 
-            var looked = _looked.Single(c => c.Id == point);
-            Assert.Equal((59.12345m, 18.54321m), (looked.Latitude, looked.Longitude));
-            Assert.DoesNotContain(_looked, c => c.Id == zero);
-            Assert.Equal((int)(point % 100) + 1, Db.Scalar("select int_speedlimit from gps where id = @p0", point));
-            Assert.Null(Db.Scalar("select int_speedlimit from gps where id = @p0", zero));
+            Assert.Equal(new object[] { 30, 70, 0, null }, new[] { town, road, sea, zero }.Select(x => Db.Scalar("select int_speedlimit from gps where id = @p0", x)));
         }
 
         [Theory]
