@@ -175,6 +175,7 @@ sealed partial class Session
         }
         if (!proc.EndsWith("sp_executesql", StringComparison.OrdinalIgnoreCase))
         {
+            Console.WriteLine($"{DateTime.Now:HH:mm:ss} {Db}: exec {proc} {string.Join(", ", prms.Select(x => x.name + " = " + x.v))}"); // a record of the procedure calls
             Exec(null, () => Call(proc.Split('.')[^1].Trim('[', ']'), prms.Select(x => ((string)x.name, x.v)).ToList())); return;
         }
         foreach (var x in prms.Skip(2)) { vars[x.name.ToLowerInvariant()] = x.v; vtypes[x.name.ToLowerInvariant()] = x.t; }

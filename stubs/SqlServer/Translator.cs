@@ -364,9 +364,9 @@ sealed class Tr : TSqlFragmentVisitor
             case ParenthesisExpression p: return TypeOf(p.Expression);
             case UnaryExpression u: return TypeOf(u.Expression);
             case ScalarSubquery q: return OutType(q.QueryExpression, 0, null);
-            case SearchedCaseExpression c: return c.WhenClauses.Select(w => TypeOf(w.ThenExpression)).Append(TypeOf(c.ElseExpression)).FirstOrDefault(t => t != null);
-            case SimpleCaseExpression c: return c.WhenClauses.Select(w => TypeOf(w.ThenExpression)).Append(TypeOf(c.ElseExpression)).FirstOrDefault(t => t != null);
-            case CoalesceExpression c: return c.Expressions.Select(TypeOf).FirstOrDefault(t => t != null);
+            case SearchedCaseExpression c: return Widest(c.WhenClauses.Select(w => TypeOf(w.ThenExpression)).Append(TypeOf(c.ElseExpression)));
+            case SimpleCaseExpression c: return Widest(c.WhenClauses.Select(w => TypeOf(w.ThenExpression)).Append(TypeOf(c.ElseExpression)));
+            case CoalesceExpression c: return Widest(c.Expressions.Select(TypeOf));
             case NullIfExpression n: return TypeOf(n.FirstExpression);
             case IIfCall i: return TypeOf(i.ThenExpression) ?? TypeOf(i.ElseExpression);
             case BinaryExpression b:
@@ -407,6 +407,16 @@ sealed class Tr : TSqlFragmentVisitor
                 }
         }
         return null;
+    }
+
+    // The type of CASE/COALESCE: decimals take the largest scale of their branches (CASE ... THEN CAST(0 AS decimal(18))
+    // ELSE a decimal(18,2) column END keeps its decimals), else the first type known.
+    static string Widest(IEnumerable<string> types)
+    {
+        var known = types.Where(t => t != null).ToList();
+        var dec = known.Where(t => Split(t).n is "decimal" or "numeric").ToList();
+        return dec.Count > 0 && known.All(t => Split(t).n is "decimal" or "numeric" or "int" or "bigint" or "smallint" or "tinyint" or "bit")
+            ? "decimal_38_" + dec.Max(t => int.TryParse(Split(t).b, out var x) ? x : 0) : known.FirstOrDefault();
     }
 
     string ColType(ColumnReferenceExpression c)

@@ -17,3 +17,7 @@ INSERT INTO [dbo].[meta_setting] ([str_property], [str_value], [time_created], [
   (N'report_max_workers', N'1', GETDATE(), GETDATE()),
   (N'system_basepath_web', N'../web/', GETDATE(), GETDATE()),
   (N'system_postmark_api_url', N'http://127.0.0.1:5081/postmark', GETDATE(), GETDATE());
+-- 079's speed limits: the ISA database is the stand-in database "isa" beside this one (stubs/SqlServer/isa.sql).
+INSERT INTO [dbo].[meta_setting] ([str_property], [str_value], [time_created], [time_modified]) VALUES
+  (N'system_isa_active', N'1', GETDATE(), GETDATE()),
+  (N'system_isa_connectionstring', N'Data Source=127.0.0.1,14331;Initial Catalog=isa;User ID=sa;Password=x', GETDATE(), GETDATE());
