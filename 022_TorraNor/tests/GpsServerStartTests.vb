@@ -69,7 +69,17 @@ Public Class GpsServerStartTests
 
         Dim server = StartGpsServer(New CultureInfo("sv-SE", False))
         Try
-            Using device As New TcpClient("127.0.0.1", port)
+            ' The server's thread opens the port a moment after the start.
+            Dim device As TcpClient = Nothing
+            For i = 1 To 50
+                Try
+                    device = New TcpClient("127.0.0.1", port)
+                    Exit For
+                Catch refused As SocketException
+                    Thread.Sleep(100)
+                End Try
+            Next
+            Using device
                 Dim message = Encoding.ASCII.GetBytes("+RESP:GTNMR,300400," & imei & ",GV300,0,1,1,0,12.5,0,1,45.5,0,59.334591,18.063240,20240131120000,0240$")
                 device.GetStream().Write(message, 0, message.Length)
             End Using

@@ -13,6 +13,8 @@ sealed class Tr : TSqlFragmentVisitor
     readonly Dictionary<int, List<TSqlFragment>> starts = new();
     readonly HashSet<TSqlFragment> rw = new();
     readonly Dictionary<string, TSqlFragment> aliases = new(StringComparer.OrdinalIgnoreCase);
+    readonly List<QuerySpecification> specs = new();
+    Dictionary<string, string> subst; // a user function's parameters -> the caller's arguments
     static readonly string[] Prec = { "datetimeoffset", "datetime2", "datetime", "smalldatetime", "date", "time", "float", "real", "decimal", "numeric", "money", "smallmoney", "bigint", "int", "smallint", "tinyint", "bit" };
     public const string Now = "strftime('%Y-%m-%d %H:%M:%f','now','localtime')";
 
@@ -29,12 +31,14 @@ sealed class Tr : TSqlFragmentVisitor
                 aliases[t.Alias?.Value ?? t.SchemaObject.BaseIdentifier.Value] = t; break;
             case QueryDerivedTable d when d.Alias != null: aliases[d.Alias.Value] = d; break;
             case VariableTableReference v: aliases[v.Alias?.Value ?? v.Variable.Name] = v; break;
+            case QuerySpecification q: specs.Add(q); break;
             case Identifier i when i.Value != null && i.Value.EndsWith(" "): i.Value = i.Value.TrimEnd(' '); break; // as SQL Server does
         }
         if (f is NamedTableReference or VariableTableReference or QuerySpecification or FunctionCall or CastCall or ConvertCall
             or TryCastCall or TryConvertCall or LeftFunctionCall or RightFunctionCall or ParameterlessCall or GlobalVariableExpression
-            or ColumnReferenceExpression or BinaryExpression { BinaryExpressionType: BinaryExpressionType.Add or BinaryExpressionType.Subtract }
-            or BooleanComparisonExpression { FirstExpression: StringLiteral } or BooleanComparisonExpression { SecondExpression: StringLiteral } && f.FirstTokenIndex >= 0)
+            or ColumnReferenceExpression or BinaryExpression { BinaryExpressionType: BinaryExpressionType.Add or BinaryExpressionType.Subtract } or SchemaObjectFunctionTableReference or InlineDerivedTable
+            or BooleanComparisonExpression { FirstExpression: StringLiteral } or BooleanComparisonExpression { SecondExpression: StringLiteral }
+            or LikePredicate { SecondExpression: StringLiteral } && f.FirstTokenIndex >= 0)
         {
             rw.Add(f);
             if (!starts.TryGetValue(f.FirstTokenIndex, out var l)) starts[f.FirstTokenIndex] = l = new();
@@ -66,7 +70,7 @@ sealed class Tr : TSqlFragmentVisitor
                 TSqlTokenType.QuotedIdentifier when t.Text.StartsWith('[') => Q(t.Text[1..^1].Replace("]]", "]")),
                 TSqlTokenType.UnicodeStringLiteral => t.Text[1..].Replace("\\\r\n", "").Replace("\\\n", ""),
                 TSqlTokenType.AsciiStringLiteral => t.Text.Replace("\\\r\n", "").Replace("\\\n", ""),
-                TSqlTokenType.Variable => t.Text.ToLowerInvariant(),
+                TSqlTokenType.Variable => subst != null && subst.TryGetValue(t.Text.ToLowerInvariant(), out var a) ? a : t.Text.ToLowerInvariant(),
                 TSqlTokenType.HexLiteral => "X'" + t.Text[2..] + "'",
                 _ => t.Text
             });
@@ -78,6 +82,7 @@ sealed class Tr : TSqlFragmentVisitor
     {
         var sch = n.SchemaIdentifier?.Value;
         if (string.Equals(sch, "INFORMATION_SCHEMA", StringComparison.OrdinalIgnoreCase)) return Q("INFORMATION_SCHEMA." + n.BaseIdentifier.Value.ToUpperInvariant());
+        if (string.Equals(sch, "sys", StringComparison.OrdinalIgnoreCase)) return Q("sys." + n.BaseIdentifier.Value.ToLowerInvariant());
         return Q(n.BaseIdentifier.Value);
     }
 
@@ -87,6 +92,26 @@ sealed class Tr : TSqlFragmentVisitor
         {
             case NamedTableReference t: return Name(t.SchemaObject) + (t.Alias != null ? " AS " + Q(t.Alias.Value) : "");
             case VariableTableReference v: return Q(v.Variable.Name.ToLowerInvariant()) + (v.Alias != null ? " AS " + Q(v.Alias.Value) : "");
+            case InlineDerivedTable d: // (VALUES ...) AS x(a, b): SQLite names the columns column1, column2, ...
+                return "(SELECT " + string.Join(", ", d.Columns.Select((c, i) => "column" + (i + 1) + " AS " + Q(c.Value))) + " FROM (VALUES "
+                    + string.Join(", ", d.RowValues.Select(r => "(" + string.Join(", ", r.ColumnValues.Select(Gen)) + ")")) + ")) AS " + Q(d.Alias.Value);
+            case SchemaObjectFunctionTableReference t: return Name(t.SchemaObject) + (t.Alias != null ? " AS " + Q(t.Alias.Value) : ""); // the sys views of Session.Open
+            case LikePredicate l when ((StringLiteral)l.SecondExpression).Value.Contains('['):
+                return (l.NotDefined ? "NOT " : "") + "tsql_like(" + Gen(l.FirstExpression) + ", " + Gen(l.SecondExpression) + ")";
+            case BooleanComparisonExpression b:
+                {
+                    // A datetime compares with a text as a date (the text is made one), not as text.
+                    bool Dt(ScalarExpression x) => Split(TypeOf(x) ?? "").n is "datetime" or "datetime2" or "smalldatetime" or "datetimeoffset";
+                    string l = Gen(b.FirstExpression), r = Gen(b.SecondExpression);
+                    if (b.FirstExpression is StringLiteral && Dt(b.SecondExpression)) l = "tsql_dt(" + l + ")";
+                    else if (b.SecondExpression is StringLiteral && Dt(b.FirstExpression)) r = "tsql_dt(" + r + ")";
+                    else return Raw(f);
+                    return l + " " + b.ComparisonType switch
+                    {
+                        BooleanComparisonType.GreaterThan => ">", BooleanComparisonType.LessThan => "<", BooleanComparisonType.GreaterThanOrEqualTo or BooleanComparisonType.NotLessThan => ">=",
+                        BooleanComparisonType.LessThanOrEqualTo or BooleanComparisonType.NotGreaterThan => "<=", BooleanComparisonType.NotEqualToBrackets or BooleanComparisonType.NotEqualToExclamation => "<>", _ => "="
+                    } + " " + r;
+                }
             case QuerySpecification q: return Query(q);
             case ColumnReferenceExpression c:
                 if (c.ColumnType == ColumnType.Wildcard) return "*";
@@ -111,13 +136,6 @@ sealed class Tr : TSqlFragmentVisitor
                     if (IsStr(tl) || IsStr(tr)) return "(" + l + ") || (" + r + ")";
                     if (tl != null && tr != null) return l + " + " + r;
                     return "tsql_add(" + l + ", " + r + ")";
-                }
-            case BooleanComparisonExpression c:
-                {
-                    // A date compared with a date written as text compares as dates do, in the form dates are stored.
-                    string Side(ScalarExpression e, ScalarExpression other) => e is StringLiteral && IsDate(TypeOf(other)) ? "tsql_dt(" + Gen(e) + ")" : Gen(e);
-                    return Side(c.FirstExpression, c.SecondExpression) + " " + string.Concat(Enumerable.Range(c.FirstExpression.LastTokenIndex + 1,
-                        c.SecondExpression.FirstTokenIndex - c.FirstExpression.LastTokenIndex - 1).Select(i => toks[i].Text)).Trim() + " " + Side(c.SecondExpression, c.FirstExpression);
                 }
             case CastCall c: return Cast(c.Parameter, c.DataType, null);
             case ConvertCall c: return Cast(c.Parameter, c.DataType, c.Style);
@@ -151,12 +169,13 @@ sealed class Tr : TSqlFragmentVisitor
         return sb.ToString();
     }
 
-    public string Select(SelectStatement st)
+    public string Select(SelectStatement st) => With(st.WithCtesAndXmlNamespaces) + Gen(st.QueryExpression);
+
+    string With(WithCtesAndXmlNamespaces w)
     {
-        var with = st.WithCtesAndXmlNamespaces?.CommonTableExpressions;
-        var pre = with == null || with.Count == 0 ? "" : "WITH " + string.Join(", ", with.Select(c => Q(c.ExpressionName.Value)
+        var with = w?.CommonTableExpressions;
+        return with == null || with.Count == 0 ? "" : "WITH " + string.Join(", ", with.Select(c => Q(c.ExpressionName.Value)
             + (c.Columns.Count > 0 ? "(" + string.Join(", ", c.Columns.Select(x => Q(x.Value))) + ")" : "") + " AS (" + Gen(c.QueryExpression) + ")")) + " ";
-        return pre + Gen(st.QueryExpression);
     }
 
     static string Unit(ScalarExpression e) => (e is ColumnReferenceExpression c ? c.MultiPartIdentifier.Identifiers[0].Value : e is Literal l ? l.Value : "day").ToLowerInvariant() switch
@@ -182,6 +201,21 @@ sealed class Tr : TSqlFragmentVisitor
         var p = fc.Parameters;
         string A(int i) => Gen(p[i]);
         string Str(int i) => p[i] is StringLiteral l ? Lit(l.Value.Split('.')[^1].Trim('[', ']')) : A(i);
+        // dbo.f(...): a user function made by CREATE FUNCTION, its RETURN expression with the arguments in place of its
+        // parameters; x.Method(...) and GEOGRAPHY::Method(...): the geography functions of Geography.cs.
+        if (fc.CallTarget is MultiPartIdentifierCallTarget mt && s.Routine(fc.FunctionName.Value) is FunctionStatementBody fn)
+        {
+            var ret = fn.StatementList.Statements.SelectMany(x => x is BeginEndBlockStatement b ? b.StatementList.Statements : new[] { x }).OfType<ReturnStatement>().First();
+            var t = new Tr(s, fn) { subst = fn.Parameters.Select((x, i) => (x.VariableName.Value.ToLowerInvariant(), "(" + A(i) + ")")).ToDictionary(x => x.Item1, x => x.Item2) };
+            return "(" + t.Gen(ret.Expression) + ")";
+        }
+        if (fc.CallTarget != null)
+            return "geo_" + fc.FunctionName.Value.ToLowerInvariant() + "(" + string.Join(", ", (fc.CallTarget switch
+            {
+                MultiPartIdentifierCallTarget m => new[] { string.Join(".", m.MultiPartIdentifier.Identifiers.Select(i => Q(i.Value))) },
+                ExpressionCallTarget e => new[] { Gen(e.Expression) },
+                _ => Array.Empty<string>()
+            }).Concat(p.Select(Gen))) + ")";
         switch (fc.FunctionName.Value.ToUpperInvariant())
         {
             case "ISNULL": return "ifnull(" + A(0) + ", " + A(1) + ")";
@@ -246,15 +280,14 @@ sealed class Tr : TSqlFragmentVisitor
             case "COL_LENGTH": return "(SELECT CASE WHEN count(*) > 0 THEN 1 END FROM pragma_table_info(" + Str(0) + ") WHERE name = " + A(1) + " COLLATE NOCASE)";
             case "OBJECT_ID": return "(SELECT rowid FROM sqlite_master WHERE name = " + Str(0) + " COLLATE NOCASE)";
             case "DB_NAME": return Lit(s.Db);
+            case "DB_ID": return "1";
+            case "QUOTENAME": return "('[' || replace(" + A(0) + ", ']', ']]') || ']')";
             case "SERVERPROPERTY":
                 return (p[0] is StringLiteral sp ? sp.Value.ToLowerInvariant() : "") switch
                 {
                     "engineedition" => "3", "productversion" => "'11.0.7001.0'", "edition" => "'Developer Edition (64-bit)'", "productlevel" => "'SP4'", _ => "NULL"
                 };
         }
-        // dbo.f(...): a scalar function of the schema, inlined with its arguments in place of its parameters
-        if (fc.CallTarget != null && s.Function(fc.FunctionName.Value) is { } uf)
-            return "(" + System.Text.RegularExpressions.Regex.Replace(uf.body, @"@\w+", m => Array.IndexOf(uf.pars, m.Value) is var i and >= 0 ? "(" + A(i) + ")" : m.Value) + ")";
         return Raw(fc);
     }
 
@@ -337,9 +370,9 @@ sealed class Tr : TSqlFragmentVisitor
             case ParenthesisExpression p: return TypeOf(p.Expression);
             case UnaryExpression u: return TypeOf(u.Expression);
             case ScalarSubquery q: return OutType(q.QueryExpression, 0, null);
-            case SearchedCaseExpression c: return c.WhenClauses.Select(w => TypeOf(w.ThenExpression)).Append(TypeOf(c.ElseExpression)).FirstOrDefault(t => t != null);
-            case SimpleCaseExpression c: return c.WhenClauses.Select(w => TypeOf(w.ThenExpression)).Append(TypeOf(c.ElseExpression)).FirstOrDefault(t => t != null);
-            case CoalesceExpression c: return c.Expressions.Select(TypeOf).FirstOrDefault(t => t != null);
+            case SearchedCaseExpression c: return Widest(c.WhenClauses.Select(w => TypeOf(w.ThenExpression)).Append(TypeOf(c.ElseExpression)));
+            case SimpleCaseExpression c: return Widest(c.WhenClauses.Select(w => TypeOf(w.ThenExpression)).Append(TypeOf(c.ElseExpression)));
+            case CoalesceExpression c: return Widest(c.Expressions.Select(TypeOf));
             case NullIfExpression n: return TypeOf(n.FirstExpression);
             case IIfCall i: return TypeOf(i.ThenExpression) ?? TypeOf(i.ElseExpression);
             case BinaryExpression b:
@@ -355,9 +388,11 @@ sealed class Tr : TSqlFragmentVisitor
             case GlobalVariableExpression g: return g.Name.ToUpperInvariant() == "@@IDENTITY" ? "decimal_38_0" : g.Name.ToUpperInvariant() == "@@VERSION" ? "nvarchar_max" : "int";
             case LeftFunctionCall or RightFunctionCall: return "nvarchar_max";
             case ParameterlessCall p: return p.ParameterlessCallType == ParameterlessCallType.CurrentTimestamp ? "datetime" : "nvarchar_128";
+            case FunctionCall { CallTarget: not null } f:
+                return s.Routine(f.FunctionName.Value) is FunctionStatementBody fn ? (fn.ReturnType as ScalarFunctionReturnType)?.DataType is { } rt ? TypeText(rt) : null
+                    : f.FunctionName.Value.ToUpperInvariant() switch { "STINTERSECTS" or "STISVALID" => "bit", "ENVELOPEANGLE" or "STDISTANCE" => "float", "STASTEXT" => "nvarchar_max", _ => "geography" };
             case FunctionCall f:
                 {
-                    if (f.CallTarget != null && s.Function(f.FunctionName.Value) is { } uf) return uf.type;
                     var p = f.Parameters;
                     string P(int i) => p.Count > i ? TypeOf(p[i]) : null;
                     return f.FunctionName.Value.ToUpperInvariant() switch
@@ -372,13 +407,23 @@ sealed class Tr : TSqlFragmentVisitor
                         "SCOPE_IDENTITY" or "IDENT_CURRENT" => "decimal_38_0",
                         "NEWID" => "uniqueidentifier",
                         "COL_LENGTH" => "smallint",
-                        "POWER" or "SQRT" or "LOG" or "EXP" or "RAND" or "SIN" or "COS" or "ASIN" or "ACOS" or "RADIANS" => "float",
+                        "POWER" or "SQRT" or "LOG" or "EXP" or "RAND" or "SIN" or "COS" or "TAN" or "ASIN" or "ACOS" or "ATAN" or "ATN2" or "RADIANS" or "DEGREES" or "PI" or "SQUARE" => "float",
                         "SERVERPROPERTY" => null,
                         _ => "nvarchar_max"
                     };
                 }
         }
         return null;
+    }
+
+    // The type of CASE/COALESCE: decimals take the largest scale of their branches (CASE ... THEN CAST(0 AS decimal(18))
+    // ELSE a decimal(18,2) column END keeps its decimals), else the first type known.
+    static string Widest(IEnumerable<string> types)
+    {
+        var known = types.Where(t => t != null).ToList();
+        var dec = known.Where(t => Split(t).n is "decimal" or "numeric").ToList();
+        return dec.Count > 0 && known.All(t => Split(t).n is "decimal" or "numeric" or "int" or "bigint" or "smallint" or "tinyint" or "bit")
+            ? "decimal_38_" + dec.Max(t => int.TryParse(Split(t).b, out var x) ? x : 0) : known.FirstOrDefault();
     }
 
     string ColType(ColumnReferenceExpression c)
@@ -388,28 +433,25 @@ sealed class Tr : TSqlFragmentVisitor
         var col = ids[^1].Value;
         if (ids.Count >= 2)
             return aliases.TryGetValue(ids[^2].Value, out var t) ? SourceType(t, col) : s.TargetType?.Invoke(col);
-        foreach (var t in aliases.Values) if (SourceType(t, col) is { } r) return r;
+        // the tables of the innermost query that holds the column first, then the statement's others
+        var q = specs.Where(x => x.FromClause != null && x.FirstTokenIndex <= c.FirstTokenIndex && c.LastTokenIndex <= x.LastTokenIndex).OrderBy(x => x.LastTokenIndex - x.FirstTokenIndex).FirstOrDefault();
+        var own = q == null ? aliases.Values : aliases.Values.Where(t => t.FirstTokenIndex >= q.FromClause.FirstTokenIndex && t.LastTokenIndex <= q.FromClause.LastTokenIndex);
+        foreach (var t in own.Concat(aliases.Values)) if (SourceType(t, col) is { } r) return r;
         return s.TargetType?.Invoke(col);
     }
 
     public string TypeByName(string col) => aliases.Values.Select(t => SourceType(t, col)).FirstOrDefault(t => t != null) ?? s.TargetType?.Invoke(col);
 
-    string SourceType(TSqlFragment t, string col)
+    string SourceType(TSqlFragment t, string col) => t switch
     {
-        // A derived table's own unqualified columns are looked up in the tables under it, not in itself again.
-        if (t is QueryDerivedTable d)
-        {
-            if (!busy.Add(d)) return null;
-            try { return OutType(d.QueryExpression, -1, col); } finally { busy.Remove(d); }
-        }
-        return t switch
-        {
-            NamedTableReference n => s.ColumnType(n.SchemaObject.BaseIdentifier.Value, col),
-            VariableTableReference v => s.ColumnType(v.Variable.Name.ToLowerInvariant(), col),
-            _ => null
-        };
-    }
-    readonly HashSet<TSqlFragment> busy = new();
+        NamedTableReference n => s.ColumnType(n.SchemaObject.BaseIdentifier.Value, col),
+        VariableTableReference v => s.ColumnType(v.Variable.Name.ToLowerInvariant(), col),
+        QueryDerivedTable d when resolving.Add(d) => Resolved(d, OutType(d.QueryExpression, -1, col)), // not again while its own columns are looked up
+        _ => null
+    };
+
+    readonly HashSet<TSqlFragment> resolving = new();
+    string Resolved(TSqlFragment d, string type) { resolving.Remove(d); return type; }
 
     // Type of the output column at position i (or named col) of a query.
     public string OutType(QueryExpression q, int i, string col)
@@ -457,7 +499,7 @@ sealed class Tr : TSqlFragmentVisitor
                 SelectInsertSource si => " " + Gen(si.Select),
                 _ => throw new SqlErr(50000, "INSERT ... EXEC is not supported by the SQL Server stand-in.")
             };
-            return "INSERT INTO " + tgt + cols + src + ret;
+            return With((st as DataModificationStatement)?.WithCtesAndXmlNamespaces) + "INSERT INTO " + tgt + cols + src + ret;
         }
         var from = (spec as UpdateSpecification)?.FromClause ?? (spec as DeleteSpecification)?.FromClause;
         var where = (spec as UpdateSpecification)?.WhereClause ?? (spec as DeleteSpecification)?.WhereClause;

@@ -36,3 +36,7 @@ INSERT INTO [dbo].[object_property] ([str_name], [str_displayname], [str_table],
   (N'article_supplier', N'Leverantör', N'article', N'int_supplier', N'property', 1),
   (N'article_category', N'Kategori', N'article', N'int_category', N'property', 2),
   (N'article_unit', N'Enhet', N'article', N'int_unit', N'property', 3);
+-- 079's speed limits: the ISA database is the stand-in database "isa" beside this one (stubs/SqlServer/isa.sql).
+INSERT INTO [dbo].[meta_setting] ([str_property], [str_value], [time_created], [time_modified]) VALUES
+  (N'system_isa_active', N'1', GETDATE(), GETDATE()),
+  (N'system_isa_connectionstring', N'Data Source=127.0.0.1,14331;Initial Catalog=isa;User ID=sa;Password=x', GETDATE(), GETDATE());
