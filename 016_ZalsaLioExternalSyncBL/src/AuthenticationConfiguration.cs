@@ -23,7 +23,7 @@ namespace ZalsaLio.ExternalSync.BL
         public string Username => Config.Parameter1;
         public string Password => Config.Parameter2;
         public string AadTenantId => Config.Parameter3;
-        public string Url =>  "https://apigateway.blinfo.se/bla-api/v1/sp";
+        public string Url =>  ZalsaLio.Core.Types.OutsideHost.Url("https://apigateway.blinfo.se/bla-api/v1/sp");
         /// <summary>
         /// Builds a new OAuth2 authentication on each read, using Parameter3 as the tenant id.
         /// </summary>

@@ -14,6 +14,8 @@ abstract class StandIn
     public abstract int Port { get; }
     /// <summary>Hosts fixed in code that this service stands in for (MELRORO_HOSTS).</summary>
     public virtual string[] Hosts => Array.Empty<string>();
+    /// <summary>Listens with https on localhost (for a client that takes only https), with the certificate of --cert.</summary>
+    public virtual bool Https => false;
     public string Url { get; private set; } = "";
     public string Folder { get; private set; } = "";
     readonly Dictionary<string, JsonArray> _collections = new();

@@ -17,7 +17,7 @@ public class Oauth2Credentials : IOauth2Credentials
     public string ClientId { get; }
     public string ClientSecret { get; }
     public string TenantId { get; }
-    public string Authority => "https://connect.visma.com/connect/token";
+    public string Authority => ZalsaLio.Core.Types.OutsideHost.Url("https://connect.visma.com/connect/token");
     /// <summary>
     /// A new array on each read, covering only the create, read and update scopes.
     /// </summary>

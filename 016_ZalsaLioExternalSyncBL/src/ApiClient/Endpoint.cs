@@ -11,7 +11,7 @@ namespace ZalsaLio.ExternalSync.BL.ApiClient
     /// </summary>
     public class Endpoint
     {
-        public const string BASE_URL = "https://apigateway.blinfo.se/bla-api/v1/sp";
+        public static readonly string BASE_URL = ZalsaLio.Core.Types.OutsideHost.Url("https://apigateway.blinfo.se/bla-api/v1/sp");
 
         /// <summary>
         /// With these defaults every URI carries page=1&amp;rows=50 unless Page or PageSize is set
@@ -55,7 +55,7 @@ namespace ZalsaLio.ExternalSync.BL.ApiClient
 
         public static string CreateOrder()
         {
-            return "https://apigateway.blinfo.se/bla-api/v1/sp/order";
+            return ZalsaLio.Core.Types.OutsideHost.Url("https://apigateway.blinfo.se/bla-api/v1/sp/order");
         }
 
         private Uri BuildUri()

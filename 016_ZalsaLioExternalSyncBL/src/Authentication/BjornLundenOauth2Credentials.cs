@@ -24,7 +24,7 @@ namespace ZalsaLio.ExternalSync.BL.Authentication
         /// <summary>
         /// The token endpoint that receives the client_credentials form post.
         /// </summary>
-        public string Authority => "https://apigateway.blinfo.se/auth/oauth/v2/token";
+        public string Authority => ZalsaLio.Core.Types.OutsideHost.Url("https://apigateway.blinfo.se/auth/oauth/v2/token");
 
         public string[] Scope => new[] { "" };
     }

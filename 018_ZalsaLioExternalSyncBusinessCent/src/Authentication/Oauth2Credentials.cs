@@ -21,7 +21,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Authentication
         /// in the constructor.
         /// </summary>
         public string TenantId => ParseTenantIdFromEndpoint(_endpoint);
-        public string Authority => $"https://login.microsoftonline.com/" + $"{TenantId}/oauth2/v2.0/token";
+        public string Authority => ZalsaLio.Core.Types.OutsideHost.Url($"https://login.microsoftonline.com/" + $"{TenantId}/oauth2/v2.0/token");
         public string[] Scope => new[] { "https://api.businesscentral.dynamics.com/.default" };
 
         private static string ParseTenantIdFromEndpoint(string url)
