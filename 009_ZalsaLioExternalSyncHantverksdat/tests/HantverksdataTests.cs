@@ -53,13 +53,14 @@ namespace ZalsaLio.ExternalSync.Hantverksdata.Tests
         }
     
         [Fact]
-        public void SalesmanImportKeepsUsersOfTheCompanyNumberAndGivesThemAccessToTheCompany()
+        public void SalesmanImportKeepsUsersOfTheCompanyNumberGivesThemAccessToTheCompanyAndFindsThemAgainNextRun()
         {
             int company = Rnd.Next(100000, int.MaxValue), id = Rnd.Next(100000000, int.MaxValue);
             string user(int dbId, string no) => "{\"userDbId\":" + dbId + ",\"userId\":\"u" + dbId + "@x\",\"userName\":\"N" + dbId + "\",\"company\":{\"companyName\":\"C\"},\"properties\":[{\"propertyId\":3,\"propertyValue\":\"" + no + "\"}]}";
             var log = new List<string>();
             Assert.True(Run(318, company, "{\"results\":[" + user(id, "556") + "," + user(id - 1, "557") + "]}", log, c => { c.Parameter6 = "42"; c.Parameter10 = "556"; }).Changes);
             Assert.Equal("GET /Users?companyId=42 Bearer authenticateuser", log[1]);
+            Run(318, company, "{\"results\":[" + user(id, "556") + "]}", log, c => { c.Parameter6 = "42"; c.Parameter10 = "556"; });
             using (var db = Db())
             {
                 var salesman = db.salesman.Single(x => x.int_company == company);
@@ -69,15 +70,16 @@ namespace ZalsaLio.ExternalSync.Hantverksdata.Tests
         }
 
         [Fact]
-        public void InvoicedWorkordersMarksCompletedOrdersNoLongerListedAsInvoiced()
+        public void InvoicedWorkordersMarksCreatedAndCompletedOrdersNoLongerListedAsInvoiced()
         {
             int company = Rnd.Next(100000, int.MaxValue);
-            Workorder order(string reference) { var w = Workorder.Create(company, x => { x.ExternalSystem = "hantverksdata"; x.ExternalReference = reference; }); w.SetStatus(WorkorderStatus.HasBeenCompleted); return w; }
-            Workorder gone = order("A"), listed = order("B");
-            using (var db = Db()) { db.Workorder.Add(gone); db.Workorder.Add(listed); db.SaveChanges(); }
+            Workorder order(string reference, WorkorderStatus status) { var w = Workorder.Create(company, x => { x.ExternalSystem = "hantverksdata"; x.ExternalReference = reference; }); w.SetStatus(status); return w; }
+            Workorder gone = order("A", WorkorderStatus.HasBeenCompleted), listed = order("B", WorkorderStatus.HasBeenCompleted), created = order("C", WorkorderStatus.Ongoing), held = order("D", WorkorderStatus.OnHold);
+            using (var db = Db()) { db.Workorder.Add(gone); db.Workorder.Add(listed); db.Workorder.Add(created); db.Workorder.Add(held); db.SaveChanges(); }
             Assert.True(Run(358, company, "[{\"OrderNumber\":\"B\"}]", new List<string>()).Changes);
             using (var db = Db())
-                Assert.Equal((WorkorderStatus.Invoiced, WorkorderStatus.Completed), (db.Workorder.Single(x => x.Id == gone.Id).Status, db.Workorder.Single(x => x.Id == listed.Id).Status));
+                Assert.Equal((WorkorderStatus.Invoiced, WorkorderStatus.Completed, WorkorderStatus.Invoiced, WorkorderStatus.OnHold), (db.Workorder.Single(x => x.Id == gone.Id).Status,
+                    db.Workorder.Single(x => x.Id == listed.Id).Status, db.Workorder.Single(x => x.Id == created.Id).Status, db.Workorder.Single(x => x.Id == held.Id).Status));
         }
     }
 }

@@ -60,8 +60,9 @@ namespace ZalsaLio.ExternalSync.Hantverksdata.Imports.Salesman
                 return NoChanges();
             }
 
-            // The same userDbId feeds both the OAuth identity and the id. The same userId feeds
-            // both the username and the email. salesman_office throws if a user's company is null.
+            // The userDbId feeds the OAuth identity (and the model's external reference). The same
+            // userId feeds both the username and the email. salesman_office throws if a user's
+            // company is null.
             var defaultMappings = new List<IDymanicMappingDefaultValue<User>>
             {
                 new DymanicMappingDefaultValue<User>("salesman_oauthidentity", x => x.userDbId),
@@ -69,7 +70,6 @@ namespace ZalsaLio.ExternalSync.Hantverksdata.Imports.Salesman
                 new DymanicMappingDefaultValue<User>("salesman_company", x => _config.CompanyId),
                 new DymanicMappingDefaultValue<User>("salesman_office", x => x.company.companyName),
                 new DymanicMappingDefaultValue<User>("salesman_mobile", x => x.phoneNumber),
-                new DymanicMappingDefaultValue<User>("salesman_id", x => x.userDbId),
                 new DymanicMappingDefaultValue<User>("salesman_email", x => x.userId),
                 new DymanicMappingDefaultValue<User>("salesman_name", x => x.userName),
             };

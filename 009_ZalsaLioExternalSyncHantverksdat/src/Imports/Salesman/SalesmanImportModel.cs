@@ -9,7 +9,7 @@ namespace ZalsaLio.ExternalSync.Hantverksdata.Imports.Salesman
     /// Import model for one Hantverksdata user. It reuses the mapping list that the sync builds
     /// once per run.
     /// </summary>
-    public class SalesmanImportModel : ISalesmanDynamicMappingModel<User>
+    public class SalesmanImportModel : ISalesmanDynamicMappingModel<User>, ISalesmanExternalReferenceLookup
     {
 
         private ImportSalesmanSyncConfig _config;
@@ -27,7 +27,7 @@ namespace ZalsaLio.ExternalSync.Hantverksdata.Imports.Salesman
         public IEnumerable<IDymanicMappingDefaultValue<User>> DefaultMappings { get; }
 
         /// <summary>
-        /// Same userDbId value as the salesman_id and OAuth identity mappings.
+        /// Same userDbId value as the OAuth identity mapping; the import finds the salesman again by it.
         /// </summary>
         public string ExternalReference => Model.userDbId.ToString();
         public int CompanyId => _config.CompanyId;
