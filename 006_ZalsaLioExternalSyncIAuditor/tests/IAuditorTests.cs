@@ -55,15 +55,16 @@ namespace ZalsaLio.ExternalSync.IAuditor.Tests
         }
 
         [Fact]
-        public void ExportSendsTheMappedStatusOfChangedOrders()
+        public void ExportSendsTheMappedStatusOfChangedOrdersOngoingOnesAsInProgress()
         {
             int company = Rnd.Next(100000, int.MaxValue);
-            string done = Guid.NewGuid().ToString(), ongoing = Guid.NewGuid().ToString();
+            string done = Guid.NewGuid().ToString(), ongoing = Guid.NewGuid().ToString(), invoiced = Guid.NewGuid().ToString();
             Workorder order(string id, WorkorderStatus status) { var w = Workorder.Create(company, x => { x.ExternalSystem = "iauditor"; x.ExternalReference = "action_" + id.Replace("-", ""); x.Modified = DateTime.Now.AddMinutes(1); }); w.SetStatus(status); return w; }
-            using (var db = Db()) { db.Workorder.Add(order(done, WorkorderStatus.Completed)); db.Workorder.Add(order(ongoing, WorkorderStatus.Ongoing)); db.SaveChanges(); }
+            using (var db = Db()) { db.Workorder.Add(order(done, WorkorderStatus.Completed)); db.Workorder.Add(order(ongoing, WorkorderStatus.Ongoing)); db.Workorder.Add(order(invoiced, WorkorderStatus.Invoiced)); db.SaveChanges(); }
             var log = new List<string>();
             Assert.True(Run(309, company, "", log).Changes);
-            Assert.Equal(new[] { $"PUT /tasks/v1/actions/{done}/status Bearer tok {{\"status_id\":\"7223d809-553e-4714-a038-62dc98f3fbf3\"}}" }, log);
+            Assert.Equal(new[] { $"PUT /tasks/v1/actions/{done}/status Bearer tok {{\"status_id\":\"7223d809-553e-4714-a038-62dc98f3fbf3\"}}",
+                $"PUT /tasks/v1/actions/{ongoing}/status Bearer tok {{\"status_id\":\"20ce0cb1-387a-47d4-8c34-bc6fd3be0e27\"}}" }, log.OrderBy(x => x.Contains(ongoing)));
         }
     }
 }

@@ -246,9 +246,9 @@ namespace ZalsaLio.EntityFramework
         public string BuyerEmailSeparate { get; set; }
 
         /// <summary>
-        /// Each status has its own timestamp column: Status0 Planned, Status1 Started, Status2
-        /// Finished, Status3 Invoiced, Status4 Closed, Status5 Paused, Status6 Registered, Status99
-        /// Removed. The digits follow the column names, not the enum values. Only SetStatus and the
+        /// Each status has its own timestamp column: Status0 Planned, Status1 Started (Paused is the
+        /// same value), Status2 Finished, Status3 Invoiced, Status4 Closed, Status6 Registered,
+        /// Status99 Removed; nothing stamps Status5. The digits follow the column names, not the enum values. Only SetStatus and the
         /// constructor write these.
         /// </summary>
         [Column("time_status0")]
@@ -567,9 +567,6 @@ namespace ZalsaLio.EntityFramework
                 case WorkorderStatus.Closed:
                     Status4 = DateTime.Now;
                     return;
-                case WorkorderStatus.Paused:
-                    Status5 = DateTime.Now;
-                    return;
                 case WorkorderStatus.Registered:
                     Status6 = DateTime.Now;
                     return;
@@ -577,7 +574,7 @@ namespace ZalsaLio.EntityFramework
                     Status99 = DateTime.Now;
                     return;
                 default:
-                    // Any value outside the eight handled cases throws
+                    // Any value outside the seven handled cases throws
                     // ArgumentOutOfRangeException.
                     throw new ArgumentOutOfRangeException(nameof(status), status, "Undefined status code");
             }

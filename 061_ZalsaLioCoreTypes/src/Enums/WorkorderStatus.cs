@@ -16,11 +16,13 @@ public enum WorkorderStatus
 	Undefined = 99,
 	// Other names callers use. Values 7 and up are new: no caller, SQL or column names one.
 	Planned = Ongoing, // 062 stamps time_status0, the column 049 reads as the first Ongoing time
+	Created = Ongoing, // 006 exports 0 and 1 (as in progress) besides 2 and 5; 009 takes it as not yet invoiced
 	NonStarted = Planned,
 	AwaitingPlanning = Planned,
 	ChangePending = Planned,
 	InProgress = Ongoing,
 	Paused = OnHold,
+	Started = OnHold, // 062 stamps time_status1 for it
 	GoingOn = OnHold, // 049 sends the pause command for it
 	Finished = Completed,
 	HasBeenCompleted = Completed,
@@ -34,12 +36,10 @@ public enum WorkorderStatus
 	AdministrativeHandling = Canceled,
 	MakulateAsCreated = Canceled,
 	Registered = New,
-	Created = New,
 	Unplanned = New,
 	Removed = Undefined,
 	Deleted = Undefined,
-	Started = 7,
-	Report1 = Started,
+	Report1 = 7,
 	Revementing = 8,
 	PendingComplete = 9,
 	DefinitiveConfirmedCompleted = 10,
