@@ -71,13 +71,13 @@ abstract class StandIn
         }
     }
 
-    /// <summary>Adds an item (an int id in idField is given when it has none) and writes the collection back.</summary>
+    /// <summary>Adds an item (an int id in idField is given when it has no such field, in any case) and writes the collection back.</summary>
     public JsonObject Add(string name, JsonObject item, string idField = "Id")
     {
         lock (Lock)
         {
             var list = Items(name);
-            if (idField != null && item[idField] == null)
+            if (idField != null && !item.Any(p => string.Equals(p.Key, idField, StringComparison.OrdinalIgnoreCase)))
                 item[idField] = list.Select(i => (int?)(i?[idField] is JsonValue v && v.TryGetValue<int>(out var n) ? n : 0)).DefaultIfEmpty(0).Max() + 1;
             list.Add(item);
             Save(name);
