@@ -5,6 +5,7 @@ using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.EntityFramework;
 
 namespace ZalsaLio.ExternalSync.Next.Tests
@@ -16,7 +17,7 @@ namespace ZalsaLio.ExternalSync.Next.Tests
         static readonly Random Rnd = new Random();
         static Entities Db() => Entities.ConnectToSqlServer(ProgramServices.Dsn);
 
-        static IExternalSyncResult Run(int type, int company, Dictionary<string, string> replies, List<string> log)
+        static IExternalSyncResult Run(int type, int company, Dictionary<string, string> replies, List<string> log, Action<Core.Types.__ExternalSync.ExternalSyncConfig> set = null)
         {
             using (var api = new LocalServer(c =>
             {
@@ -24,8 +25,12 @@ namespace ZalsaLio.ExternalSync.Next.Tests
                 lock (log) log.Add($"{r.HttpMethod} {Uri.UnescapeDataString(r.Url.PathAndQuery)} {r.Headers["Authorization"]} {LocalServer.Body(c)}");
                 LocalServer.Reply(c, 200, replies[r.HttpMethod + " " + r.Url.AbsolutePath]);
             }))
-                return ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = type, Company = company,
-                    Parameter1 = api.Url + "v1", Parameter2 = "key", Parameter3 = "db7", Parameter4 = "cid", Parameter5 = "sec", Sync = DateTime.Now.AddDays(-1) }).Run();
+            {
+                var config = new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = type, Company = company,
+                    Parameter1 = api.Url + "v1", Parameter2 = "key", Parameter3 = "db7", Parameter4 = "cid", Parameter5 = "sec", Sync = DateTime.Now.AddDays(-1) };
+                set?.Invoke(config);
+                return ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(config).Run();
+            }
         }
 
         [Fact]
@@ -46,6 +51,38 @@ namespace ZalsaLio.ExternalSync.Next.Tests
                 Assert.Equal(("n" + company + "@x", "Nils"), (salesman.str_username, salesman.str_name));
                 Assert.True(db.access_link.Any(x => x.int_salesman == salesman.id && x.int_resource == company));
                 Assert.Equal("\"tok\"", db.external_sync_token.Single(x => x.int_company == company && x.str_name == "Next").str_data);
+            }
+        }
+
+        [Fact]
+        public void WorkorderImportStoresChangedOrdersAndAdditionalOnesAsInvoicedByTheirOwnOrTheirProjectsStatus()
+        {
+            int company = Rnd.Next(100000, int.MaxValue);
+            using (var db = Db())
+            {
+                db.external_sync_token.Add(new external_sync_token { int_company = company, str_name = "Next", str_data = "\"stored\"", time_created = DateTime.Now, time_modified = DateTime.Now });
+                db.SaveChanges();
+            }
+            string order(int id, int project, int status) => "{\"id\":" + id + ",\"name\":\"W" + id + "\",\"projectid\":" + project + ",\"projectnumber\":\"P" + project + "\",\"statusid\":" + status + "}";
+            var log = new List<string>();
+            Assert.True(Run(386, company, new Dictionary<string, string>
+            {
+                ["GET /v1/workorder/"] = "{\"page\":1,\"pages\":1,\"items\":[" + order(company, 1, 10) + "," + order(company - 1, 2, 10) + "," + order(company - 2, 1, 90) + "]}",
+                ["GET /v1/additionalworkorder/"] = "{\"page\":1,\"pages\":1,\"items\":[" + order(company - 3, 1, 10) + "]}",
+                ["GET /v1/status/workorder/"] = "{\"page\":1,\"pages\":1,\"items\":[{\"id\":10,\"code\":1},{\"id\":90,\"code\":9}]}",
+                ["GET /v1/project/"] = "{\"page\":1,\"pages\":1,\"items\":[{\"id\":1,\"projectstatusid\":5},{\"id\":2,\"projectstatusid\":6}]}",
+                ["GET /v1/status/project/"] = "{\"page\":1,\"pages\":1,\"items\":[{\"id\":5,\"code\":1},{\"id\":6,\"code\":9}]}",
+            }, log, c => { c.Parameter9 = "1"; c.Parameter10 = "9"; }).Changes);
+
+            Assert.StartsWith("GET /v1/workorder/?filter_str={\"changed__ge\":\"", log[0]);
+            Assert.Contains(log, x => x.StartsWith("GET /v1/project/?filter_str={\"id__in\":[1,2]}"));
+            using (var db = Db())
+            {
+                var statuses = db.Workorder.Where(x => x.CompanyId == company && x.ExternalSystem == "Next").ToList().ToDictionary(x => x.ExternalReference, x => x.Status);
+                Assert.Equal(4, statuses.Count);
+                Assert.Equal((WorkorderStatus.Invoiced, WorkorderStatus.Invoiced), (statuses[(company - 1).ToString()], statuses[(company - 2).ToString()]));
+                Assert.NotEqual(WorkorderStatus.Invoiced, statuses[company.ToString()]);
+                Assert.NotEqual(WorkorderStatus.Invoiced, statuses[(company - 3).ToString()]);
             }
         }
 

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Net.Http;
 using System.Threading.Tasks;
 using Melroro.Tests;
@@ -17,8 +18,9 @@ using ZalsaLio.ExternalSync.BL.Import.Articles;
 namespace ZalsaLio.ExternalSync.BL.Tests
 {
     /// <summary>Jobs as the program's container joins them, against the database README's test command starts.
-    /// The REST API's host is named in the code with no setting, so imports are fed below the HTTP call (this class
-    /// answers each GET with the JSON for its path); exports go through the SDK stand-in to a LocalServer.</summary>
+    /// The article import is fed below the HTTP call (this class answers each GET with the JSON for its path); the other
+    /// imports reach a LocalServer through MELRORO_HOSTS (the API host is fixed in code); exports go through the SDK
+    /// stand-in to a LocalServer.</summary>
     public class BLTests : IBjornLundenApiClient
     {
         readonly int _company = Db.Random.Next(1000000, int.MaxValue);
@@ -47,6 +49,57 @@ namespace ZalsaLio.ExternalSync.BL.Tests
             object Col(string no, string column) => Db.Scalar($"select {column} from imported_article where int_company = @p0 and str_no = @p1", _company, no);
             Assert.Equal(("Skruv", 2.5m, 25m, "3001"), (Col("A1", "str_name"), Convert.ToDecimal(Col("A1", "dec_pricebuy")), Convert.ToDecimal(Col("A1", "dec_vatpercent")), Col("A1", "str_salesaccount")));
             Assert.Equal((0m, 0m, null), (Convert.ToDecimal(Col("A2", "dec_pricebuy")), Convert.ToDecimal(Col("A2", "dec_vatpercent")), Col("A2", "str_salesaccount")));
+        }
+
+        /// <summary>The job the strategy creates for the config, against a LocalServer standing in for the API host (token and
+        /// bla-api/v1/sp/...): each reply is "path prefix|json"; "{c}" in a reply stands for the company.</summary>
+        IExternalSyncResult RunOverHttp(int type, params string[] replies)
+        {
+            using var api = new LocalServer(c =>
+            {
+                var path = c.Request.Url.AbsolutePath;
+                var reply = replies.Select(r => r.Split(new[] { '|' }, 2)).FirstOrDefault(r => path.StartsWith("/bla-api/v1/sp/" + r[0]));
+                LocalServer.Reply(c, 200, path.EndsWith("/token") ? "{\"access_token\":\"t\",\"expires_in\":3600}" : reply?[1].Replace("{c}", _company.ToString()) ?? "[]");
+            });
+            Environment.SetEnvironmentVariable("MELRORO_HOSTS", "apigateway.blinfo.se=" + api.Url);
+            return Create(new ExternalSyncConfig { ResourceType = type, Company = _company, Parameter1 = "id", Parameter2 = "secret", Parameter3 = "pk", Sync = DateTime.Now.AddDays(-1) }).Run();
+        }
+
+        [Theory]
+        [InlineData(256, "imported_project", 2, "project|[{\"id\":\"P1\",\"name\":\"Skola\"},{\"id\":\"P2\",\"name\":\"Hus\"}]")]
+        [InlineData(257, "imported_price", 6, "article|[{\"id\":\"A1\",\"sellPrice1\":5,\"costPrice\":2}]")]
+        [InlineData(258, "imported_pricelist", 6)]
+        [InlineData(259, "imported_supplier", 2, "supplier|[{\"id\":\"L1\",\"name\":\"A\"},{\"id\":\"L2\",\"name\":\"B\"}]")]
+        [InlineData(260, "imported_account", 2, "account|[{\"id\":\"1930\",\"name\":\"Bank\"},{\"id\":\"3001\",\"name\":\"Sales\"}]")]
+        [InlineData(261, "imported_voucher", 2, "journal/entry/batch|{\"totalPages\":1,\"data\":[{\"journalId\":\"A\",\"journalEntryId\":1,\"journalEntryDate\":\"2025-03-01\",\"financialYearId\":\"2025\",\"ledgerEntries\":[{\"accountId\":\"4010\",\"amount\":10,\"projectId\":\"P1\"},{\"accountId\":\"1930\",\"amount\":-10,\"projectId\":\"P1\"}]}]}")]
+        [InlineData(262, "imported_profitcentre", 2, "costcenter|[{\"id\":\"100\",\"name\":\"Service\"},{\"id\":\"200\",\"name\":\"Bygg\"}]")]
+        [InlineData(263, "imported_supplierinvoice", 2, "supplierinvoice/date|[{\"consecutiveNumber\":1,\"journalId\":\"L\",\"journalEntryId\":31,\"journalEntryDate\":\"2025-03-01\"},{\"consecutiveNumber\":2,\"journalId\":\"L\",\"journalEntryId\":31,\"journalEntryDate\":\"2025-03-01\"},{\"consecutiveNumber\":3}]",
+            "journal/verification/L/31/2025-03-01|{\"ledgerEntries\":[{\"accountId\":\"4010\",\"amount\":8,\"projectId\":\"P1\"},{\"accountId\":\"2440\",\"amount\":-8}]}")]
+        [InlineData(264, "imported_invoice", 2, "customerinvoice/date|[{\"invoiceNumber\":\"5001\",\"orderNumber\":0,\"subLedgerEntries\":[{\"amount\":-10,\"projectId\":\"P1\"},{\"amount\":-3}]},{\"invoiceNumber\":\"5002\",\"orderNumber\":0,\"subLedgerEntries\":[{\"amount\":-5,\"projectId\":\"P2\"}]}]")]
+        [InlineData(265, "imported_customer", 2, "customer|[{\"id\":\"K1\",\"name\":\"A\"},{\"id\":\"K2\",\"name\":\"B\"}]")]
+        [InlineData(266, "imported_invoice_payment", 2, "customerinvoice|[{\"invoiceNumber\":\"5001\",\"orderNumber\":0,\"associatedCustomerPayments\":[{\"paymentDate\":\"2025-03-01\",\"amountInLocalCurrency\":5},{\"paymentDate\":\"2025-03-02\",\"amountInLocalCurrency\":5}]}]")]
+        [InlineData(267, "imported_supplierinvoice_payment", 2, "supplierinvoice/batch|{\"totalPages\":1,\"data\":[{\"consecutiveNumber\":1,\"associatedPayments\":[{\"paymentDate\":\"2025-03-01\",\"amountInLocalCurrency\":5},{\"paymentDate\":\"2025-03-02\",\"amountInLocalCurrency\":5}]}]}")]
+        [InlineData(360, "imported_currency", 2, "currency|[{\"id\":\"EUR\",\"buy\":11,\"sell\":12},{\"id\":\"USD\",\"buy\":10,\"sell\":11}]")]
+        public void ImportStoresTheRecordsTheApiListsForTheCompany(int type, string table, int count, params string[] replies)
+        {
+            Assert.True(RunOverHttp(type, replies).Changes);
+            Assert.Equal(count, Convert.ToInt32(Db.Scalar($"select count(*) from {table} where int_company = @p0", _company)));
+        }
+
+        [Fact]
+        public void MelroroArticleImportStoresTheArticlesWithTheCompanysRate()
+        {
+            Assert.True(RunOverHttp(283, "details|{\"vatInfo\":{\"vat1percentage\":\"25\"}}", "article|[{\"id\":\"BL{c}\",\"name\":\"Skruv\",\"vatCode\":\"1\"}]").Changes);
+            Assert.Equal(25m, Convert.ToDecimal(Db.Scalar("select dec_vatpercent from article where str_no = @p0", "BL" + _company)));
+        }
+
+        [Fact]
+        public void ReadBackWritesTheInvoiceNumberOfTheExportedOrderToThePreInvoice()
+        {
+            var preinvoice = Db.Insert("preinvoice", "str_assigner", "Kund");
+            Db.Insert("external_sync", "int_company,int_objecttype,str_data,[int_writebackid ],int_readback,time_created", _company, 2, "<str_no>K1</str_no>", preinvoice.ToString(), 4711, DateTime.Now);
+            Assert.True(RunOverHttp(286, "customerinvoice/date|[{\"invoiceNumber\":\"5009\",\"orderNumber\":4711}]").Changes);
+            Assert.Equal(5009, Convert.ToInt32(Db.Scalar("select int_documentno from preinvoice where id = @p0", preinvoice)));
         }
 
         [Fact]
