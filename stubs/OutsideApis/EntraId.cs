@@ -1,5 +1,5 @@
 // Stand-in for Microsoft Entra ID's token endpoint (login.microsoftonline.com), not part of the product: the
-// client-credential sign-in of 066 Planon, made through the Microsoft token library. That library refuses http, so
+// client-credential sign-in of 018 Business Central, 050 Entra and 066 Planon, 018's and 066's made through the Microsoft token library. That library refuses http, so
 // this service listens with https (the stand-in certificate the start command trusts). Collections:
 //   clients: the app registrations it knows, {"client_id","client_secret"} and optionally "tenant" (else any tenant)
 //   tokens:  the tokens it issued ({client, tenant, scope, access_token, issued}); other stand-ins check bearers here
@@ -23,7 +23,7 @@ class EntraId : StandIn
 
     protected override async Task<bool> Handle(Call c)
     {
-        if (!c.Is("POST", "([^/]+)/oauth2/v2.0/token")) return false;
+        if (!c.Is("POST", @"([^/]+)(?:/[^/]+)?/oauth2/v2\.0/token")) return false;
         var form = c.Form;
         string tenant = c[1], id = form.GetValueOrDefault("client_id") ?? "", secret = form.GetValueOrDefault("client_secret") ?? "";
         var client = Where("clients", "client_id", id).FirstOrDefault(x => Text(x["client_secret"]) == secret && (x["tenant"] == null || Text(x["tenant"]) == tenant));

@@ -15,7 +15,7 @@ using System.Reflection;
 using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;
 
-var opt = new Dictionary<string, string> { ["--base"] = "5100", ["--data"] = "." };
+var opt = new Dictionary<string, string> { ["--base"] = "5100", ["--data"] = ".", ["--cert"] = "." };
 for (int i = 0; i + 1 < args.Length; i += 2) opt[args[i]] = args[i + 1];
 int basePort = int.Parse(opt["--base"]);
 string data = Path.GetFullPath(opt["--data"]);
