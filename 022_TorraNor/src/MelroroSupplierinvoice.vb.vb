@@ -966,7 +966,7 @@ Module MelroroSupplierinvoice
                         Dim strFileContent As String = ""
 
                         For Each strPath2 As String In arrFiles2
-                            Dim file2 As String = LCase(Mid(strPath2, InStrRev(strPath2, "\") + 1))
+                            Dim file2 As String = LCase(Path.GetFileName(strPath2))
                             Dim fext2 As String = Mid(file2, InStrRev(file2, ".") + 1)
 
                             If Left(file2, Len(ftxt)) = ftxt Then
@@ -988,7 +988,7 @@ Module MelroroSupplierinvoice
 
                             Dim fs As System.IO.FileStream = New System.IO.FileStream(strPath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
                             Dim byteLen As Integer = Convert.ToInt32(fs.Length)
-                            Dim byteArray(byteLen) As Byte
+                            Dim byteArray(byteLen - 1) As Byte
                             fs.Read(byteArray, 0, byteLen)
                             fs.Close()
                             connection.Open()
@@ -1015,7 +1015,7 @@ Module MelroroSupplierinvoice
                             System.IO.File.Delete(strPath)
 
                             For Each strPath2 As String In arrFiles2
-                                If Left(Mid(strPath2, InStrRev(strPath2, "\") + 1), Len(ftxt)) = ftxt Then System.IO.File.Delete(strPath2)
+                                If Left(Path.GetFileName(strPath2), Len(ftxt)) = ftxt Then System.IO.File.Delete(strPath2)
                             Next
                         End If
                     End If
@@ -1096,7 +1096,7 @@ Module MelroroSupplierinvoice
                     Dim bytes As Byte()
                     Dim fs As System.IO.FileStream = New System.IO.FileStream(share_folder & "/" & trans_file, System.IO.FileMode.Open, System.IO.FileAccess.Read)
                     Dim byteLen As Integer = Convert.ToInt32(fs.Length)
-                    ReDim bytes(byteLen)
+                    ReDim bytes(byteLen - 1)
                     fs.Read(bytes, 0, byteLen)
                     fs.Close()
                     fs.Dispose()
@@ -1641,7 +1641,7 @@ Module MelroroSupplierinvoice
                     Try
                         Dim fs As System.IO.FileStream = New System.IO.FileStream(pdfFile, System.IO.FileMode.Open, System.IO.FileAccess.Read)
                         Dim byteLen As Integer = Convert.ToInt32(fs.Length)
-                        ReDim byteArray(byteLen)
+                        ReDim byteArray(byteLen - 1)
                         fs.Read(byteArray, 0, byteLen)
                         fs.Close()
 
