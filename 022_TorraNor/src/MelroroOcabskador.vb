@@ -24,7 +24,7 @@ Module MelroroOcabskador
             filename = Left(filename, Len(filename) - Len(fileext))
             Log.Information("filepath: " & filepath)
             Dim str_from_project = str_project
-            Dim patharr() = Split(filepath, "\")
+            Dim patharr() = Split(Replace(filepath, "/", "\"), "\")
             ' Work-order paths have the work-order id as their second segment. Appending it to the
             ' project number keeps documents of different work orders on one project apart. If no
             ' row is found, the history's project number is kept.
@@ -122,7 +122,7 @@ Module MelroroOcabskador
         Dim patharr() As String
         ' The path is made relative to filemanagerbasepath, for example "project\P100" gives
         ' {"project", "P100"}.
-        patharr = Split(Mid(path, Len(filemanagerbasepath) + 1), "\")
+        patharr = Split(Replace(Mid(path, Len(filemanagerbasepath) + 1), "/", "\"), "\")
         Dim pathok = True
         If UBound(patharr) >= 1 Then
             Dim pathstr As String = ""
