@@ -3,14 +3,6 @@ Imports System.IO
 Imports Xunit
 Imports ZalsaLio.Core.Types.__ExternalSync
 
-' The two members of the sync loop (MelroroSyncHandler) that the Visma module reads.
-Public Module VismaSyncLoopState
-    Public adkError As AdkNetWrapper.Api.ADKERROR
-    Public Function externalSyncToProcessExists(int_company As Integer) As Boolean
-        Return False
-    End Function
-End Module
-
 Public Class VismaImportTests
     <Fact>
     Public Sub SyncHandlerVisma_ImportsTheCompanysCustomersOnceAndSkipsATypeWithoutRegister()

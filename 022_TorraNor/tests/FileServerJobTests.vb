@@ -1,0 +1,142 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Imports System.Text
+Imports System.Threading
+Imports Microsoft.Extensions.DependencyInjection
+Imports Xunit
+Imports ZalsaLio.Container
+Imports ZalsaLio.Core.Services.ExternalSyncConfig
+Imports ZalsaLio.Core.SharedKernel.ExternalSync
+Imports ZalsaLio.Core.Types.__ExternalSync
+Imports ZalsaLio.Core.Types.Encryption
+Imports ZalsaLio.InvokeSync
+
+' The jobs share the program's module state (dsn, the connections, the current config).
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>The program's FTP and POP3 jobs against the test command's stand-ins: user melroro on
+''' MELRORO_TEST_FILE_HOST, its FTP folder under MELRORO_TEST_FILES, its maildrop under MELRORO_TEST_MAIL.</summary>
+Public Class FileServerJobTests
+    Private Shared ReadOnly Host As String = Environment.GetEnvironmentVariable("MELRORO_TEST_FILE_HOST")
+    Private Shared ReadOnly Remote As String = Path.Combine(Environment.GetEnvironmentVariable("MELRORO_TEST_FILES"), "melroro")
+    Private ReadOnly Company As Integer = New Random().Next(100000, Integer.MaxValue)
+    Private ReadOnly Local As String = Path.Combine(Path.GetTempPath(), "h022-" & Guid.NewGuid().ToString())
+
+    Public Sub New()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        conn2 = New SqlConnection(dsn) : conn2.Open()
+        conn3 = New SqlConnection(dsn) : conn3.Open()
+        conn4 = New SqlConnection(dsn) : conn4.Open()
+        For Each folder In {Local, TEMP_FOLDER, Remote}
+            Directory.CreateDirectory(folder)
+        Next
+    End Sub
+
+    Private Shared Function Run(sql As String) As Object
+        Using connection As New SqlConnection(dsn)
+            connection.Open()
+            Return New SqlCommand(sql, connection).ExecuteScalar()
+        End Using
+    End Function
+
+    ' Stores the config as a row of the test's company and makes it the program's current config.
+    Private Function Use(config As ExternalSyncConfig) As ExternalSyncConfig
+        config.Company = Company
+        config.Status = 1
+        config.Id = CInt(Run($"insert into external_sync_config (int_company, int_resourcetype) values ({Company}, {config.ResourceType}); select scope_identity()"))
+        externalSyncConfig = config
+        Return config
+    End Function
+
+    <Fact>
+    Public Sub Pyramid_ImportsTheAccountFileOfWorkAndMovesItToProc()
+        Dim work = Path.Combine(Remote, "pyr", "work"), name = $"impaccountrekyl_{Company}.txt"
+        Directory.CreateDirectory(work) : Directory.CreateDirectory(Path.Combine(Remote, "pyr", "proc"))
+        File.WriteAllText(Path.Combine(work, name), "3010|Sales|1" & vbCrLf & "4010|Purchases|1" & vbCrLf & "9999|Dropped|0" & vbCrLf)
+        Use(New ExternalSyncConfig With {.ResourceType = 21, .Parameter1 = Host, .Parameter2 = "melroro", .Parameter3 = "melroro", .Parameter6 = "pyr"})
+        RekylPyramid.syncHandlerPyramid()
+        Assert.Equal(2, CInt(Run($"select count(*) from imported_account where int_company = {Company}")))
+        Assert.Equal("Purchases", Run($"select str_text from imported_account where int_company = {Company} and str_number = '4010'"))
+        Assert.True(File.Exists(Path.Combine(Remote, "pyr", "proc", name)))
+        Assert.False(File.Exists(Path.Combine(work, name)))
+    End Sub
+
+    <Fact>
+    Public Sub Symbrio_ImportsTheInvoiceOfAKnownSupplierAndDeletesItOnTheServer_AnUnknownSuppliersStays()
+        Run("insert into object_property (str_name) select 'article_supplier' where not exists (select id from object_property where str_name = 'article_supplier')")
+        Run($"insert into object_value (int_property, int_no, str_name, str_parameter) values ((select id from object_property where str_name = 'article_supplier'), 7, 'Elgross', 'symbrioSupplierIdentification={Company}')")
+        Dim xml = Path.Combine(Remote, "Outgoing", "Invoices_XML"), pdf = Path.Combine(Remote, "Outgoing", "Invoices_PDF")
+        Directory.CreateDirectory(xml) : Directory.CreateDirectory(pdf)
+        For Each supplier In {CStr(Company), "X" & Company}
+            File.WriteAllText(Path.Combine(xml, supplier & ".xml"), "<SymbrioExtInvoice xmlns=""http://www.symbrio.com/schemas/symbrioextinvoiceOut_ver20151""><InvoiceHead>" &
+                $"<InvoiceDate>2026-12-01</InvoiceDate><PurchaserCompanyCode>C100</PurchaserCompanyCode><SupplierIdentification>{supplier}</SupplierIdentification>" &
+                "<WorkOrderNo>AO</WorkOrderNo><InvoiceLine><ArticleNo>A1</ArticleNo><ArticleName>Cable</ArticleName><Quantity>3</Quantity><NetPrice>5</NetPrice></InvoiceLine>" &
+                "</InvoiceHead></SymbrioExtInvoice>")
+            File.WriteAllText(Path.Combine(pdf, supplier & ".pdf"), "%PDF")
+        Next
+        Use(New ExternalSyncConfig With {.ResourceType = 168, .Parameter1 = "ftp://" & Host, .Parameter2 = "melroro", .Parameter3 = "melroro", .Parameter4 = "c1"})
+        SymbrioIntegration.SyncHandlerSymbrio()
+        Dim note = Run($"select id from edinote where int_company = {Company} and int_supplier = 7")
+        Assert.Equal("Cable", Run($"select str_name from edinote_line where int_edinote = {note}"))
+        Assert.False(File.Exists(Path.Combine(xml, Company & ".xml")))
+        Assert.True(File.Exists(Path.Combine(xml, "X" & Company & ".xml")))
+    End Sub
+
+    <Fact>
+    Public Sub RekylFtp_ExportsTheMatchingFilesAndImportsThemBackMovingThemOnTheServer()
+        Dim folder = "ftp" & Company
+        Directory.CreateDirectory(Path.Combine(Remote, folder, "done"))
+        File.WriteAllText(Path.Combine(Local, "a.csv"), "A;1") : File.WriteAllText(Path.Combine(Local, "b.txt"), "B")
+        RekylFtp.syncHandlerFtp(Use(New ExternalSyncConfig With {.ResourceType = 174, .Parameter1 = Local, .Parameter2 = folder, .Parameter3 = "ftp://" & Host, .Parameter4 = "melroro", .Parameter5 = "melroro", .Parameter6 = "*.csv"}))
+        Assert.Equal("A;1", File.ReadAllText(Path.Combine(Remote, folder, "a.csv")))
+        Assert.Equal({Path.Combine(Local, "b.txt")}, Directory.GetFiles(Local))
+        RekylFtp.syncHandlerFtp(Use(New ExternalSyncConfig With {.ResourceType = 173, .Parameter1 = folder, .Parameter2 = Path.Combine(Local, "in"), .Parameter3 = "ftp://" & Host,
+                                                                 .Parameter4 = "melroro", .Parameter5 = "melroro", .Parameter6 = "*.csv", .Parameter9 = "1", .Parameter10 = folder & "/done"}))
+        Assert.Equal("A;1", File.ReadAllText(Path.Combine(Local, "in", "a.csv")))
+        Assert.True(File.Exists(Path.Combine(Remote, folder, "done", "a.csv")))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierInvoice61_UploadsThePdfsOfItsFolderThenReturns()
+        Dim folder = "si" & Company
+        Directory.CreateDirectory(Path.Combine(Remote, folder))
+        File.WriteAllText(Path.Combine(Local, "a.pdf"), "%PDF a") : File.WriteAllText(Path.Combine(Local, "b.pdf"), "%PDF b") : File.WriteAllText(Path.Combine(Local, "c.txt"), "c")
+        Use(New ExternalSyncConfig With {.ResourceType = 61, .Parameter1 = Local, .Parameter2 = $"ftp://{Host}/{folder}", .Parameter3 = "melroro", .Parameter4 = "melroro"})
+        MelroroSupplierinvoice.syncHandlerSupplierinvoice()
+        Assert.Equal("%PDF b", File.ReadAllText(Path.Combine(Remote, folder, "b.pdf")))
+        Assert.Equal({Path.Combine(Local, "c.txt")}, Directory.GetFiles(Local))
+    End Sub
+
+    ''' <summary>Type 13 runs inline in the sync loop, so the loop runs (on the program's services) until the rows are in.</summary>
+    <Fact>
+    Public Sub SyncLoop_Type13_MakesAMatterOfEachCaseInTheAttachmentsOfMailsToItsAddress_OtherMailsStay()
+        Dim drop = Path.Combine(Environment.GetEnvironmentVariable("MELRORO_TEST_MAIL"), "melroro")
+        Directory.CreateDirectory(drop)
+        Dim cases = String.Concat({"T1", "T2"}.Select(Function(id) $"<telepasscase><huvud><telepasscaseid>{id}{Company}</telepasscaseid><skapad>2026-12-01 08:00</skapad></huvud>" &
+            $"<rader><rad><ledtext>Adress</ledtext><data>Street {id}</data></rad><rad><ledtext>Utlagt till</ledtext><data>123 Team</data></rad></rader></telepasscase>"))
+        For Each address In {"rapid" & Company & "@example.com", "other@example.com"}
+            Dim mail As New MimeKit.MimeMessage()
+            mail.From.Add(New MimeKit.MailboxAddress("", "cases@example.com")) : mail.To.Add(New MimeKit.MailboxAddress("", address))
+            Dim body As New MimeKit.BodyBuilder With {.TextBody = "cases"}
+            body.Attachments.Add("cases.xml", Encoding.UTF8.GetBytes($"<cases>{cases}</cases>"))
+            mail.Body = body.ToMessageBody()
+            mail.WriteTo(Path.Combine(drop, $"{Company}-{address}.eml"))
+        Next
+        int_group = Company
+        Run($"insert into external_sync_config (int_company, int_group, int_resourcetype, int_status, int_interval, time_startafter, time_startbefore, str_parameter1, str_parameter2, str_parameter3, str_parameter4) " &
+            $"values ({Company}, {Company}, 13, 1, 3600, '', '', '{Host}', 'melroro', 'melroro', 'rapid{Company}@example.com')")
+        File.WriteAllText(PROGRAM_FOLDER & "melroro.ini", New IniFileEncryption().Encrypt(dsn & Environment.NewLine & "1"), Encoding.Default)
+        Dim services = Startup.Create("test").Services
+        Dim loop13 As New Thread(Sub() syncHandler(services.GetService(Of IExternalSyncStrategy)(), services.GetService(Of IExternalSyncConfigService)(),
+                                                   services.GetService(Of IHttpInvokeSyncFactory)().Create())) With {.IsBackground = True}
+        loop13.Start()
+        Dim until = Now.AddSeconds(60)
+        While Now < until And File.Exists(Path.Combine(drop, $"{Company}-rapid{Company}@example.com.eml"))
+            Thread.Sleep(200)
+        End While
+        loop13.Abort()
+        Assert.Equal(2, CInt(Run($"select count(*) from matter where int_company = {Company}")))
+        Assert.Equal("Street T2", Run($"select str_workingsite from matter where str_reference = 'T2{Company}'"))
+        Assert.True(File.Exists(Path.Combine(drop, $"{Company}-other@example.com.eml")))
+    End Sub
+End Class
