@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Linq;
 using Microsoft.Extensions.Logging.Abstractions;
 using Xunit;
 using ZalsaLio.Core.Types.__ExternalSync;
@@ -8,10 +9,36 @@ using ZalsaLio.ExternalSync.FTP.Import;
 
 namespace ZalsaLio.ExternalSync.FTP.Tests
 {
-    /// <summary>No FTP or SFTP server runs here, so these test the rules around the transfer: the protocol the host names,
-    /// the wildcard that picks local files, and what each post-process setting means.</summary>
+    /// <summary>The transfers against the test command's FTP and SFTP stand-ins (user melroro on MELRORO_TEST_FILE_HOST, its
+    /// folder under MELRORO_TEST_FILES), and the rules around them: the protocol the host names, the wildcard that picks
+    /// local files, and what each post-process setting means.</summary>
     public class FtpSyncTests
     {
+        [Theory]
+        [InlineData("ftp")]
+        [InlineData("sftp")]
+        public void ExportUploadsTheMatchingFilesAndImportFetchesOneBackMovingItOnTheServer(string protocol)
+        {
+            var local = Path.Combine(Path.GetTempPath(), "h013-" + Guid.NewGuid());
+            var folder = protocol + Guid.NewGuid().ToString("N");
+            var remote = Path.Combine(Environment.GetEnvironmentVariable("MELRORO_TEST_FILES")!, "melroro", folder);
+            Directory.CreateDirectory(local);
+            Directory.CreateDirectory(Path.Combine(remote, "done"));
+            foreach (var name in new[] { "a.xml", "b.xml", "c.txt" }) File.WriteAllText(Path.Combine(local, name), "<" + name + "/>");
+            var host = protocol + "://" + Environment.GetEnvironmentVariable("MELRORO_TEST_FILE_HOST");
+            var config = new ExternalSyncConfig { ResourceType = 416, Parameter1 = local, Parameter2 = folder, Parameter3 = host, Parameter4 = "melroro", Parameter5 = "melroro", Parameter6 = "*.xml" };
+            new ExportFtpSyncFactory(NullLogger<ExportSync>.Instance).Create(config).Run();
+            Assert.Equal("<b.xml/>", File.ReadAllText(Path.Combine(remote, "b.xml")));
+            Assert.Equal(new[] { Path.Combine(local, "c.txt") }, Directory.GetFiles(local));
+
+            config = new ExternalSyncConfig { ResourceType = 414, Parameter1 = folder, Parameter2 = Path.Combine(local, "in"), Parameter3 = host, Parameter4 = "melroro", Parameter5 = "melroro",
+                Parameter6 = "*a.xml", Parameter9 = "1", Parameter10 = folder + "/done" };
+            new ImportFtpSyncFactory(NullLogger<ImportSync>.Instance).Create(config).Run();
+            Assert.Equal("<a.xml/>", File.ReadAllText(Path.Combine(local, "in", "a.xml")));
+            Assert.Equal(new[] { "a.xml" }, Directory.GetFiles(Path.Combine(remote, "done")).Select(Path.GetFileName));
+            Assert.True(File.Exists(Path.Combine(remote, "b.xml")));
+        }
+
         [Fact]
         public void ExportSendsOnlyFilesMatchingTheWildcardAndAHostWithoutProtocolIsRefused()
         {

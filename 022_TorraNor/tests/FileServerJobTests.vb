@@ -126,9 +126,9 @@ Public Class FileServerJobTests
         Run($"insert into external_sync_config (int_company, int_group, int_resourcetype, int_status, int_interval, time_startafter, time_startbefore, str_parameter1, str_parameter2, str_parameter3, str_parameter4) " &
             $"values ({Company}, {Company}, 13, 1, 3600, '', '', '{Host}', 'melroro', 'melroro', 'rapid{Company}@example.com')")
         File.WriteAllText(PROGRAM_FOLDER & "melroro.ini", New IniFileEncryption().Encrypt(dsn & Environment.NewLine & "1"), Encoding.Default)
-        Dim services = Startup.Create("test").Services
-        Dim loop13 As New Thread(Sub() syncHandler(services.GetService(Of IExternalSyncStrategy)(), services.GetService(Of IExternalSyncConfigService)(),
-                                                   services.GetService(Of IHttpInvokeSyncFactory)().Create())) With {.IsBackground = True}
+        Dim services = Startup.Create("test").Services, configs = services.GetService(Of IExternalSyncConfigService)()
+        ' Type 13 is no remote sync, so the invoker never needs its API client.
+        Dim loop13 As New Thread(Sub() syncHandler(services.GetService(Of IExternalSyncStrategy)(), configs, New HttpInvokeSync(Nothing, Nothing, configs))) With {.IsBackground = True}
         loop13.Start()
         Dim until = Now.AddSeconds(60)
         While Now < until And File.Exists(Path.Combine(drop, $"{Company}-rapid{Company}@example.com.eml"))

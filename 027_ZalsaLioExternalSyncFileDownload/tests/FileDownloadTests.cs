@@ -38,6 +38,21 @@ namespace ZalsaLio.ExternalSync.FileDownload.Tests
             Assert.Equal("text of sub/b.txt", File.ReadAllText(Path.Combine(Target, "sub", "b.txt")));
         }
 
+        /// <summary>Over the test command's FTP stand-in: a URL ending in / names a folder, whose files are fetched one by one.</summary>
+        [Fact]
+        public void AnFtpFolderIsDownloadedFileByFile()
+        {
+            var folder = "dl" + Guid.NewGuid().ToString("N");
+            var remote = Path.Combine(Environment.GetEnvironmentVariable("MELRORO_TEST_FILES")!, "melroro", folder);
+            Directory.CreateDirectory(remote);
+            File.WriteAllText(Path.Combine(remote, "a.txt"), "A");
+            File.WriteAllText(Path.Combine(remote, "b.txt"), "B");
+            var config = new ExternalSyncConfig { ResourceType = 353, Parameter1 = Target, Parameter2 = $"ftp://melroro:melroro@{Environment.GetEnvironmentVariable("MELRORO_TEST_FILE_HOST")}/{folder}/" };
+            new FileDownloadFactory().Create(config).Run();
+            Assert.Equal("A", File.ReadAllText(Path.Combine(Target, "a.txt")));
+            Assert.Equal("B", File.ReadAllText(Path.Combine(Target, "b.txt")));
+        }
+
         [Fact]
         public void AnEntryLeadingOutOfTheTargetFolderIsRefused()
         {

@@ -10,8 +10,9 @@ using ZalsaLio.ExternalSync.PeppolFTP.Export;
 
 namespace ZalsaLio.ExternalSync.PeppolFTP.Tests
 {
-    /// <summary>No SFTP server runs here and the client always dials port 22 of the host setting, so these test the rules
-    /// around the transfer: the settings it needs, the empty folder, a failed upload and the Sent name.</summary>
+    /// <summary>The client always dials port 22 of the host setting: the upload goes to the test command's SFTP stand-in on
+    /// MELRORO_TEST_FILE_HOST (user melroro, its folder under MELRORO_TEST_FILES); the rules around the transfer are the
+    /// settings it needs, the empty folder, a failed upload and the Sent name.</summary>
     public class PeppolFtpExportTests
     {
         class Settings : IMetaSettingRepository
@@ -22,6 +23,25 @@ namespace ZalsaLio.ExternalSync.PeppolFTP.Tests
             public IMetaSettingDtoResult Save(IMetaSettingDto dto) => throw new NotSupportedException();
         }
         class Setting : IMetaSettingDtoResult { public string Property { get; set; } public string Value { get; set; } public DateTime Modified { get; } }
+
+        [Fact]
+        public void ExportUploadsEachFileToTheFolderOfTheSettingsAndMovesItToSent()
+        {
+            var folder = Path.Combine(Path.GetTempPath(), "h040-" + Guid.NewGuid());
+            var to = "peppol" + Guid.NewGuid().ToString("N");
+            Directory.CreateDirectory(folder);
+            Directory.CreateDirectory(Path.Combine(Environment.GetEnvironmentVariable("MELRORO_TEST_FILES")!, "melroro", to));
+            File.WriteAllText(Path.Combine(folder, "p1.xml"), "<Invoice>1</Invoice>");
+            File.WriteAllText(Path.Combine(folder, "p2.xml"), "<Invoice>2</Invoice>");
+            var settings = new Settings();
+            foreach (var (name, value) in new[] { ("host", Environment.GetEnvironmentVariable("MELRORO_TEST_FILE_HOST")), ("username", "melroro"), ("password", "melroro"), ("tofolder", to) })
+                settings.Values["system_peppol_ftp_" + name] = value;
+
+            Assert.True(new PeppolFtpExportSyncFactory(NullLogger<PeppolFtpExportSync>.Instance, settings).Create(new ExternalSyncConfig { ResourceType = 420, Parameter1 = folder }).Run().Changes);
+            Assert.Equal("<Invoice>2</Invoice>", File.ReadAllText(Path.Combine(Environment.GetEnvironmentVariable("MELRORO_TEST_FILES")!, "melroro", to, "p2.xml")));
+            Assert.Empty(Directory.GetFiles(folder));
+            Assert.Equal(2, Directory.GetFiles(Path.Combine(folder, "Sent"), "p?_*.xml").Length);
+        }
 
         [Fact]
         public void ExportNeedsAllFourSettingsSkipsAnEmptyFolderAndLeavesTheFileWhenTheUploadFails()

@@ -1,5 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.IO
+Imports System.Net.Mail
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Xml.Linq
@@ -14,6 +15,7 @@ Imports ZalsaLio.Integration.Ftp.Models
 Imports ZalsaLio.Integration.Price.Eio
 Imports ZalsaLio.Integration.Price.Solar
 Imports ZalsaLio.Integration.SupplierInvoice
+Imports ZalsaLio.Integration.SupplierInvoice.Actions.MailRejections
 
 ''' <summary>The jobs TorraNor (022) runs through 065, each through 065's own code.</summary>
 Public Class IntegrationJobTests
@@ -165,7 +167,16 @@ Public Class IntegrationJobTests
         Assert.Equal(2, count)
         Assert.Equal({"0:b.pdf:B", "1:c.PDF:C"}, got)
     End Sub
-    ''' <summary>Over HTTP: no FTP server here; the Exporter's own steps are the same.</summary>
+    ''' <summary>Against the test command's SMTP stand-in on MELRORO_TEST_FILE_HOST, which keeps each mail in MELRORO_TEST_MAIL/delivered
+    ''' and checks the login.</summary>
+    <Fact>
+    Public Sub SmtpMailSender_DeliversTheMailWithItsLogin_AWrongPasswordIsRefused()
+        Dim host = Environment.GetEnvironmentVariable("MELRORO_TEST_FILE_HOST"), subject = "Rejected " & Guid.NewGuid().ToString()
+        Call New SmtpMailSender(host, "melroro", "melroro").Send(New MailMessage("system@example.com", "supplier@example.com", subject, "Not accepted"))
+        Assert.Single(Directory.GetFiles(Path.Combine(Environment.GetEnvironmentVariable("MELRORO_TEST_MAIL"), "delivered")).Where(Function(f) File.ReadAllText(f).Contains(subject)))
+        Assert.Throws(Of SmtpException)(Sub() Call New SmtpMailSender(host, "melroro", "wrong").Send(New MailMessage("system@example.com", "supplier@example.com", subject, "Not accepted")))
+    End Sub
+    ''' <summary>Over HTTP: the Exporter's own steps are the same (022's RekylFtp test runs them over FTP).</summary>
     <Fact>
     Public Sub FtpExporter_UploadsTheMatchingFilesAndMovesThemAway()
         Dim from = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString()), done = Path.Combine(from, "done")

@@ -44,7 +44,7 @@ def main():
             users = {}
         ok = isinstance(auth_data, LoginPassword) and users.get(auth_data.login.decode()) == auth_data.password.decode()
         logging.info("AUTH %s %s: %s", mechanism, isinstance(auth_data, LoginPassword) and auth_data.login.decode(), ok)
-        return AuthResult(success=ok)
+        return AuthResult(success=ok, handled=False)  # a refused login answers 535
 
     c = Controller(Keep(a.data), hostname=a.host, port=a.port, authenticator=check,
                    auth_required=False, auth_require_tls=False)

@@ -42,7 +42,7 @@ namespace ZalsaLio.ExternalSync.FTP.Export
                 if (Regex.IsMatch(file, _config.Predicate.WildCardToRegular()))
                 {
                     _logger.LogInformation($@"Ftp export - uploading file: {fileName}");
-                    var client = new WebClient();
+                    var client = new WebClient { Credentials = new NetworkCredential(_config.Username, _config.Password) };
                     var uploadFileName = _config.FromUrl + "/" + file;
                     client.UploadFile(uploadFileName, "STOR", fileName);
                     PostProcessFtp(fileName, _config.PostProcessAction);
