@@ -18,6 +18,9 @@ Public Module MelroroCommon
     ''' <summary>Text for a decimal column, with a decimal point whatever the culture; else 0.</summary>
     Public Function toSQLdec(ByVal value As Object) As String
         If value Is Nothing OrElse IsDBNull(value) OrElse Not IsNumeric(value) Then Return "0"
+        ' Text with a decimal point (XML, files) is read as such also where the culture's separator is a comma.
+        Dim number As Decimal
+        If TypeOf value Is String AndAlso Decimal.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, number) Then Return number.ToString(CultureInfo.InvariantCulture)
         Return CDec(value).ToString(CultureInfo.InvariantCulture)
     End Function
 
