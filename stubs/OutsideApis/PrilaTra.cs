@@ -2,8 +2,8 @@
 // part of the product. It holds "customers" (CustomerNumber, OrganizationName, OrganizationNumber) and "users"
 // (username, password: who may sign in with Basic credentials).
 //   GET {any path}[?continuationToken=T]: one page of the customers, {Count, Items, ContinuationToken}; the token
-//   names the next page and is left out on the last one. Basic credentials of a user it doesn't hold get 401; a
-//   Bearer token is taken as the sign-in service issued it.
+//   names the next page and is left out on the last one. Basic credentials of a user it doesn't hold, or a Bearer
+//   token the Entra ID stand-in (EntraId.cs) did not issue, get 401.
 using System.Text;
 using System.Text.Json.Nodes;
 
@@ -18,7 +18,7 @@ class PrilaTra : StandIn
         if (c.Method != "GET") return false;
         var auth = c.Header("Authorization");
         var basic = auth.StartsWith("Basic ", StringComparison.OrdinalIgnoreCase) ? Encoding.UTF8.GetString(Convert.FromBase64String(auth[6..])).Split(':', 2) : null;
-        if (!(auth.StartsWith("Bearer ", StringComparison.OrdinalIgnoreCase) || basic is { Length: 2 } && Where("users", "username", basic[0]).Any(u => Text(u["password"]) == basic[1])))
+        if (!(auth.StartsWith("Bearer ", StringComparison.OrdinalIgnoreCase) && EntraId.Current?.Signed(c) == true || basic is { Length: 2 } && Where("users", "username", basic[0]).Any(u => Text(u["password"]) == basic[1])))
         { await c.Json(new { error = "Unauthorized" }, 401); return true; }
         var customers = Items("customers").OfType<JsonObject>().ToList();
         int from = int.TryParse(c.Q("continuationToken"), out var n) ? n : 0;
