@@ -25,11 +25,13 @@ INSERT INTO [dbo].[meta_setting] ([str_property], [str_value], [time_created], [
   (N'gps_port', N'5090', GETDATE(), GETDATE()),
   (N'gps_exportcoords', N'1', GETDATE(), GETDATE());
 -- Rows every real system holds: its web pages' address (read once at start, ends in "/"; the product's pages on
--- the central stand-in), its mail sender, the "system" user whose quick-login hash the product's API and pages take
+-- the central stand-in), its mail sender, its system manager's address (020's GPS server and 022's supplier-invoice
+-- rejections mail it), the "system" user whose quick-login hash the product's API and pages take
 -- as key, and the article properties the imports look their values up by.
 INSERT INTO [dbo].[meta_setting] ([str_property], [str_value], [time_created], [time_modified]) VALUES
   (N'system_base_full_url', N'http://127.0.0.1:5081/system/', GETDATE(), GETDATE()),
-  (N'system_email', N'melroro@system.example', GETDATE(), GETDATE());
+  (N'system_email', N'melroro@system.example', GETDATE(), GETDATE()),
+  (N'adminEmailSystemManager', N'manager@system.example', GETDATE(), GETDATE());
 INSERT INTO [dbo].[salesman] ([str_name], [str_username], [str_quicklogin_hash], [int_deleted], [time_created], [time_modified]) VALUES
   (N'system', N'system', N'a3f1c2e4b5d6978812ab34cd56ef7890', 0, GETDATE(), GETDATE());
 INSERT INTO [dbo].[object_property] ([str_name], [str_displayname], [str_table], [str_field], [str_fieldtype], [int_propertysort]) VALUES
