@@ -40,8 +40,8 @@ namespace ZalsaLio.ValbeTra.IntegrationHelper.Tests
                     new UploadFile { Filename = "b.txt", Stream = new MemoryStream(Encoding.UTF8.GetBytes("hello")) }
                 });
                 Assert.Equal(3, tokens);
-                Assert.Contains("filename=\"b.txt\"", uploaded);
-                Assert.Contains("hello", uploaded);
+                // multipart lines end in CRLF on every platform (a server refuses the LF-only body Mono's NewLine gave)
+                Assert.Contains("filename=\"b.txt\"\r\nContent-Type: application/octet-stream\r\n\r\nhello\r\n--", uploaded);
             }
         }
     }

@@ -27,26 +27,27 @@ namespace ZalsaLio.ValbeTra.IntegrationHelper.Extensions.Webclient
             var boundary = $"---------------------------{DateTime.Now.Ticks.ToString("x", NumberFormatInfo.InvariantInfo)}";
             request.ContentType = $"multipart/form-data; boundary={boundary}";
 
-            // Delimiter lines inside the body use the boundary with a leading "--".
+            // Delimiter lines inside the body use the boundary with a leading "--"; every line ends in CRLF, as multipart
+            // requires (Environment.NewLine is LF under Mono).
             boundary = "--" + boundary;
             using (var requestStream = request.GetRequestStream())
             {
                 foreach (var file in files)
                 {
-                    var line = Encoding.ASCII.GetBytes(boundary + Environment.NewLine);
+                    var line = Encoding.ASCII.GetBytes(boundary + "\r\n");
                     requestStream.Write(line, 0, line.Length);
 
-                    line = Encoding.UTF8.GetBytes($"Content-Disposition: form-data; name=\"files\"; filename=\"{file.Filename}\"{Environment.NewLine}");
+                    line = Encoding.UTF8.GetBytes($"Content-Disposition: form-data; name=\"files\"; filename=\"{file.Filename}\"\r\n");
                     requestStream.Write(line, 0, line.Length);
 
-                    line = Encoding.ASCII.GetBytes($"Content-Type: {file.ContentType}{Environment.NewLine}{Environment.NewLine}");
+                    line = Encoding.ASCII.GetBytes($"Content-Type: {file.ContentType}\r\n\r\n");
                     requestStream.Write(line, 0, line.Length);
 
                     // Copies from the stream's current position, so a partly read stream sends
                     // only its remainder.
                     file.Stream.CopyTo(requestStream);
 
-                    line = Encoding.ASCII.GetBytes(Environment.NewLine);
+                    line = Encoding.ASCII.GetBytes("\r\n");
                     requestStream.Write(line, 0, line.Length);
                 }
 
