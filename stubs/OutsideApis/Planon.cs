@@ -2,7 +2,8 @@
 // product. The config's Parameter1 points at it; its sign-in is the entraid stand-in. Collections:
 //   keys:   the key pairs it accepts, {"subscription","planon"} (headers Ocp-Apim-Subscription-Key and X-Planon-Key)
 //   orders: Planon orders as the import reads them ({number, status, type, start_date, reported_on, property{code},
-//           comments[], attachments[], modified, ...}); the orders the export posts are added with a new number
+//           comments[], attachments[], modified, ...}); the orders the export posts are added with a new number (one
+//           above the highest numeric one held), their property as {code}
 // Every call needs a bearer token entraid issued and a held key pair (401 otherwise).
 //   GET  PlanonSuppliers/orders?modified_after&type      summaries {number,start_date} of the orders modified at or
 //                                                         after modified_after and of that type (case-insensitive)
@@ -42,9 +43,15 @@ class Planon : StandIn
         {
             var order = c.JsonBody!.AsObject();
             order["modified"] = now;
-            Add("orders", order, "number");
-            order["number"] = Text(order["number"]);
-            Save("orders");
+            // kept in the shape the orders are read in: property {code}, comments and attachments lists
+            if (order["property"] is JsonValue code) order["property"] = new JsonObject { ["code"] = code.DeepClone() };
+            order["comments"] ??= new JsonArray();
+            order["attachments"] ??= new JsonArray();
+            lock (Lock)
+            {
+                order["number"] = (Items("orders").Select(o => int.TryParse(Text(o?["number"]), out var n) ? n : 0).DefaultIfEmpty(0).Max() + 1).ToString();
+                Add("orders", order, "number");
+            }
             await c.Json(new { number = Text(order["number"]) });
             return true;
         }
