@@ -1,6 +1,9 @@
 // The product's REST API, as the program calls it (a stand-in, no part of the product), on the admin port at
 // [{systemId}/]v1/... (the api-url answer, 059's api.example/{systemId}/, and the configs' base URLs of 031, 046,
-// 066, 067). Every call needs header API-KEY with a key the product takes (Admin.Keys), else 401.
+// 066, 067). Every call needs header API-KEY with a key the product takes (Admin.Keys), or a bearer token issued here,
+// else 401.
+//   POST v1/Authentication/token (form Username, Password, Grant_Type=password; 003's IntegrationHelper): a bearer token
+//     for a user the run handed in "users" ({Username, Password}), kept in "tokens"; 400 invalid_grant otherwise
 //   POST v1/sync/commands/invoke-sync {Id}: as the product runs the sync, stamps that external_sync_config row's run
 //     in the database (time_lastrun, time_lastruncompleted, idle, no error; a resync drops back to active) and
 //     answers {SyncKey (the row's), Changes: false, Error: null}; 404 for no such row. Kept in "invocations".
@@ -12,17 +15,21 @@
 //   Work orders ("workorders": imported or handed, Id given on create):
 //     POST v1/workorder/commands/import {CompanyId, ExternalSystem, UpdateIfExists, Data, ...}: the work order of that
 //       ExternalSystem whose Data has the same value in the field an "importkeys" item names for it ({ExternalSystem,
-//       Field}; without one, the same Data) is Unmodified (2 = Modified when UpdateIfExists and Data differs), else a
-//       new one is Created: {ImportResult, Data: {Id, ...}}
-//     GET v1/workorder?page&rows&$filter&$select: $filter of "field op value" joined by "and" (eq ne gt ge lt le;
-//       'text', numbers, null, dates) over the items' fields, case-insensitively -> {rows, page, pageCount, totalCount}
+//       Field}, a dotted path for a nested one, e.g. "Fi2Order.Id"; without one, the same Data) is Unmodified (2 =
+//       Modified when UpdateIfExists and Data differs), else a new one is Created: {ImportResult, Data: {Id, ...}}
+//     GET v1/workorder?page&rows&$filter&$select: the items and the database's work orders (each column without its
+//       type prefix, str_external_system -> external_system, and the project's customtext1 as project_customtext1);
+//       $filter of "field op value" joined by "and" (eq ne gt ge lt le; 'text', numbers, null, dates) over their
+//       fields, case- and underscore-insensitively -> {rows, page, pageCount, totalCount}
 //     POST|PUT v1/workorder/{id}/comments {content}: kept in "comments" (PUT adds only new content)
 //     POST|PUT v1/workorder/{id}/files/{path} (multipart "files"): kept in "files" (PUT adds only new paths);
 //       GET v1/workorder/{id}/files/{path} the bytes; GET .../files/query/folder-structure?path the folder's files
 using System.Globalization;
+using System.Text.Json;
 using System.Text.Json.Nodes;
 using System.Text.RegularExpressions;
 using Microsoft.AspNetCore.WebUtilities;
+using Microsoft.Data.SqlClient;
 using Microsoft.Net.Http.Headers;
 
 partial class Admin
@@ -31,12 +38,21 @@ partial class Admin
     {
         var m = Regex.Match(c.Path, @"^(?:\d+/)?(v1/.*)$", RegexOptions.IgnoreCase);
         if (!m.Success) return false;
-        if (!Keys().Contains(c.Header("API-KEY")))
+        c.Path = m.Groups[1].Value;
+        if (c.Is("POST", "v1/Authentication/token"))
+        {
+            var form = c.Form;
+            if (Items("users").OfType<JsonObject>().Any(u => Text(u["Username"]) == form.GetValueOrDefault("Username") && Text(u["Password"]) == form.GetValueOrDefault("Password")))
+                await Token(c, form["Username"]);
+            else await c.Json(new { error = "invalid_grant" }, 400);
+            return true;
+        }
+        var bearer = c.Header("Authorization");
+        if (!Keys().Contains(c.Header("API-KEY")) && !(bearer.StartsWith("Bearer ") && Where("tokens", "access_token", bearer[7..]).Count > 0))
         {
             await c.Json(new { Message = "Invalid API-KEY" }, 401);
             return true;
         }
-        c.Path = m.Groups[1].Value;
         var body = (c.Ctx.Request.ContentType ?? "").Contains("json") ? c.JsonBody as JsonObject : null;
         if (c.Is("POST", "v1/sync/commands/invoke-sync"))
         {
@@ -72,7 +88,8 @@ partial class Admin
         {
             var system = Text(body!["ExternalSystem"]);
             var field = Text(Where("importkeys", "ExternalSystem", system ?? "").FirstOrDefault()?["Field"]);
-            string? Key(JsonNode? data) => field == null ? data?.ToJsonString() : Text((data as JsonObject)?.FirstOrDefault(p => string.Equals(p.Key, field, StringComparison.OrdinalIgnoreCase)).Value);
+            string? Key(JsonNode? data) => field == null ? data?.ToJsonString()
+                : Text(field.Split('.').Aggregate(data, (node, name) => (node as JsonObject)?.FirstOrDefault(p => string.Equals(p.Key, name, StringComparison.OrdinalIgnoreCase)).Value));
             int result;
             JsonObject workorder;
             lock (Lock)
@@ -97,7 +114,7 @@ partial class Admin
         }
         if (c.Is("GET", "v1/workorder"))
         {
-            var rows = Filter(Items("workorders").OfType<JsonObject>(), c.Q("$filter")).ToList();
+            var rows = Filter(Items("workorders").OfType<JsonObject>().Concat(DatabaseWorkorders()), c.Q("$filter")).ToList();
             int page = int.TryParse(c.Q("page"), out var p) && p > 0 ? p : 1, size = int.TryParse(c.Q("rows"), out var r) && r > 0 ? r : 100;
             var select = c.Q("$select").Split(',', StringSplitOptions.RemoveEmptyEntries | StringSplitOptions.TrimEntries);
             var pageRows = rows.Skip((page - 1) * size).Take(size).Select(x => select.Length == 0 ? x.DeepClone() : new JsonObject(x.Where(f => f.Key == "Id" || select.Contains(f.Key, StringComparer.OrdinalIgnoreCase)).Select(f => KeyValuePair.Create(f.Key, f.Value?.DeepClone()))));
@@ -152,6 +169,26 @@ partial class Admin
         return false;
     }
 
+    /// <summary>The database's work orders, as the product's API lists them (what the program wrote there included).</summary>
+    IEnumerable<JsonObject> DatabaseWorkorders()
+    {
+        if (_sql == "") return [];
+        using var connection = new SqlConnection(_sql);
+        connection.Open();
+        using var command = new SqlCommand(@"select w.*, p.str_customtext1 as str_project_customtext1 from workorder w left join project p on p.int_company = w.int_company
+            and p.int_project0 = w.int_project0 and p.int_project1 = w.int_project1 and p.int_project2 = w.int_project2", connection);
+        using var reader = command.ExecuteReader();
+        var rows = new List<JsonObject>();
+        while (reader.Read())
+        {
+            var row = new Dictionary<string, object>();
+            for (int i = 0; i < reader.FieldCount; i++)
+                if (!reader.IsDBNull(i)) row[Regex.Replace(reader.GetName(i), "^[a-z]+_", "")] = reader.GetValue(i) is DateTime d ? d.ToString("s") : reader.GetValue(i);
+            rows.Add(JsonSerializer.SerializeToNode(row)!.AsObject());
+        }
+        return rows;
+    }
+
     /// <summary>The items that meet every "field op value" condition of an OData $filter joined by "and".</summary>
     static IEnumerable<JsonObject> Filter(IEnumerable<JsonObject> items, string filter)
     {
@@ -163,7 +200,7 @@ partial class Admin
             string? value = literal == "null" ? null : literal.Trim('\'');
             items = items.Where(x =>
             {
-                var have = Text(x.FirstOrDefault(p => string.Equals(p.Key, field, StringComparison.OrdinalIgnoreCase)).Value);
+                var have = Text(x.FirstOrDefault(p => string.Equals(p.Key.Replace("_", ""), field.Replace("_", ""), StringComparison.OrdinalIgnoreCase)).Value);
                 if (have == null || value == null) return op == "eq" ? have == value : op == "ne" && have != value;
                 int cmp = decimal.TryParse(have, CultureInfo.InvariantCulture, out var a) && decimal.TryParse(value, CultureInfo.InvariantCulture, out var b) ? a.CompareTo(b)
                     : DateTime.TryParse(have, CultureInfo.InvariantCulture, out var d1) && DateTime.TryParse(value, CultureInfo.InvariantCulture, out var d2) ? d1.CompareTo(d2)
