@@ -7,7 +7,9 @@
 //     A run hands mails as {"Id":1,"SystemId":"1","To":"invoices","Raw":"From: ...\r\n\r\n..."} (Id given when absent).
 //   POST api/metrics/users-logged-in   063's count, kept in "metrics" (host metrics.example)
 //   GET system/<page>.asp?...          the product's web pages (report_mail.asp, edinote_priceupdate.asp, ...): recorded;
-//       the answer is the Reply of the "pages" item whose Page is that page, else an empty page
+//       the answer is the "pages" item whose Page is that page and whose Query, when it has one ("id=7"), is among the
+//       request's parameters: its Reply (text), or its Blob (base64, e.g. a supplier invoice's PDF that 016 downloads)
+//       as ContentType (default application/pdf); else an empty page
 using System.Text;
 using System.Text.Json.Nodes;
 
@@ -29,8 +31,14 @@ class Central : StandIn
         }
         if (c.Is("GET", @"system/([^/]+)"))
         {
-            var page = Where("pages", "Page", c[1]).FirstOrDefault();
-            await c.Text(Text(page?["Reply"]) ?? "", "text/html; charset=utf-8");
+            var query = (c.Ctx.Request.QueryString.Value ?? "").TrimStart('?').Split('&');
+            var page = Where("pages", "Page", c[1]).OrderBy(p => p["Query"] == null).FirstOrDefault(p => p["Query"] == null || query.Contains(Text(p["Query"])));
+            if (page?["Blob"] == null) await c.Text(Text(page?["Reply"]) ?? "", "text/html; charset=utf-8");
+            else
+            {
+                c.Ctx.Response.ContentType = Text(page["ContentType"]) ?? "application/pdf";
+                await c.Ctx.Response.Body.WriteAsync(Convert.FromBase64String(Text(page["Blob"])!));
+            }
             return true;
         }
         return false;

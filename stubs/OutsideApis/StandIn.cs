@@ -118,7 +118,9 @@ class Call
     public static async Task<Call> Read(HttpContext ctx)
     {
         var ms = new MemoryStream();
+        ctx.Request.EnableBuffering(); // kept, so a service may still read Request.Form
         await ctx.Request.Body.CopyToAsync(ms);
+        ctx.Request.Body.Position = 0;
         var bytes = ms.ToArray();
         return new Call
         {
