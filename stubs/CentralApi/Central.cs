@@ -1,7 +1,7 @@
 // The product's central web API and its web pages, as the program calls them (a stand-in, no part of the product).
 //   GET ?todo=...                      the hourly service-IP registration: recorded, "OK"
-//   GET api.asp?action=getmails&system_id&emails&hash   ids of the unprocessed mails of collection "mails" for that
-//       system sent to one of the comma-separated addresses (field To), comma-separated
+//   GET api.asp?action=getmails&system_id&emails&hash   ids of the mails of collection "mails" neither processed nor
+//       rejected, for that system sent to one of the comma-separated addresses (field To), comma-separated
 //   GET api.asp?action=getmailblob&id  the mail's bytes: field Blob (base64) or Raw (text)
 //   GET api.asp?action=setprocessed|setrejected&id      stamps Processed / Rejected
 //     A run hands mails as {"Id":1,"SystemId":"1","To":"invoices","Raw":"From: ...\r\n\r\n..."} (Id given when absent).
@@ -50,7 +50,7 @@ class Central : StandIn
         {
             var to = c.Q("emails").Split(',', ';').Select(x => x.Trim()).ToList();
             var ids = Items("mails").OfType<JsonObject>()
-                .Where(m => Text(m["SystemId"]) == c.Q("system_id") && m["Processed"] == null && to.Contains(Text(m["To"]) ?? "", StringComparer.OrdinalIgnoreCase))
+                .Where(m => Text(m["SystemId"]) == c.Q("system_id") && m["Processed"] == null && m["Rejected"] == null && to.Contains(Text(m["To"]) ?? "", StringComparer.OrdinalIgnoreCase))
                 .Select(m => Text(m["Id"]));
             await c.Text(string.Join(",", ids));
             return;
