@@ -6,7 +6,7 @@ Imports ZalsaLio.Core.Types.__ExternalSync
 Imports ZalsaLio.ExternalSync.Fortnox.APILibrary
 
 ''' <summary>
-''' Fortnox 3 syncs as the program holds them (the built program's MelroroFortnox3), with a LocalWeb standing in for
+''' Fortnox 3 syncs as the program holds them (the built program's MelroroFortnox3), with a LocalServer standing in for
 ''' the Fortnox API that the connector library sends to.
 ''' </summary>
 <Collection("The program's module state")>
@@ -20,7 +20,7 @@ Public Class Fortnox3Tests
             {"/3/customers", "{""Customers"":[{""CustomerNumber"":""1""},{""CustomerNumber"":""2""}],""MetaInformation"":{""@TotalResources"":2,""@TotalPages"":1,""@CurrentPage"":1}}"},
             {"/3/customers/1", "{""Customer"":{""CustomerNumber"":""1"",""Name"":""Bygg AB"",""City"":""Lund"",""Active"":true}}"},
             {"/3/customers/2", "{""Customer"":{""CustomerNumber"":""2"",""Name"":""Anna A"",""City"":""Umeå"",""Active"":false,""Type"":""PRIVATE""}}"}}
-        Using fortnox As New LocalWeb(Function(request) If(answers.ContainsKey(request.Url.AbsolutePath), Encoding.UTF8.GetBytes(answers(request.Url.AbsolutePath)), Nothing))
+        Using fortnox As New LocalServer(Sub(c) LocalServer.Reply(c, If(answers.ContainsKey(c.Request.Url.AbsolutePath), 200, 404), If(answers.ContainsKey(c.Request.Url.AbsolutePath), answers(c.Request.Url.AbsolutePath), "")))
             ConnectionSettings.BaseUrl = fortnox.Url
             Using connection As New SqlConnection(sql)
                 connection.Open()

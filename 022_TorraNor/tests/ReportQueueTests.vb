@@ -4,7 +4,7 @@ Imports Xunit
 
 ''' <summary>
 ''' The report queue's worker as the program holds it (ReportHandler, its settings in the built program's MelroroCommon),
-''' with a LocalWeb standing in for the product's web pages at system_base_full_url.
+''' with a LocalServer standing in for the product's web pages at system_base_full_url.
 ''' </summary>
 <Collection("The program's module state")>
 Public Class ReportQueueTests
@@ -15,7 +15,8 @@ Public Class ReportQueueTests
         Dim history = New Random().Next(100000, Integer.MaxValue)
         Dim folder = Path.Combine(Path.GetTempPath(), "reports" & history) & Path.DirectorySeparatorChar
         Directory.CreateDirectory(folder)
-        Using web As New LocalWeb(Function(request) New Byte() {})
+        Dim requests As New List(Of String)
+        Using web As New LocalServer(Sub(c) requests.Add(c.Request.HttpMethod & " " & c.Request.Url.PathAndQuery))
             Dim common = GetType(ReportHandler).Assembly.GetType("TorraNor.MelroroCommon")
             common.GetField("system_base_full_url").SetValue(Nothing, web.Url & "web/")
             common.GetField("system_hash").SetValue(Nothing, "h")
@@ -35,7 +36,7 @@ Public Class ReportQueueTests
             For Each id In ids
                 handler.CreateReport(New ReportJob With {.Id = id, .ScheduleHistoryId = history, .Query = "select 1 as one", .NameOrigin = "r" & id})
             Next
-            Assert.Equal({$"GET /web/report_mail.asp?hash=h&int_schedule_history={history}"}, web.Requests)
+            Assert.Equal({$"GET /web/report_mail.asp?hash=h&int_schedule_history={history}"}, requests)
             Assert.All(ids, Sub(id) Assert.True(File.Exists(folder & id & ".result")))
         End Using
     End Sub

@@ -6,7 +6,7 @@ Imports Xunit
 Imports ZalsaLio.Core.Types.__ExternalSync
 
 ''' <summary>
-''' Supplier-invoice type 42 as the program holds it (the built program's MelroroSupplierinvoice), with a LocalWeb
+''' Supplier-invoice type 42 as the program holds it (the built program's MelroroSupplierinvoice), with a LocalServer
 ''' standing in for the central mail calls (api.asp at api_central).
 ''' </summary>
 <Collection("The program's module state")>
@@ -25,8 +25,12 @@ Public Class SupplierInvoiceMailTests
                   "--b" & vbCrLf & "Content-Type: application/pdf; name=""f.pdf""" & vbCrLf & "Content-Disposition: attachment; filename=""f.pdf""" & vbCrLf &
                   "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf & Pdf & vbCrLf & "--b--" & vbCrLf},
             {"2", "From: b@supplier.example" & vbCrLf & "To: invoices@system.example" & vbCrLf & "Subject: Hej" & vbCrLf & vbCrLf & "Ingen bilaga." & vbCrLf}}
-        Using central As New LocalWeb(Function(request) Encoding.UTF8.GetBytes(
-                If(request.QueryString("action") = "getmails", "1,2", If(request.QueryString("action") = "getmailblob", mails(request.QueryString("id")), "OK"))))
+        Dim requests As New List(Of String)
+        Using central As New LocalServer(Sub(c)
+                                              requests.Add(c.Request.HttpMethod & " " & c.Request.Url.PathAndQuery)
+                                              Dim q = c.Request.QueryString
+                                              LocalServer.Reply(c, 200, If(q("action") = "getmails", "1,2", If(q("action") = "getmailblob", mails(q("id")), "OK")))
+                                          End Sub)
             Using connection As New SqlConnection(sql)
                 connection.Open()
                 Dim program = Assembly.Load("Melroro.TorraNor")
@@ -40,7 +44,7 @@ Public Class SupplierInvoiceMailTests
                 program.GetType("TorraNor.MelroroSupplierinvoice").GetMethod("syncHandlerSupplierinvoice").Invoke(Nothing, Nothing)
             End Using
             Assert.Equal({"getmails ", "getmailblob 1", "setprocessed 1", "getmailblob 2", "setprocessed 2", "setrejected 2"},
-                         central.Requests.Select(Function(r) New Uri("http://x" & r.Substring(4))).Select(Function(u) Web.HttpUtility.ParseQueryString(u.Query)).Select(Function(q) q("action") & " " & q("id")))
+                         requests.Select(Function(r) New Uri("http://x" & r.Substring(4))).Select(Function(u) Web.HttpUtility.ParseQueryString(u.Query)).Select(Function(q) q("action") & " " & q("id")))
         End Using
         Dim stored = Assert.Single(Directory.GetFiles(root & "shared/"))
         Assert.StartsWith($"1-{company}-7-mail", Path.GetFileName(stored))
