@@ -136,4 +136,23 @@ Public Class FileServerJobTests
         Assert.Equal("Street T2", Run($"select str_workingsite from matter where str_reference = 'T2{Company}'"))
         Assert.True(File.Exists(Path.Combine(drop, $"{Company}-other@example.com.eml")))
     End Sub
+
+    ''' <summary>A config set to resync (int_status 2) runs in the loop once and is active again.</summary>
+    <Fact>
+    Public Sub SyncLoop_AResyncRunsOnceAndLeavesTheConfigActive()
+        Run($"insert into imported_customer (int_company, str_no, str_assigner) values ({Company}, 'K1', 'Ett AB'), ({Company}, 'K2', 'Två AB')")
+        int_group = Company
+        Dim id = CInt(Run($"insert into external_sync_config (int_company, int_group, int_resourcetype, int_status, int_interval, time_startafter, time_startbefore) values ({Company}, {Company}, 190, 2, 3600, '', ''); select scope_identity()"))
+        File.WriteAllText(PROGRAM_FOLDER & "melroro.ini", New IniFileEncryption().Encrypt(dsn & Environment.NewLine & "1"), Encoding.Default)
+        Dim services = Startup.Create("test").Services, configs = services.GetService(Of IExternalSyncConfigService)()
+        Dim loop190 As New Thread(Sub() syncHandler(services.GetService(Of IExternalSyncStrategy)(), configs, New HttpInvokeSync(Nothing, Nothing, configs))) With {.IsBackground = True}
+        loop190.Start()
+        Dim until = Now.AddSeconds(30)
+        While Now < until And CInt(Run($"select int_status from external_sync_config where id = {id}")) = 2
+            Thread.Sleep(200)
+        End While
+        loop190.Abort()
+        Assert.Equal(1, CInt(Run($"select int_status from external_sync_config where id = {id} and time_lastresync is not null")))
+        Assert.Equal(2, CInt(Run($"select count(*) from crm where int_company = {Company}")))
+    End Sub
 End Class

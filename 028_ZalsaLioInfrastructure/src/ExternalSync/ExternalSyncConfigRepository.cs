@@ -376,12 +376,15 @@ namespace ZalsaLio.Infrastructure.ExternalSync
                 if (conn.State != ConnectionState.Open)
                     conn.Open();
 
-                // The resync interval in GetSyncsToExecute counts from this stamp.
+                // The resync interval in GetSyncsToExecute counts from this stamp. The config is
+                // active again, as after a failed invoke.
                 var query = @"UPDATE [external_sync_config]
-                           SET time_lastresync = GETDATE()
+                           SET time_lastresync = GETDATE(),
+                               int_status = @ExternalSyncStatusActive
                          WHERE id = @Id";
                 var cmd = new SqlCommand(query, conn);
                 cmd.Parameters.AddWithValue("@Id", externalSyncConfig.Id);
+                cmd.Parameters.AddWithValue("@ExternalSyncStatusActive", (int)ExternalSyncStatus.Active);
                 cmd.ExecuteNonQuery();
             }
         }
