@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Net.Http;
+using System.Reflection;
 using System.Text;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
@@ -51,12 +52,14 @@ namespace ZalsaLio.ExternalSync.PrilaTra.Tests
         [Fact]
         public void Parameter4ChoosesBasicOrEntraAuthenticationAndRefusesAnyOther()
         {
-            var config = new Core.Types.__ExternalSync.ExternalSyncConfig { Parameter1 = "tenant", Parameter2 = "user", Parameter3 = "pw", Parameter4 = "basicauthentication" };
+            var config = new Core.Types.__ExternalSync.ExternalSyncConfig { Parameter1 = "https://api.businesscentral.dynamics.com/v2.0/t1/Production/api/customers", Parameter2 = "user", Parameter3 = "pw", Parameter4 = "basicauthentication" };
             var client = new HttpClient();
             new ImportCustomersConfig(config).AuthenticationMethod.Authenticate(client).GetAwaiter().GetResult();
             Assert.Equal("Basic " + Convert.ToBase64String(Encoding.ASCII.GetBytes("user:pw")), client.DefaultRequestHeaders.Authorization.ToString());
             config.Parameter4 = "OAuth";
-            Assert.IsType<MicrosoftEntraId>(new ImportCustomersConfig(config).AuthenticationMethod);
+            var entra = Assert.IsType<MicrosoftEntraId>(new ImportCustomersConfig(config).AuthenticationMethod);
+            // the token is asked of the tenant the URL names
+            Assert.Equal("t1", ((IOauth2Credentials)typeof(MicrosoftEntraId).GetField("_credentials", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(entra)).TenantId);
             config.Parameter4 = "ntlm";
             Assert.Throws<ArgumentException>(() => new ImportCustomersConfig(config).AuthenticationMethod);
             config.Parameter4 = "3";

@@ -4,16 +4,16 @@ namespace ZalsaLio.ExternalSync.PrilaTra.Api.Authentication
     {
         private readonly string _endpoint;
 
-        public Oauth2Credentials(string clientId, string clientSecret, string tenantId)
+        public Oauth2Credentials(string clientId, string clientSecret, string endpoint)
         {
             ClientId = clientId;
             ClientSecret = clientSecret;
-            TenantId = tenantId;
+            _endpoint = endpoint;
         }
 
         public string ClientId { get; }
         public string ClientSecret { get; }
-        public string TenantId { get; }
+        public string TenantId => _endpoint.Split('/')[4];
 
         public string Authority => ZalsaLio.Core.Types.OutsideHost.Url($"https://login.microsoftonline.com/{TenantId}/oauth2/v2.0/token");
         /// <summary>
