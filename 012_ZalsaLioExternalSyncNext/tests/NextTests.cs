@@ -63,7 +63,7 @@ namespace ZalsaLio.ExternalSync.Next.Tests
                 db.external_sync_token.Add(new external_sync_token { int_company = company, str_name = "Next", str_data = "\"stored\"", time_created = DateTime.Now, time_modified = DateTime.Now });
                 db.SaveChanges();
             }
-            string order(int id, int project, int status) => "{\"id\":" + id + ",\"name\":\"W" + id + "\",\"projectid\":" + project + ",\"projectnumber\":\"P" + project + "\",\"statusid\":" + status + "}";
+            string order(int id, int project, int status) => "{\"id\":" + id + ",\"name\":\"W" + id + "\",\"projectid\":" + project + ",\"projectnumber\":\"P" + project + "\",\"statusid\":" + status + ",\"workorderno\":" + id + ",\"additionalworkorderno\":\"" + id + "A\"}";
             var log = new List<string>();
             Assert.True(Run(386, company, new Dictionary<string, string>
             {
@@ -80,9 +80,10 @@ namespace ZalsaLio.ExternalSync.Next.Tests
             {
                 var statuses = db.Workorder.Where(x => x.CompanyId == company && x.ExternalSystem == "Next").ToList().ToDictionary(x => x.ExternalReference, x => x.Status);
                 Assert.Equal(4, statuses.Count);
-                Assert.Equal((WorkorderStatus.Invoiced, WorkorderStatus.Invoiced), (statuses[(company - 1).ToString()], statuses[(company - 2).ToString()]));
-                Assert.NotEqual(WorkorderStatus.Invoiced, statuses[company.ToString()]);
-                Assert.NotEqual(WorkorderStatus.Invoiced, statuses[(company - 3).ToString()]);
+                // in the form the trip export (433) reads: "projectnumber:workorderno"
+                Assert.Equal((WorkorderStatus.Invoiced, WorkorderStatus.Invoiced), (statuses[$"P2:{company - 1}"], statuses[$"P1:{company - 2}"]));
+                Assert.NotEqual(WorkorderStatus.Invoiced, statuses[$"P1:{company}"]);
+                Assert.NotEqual(WorkorderStatus.Invoiced, statuses[$"P1:{company - 3}A"]);
             }
         }
 

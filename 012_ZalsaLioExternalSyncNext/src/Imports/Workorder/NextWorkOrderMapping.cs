@@ -6,7 +6,7 @@ using ZalsaLio.Core.Types.Enums;
 namespace ZalsaLio.ExternalSync.Next.Imports.Workorder
 {
     /// <summary>
-    /// A Next work order as a Melroro work order, found again by its Next id; an invoiced one gets status Invoiced.
+    /// A Next work order as a Melroro work order, found again as "projectnumber:workorderno"; an invoiced one gets status Invoiced.
     /// </summary>
     internal class NextWorkOrderMapping : IWorkorderDynamicMappingModel<ImportedNextWorkorder>
     {
@@ -17,7 +17,7 @@ namespace ZalsaLio.ExternalSync.Next.Imports.Workorder
 
         public ImportedNextWorkorder Model { get; }
         public string ExternalSystem => Configuration.SYNC_SYSTEM_NAME;
-        public string ExternalReference => Model.Id.ToString();
+        public string ExternalReference => $"{Model.ProjectNumber}:{Model.WorkorderNo}";
         public int CompanyId { get; set; }
         public string DefaultProject => null;
         public bool AllowUpdate => true;
@@ -42,7 +42,7 @@ namespace ZalsaLio.ExternalSync.Next.Imports.Workorder
 
         public ImportedNextExtraWorkorder Model { get; }
         public string ExternalSystem => Configuration.SYNC_SYSTEM_NAME;
-        public string ExternalReference => Model.Id.ToString();
+        public string ExternalReference => $"{Model.ProjectNumber}:{Model.AdditionalWorkorderNo}";
         public int CompanyId { get; set; }
         public string DefaultProject => null;
         public bool AllowUpdate => true;
