@@ -31,7 +31,7 @@ namespace ZalsaLio.ExternalSync.SupplierFraud.Tests
             using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
             {
                 var row = db.supplier_fraud_list.Single();
-                Assert.Equal((name, "556677-8899", 100, "fax"), (row.str_supplier_name, row.str_organisation_number, row.str_bgiro.Length, row.str_fax));
+                Assert.Equal((name, "556677-8899", 100, "gata", "ort", "fax"), (row.str_supplier_name, row.str_organisation_number, row.str_bgiro.Length, row.str_mailing_address, row.str_zip_city, row.str_fax));
             }
         }
     }

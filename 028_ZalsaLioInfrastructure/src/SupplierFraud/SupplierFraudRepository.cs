@@ -35,8 +35,8 @@ namespace ZalsaLio.Infrastructure.SupplierFraud
                         str_organisation_number = irow.CompanyRegistrationNumber,
                         str_bgiro = irow.BankgiroNumber,
                         str_pgiro = irow.PostgiroNumber,
-                        str_zip_city = irow.StreetAddress,
-                        str_mailing_address = irow.PostalAddress,
+                        str_zip_city = irow.PostalAddress,
+                        str_mailing_address = irow.StreetAddress,
                         str_telephone = irow.PhoneNumber,
                         str_fax = irow.FaxNumber
                     });
