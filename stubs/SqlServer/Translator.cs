@@ -520,9 +520,9 @@ sealed class Tr : TSqlFragmentVisitor
             real += " AS \"__u\"";
         }
         if (spec is UpdateSpecification up)
-            return "UPDATE " + real + " SET " + string.Join(", ", up.SetClauses.Cast<AssignmentSetClause>().Select(a =>
+            return With((st as DataModificationStatement)?.WithCtesAndXmlNamespaces) + "UPDATE " + real + " SET " + string.Join(", ", up.SetClauses.Cast<AssignmentSetClause>().Select(a =>
                 Q(a.Column.MultiPartIdentifier.Identifiers[^1].Value) + " = " + (a.AssignmentKind == AssignmentKind.Equals ? "" : Q(a.Column.MultiPartIdentifier.Identifiers[^1].Value) + (a.AssignmentKind == AssignmentKind.AddEquals ? " + " : " - ")) + Val(real == tgt ? tname : null, a.Column.MultiPartIdentifier.Identifiers[^1].Value, a.NewValue))) + w + ret;
-        return "DELETE FROM " + real + w + ret;
+        return With((st as DataModificationStatement)?.WithCtesAndXmlNamespaces) + "DELETE FROM " + real + w + ret;
     }
 
     // A date written as text is stored in the form parameters are, so both compare equal, as datetimes do.
