@@ -104,8 +104,8 @@ Module MelroroGpsMethods
         insertCommand.Parameters.AddWithValue("@ThresholdWindow", ToIntParameter(If(Waypoint.Timesregel, 60, 0)))
         insertCommand.Parameters.AddWithValue("@ExternalSystem", ToTextParameter(systemName))
         insertCommand.Parameters.AddWithValue("@ExternalReference", ToTextParameter(Waypoint.Navn))
-        insertCommand.Parameters.AddWithValue("@ImportedLongitude", ToDecimalParameter(Waypoint.Latitude))
-        insertCommand.Parameters.AddWithValue("@ImportedLatitude", ToDecimalParameter(Waypoint.Longitude))
+        insertCommand.Parameters.AddWithValue("@ImportedLongitude", ToDecimalParameter(Waypoint.Longitude))
+        insertCommand.Parameters.AddWithValue("@ImportedLatitude", ToDecimalParameter(Waypoint.Latitude))
         Return insertCommand.ExecuteNonQuery()
     End Function
 

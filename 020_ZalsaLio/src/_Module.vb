@@ -103,7 +103,7 @@ Partial Public Class rekylgpsserver
     End Enum
 
     Private Async Function GetEvdatixAsync(coords As List(Of Evdatix.Models.Coordinate), vehicle As Evdatix.Models.VehicleDefinition) As Task(Of DrivingLogService.Evdatix.Models.Route)
-        Dim client = New Net.Http.HttpClient() With {.BaseAddress = New Uri("https://dibkunnskapapi.azure-api.net")}
+        Dim client = New Net.Http.HttpClient() With {.BaseAddress = New Uri(OutsideHost.Url("https://dibkunnskapapi.azure-api.net"))}
         Dim evdatixsClient = New Evdatix.EvdatixApiClient(client, "YOUR_SUBSCRIPTION_KEY")
         Return Await evdatixsClient.CalculateEvdatix(coords, vehicle, Sub(msg) Serilog.Log.Debug(msg))
     End Function

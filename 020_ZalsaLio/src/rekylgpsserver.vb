@@ -470,6 +470,38 @@ Partial Public Class rekylgpsserver
                                         cmsummary.ExecuteNonQuery()
                                         swB3.Stop()
                                         If swB3.Elapsed.TotalMilliseconds > 1000 Then Serilog.Log.Information("GPS [" & Thread.CurrentThread.ManagedThreadId & "] b3 " & Math.Round(swB3.Elapsed.TotalMilliseconds, 0) & " ms")
+
+                                        ' The stored summary gets its salesman from an active loan, its salesmen from
+                                        ' beacons and, for a vehicle with a Norwegian price list, the toll stations its
+                                        ' points pass as passages with their charges and its dec_charge.
+                                        Dim summary As New DataTable
+                                        Dim cmstored As New SqlCommand("select * from gps_summary where int_gps_start = @start", cnscalc)
+                                        cmstored.Parameters.AddWithValue("@start", dr("start_id"))
+                                        Call New SqlDataAdapter(cmstored).Fill(summary)
+                                        AssignSalesmanFromLoan(summary.Rows(0)("id"), cnscalc)
+                                        ProcessBeacons(summary.Rows(0)("id"), cnscalc)
+                                        Dim pricelist As Integer? = GetGpsFeePriceListNorway(dr("int_resource"), New SqlConnection(DSN))
+                                        If pricelist IsNot Nothing Then
+                                            Dim coords As New List(Of Evdatix.Models.Coordinate)
+                                            Dim cmcoords As New SqlCommand("select dec_latitude, dec_longitude, time_timestamp from gps where int_resourcetype = 5 and int_resource = @resource and time_timestamp >= @start and time_timestamp <= @stop and dec_latitude <> 0 and dec_longitude <> 0 order by time_timestamp", cnscalc)
+                                            cmcoords.Parameters.AddWithValue("@resource", dr("int_resource"))
+                                            cmcoords.Parameters.AddWithValue("@start", summary.Rows(0)("time_start"))
+                                            cmcoords.Parameters.AddWithValue("@stop", summary.Rows(0)("time_stop"))
+                                            drsummary = cmcoords.ExecuteReader()
+                                            While drsummary.Read
+                                                coords.Add(New Evdatix.Models.Coordinate(drsummary("dec_latitude"), drsummary("dec_longitude"), drsummary("time_timestamp")))
+                                            End While
+                                            drsummary.Close()
+                                            For Each tollstation In GetEvdatixAsync(coords, CreateVehicleDefinition(pricelist)).Result.AvgiftsPunkter
+                                                ' A station's waypoint is made once and found again by its name.
+                                                Dim cmwaypoint As New SqlCommand("select id from gps_fee_waypoint where str_external_system = @system and str_external_reference = @reference", cnscalc)
+                                                cmwaypoint.Parameters.AddWithValue("@system", "Evdatix")
+                                                cmwaypoint.Parameters.AddWithValue("@reference", tollstation.Navn)
+                                                If cmwaypoint.ExecuteScalar() Is Nothing Then CreateEvdatixWaypoint(tollstation, "Evdatix", cnscalc)
+                                                PostprocessPassage(CreateEvdatixPassage(cmwaypoint.ExecuteScalar(), tollstation, summary.Rows(0), cnscalc), cnscalc)
+                                            Next
+                                            UpdateSummaryFee(summary.Rows(0)("id"), cnscalc)
+                                        End If
                                         cnscalc.Close()
 
                                     End If

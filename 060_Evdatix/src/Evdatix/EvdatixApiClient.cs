@@ -39,9 +39,9 @@ namespace Evdatix
             var origin = coords.First().Time;
             log?.Invoke($"origin timestamp before time zone conversion: {origin}");
  
-            // This is a Windows zone id. Where it is unknown, the lookup throws
-            // TimeZoneNotFoundException.
-            var europeTimeZone = TimeZoneInfo.FindSystemTimeZoneById("W. Europe Standard time");
+            // Windows knows the zone by its Windows id, Mono on Linux only by its IANA id (Europe/Berlin);
+            // an unknown id throws TimeZoneNotFoundException.
+            var europeTimeZone = TimeZoneInfo.FindSystemTimeZoneById(Environment.OSVersion.Platform == PlatformID.Unix ? "Europe/Berlin" : "W. Europe Standard time");
  
             var originTimeZoneConverted = TimeZoneInfo.ConvertTimeFromUtc(origin, europeTimeZone);
             log?.Invoke($"origin timestamp after timezone conversion: {originTimeZoneConverted}");
