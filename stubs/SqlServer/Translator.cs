@@ -48,6 +48,8 @@ sealed class Tr : TSqlFragmentVisitor
 
     public static string Q(string n) => "\"" + n.Replace("\"", "\"\"") + "\"";
     static string Lit(string v) => "'" + v.Replace("'", "''") + "'";
+    /// <summary>A quoted literal holding U+0000 (which ends SQLite's statement text) as a concatenation with char(0).</summary>
+    static string Nul(string quoted) => quoted.Contains('\0') ? "(" + quoted.Replace("\0", "' || char(0) || '") + ")" : quoted;
 
     public string Gen(TSqlFragment f) => f == null ? "" : rw.Contains(f) ? Rewrite(f) : Raw(f);
 
@@ -68,8 +70,8 @@ sealed class Tr : TSqlFragmentVisitor
             sb.Append(t.TokenType switch
             {
                 TSqlTokenType.QuotedIdentifier when t.Text.StartsWith('[') => Q(t.Text[1..^1].Replace("]]", "]")),
-                TSqlTokenType.UnicodeStringLiteral => t.Text[1..].Replace("\\\r\n", "").Replace("\\\n", ""),
-                TSqlTokenType.AsciiStringLiteral => t.Text.Replace("\\\r\n", "").Replace("\\\n", ""),
+                TSqlTokenType.UnicodeStringLiteral => Nul(t.Text[1..].Replace("\\\r\n", "").Replace("\\\n", "")),
+                TSqlTokenType.AsciiStringLiteral => Nul(t.Text.Replace("\\\r\n", "").Replace("\\\n", "")),
                 TSqlTokenType.Variable => subst != null && subst.TryGetValue(t.Text.ToLowerInvariant(), out var a) ? a : t.Text.ToLowerInvariant(),
                 TSqlTokenType.HexLiteral => "X'" + t.Text[2..] + "'",
                 _ => t.Text
