@@ -8,8 +8,9 @@
 //   POST api/metrics/users-logged-in   063's count, kept in "metrics" (host metrics.example)
 //   GET system/<page>.asp?...          the product's web pages (report_mail.asp, edinote_priceupdate.asp, ...): recorded;
 //       the answer is the "pages" item whose Page is that page and whose Query, when it has one ("id=7"), is among the
-//       request's parameters: its Reply (text), or its Blob (base64, e.g. a supplier invoice's PDF that 016 downloads)
-//       as ContentType (default application/pdf); else an empty page
+//       request's parameters (the one handed last): its Reply (text), or its Blob (base64, e.g. a supplier invoice's PDF
+//       that 016 downloads) as ContentType (default application/pdf); 404 for a page it doesn't hold. The start command
+//       hands it the pages every system has (stubs/CentralApi/pages.json).
 using System.Text;
 using System.Text.Json.Nodes;
 
@@ -32,8 +33,9 @@ class Central : StandIn
         if (c.Is("GET", @"system/([^/]+)"))
         {
             var query = (c.Ctx.Request.QueryString.Value ?? "").TrimStart('?').Split('&');
-            var page = Where("pages", "Page", c[1]).OrderBy(p => p["Query"] == null).FirstOrDefault(p => p["Query"] == null || query.Contains(Text(p["Query"])));
-            if (page?["Blob"] == null) await c.Text(Text(page?["Reply"]) ?? "", "text/html; charset=utf-8");
+            var page = Where("pages", "Page", c[1]).AsEnumerable().Reverse().OrderBy(p => p["Query"] == null).FirstOrDefault(p => p["Query"] == null || query.Contains(Text(p["Query"])));
+            if (page == null) await c.Text("no page " + c[1], status: 404);
+            else if (page["Blob"] == null) await c.Text(Text(page["Reply"]) ?? "", "text/html; charset=utf-8");
             else
             {
                 c.Ctx.Response.ContentType = Text(page["ContentType"]) ?? "application/pdf";

@@ -22,8 +22,13 @@
 //       $filter of "field op value" joined by "and" (eq ne gt ge lt le; 'text', numbers, null, dates) over their
 //       fields, case- and underscore-insensitively -> {rows, page, pageCount, totalCount}
 //     POST|PUT v1/workorder/{id}/comments {content}: kept in "comments" (PUT adds only new content)
-//     POST|PUT v1/workorder/{id}/files/{path} (multipart "files"): kept in "files" (PUT adds only new paths);
-//       GET v1/workorder/{id}/files/{path} the bytes; GET .../files/query/folder-structure?path the folder's files
+//     POST|PUT v1/workorder|project/{id}/files/{path} (multipart "files"): kept in "files" as {ResourceId, Resource
+//       (workorder, project; workorder where a handed file has none), Filename, Path, Size, Modified, Url, Content
+//       (base64)} (PUT adds only new paths); GET v1/workorder|project/{id}/files/{path} the bytes, 404 for none;
+//       GET .../files/query/folder-structure?path the folder's files
+//     GET v1/workorder/query/modified-files?path&modified: the work orders' files under path modified at or after
+//       modified (the program's date text), without their Content
+//   POST v1/ui/purge/rules/scheduled-run (074's GDPR purge step): kept in "purgeruns" {Id, Time}, and answered with it
 using System.Globalization;
 using System.Text.Json;
 using System.Text.Json.Nodes;
@@ -73,6 +78,8 @@ partial class Admin
             Add("voucherrequests", body!);
             await c.Json(new JsonObject { ["vouchertask"] = new JsonArray(Where("vouchertasks", "TimeReportId", Text(body!["TimeReportId"])!).Select(x => (JsonNode)x.DeepClone()).ToArray()) });
         }
+        else if (c.Is("POST", "v1/ui/purge/rules/scheduled-run"))
+            await c.Json(Add("purgeruns", new JsonObject { ["Time"] = DateTime.Now.ToString("s") }));
         else if (c.Is("POST", "v1/trips/(ProcessGeoshapeRules|ProcessSpeedLimit)"))
         {
             Add("trips", new JsonObject { ["Command"] = c[1], ["MaxToProcess"] = c.Q("maxToProcess"), ["Time"] = DateTime.Now.ToString("s") });
@@ -129,21 +136,29 @@ partial class Admin
             await c.Json(comment);
             return true;
         }
-        if (c.Is("GET", @"v1/workorder/(\d+)/files/query/folder-structure"))
+        if (c.Is("GET", "v1/workorder/query/modified-files"))
         {
             var path = c.Q("path").Trim('/');
-            var files = Where("files", "ResourceId", c[1]).Where(f => (Text(f["Path"]) ?? "").StartsWith(path)).Select(f => { var x = f.DeepClone().AsObject(); x.Remove("Content"); return (JsonNode)x; });
-            await c.Json(new JsonObject { ["Id"] = int.Parse(c[1]), ["Name"] = path, ["Path"] = path, ["HasWriteAccess"] = true, ["Files"] = new JsonArray(files.ToArray()) });
+            var since = DateTime.TryParse(c.Q("modified"), CultureInfo.InvariantCulture, DateTimeStyles.None, out var d) ? d : DateTime.MinValue;
+            var files = Files("workorder", null).Where(f => (Text(f["Path"]) ?? "").StartsWith(path) && DateTime.TryParse(Text(f["Modified"]), CultureInfo.InvariantCulture, DateTimeStyles.None, out var m) && m >= since);
+            await c.Json(new JsonArray(files.Select(Info).ToArray()));
             return true;
         }
-        if (c.Is("GET", @"v1/workorder/(\d+)/files/(.+)"))
+        if (c.Is("GET", @"v1/(workorder|project)/(\d+)/files/query/folder-structure"))
         {
-            var file = Where("files", "ResourceId", c[1]).FirstOrDefault(f => Text(f["Path"]) == c[2]);
-            if (file == null) { await c.Json(new { Message = "No file " + c[2] }, 404); return true; }
+            var path = c.Q("path").Trim('/');
+            var files = Files(c[1], c[2]).Where(f => (Text(f["Path"]) ?? "").StartsWith(path)).Select(Info);
+            await c.Json(new JsonObject { ["Id"] = int.Parse(c[2]), ["Name"] = path, ["Path"] = path, ["HasWriteAccess"] = true, ["Files"] = new JsonArray(files.ToArray()) });
+            return true;
+        }
+        if (c.Is("GET", @"v1/(workorder|project)/(\d+)/files/(.+)"))
+        {
+            var file = Files(c[1], c[2]).FirstOrDefault(f => Text(f["Path"]) == c[3]);
+            if (file == null) { await c.Json(new { Message = "No file " + c[3] }, 404); return true; }
             await c.Ctx.Response.Body.WriteAsync(Convert.FromBase64String(Text(file["Content"])!));
             return true;
         }
-        if (c.Is(c.Method, @"v1/workorder/(\d+)/files/?(.*)") && (c.Method == "POST" || c.Method == "PUT"))
+        if (c.Is(c.Method, @"v1/(workorder|project)/(\d+)/files/?(.*)") && (c.Method == "POST" || c.Method == "PUT"))
         {
             var results = new JsonArray();
             var reader = new MultipartReader(HeaderUtilities.RemoveQuotes(MediaTypeHeaderValue.Parse(c.Ctx.Request.ContentType).Boundary).Value!, new MemoryStream(c.Bytes));
@@ -152,22 +167,30 @@ partial class Admin
                 var name = section.GetContentDispositionHeader()?.FileName.Value?.Trim('"') ?? "";
                 var bytes = new MemoryStream();
                 await section.Body.CopyToAsync(bytes);
-                var path = (c[2].Trim('/') + "/" + name).TrimStart('/');
-                var existing = Where("files", "ResourceId", c[1]).FirstOrDefault(f => Text(f["Path"]) == path);
+                var path = (c[3].Trim('/') + "/" + name).TrimStart('/');
+                var existing = Files(c[1], c[2]).FirstOrDefault(f => Text(f["Path"]) == path);
                 var info = c.Method == "PUT" && existing != null ? existing : Add("files", new JsonObject
                 {
-                    ["ResourceId"] = int.Parse(c[1]), ["Resource"] = "workorder", ["Filename"] = name, ["Path"] = path, ["Size"] = bytes.Length,
-                    ["Modified"] = DateTime.Now.ToString("s"), ["Url"] = $"{Url}/v1/workorder/{c[1]}/files/{path}", ["Content"] = Convert.ToBase64String(bytes.ToArray()),
+                    ["ResourceId"] = int.Parse(c[2]), ["Resource"] = c[1].ToLowerInvariant(), ["Filename"] = name, ["Path"] = path, ["Size"] = bytes.Length,
+                    ["Modified"] = DateTime.Now.ToString("s"), ["Url"] = $"{Url}/v1/{c[1]}/{c[2]}/files/{path}", ["Content"] = Convert.ToBase64String(bytes.ToArray()),
                 });
-                var fileInfo = info.DeepClone().AsObject();
-                fileInfo.Remove("Content");
-                results.Add(new JsonObject { ["Filename"] = name, ["Success"] = info != existing, ["Error"] = info == existing ? "The file exists" : null, ["FileInfo"] = fileInfo });
+                results.Add(new JsonObject { ["Filename"] = name, ["Success"] = info != existing, ["Error"] = info == existing ? "The file exists" : null, ["FileInfo"] = Info(info) });
             }
             await c.Json(results);
             return true;
         }
         return false;
     }
+
+    /// <summary>The kept files of a work order or project (id null: of every one); a handed file without Resource is a work order's.</summary>
+    List<JsonObject> Files(string resource, string? id)
+    {
+        lock (Lock) return Items("files").OfType<JsonObject>()
+            .Where(f => (id == null || Text(f["ResourceId"]) == id) && string.Equals(Text(f["Resource"]) ?? "workorder", resource, StringComparison.OrdinalIgnoreCase)).ToList();
+    }
+
+    /// <summary>A kept file as the API describes it: without its Content.</summary>
+    static JsonNode Info(JsonObject file) { var x = file.DeepClone().AsObject(); x.Remove("Content"); return x; }
 
     /// <summary>The database's work orders, as the product's API lists them (what the program wrote there included).</summary>
     IEnumerable<JsonObject> DatabaseWorkorders()
