@@ -7,6 +7,9 @@ Imports System.Threading
 Imports Xunit
 Imports ZalsaLio
 
+' The summariser deletes gps rows older than 120 days, such as the GPS server test's, so the two run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class TripSummaryStepsTests
     ''' <summary>
     ''' The trip summariser's stored summary of a vehicle with a Norwegian price list and an active
