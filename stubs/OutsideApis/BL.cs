@@ -11,7 +11,8 @@
 //   "journal" record.
 //   POST sp/{resource}: keeps the record, gives it the next key when it has none (journal: journalEntryId,
 //   supplierinvoice: consecutiveNumber, order: id and entityId, document: id, else id as text; a journal entry also
-//   gets the financial year of its date) and answers it;
+//   gets the financial year of its date; a supplier invoice gets the fields it is listed with: supplierName from
+//   "supplier", no paid amounts, associatedPayments and subLedgerEntries empty) and answers it;
 //   PUT sp/{resource}/{id} updates. POST sp/document (multipart) and sp/document/attachto/{type}/{entityId}: a
 //   "document" record {id, entityType, entityId, fileName, size}; sp/document/attachTo/{type}/{entityId}/{id} ties a
 //   held document to the entity.
@@ -128,6 +129,15 @@ class BL : StandIn
                     item[key] = resource is "journal" or "supplierinvoice" or "order" ? JsonValue.Create(next) : JsonValue.Create(next.ToString());
                 if (resource == "order") item["entityId"] = item[key]!.DeepClone();
                 if (resource == "journal" && item["financialYearId"] == null) item["financialYearId"] = Text(item["journalEntryDate"])?.Split('-')[0];
+                if (resource == "supplierinvoice")
+                {
+                    // kept in the shape the service lists its supplier invoices in: no payments yet
+                    item["supplierName"] ??= Where("supplier", "id", Text(item["supplierId"]) ?? "").FirstOrDefault()?["name"]?.DeepClone();
+                    item["amountPaidInLocalCurrency"] ??= 0;
+                    item["amountPaidInOriginalCurrency"] ??= 0;
+                    item["associatedPayments"] ??= new JsonArray();
+                    item["subLedgerEntries"] ??= new JsonArray();
+                }
                 Add(resource, item, null!);
             }
             await c.Json(item);

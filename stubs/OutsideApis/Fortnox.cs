@@ -5,7 +5,10 @@
 //   GET {resource}?page&limit               {"<Plural>": [...], "MetaInformation": {@TotalResources, @TotalPages, @CurrentPage}}
 //   GET {resource}/{id} (vouchers/{series}/{number}, prices/{list}/{article}/{from})   {"<Entity>": {...}}, 404 when absent
 //   POST {resource} {"<Entity>": {...}}     kept; an empty id is given the next number; an id held already is 400;
-//                                           an accrual's invoice must be held (invoices / supplierinvoices), else 400
+//                                           an accrual's invoice must be held (invoices / supplierinvoices), else 400;
+//                                           a customer is kept Active unless the request sends Active false
+//   GET invoices/{n}/preview                the invoice's PDF from "invoicepreviews" {DocumentNumber, Pdf (base64)},
+//                                           404 when none is held
 //   PUT {resource}/{id} {"<Entity>": {...}} fields merged into the held one
 //   PUT {resource}/{id}/{action}            bookkeep / cancel set Booked / Cancelled
 //   DELETE {resource}/{id}; GET settings/lockedperiod (the first "lockedperiod" item);
@@ -89,10 +92,22 @@ class Fortnox : StandIn
                     entity[r.Keys[0]] = id = (Items(parts[0]).Select(x => long.TryParse(Text(x?[r.Keys[0]]), out var n) ? n : 0).DefaultIfEmpty(0).Max() + 1).ToString();
                 if (invoice != default && Where(invoice.Item1, invoice.Item2, id ?? "").Count == 0) refused = $"Invoice {id} not found";
                 else if (r.Keys.Length == 1 && Held(new[] { id! }) != null) refused = $"{r.One} {id} is already used";
-                else Add(parts[0], entity, null!);
+                else
+                {
+                    if (r.One == "Customer") entity["Active"] ??= true; // created active unless the request says otherwise
+                    Add(parts[0], entity, null!);
+                }
             }
             if (refused != null) { await Error(c, 400, refused); return true; }
             await c.Json(new JsonObject { [r.One] = entity.DeepClone() }, 201);
+            return true;
+        }
+        if (c.Method == "GET" && parts[0] == "invoices" && ids.Length == 2 && ids[1] == "preview")
+        {
+            var pdf = Where("invoicepreviews", "DocumentNumber", ids[0]).FirstOrDefault();
+            if (pdf == null) { await Error(c, 404, $"No PDF of invoice {ids[0]}"); return true; }
+            c.Ctx.Response.ContentType = "application/pdf";
+            await c.Ctx.Response.Body.WriteAsync(Convert.FromBase64String(Text(pdf["Pdf"]) ?? ""));
             return true;
         }
         var held = Held(ids.Length > r.Keys.Length ? ids.Take(r.Keys.Length).ToArray() : ids);

@@ -10,10 +10,11 @@
 //   (default 100), each item then carrying metadata.totalCount. GET {v}/{resource}/{key} one item (key: number,
 //   inventoryNumber or referenceNumber; supplierinvoice/{documentType}/{key}). GET .../{key}/print: the "documents"
 //   record {resource, key, base64} of that document.
-//   POST {v}/{resource}: keeps the record ({"value": x} fields stored as x), gives it the next key when it has none,
-//   answers 201 with Location .../{resource}/{key}; PUT .../{key} updates, DELETE removes; POST
-//   supplierinvoice/{documentType}/{key}/action/release sets status Open; POST .../attachment (multipart) keeps
-//   {resource, key, fileName, size} in "attachments".
+//   POST {v}/{resource}: keeps the record as it is read back ({"value": x} fields stored as x, null fields left out,
+//   a line's subaccount array of segments as {segments: [...]}), gives it the next key when it has none, answers
+//   201 with Location .../{resource}/{key} (supplierinvoice/{documentType}/{key}, as its item route); PUT .../{key}
+//   updates, DELETE removes; POST supplierinvoice/{documentType}/{key}/action/release sets status Open; POST
+//   .../attachment (multipart) keeps {resource, key, fileName, size} in "attachments".
 //   dimension/subaccount: the "segments" collection ({segmentId, description, segmentValues: [{valueId, description,
 //   active}]}): GET all as {segments}, GET /{segmentId} one, PUT /{segmentId} {segmentValues: [{operation, value,
 //   description, active}]} inserts or updates values.
@@ -41,6 +42,20 @@ class VismaNet : StandIn
         JsonArray a => new JsonArray(a.Select(Plain).ToArray()),
         _ => n?.DeepClone(),
     };
+
+    /// <summary>A posted record in the shape the service reads it back in, in depth: a field sent as null is left unset,
+    /// and a line's subaccount, sent as an array of segments, is read as {segments: [...]}.</summary>
+    static void AsRead(JsonNode? n)
+    {
+        if (n is JsonObject o)
+            foreach (var p in o.ToList())
+            {
+                if (p.Value == null) o.Remove(p.Key);
+                else if (p.Key == "subaccount" && p.Value is JsonArray segments) { o.Remove(p.Key); o[p.Key] = new JsonObject { ["segments"] = segments }; AsRead(segments); }
+                else AsRead(p.Value);
+            }
+        else if (n is JsonArray a) foreach (var i in a) AsRead(i);
+    }
 
     protected override async Task<bool> Handle(Call c)
     {
@@ -112,6 +127,7 @@ class VismaNet : StandIn
         if (c.Method == "POST" && parts.Length == 1)
         {
             var item = Plain(c.JsonBody)!.AsObject();
+            AsRead(item);
             lock (Lock)
             {
                 if (item[key] == null)
@@ -119,7 +135,9 @@ class VismaNet : StandIn
                 item["lastModifiedDateTime"] = DateTime.Now.ToString("s");
                 Add(resource, item, null!);
             }
-            c.Ctx.Response.Headers.Location = $"{c.Ctx.Request.Scheme}://{c.Ctx.Request.Host}{c.Ctx.Request.Path.Value!.TrimEnd('/')}/{Text(item[key])}";
+            // as its item route: supplierinvoice/{documentType}/{key}
+            string type = resource == "supplierinvoice" && item["documentType"] != null ? Text(item["documentType"]) + "/" : "";
+            c.Ctx.Response.Headers.Location = $"{c.Ctx.Request.Scheme}://{c.Ctx.Request.Host}{c.Ctx.Request.Path.Value!.TrimEnd('/')}/{type}{Text(item[key])}";
             await c.Json(new { }, 201);
             return true;
         }
