@@ -41,4 +41,68 @@ Public Class Fortnox3Tests
             End Using
         End Using
     End Sub
+
+    ''' <summary>The config run as the sync loop runs it (in __global__externalSyncConfig, the program's connections
+    ''' open), against a LocalServer that answers each path from answers (404 otherwise) and keeps what was sent;
+    ''' returns the rows of query, one "a b c" line each.</summary>
+    Private Shared Function RunSync(config As ExternalSyncConfig, answers As Dictionary(Of String, String), sent As List(Of String), query As String) As String
+        Threading.Thread.Sleep(2100) ' the export's list of companies with queued rows is kept for two seconds
+        Using fortnox As New LocalServer(Sub(c)
+                                             SyncLock sent : sent.Add(c.Request.HttpMethod & " " & c.Request.Url.AbsolutePath & " " & LocalServer.Body(c)) : End SyncLock
+                                             Dim known = answers.ContainsKey(c.Request.Url.AbsolutePath)
+                                             LocalServer.Reply(c, If(known, 200, 404), If(known, answers(c.Request.Url.AbsolutePath), ""))
+                                         End Sub)
+            ConnectionSettings.BaseUrl = fortnox.Url
+            conn2 = New SqlConnection(dsn) : conn2.Open()
+            conn3 = New SqlConnection(dsn) : conn3.Open()
+            __global__externalSyncConfig = config
+            MelroroFortnox3.syncHandlerFortnox3(config)
+        End Using
+        Dim rows As New List(Of String)
+        Using connection As New SqlConnection(dsn), cmd As New SqlCommand(query, connection)
+            connection.Open()
+            Using reader = cmd.ExecuteReader()
+                While reader.Read()
+                    rows.Add(String.Join(" ", Enumerable.Range(0, reader.FieldCount).Select(Function(i) If(TypeOf reader(i) Is Byte(), Encoding.ASCII.GetString(reader(i)), Convert.ToString(reader(i), Globalization.CultureInfo.InvariantCulture)))))
+                End While
+            End Using
+        End Using
+        Return String.Join(", ", rows)
+    End Function
+
+    <Fact>
+    Public Sub InvoiceImport_StoresEachSentInvoicePerProjectWithThePdfFortnoxServes()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Dim invoice = Function(no As String, sent As String) $"{{""Invoice"":{{""DocumentNumber"":""{no}"",""CustomerName"":""Bygg AB"",""InvoiceDate"":""2026-12-01"",""DueDate"":""2026-12-31"",""InvoiceType"":""INVOICE"",""Sent"":{sent},""Cancelled"":false," &
+            $"""Total"":""1250"",""TotalToPay"":""1250"",""TotalVAT"":""250"",""InvoiceRows"":[{{""Project"":""101"",""TotalExcludingVAT"":""600"",""VAT"":""25""}},{{""Project"":""102"",""TotalExcludingVAT"":""400"",""VAT"":""25""}}]}}}}"
+        Dim answers As New Dictionary(Of String, String) From {
+            {"/3/invoices", "{""Invoices"":[{""DocumentNumber"":""7"",""NoxFinans"":false},{""DocumentNumber"":""8"",""NoxFinans"":false}],""MetaInformation"":{""@TotalPages"":1}}"},
+            {"/3/invoices/7", invoice("7", "true")}, {"/3/invoices/8", invoice("8", "false")}, {"/3/invoices/7/preview", "%PDF-7"}}
+        Dim config = New ExternalSyncConfig With {.ResourceType = 68, .Company = company, .Status = 1, .Parameter1 = "secret", .Parameter2 = "token"}
+        Assert.Equal("7 101 600.00 %PDF-7, 7 102 400.00 %PDF-7", RunSync(config, answers, New List(Of String),
+            $"select i.int_documentno, i.str_project, i.dec_sum, f.bin_invoice from imported_invoice i join imported_invoice_file f on f.int_company = i.int_company and f.int_documentno = i.int_documentno where i.int_company = {company} order by i.str_project"))
+    End Sub
+
+    <Fact>
+    Public Sub Export_CreatesTheQueuedCustomerAndKeepsItAsFortnoxReturnsIt()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Dim queued As Integer
+        Using connection As New SqlConnection(dsn), cmd As New SqlCommand("insert into external_sync (int_company, int_objecttype, int_task, time_created, str_data) values (@c, 0, 0, getdate(), " &
+                "'<str_assigner>Bygg AB</str_assigner><str_invoice_city>Lund</str_invoice_city><int_buildservice>1</int_buildservice>'); select max(id) from external_sync", connection)
+            connection.Open()
+            cmd.Parameters.AddWithValue("@c", company)
+            queued = CInt(cmd.ExecuteScalar())
+        End Using
+        Dim sent As New List(Of String)
+        Dim answers As New Dictionary(Of String, String) From {{"/3/customers", "{""Customer"":{""CustomerNumber"":""41"",""Name"":""Bygg AB"",""City"":""Lund"",""Active"":true,""VATType"":""SEREVERSEDVAT"",""Type"":""COMPANY""}}"}}
+        Dim config = New ExternalSyncConfig With {.ResourceType = 73, .Company = company, .Status = 1, .Parameter1 = "secret", .Parameter2 = "token"}
+        Assert.Equal("41 Bygg AB Lund 1 0", RunSync(config, answers, sent, $"select str_no, str_assigner, str_invoice_city, int_buildservice, int_inactive from imported_customer where int_company = {company}"))
+        Assert.Contains("""VATType"":""SEREVERSEDVAT""", sent.Single(Function(s) s.StartsWith("POST /3/customers ")))
+        Using connection As New SqlConnection(dsn), cmd As New SqlCommand($"select str_updateid from external_sync where id = {queued} and time_completed is not null", connection)
+            connection.Open()
+            Assert.Equal("41", cmd.ExecuteScalar())
+        End Using
+    End Sub
 End Class
