@@ -288,7 +288,7 @@ Module MelroroGpsMethods
         ' Stations without the hour rule are stored with a 0-minute window and skip this check.
         If thresholdMinutes > 0 Then
             Dim thresholdStart As Date = timestamp.AddMinutes(-thresholdMinutes)
-            ' Only passages already charged (positive dec_charge_limited) count, and both bounds
+            ' Only the vehicle's own passages already charged (positive dec_charge_limited) count, and both bounds
             ' are exclusive. With a 60-minute window and a passage at 08:30, this looks for
             ' passages after 07:30 and before 08:30, excluding this one.
             Dim earlyPassageCheckCommand As New SqlCommand("
@@ -300,12 +300,14 @@ Module MelroroGpsMethods
                   AND p.dec_charge_limited > 0 
                   AND p.time_timestamp > @ThresholdStart
                   AND p.time_timestamp < @CurrentTimestamp
-                  AND p.id <> @PassageId", connection)
+                  AND p.id <> @PassageId
+                  AND p.int_resource = @Resource", connection)
             earlyPassageCheckCommand.Parameters.AddWithValue("@CheckpointGroup", checkpointGroup)
             earlyPassageCheckCommand.Parameters.AddWithValue("@ExternalSystem", externalSystem)
             earlyPassageCheckCommand.Parameters.AddWithValue("@ThresholdStart", thresholdStart)
             earlyPassageCheckCommand.Parameters.AddWithValue("@CurrentTimestamp", timestamp)
             earlyPassageCheckCommand.Parameters.AddWithValue("@PassageId", passageId)
+            earlyPassageCheckCommand.Parameters.AddWithValue("@Resource", resourceId)
 
             Using earlyreader As SqlDataReader = earlyPassageCheckCommand.ExecuteReader()
                 hasPriorThresholdPassage = earlyreader.Read()
