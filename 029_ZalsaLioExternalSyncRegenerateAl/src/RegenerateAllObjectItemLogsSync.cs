@@ -204,7 +204,7 @@ where       p.int_status = 1
                     await ProcessBatch(data, cancellationToken).ConfigureAwait(false);
                 }
 
-                _logger.LogInformation($"{nameof(RegenerateAllObjectItemLogsSync)}: Complete ... Total Processed: {data.TotalProcessed}, Duration: {stopwatch.Elapsed}");
+                _logger.LogInformation($"{nameof(RegenerateAllObjectItemLogsSync)}: Complete ... Total Processed: {data.TotalProcessed}, Logs Created: {data.LogsCreated}, Logs Deleted: {data.LogsDeleted}, Duration: {stopwatch.Elapsed}");
             }
         }
 

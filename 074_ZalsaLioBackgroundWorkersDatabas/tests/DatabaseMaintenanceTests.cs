@@ -31,6 +31,9 @@ namespace ZalsaLio.BackgroundWorkers.DatabaseMaintenance.Tests
             var discussion = Sql($"insert into chatbot_discussion (int_salesman, time_created, time_modified) values ({salesman}, '{DateTime.Now.AddDays(-366):yyyy-MM-dd}', '{DateTime.Now.AddDays(-366):yyyy-MM-dd}'); select scope_identity()");
             var action = Sql($"insert into chatbot_message (int_discussion) values ({discussion}); insert into chatbot_action (int_discussion, int_status) values ({discussion}, 2); select scope_identity()");
             Sql($"insert into chatbot_action_workorder (int_action, int_workorder) values ({action}, 1); insert into purge_rule (bit_active, int_intervalmonths) values (1, null)");
+            // a checkpoint of no project every Monday from today: without the API's log command the step makes its logs
+            var monday = DateTime.Today.AddDays(((int)DayOfWeek.Monday - (int)DateTime.Today.DayOfWeek + 7) % 7);
+            var item = Sql($"insert into objectitem (int_objectitemtype, int_intervaltype, int_interval, int_weekdays, time_from, int_due_in_days) values ({Sql("insert into object_value (int_no) values (5); select scope_identity()")}, 2, 1, 1, '{DateTime.Today:yyyy-MM-dd}', 2); select scope_identity()");
 
             var result = await ProgramServices.Services.Value.GetRequiredService<IDatabaseMaintenanceService>().Run();
 
@@ -38,6 +41,8 @@ namespace ZalsaLio.BackgroundWorkers.DatabaseMaintenance.Tests
             Assert.Contains("Active rules with an interval: 0", result.Steps.Single(x => x.Name == "GdprPurgeSchedule").Lines);
             Assert.Contains(result.Steps.Single(x => x.Name == "ChatbotPurge").Lines, x => x.StartsWith("Deleted ") && x.EndsWith(" batch.") && !x.StartsWith("Deleted 0 "));
             Assert.StartsWith("Indexes: ", result.Steps[7].Lines[0]);
+            Assert.Contains(result.Steps.Single(x => x.Name == "GenerateCheckpointLogs").Lines, x => x.Contains(", logs created: ") && !x.Contains(", logs created: 0,"));
+            Assert.Equal(1, Sql($"select count(*) from object_item_log where int_objectitem = {item} and int_status = 0 and convert(nvarchar, time_interval, 23) = '{monday:yyyy-MM-dd}' and convert(nvarchar, time_due, 23) = '{monday.AddDays(2):yyyy-MM-dd}'"));
             Assert.Equal(0, Sql($"select count(*) from chatbot_message where int_discussion = {discussion}") is int n ? n : -1);
             Assert.Null(Sql($"select id from chatbot_action_workorder where int_action = {action}"));
             Assert.Equal((0, 1), (Sql($"select int_status from gpsunit where id = {ended}"), Sql($"select int_status from gpsunit where id = {running}")));

@@ -7,8 +7,8 @@
 //   POST v1/sync/commands/invoke-sync {Id}: as the product runs the sync, stamps that external_sync_config row's run
 //     in the database (time_lastrun, time_lastruncompleted, idle, no error; a resync drops back to active) and
 //     answers {SyncKey (the row's), Changes: false, Error: null}; 404 for no such row. Kept in "invocations".
-//   POST v1/object-item/commands/generate-logs-for-items {ObjectItemIds, Regenerate}: kept in "logrequests";
-//     {Items: the count asked, LogsCreated: 0} (it makes no logs)
+//   POST v1/object-item/commands/generate-logs-for-items is not served: a 404 as from an API without the command, on
+//     which 029 and 074 make the object items' logs from their schedules themselves (the request is in requests.log)
 //   POST v1/time-report/commands/create-imported-voucher {CompanyId, ExternalSyncId, TimeReportId, VoucherType}:
 //     kept in "voucherrequests"; {"vouchertask": the "vouchertasks" items handed with that TimeReportId}
 //   POST v1/trips/ProcessGeoshapeRules, v1/trips/ProcessSpeedLimit[?maxToProcess]: kept in "trips"
@@ -67,11 +67,6 @@ partial class Admin
             if (row == null) { await c.Json(new { Message = $"Sync {id} not found" }, 404); return true; }
             Add("invocations", new JsonObject { ["SyncId"] = id, ["Time"] = DateTime.Now.ToString("s") });
             await c.Json(new { SyncKey = row[0] as string, Changes = false, Error = (string?)null });
-        }
-        else if (c.Is("POST", "v1/object-item/commands/generate-logs-for-items"))
-        {
-            Add("logrequests", body!);
-            await c.Json(new { Items = body!["ObjectItemIds"]!.AsArray().Count, LogsCreated = 0 });
         }
         else if (c.Is("POST", "v1/time-report/commands/create-imported-voucher"))
         {
