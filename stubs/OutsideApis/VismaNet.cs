@@ -12,12 +12,18 @@
 //   record {resource, key, base64} of that document.
 //   POST {v}/{resource}: keeps the record as it is read back ({"value": x} fields stored as x, null fields left out,
 //   a line's subaccount array of segments as {segments: [...]}), gives it the next key when it has none, answers
-//   201 with Location .../{resource}/{key} (supplierinvoice/{documentType}/{key}, as its item route); PUT .../{key}
+//   201 with Location .../{resource}/{key} (supplierinvoice/{documentType}/{key}, as its item route). A created
+//   supplierinvoice gets what the service works out: exchangeRate (the rate sent, else 1 for the company's own currency,
+//   the "currency" record with isBaseCurrency true, which an invoice sent without currencyId takes, else the "rate" of
+//   the "currencyrates" record {currency, rate} for its currencyId; none found: no exchangeRate, no line cost, no
+//   detailTotal), each line's cost = costInCurrency x rate (2 decimals), detailTotal and detailTotalInCurrency (the
+//   lines' sums) and status (Hold where sent with hold true, else Balanced). PUT .../{key}
 //   updates, DELETE removes; POST supplierinvoice/{documentType}/{key}/action/release sets status Open; POST
 //   .../attachment (multipart) keeps {resource, key, fileName, size} in "attachments".
 //   dimension/subaccount: the "segments" collection ({segmentId, description, segmentValues: [{valueId, description,
 //   active}]}): GET all as {segments}, GET /{segmentId} one, PUT /{segmentId} {segmentValues: [{operation, value,
 //   description, active}]} inserts or updates values.
+using System.Globalization;
 using System.Text.Json.Nodes;
 using System.Text.RegularExpressions;
 
@@ -55,6 +61,27 @@ class VismaNet : StandIn
                 else AsRead(p.Value);
             }
         else if (n is JsonArray a) foreach (var i in a) AsRead(i);
+    }
+
+    static decimal? Number(JsonNode? n) => decimal.TryParse(Text(n), NumberStyles.Float, CultureInfo.InvariantCulture, out var d) ? d : null;
+
+    /// <summary>What the service works out on a created supplier invoice, as the top of this file says.</summary>
+    void Worked(JsonObject invoice)
+    {
+        string? own = Text(Items("currency").OfType<JsonObject>().FirstOrDefault(x => Text(x["isBaseCurrency"]) == "true")?["id"]);
+        if (string.IsNullOrEmpty(Text(invoice["currencyId"])) && own != null) invoice["currencyId"] = own;
+        string? currency = Text(invoice["currencyId"]);
+        decimal? rate = Number(invoice["exchangeRate"]) ?? (own != null && string.Equals(currency, own, StringComparison.OrdinalIgnoreCase) ? 1
+            : Number(Items("currencyrates").OfType<JsonObject>().FirstOrDefault(x => string.Equals(Text(x["currency"]), currency, StringComparison.OrdinalIgnoreCase))?["rate"]));
+        var lines = (invoice["invoiceLines"] as JsonArray ?? new JsonArray()).OfType<JsonObject>().ToList();
+        if (rate != null)
+        {
+            invoice["exchangeRate"] = rate;
+            foreach (var l in lines) l["cost"] = Math.Round((Number(l["costInCurrency"]) ?? 0) * rate.Value, 2);
+            invoice["detailTotal"] = lines.Sum(l => Number(l["cost"]) ?? 0);
+        }
+        invoice["detailTotalInCurrency"] = lines.Sum(l => Number(l["costInCurrency"]) ?? 0);
+        invoice["status"] ??= Text(invoice["hold"]) == "true" ? "Hold" : "Balanced";
     }
 
     protected override async Task<bool> Handle(Call c)
@@ -130,6 +157,7 @@ class VismaNet : StandIn
             AsRead(item);
             lock (Lock)
             {
+                if (resource == "supplierinvoice") Worked(item);
                 if (item[key] == null)
                     item[key] = (Items(resource).Select(x => long.TryParse(Text(x?[key]), out var n) ? n : 0).DefaultIfEmpty(0).Max() + 1).ToString();
                 item["lastModifiedDateTime"] = DateTime.Now.ToString("s");
