@@ -591,6 +591,7 @@ CREATE TABLE [dbo].[supplierinvoice] ([id] INT IDENTITY(1,1) NOT NULL PRIMARY KE
   [str_profit_centre] NVARCHAR(MAX) NULL, [str_project] NVARCHAR(MAX) NULL, [int_constructionvat] INT NULL,
   [dec_total] DECIMAL(18,2) NULL, [dec_cargo_fee] DECIMAL(18,2) NULL, [dec_vat_amount] DECIMAL(18,2) NULL,
   [str_currency_code] NVARCHAR(MAX) NULL, [dec_currency_rate] DECIMAL(18,2) NULL, [str_notes] NVARCHAR(MAX) NULL,
+  [dec_local_sum] DECIMAL(18,2) NULL,
   [str_credit_number] NVARCHAR(MAX) NULL, [int_ignore_check_invnr] INT NULL, [time_lock] DATETIME NULL, [int_project0] INT NULL,
   [int_project1] INT NULL, [int_project2] INT NULL, [str_invoice_date] NVARCHAR(MAX) NULL, [str_due_date] NVARCHAR(MAX) NULL,
   [int_exported] INT NULL, [time_created] DATETIME NULL, [time_modified] DATETIME NULL, [int_lock_salesman] INT NULL,
@@ -926,6 +927,14 @@ BEGIN
     END
 
     SELECT [tableName], [indexName], [fragmentation], [command], [durationMs] FROM @log ORDER BY [id];
+END
+GO
+-- setSupplierinvoiceLocalSum (028's SetLocalSum, 022's setSupplierinvoiceLocalSum): the invoice's total in local currency.
+CREATE PROCEDURE [dbo].[setSupplierinvoiceLocalSum] @int_supplierinvoice INT, @dec_rate DECIMAL(19,10)
+AS
+BEGIN
+    SET NOCOUNT ON;
+    UPDATE [dbo].[supplierinvoice] SET [dec_local_sum] = ROUND([dec_total] * @dec_rate, 2) WHERE [id] = @int_supplierinvoice;
 END
 GO
 -- distance_meters (020's GPS trips): the great-circle distance in meters between two latitude/longitude points.

@@ -10,15 +10,18 @@
 //   (default 100), each item then carrying metadata.totalCount. GET {v}/{resource}/{key} one item (key: number,
 //   inventoryNumber or referenceNumber; supplierinvoice/{documentType}/{key}). GET .../{key}/print: the "documents"
 //   record {resource, key, base64} of that document.
-//   POST {v}/{resource}: keeps the record as it is read back ({"value": x} fields stored as x, null fields left out,
-//   a line's subaccount array of segments as {segments: [...]}), gives it the next key when it has none, answers
-//   201 with Location .../{resource}/{key} (supplierinvoice/{documentType}/{key}, as its item route). A created
-//   supplierinvoice gets what the service works out: exchangeRate (the rate sent, else 1 for the company's own currency,
-//   the "currency" record with isBaseCurrency true, which an invoice sent without currencyId takes, else the "rate" of
-//   the "currencyrates" record {currency, rate} for its currencyId; none found: no exchangeRate, no line cost, no
-//   detailTotal), each line's cost = costInCurrency x rate (2 decimals), detailTotal and detailTotalInCurrency (the
-//   lines' sums) and status (Hold where sent with hold true, else Balanced). PUT .../{key}
-//   updates, DELETE removes; POST supplierinvoice/{documentType}/{key}/action/release sets status Open; POST
+//   POST {v}/{resource}: keeps the record as it is read back ({"value": x} fields stored as x, null fields and fields
+//   sent as {} left out, a line's subaccount array of segments as {segments: [...]}), gives it the next key when it
+//   has none, answers 201 with Location .../{resource}/{key} (supplierinvoice/{documentType}/{key}, as its item route).
+//   A created supplierinvoice's lines get lineNumber 1..n, and it gets what the service works out: exchangeRate (the
+//   rate sent, else 1 for the company's own currency, the "currency" record with isBaseCurrency true, which an invoice
+//   sent without currencyId takes, else the "rate" of the "currencyrates" record {currency, rate} for its currencyId;
+//   none found: no exchangeRate, no line cost, no detailTotal), each line's cost = costInCurrency x rate (2 decimals),
+//   detailTotal and detailTotalInCurrency (the lines' sums) and status (Hold where hold is true, else Balanced; Open
+//   stays). PUT .../{key} updates the fields sent; of a supplierinvoice, the invoiceLines by their operation (Insert
+//   adds a line with the next lineNumber, Update and Delete change or remove the line of that lineNumber), then what
+//   the service works out again (a currencyId changed without a rate drops the old rate). DELETE removes;
+//   POST supplierinvoice/{documentType}/{key}/action/release sets status Open; POST
 //   .../attachment (multipart) keeps {resource, key, fileName, size} in "attachments".
 //   dimension/subaccount: the "segments" collection ({segmentId, description, segmentValues: [{valueId, description,
 //   active}]}): GET all as {segments}, GET /{segmentId} one, PUT /{segmentId} {segmentValues: [{operation, value,
@@ -40,11 +43,11 @@ class VismaNet : StandIn
         _ => "number",
     };
 
-    /// <summary>{"value": x} becomes x, in depth.</summary>
+    /// <summary>{"value": x} becomes x, in depth; a field sent as {} (a value sent without its null) is not sent.</summary>
     static JsonNode? Plain(JsonNode? n) => n switch
     {
         JsonObject o when o.Count == 1 && o.ContainsKey("value") => Plain(o["value"]),
-        JsonObject o => new JsonObject(o.Select(p => KeyValuePair.Create(p.Key, Plain(p.Value)))),
+        JsonObject o => new JsonObject(o.Where(p => p.Value is not JsonObject { Count: 0 }).Select(p => KeyValuePair.Create(p.Key, Plain(p.Value)))),
         JsonArray a => new JsonArray(a.Select(Plain).ToArray()),
         _ => n?.DeepClone(),
     };
@@ -63,11 +66,30 @@ class VismaNet : StandIn
         else if (n is JsonArray a) foreach (var i in a) AsRead(i);
     }
 
+    /// <summary>The record's invoiceLines, taken out of it.</summary>
+    static JsonArray? Lines(JsonObject o)
+    {
+        var lines = o["invoiceLines"] as JsonArray;
+        o.Remove("invoiceLines");
+        return lines;
+    }
+
     static decimal? Number(JsonNode? n) => decimal.TryParse(Text(n), NumberStyles.Float, CultureInfo.InvariantCulture, out var d) ? d : null;
 
-    /// <summary>What the service works out on a created supplier invoice, as the top of this file says.</summary>
-    void Worked(JsonObject invoice)
+    /// <summary>A supplier invoice's sent invoiceLines applied, and what the service works out on it, as the top of this
+    /// file says.</summary>
+    void Worked(JsonObject invoice, JsonArray? sent)
     {
+        var held = invoice["invoiceLines"] as JsonArray ?? (JsonArray)(invoice["invoiceLines"] = new JsonArray());
+        foreach (var line in (sent ?? new JsonArray()).OfType<JsonObject>().Select(l => l.DeepClone().AsObject()))
+        {
+            string op = Text(line["operation"]) ?? "Insert";
+            line.Remove("operation");
+            var at = held.OfType<JsonObject>().FirstOrDefault(l => Text(l["lineNumber"]) == Text(line["lineNumber"]));
+            if (op == "Delete") { if (at != null) held.Remove(at); }
+            else if (op == "Update") { if (at != null) Query.Merge(at, line); }
+            else { line["lineNumber"] = (int)held.Select(l => Number(l?["lineNumber"]) ?? 0).DefaultIfEmpty(0).Max() + 1; held.Add(line); }
+        }
         string? own = Text(Items("currency").OfType<JsonObject>().FirstOrDefault(x => Text(x["isBaseCurrency"]) == "true")?["id"]);
         if (string.IsNullOrEmpty(Text(invoice["currencyId"])) && own != null) invoice["currencyId"] = own;
         string? currency = Text(invoice["currencyId"]);
@@ -80,8 +102,9 @@ class VismaNet : StandIn
             foreach (var l in lines) l["cost"] = Math.Round((Number(l["costInCurrency"]) ?? 0) * rate.Value, 2);
             invoice["detailTotal"] = lines.Sum(l => Number(l["cost"]) ?? 0);
         }
+        else { invoice.Remove("detailTotal"); foreach (var l in lines) l.Remove("cost"); }
         invoice["detailTotalInCurrency"] = lines.Sum(l => Number(l["costInCurrency"]) ?? 0);
-        invoice["status"] ??= Text(invoice["hold"]) == "true" ? "Hold" : "Balanced";
+        if (Text(invoice["status"]) is null or "Hold" or "Balanced") invoice["status"] = Text(invoice["hold"]) == "true" ? "Hold" : "Balanced";
     }
 
     protected override async Task<bool> Handle(Call c)
@@ -157,7 +180,7 @@ class VismaNet : StandIn
             AsRead(item);
             lock (Lock)
             {
-                if (resource == "supplierinvoice") Worked(item);
+                if (resource == "supplierinvoice") Worked(item, Lines(item));
                 if (item[key] == null)
                     item[key] = (Items(resource).Select(x => long.TryParse(Text(x?[key]), out var n) ? n : 0).DefaultIfEmpty(0).Max() + 1).ToString();
                 item["lastModifiedDateTime"] = DateTime.Now.ToString("s");
@@ -184,7 +207,17 @@ class VismaNet : StandIn
             lock (Lock)
             {
                 if (c.Method == "DELETE") Items(resource).Remove(item);
-                else { Query.Merge(item, Plain(c.JsonBody)!.AsObject()); item["lastModifiedDateTime"] = DateTime.Now.ToString("s"); }
+                else
+                {
+                    var changes = Plain(c.JsonBody)!.AsObject();
+                    AsRead(changes);
+                    // a supplier invoice whose currency changes without a sent rate takes the new currency's rate
+                    if (resource == "supplierinvoice" && changes["exchangeRate"] == null && changes["currencyId"] != null && Text(changes["currencyId"]) != Text(item["currencyId"])) item.Remove("exchangeRate");
+                    var lines = resource == "supplierinvoice" ? Lines(changes) : null;
+                    Query.Merge(item, changes);
+                    if (resource == "supplierinvoice") Worked(item, lines);
+                    item["lastModifiedDateTime"] = DateTime.Now.ToString("s");
+                }
                 Save(resource);
             }
             await c.Json(new { }, 204);
