@@ -304,7 +304,7 @@ sealed class Tr : TSqlFragmentVisitor
             case "decimal" or "numeric": return "round(CAST(" + x + " AS REAL), " + (_scale(dt) ?? 0) + ")";
             case "money" or "smallmoney": return "round(CAST(" + x + " AS REAL), 4)";
             case "float" or "real": return "CAST(" + x + " AS REAL)";
-            case "date": return "date(tsql_dt(" + x + "))";
+            case "date": return "tsql_dt(date(tsql_dt(" + x + ")))"; // midnight, in the form datetimes are stored and compared in
             case "datetime" or "datetime2" or "smalldatetime" or "datetimeoffset": return "tsql_dt(" + x + (style != null ? ", " + Gen(style) : "") + ")";
             case "time": return "strftime('%H:%M:%f', tsql_dt(" + x + "))";
             case "varbinary" or "binary" or "image": return "CAST(" + x + " AS BLOB)";
