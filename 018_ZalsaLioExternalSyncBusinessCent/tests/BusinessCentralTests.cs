@@ -61,6 +61,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Tests
         [InlineData(338, "vendorPayments", "{\"entryNo\":{0},\"dec_sum\":80,\"int_documentno\":20{0},\"time_payment_date\":\"2025-03-01\"}", "imported_supplierinvoice_payment", null)]
         [InlineData(343, "priceLists", "{\"str_no\":\"L{0}\",\"str_name\":\"Lista\"}", "imported_pricelist", null)]
         [InlineData(344, "prices", "{\"str_no\":\"I{0}\",\"str_sales_type\":\"Customer Price Group\",\"str_pricelist\":\"A\",\"date_start\":\"2025-01-01\",\"dec_price\":9}", "imported_price", "Customer Price Group")]
+        [InlineData(344, "prices", "{\"str_no\":\"I{0}\",\"str_sales_type\":\"Customer Price Group\",\"str_pricelist\":\"A\",\"date_start\":\"2025-01-01\",\"minimumQuantity\":1.0,\"dec_price\":9}", "imported_price", "Customer Price Group")]
         [InlineData(345, "prices", "{\"str_no\":\"I{0}\",\"str_sales_type\":\"Customer Disc. Group\",\"str_pricelist\":\"B\",\"date_start\":\"2025-01-01\",\"dec_price\":9}", "imported_discount", "Customer Disc. Group")]
         public void ImportStoresEveryRecordOfItsEntitySet(int type, string set, string record, string table, string parameter5)
         {

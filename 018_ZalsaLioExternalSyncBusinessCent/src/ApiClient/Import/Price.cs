@@ -39,7 +39,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.ApiClient.Import
         [JsonProperty("unitofMeasureCode")] public string UnitOfMeasureCode { get; set; }
 
         //"minimumQuantity": 0.0,
-        [JsonProperty("minimumQuantity")] public int MinimumQuantity { get; set; }
+        [JsonProperty("minimumQuantity")] public decimal MinimumQuantity { get; set; }
 
         //"dec_price": 242.0,
         [JsonProperty("dec_price")] public decimal Price0 { get; set; }
