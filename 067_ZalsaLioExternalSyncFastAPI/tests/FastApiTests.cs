@@ -92,6 +92,17 @@ namespace ZalsaLio.ExternalSync.FastAPI.Tests
             Assert.Equal(10, log.Count);
         }
 
+        /// <summary>A contractor's address phone number with a plus sign and spaces is read and sent on as written.</summary>
+        [Fact]
+        public void OrderImportKeepsAnAddressPhoneNumberAsWritten()
+        {
+            var log = new List<string>();
+            var result = Run(348, log, Fi2("<fi2order id=\"O1\"><fi2order_contractor><fi2actor_partner><fi2part_address><fi2addr_tel usage=\"Phone\">+46 8-123 45 67</fi2addr_tel></fi2part_address></fi2actor_partner></fi2order_contractor></fi2order>",
+                r => "{\"ImportResult\":1}"));
+            Assert.False(result.Changes);
+            Assert.Contains("{\"Usage\":\"Phone\",\"Text\":\"+46 8-123 45 67\"}", log.Last());
+        }
+
         [Fact]
         public void SyrerioOrderImportAddsTheCasesErrorReport()
         {

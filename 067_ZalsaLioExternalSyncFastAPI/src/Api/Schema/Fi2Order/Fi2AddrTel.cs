@@ -8,10 +8,9 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Order
         [XmlAttribute(AttributeName = "usage")]
         public string Usage { get; set; }
         /// <summary>
-        /// Parsed as Int32. Text with a plus sign, spaces or dashes, or a value above 2147483647,
-        /// makes deserialization throw.
+        /// Kept as text, so a leading zero, a plus sign, spaces or dashes read as written.
         /// </summary>
         [XmlText]
-        public int Text { get; set; }
+        public string Text { get; set; }
     }
 }

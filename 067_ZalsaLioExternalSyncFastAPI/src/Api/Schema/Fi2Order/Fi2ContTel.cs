@@ -8,7 +8,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Order
         [XmlAttribute(AttributeName = "usage")]
         public string Usage { get; set; }
         /// <summary>
-        /// Kept as text, unlike the Int32 fi2addr_tel, so any phone format reads without error.
+        /// Kept as text, so any phone format reads without error.
         /// </summary>
         [XmlText]
         public string Text { get; set; }

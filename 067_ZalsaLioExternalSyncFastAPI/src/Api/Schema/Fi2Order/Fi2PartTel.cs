@@ -8,7 +8,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Order
         [XmlAttribute(AttributeName = "usage")]
         public string Usage { get; set; }
         /// <summary>
-        /// Text, unlike the Int32 fi2addr_tel, so no phone format fails to read.
+        /// Text, so no phone format fails to read.
         /// </summary>
         [XmlText]
         public string Text { get; set; }
