@@ -35,6 +35,7 @@ namespace ZalsaLio.BackgroundWorkers.Sms.Tests
                 var twoWay = Add("two" + u, 0, "http://reply/");
                 var failed = Add("fail" + u, 0, "");
                 var binary = Add("bin" + u, 1, null);
+                Db.Insert("sms", "str_sms_from, str_sms_number, str_sms_message, int_sms_type", "Me", "0046701234567", "intl" + u, 0);
                 var options = new SystemOptions { DatabaseConnectionString = Db.Dsn };
 
                 await new SmsService(new SentSmsRepository(options), new UnsentSmsRepository(options), new SmsClient46elks()).SendSmsAsync();
@@ -43,6 +44,7 @@ namespace ZalsaLio.BackgroundWorkers.Sms.Tests
                 Assert.Equal(("/a1/sms", "Me", "701", "no"), (sent.path, sent.form["from"], sent.form["to"], sent.form["dryrun"]));
                 var reply = posts.Find(x => x.form["message"] == "two" + u);
                 Assert.Equal(("/a1/conversations", "701", twoWay.ToString(), "http://reply/"), (reply.path, reply.form["to"], reply.form["token"], reply.form["reply_url"]));
+                Assert.Equal("+46701234567", posts.Find(x => x.form["message"] == "intl" + u).form["to"]);
                 Assert.DoesNotContain(posts, x => x.form["message"] == "bin" + u);
                 Assert.Contains("\"Status\":\"created\"", (string)Db.Scalar("select str_sms_status from sms where int_sms_id = @p0 and tim_sms_executed is not null", oneWay));
                 Assert.Contains("\"Token\":\"" + twoWay + "\"", (string)Db.Scalar("select str_sms_status from sms where int_sms_id = @p0 and tim_sms_executed is not null", twoWay));

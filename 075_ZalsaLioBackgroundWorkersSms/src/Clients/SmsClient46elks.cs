@@ -123,10 +123,11 @@ namespace ZalsaLio.BackgroundWorkers.Sms.Clients
         /// <returns>Validated recipient phone number</returns>
         private static string ValidateNumber(string number)
         {
-            // Example: " +46(0)701234567" becomes "46701234567", and "0701234567" becomes
+            // Example: " +46(0)701234567" and "0046701234567" become "+46701234567", and "0701234567" becomes
             // "701234567". Spaces or dashes inside the number fail the digit check. Null throws
             // and is caught by the calling send method.
             number = number.Trim();
+            var international = number.StartsWith("+") || number.StartsWith("00");
             number = number.Replace("+", "");
             number = number.Replace("(0)", "");
             number = number.TrimStart(new []{'0'});
@@ -137,7 +138,7 @@ namespace ZalsaLio.BackgroundWorkers.Sms.Clients
                 return "Invalid phone number";
             }
 
-            return number;
+            return international ? "+" + number : number;
         }
 
         /// <summary>
