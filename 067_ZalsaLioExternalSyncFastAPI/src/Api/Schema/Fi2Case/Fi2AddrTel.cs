@@ -9,10 +9,9 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Case
         public string Usage { get; set; }
 
         /// <summary>
-        /// The number is parsed as int, so "012345" reads back as 12345, and "+" or spaces fail the
-        /// read.
+        /// Kept as text, so a leading zero, a plus sign, spaces or dashes read as written.
         /// </summary>
         [XmlText]
-        public int Text { get; set; }
+        public string Text { get; set; }
     }
 }

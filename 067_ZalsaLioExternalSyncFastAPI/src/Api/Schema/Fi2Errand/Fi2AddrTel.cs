@@ -8,9 +8,9 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Errand
         [XmlAttribute(AttributeName = "usage")]
         public string Usage { get; set; }
         /// <summary>
-        /// Int32: a number with a plus sign, spaces or dashes, or one above 2147483647, throws.
+        /// Kept as text, so a leading zero, a plus sign, spaces or dashes read as written.
         /// </summary>
         [XmlText]
-        public int Text { get; set; }
+        public string Text { get; set; }
     }
 }

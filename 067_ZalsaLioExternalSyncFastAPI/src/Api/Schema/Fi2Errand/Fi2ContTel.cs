@@ -9,7 +9,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Errand
         public string Usage { get; set; }
 
         /// <summary>
-        /// The number is kept as text, unlike Fi2AddrTel, which parses it as int.
+        /// The number is kept as text.
         /// </summary>
         [XmlText]
         public string Text { get; set; }

@@ -32,9 +32,6 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Errand
         [XmlElement(ElementName = "fi2addr_region")]
         public string Fi2AddrRegion { get; set; }
 
-        /// <summary>
-        /// Fi2AddrTel parses its text as int, so each number here must be digits that fit an int.
-        /// </summary>
         [XmlElement(ElementName = "fi2addr_tel")]
         public List<Fi2AddrTel> Fi2AddrTel { get; set; }
 
