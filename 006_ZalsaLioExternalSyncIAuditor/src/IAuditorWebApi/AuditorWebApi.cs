@@ -61,7 +61,6 @@ namespace ZalsaLio.ExternalSync.IAuditor.IAuditorWebApi
                 }
             };
 
-            var s = Newtonsoft.Json.JsonConvert.SerializeObject(query);
             do
             {
                 // The offset advances by the number of actions actually returned. For example, a
