@@ -1,216 +1,157 @@
-#nullable enable
+using Melroro.Tools.RestApi.AuthorizationTypes;
+using Melroro.Tools.RestApi.Exceptions;
+using Melroro.Tools.RestApi.Interfaces;
+using Melroro.Tools.RestApi.RequestTypes;
+using Melroro.Tools.RestApi.RestAPICallers;
+using ZalsaLio.ExternalSync.IAuditor.Imports;
 using System;
 using System.Collections.Generic;
-using Newtonsoft.Json;
-using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.IAuditor.IAuditorWebApi
 {
     /// <summary>
-    /// One entry of the action list, wrapping the task the import reads.
+    /// Client for the service's action endpoints. Every request carries the same bearer header,
+    /// built once in the constructor.
     /// </summary>
-    public class ActionDto
+    public class AuditorWebApi : RestApiCaller, IAuditorApi
     {
-        [JsonProperty("task")]
-        public Task Task { get; set; }
-    }
+        private readonly IAuthorization _authorization;
 
-    public class Collaborator
-    {
-        [JsonProperty("collaborator_id")]
-        public string CollaboratorId { get; set; }
-
-        [JsonProperty("collaborator_type")]
-        public string CollaboratorType { get; set; }
-
-        [JsonProperty("assigned_role")]
-        public string AssignedRole { get; set; }
-
-        [JsonProperty("user")]
-        public User User { get; set; }
-    }
-
-    public class Creator
-    {
-        [JsonProperty("user_id")]
-        public string UserId { get; set; }
-
-        [JsonProperty("firstname")]
-        public string Firstname { get; set; }
-
-        [JsonProperty("lastname")]
-        public string Lastname { get; set; }
-    }
-
-    public class Inspection
-    {
-        [JsonProperty("inspection_id")]
-        public string InspectionId { get; set; }
-
-        [JsonProperty("inspection_name")]
-        public string InspectionName { get; set; }
-    }
-
-    public class InspectionItem
-    {
-        [JsonProperty("inspection_item_id")]
-        public string InspectionItemId { get; set; }
-
-        [JsonProperty("inspection_item_name")]
-        public string InspectionItemName { get; set; }
-
-        [JsonProperty("inspection_item_type")]
-        public string InspectionItemType { get; set; }
-
-        [JsonProperty("inspection_item_response_values")]
-        public List<object> InspectionItemResponseValues { get; set; }
-    }
-
-    /// <summary>
-    /// One page of actions, with a token for the next page and a total count.
-    /// </summary>
-    public class ActionListResponse
-    {
-        [JsonProperty("actions")]
-        public List<ActionDto> Actions { get; set; }
-
-        [JsonProperty("next_page_token")]
-        public string NextPageToken { get; set; }
-
-        [JsonProperty("total")]
-        public int Total { get; set; }
-    }
-
-    /// <summary>
-    /// Name holds both the working site and the project number, split by AuditorSiteParser at the
-    /// last dash.
-    /// </summary>
-    public class Site
-    {
-        [JsonProperty("id")]
-        public string Id { get; set; }
-
-        [JsonProperty("name")]
-        public string Name { get; set; }
-
-        [JsonProperty("region")]
-        public string Region { get; set; }
-
-        [JsonProperty("area")]
-        public string Area { get; set; }
-    }
-
-    public class Status
-    {
-        [JsonProperty("status_id")]
-        public string StatusId { get; set; }
-
-        [JsonProperty("key")]
-        public string Key { get; set; }
-
-        [JsonProperty("label")]
-        public string Label { get; set; }
-
-        [JsonProperty("display_order")]
-        public int DisplayOrder { get; set; }
-    }
-
-    public class Task
-    {
-        /// <summary>
-        /// Dashed id, used for the external reference with dashes removed and as the target of the
-        /// description write-back.
-        /// </summary>
-        [JsonProperty("task_id")]
-        public string TaskId { get; set; }
-
-        [JsonProperty("creator")]
-        public Creator Creator { get; set; }
+        public AuditorWebApi(string baseUrl, string token) : base(baseUrl)
+        {
+            // The token is sent as "Bearer <token>" on every call. It is not checked for null or
+            // empty here.
+            _authorization = new HeaderAuthorization("Bearer", token);
+        }
 
         /// <summary>
-        /// Title becomes the work order description. The task's own description only receives the
-        /// appended order note.
+        /// Returns the actions that are in progress or to do and were created at or after
+        /// fetchFrom. It keeps paging until the reported total is reached.
         /// </summary>
-        [JsonProperty("title")]
-        public string Title { get; set; }
+        public IEnumerable<ActionDto> GetActionList(DateTime fetchFrom)
+        {
+            // ToUniversalTime treats a DateTime of Unspecified kind as local time, so the caller's
+            // kind decides the instant sent.
+            var fromDate = fetchFrom.ToUniversalTime();
+            var actions = new List<ActionDto>();
+            int total;
+            var query = new ActionListQuery();
+            query.Offset = 0;
+            // Each dictionary holds one filter entry, so status and creation date go in separate
+            // entries.
+            query.Filters = new List<Dictionary<string, IFilter>>
+            {
+                new Dictionary<string, IFilter>
+                {
+                    ["status_id"] = new ValuesFilter
+                    {
+                        Operator = "IN",
+                        Values = new[] { Constants.TaskStatus.IN_PROGRESS, Constants.TaskStatus.TO_DO }
+                    }
+                },
+                new Dictionary<string, IFilter>
+                {
+                    ["created_at"] = new RangeFilter
+                    {
+                        From = new DateFilter
+                        {
+                            Operator = "GTE", Date = fromDate
+                        }
+                    }
+                }
+            };
+
+            do
+            {
+                // The offset advances by the number of actions actually returned. For example, a
+                // total of 250 with pages of 100 gives requests at offsets 0, 100 and 200.
+                var result = GetActions("tasks/v1/actions/list", query);
+                total = result.Total;
+                actions.AddRange(result.Actions);
+                query.Offset += result.Actions.Count;
+            }
+            while (query.Offset < total);
+
+            return actions;
+        }
 
         /// <summary>
-        /// May be null or empty. The import then writes only the note, without a leading space.
+        /// Any failure is rethrown as a plain Exception that keeps the original message, with the
+        /// cause as InnerException.
         /// </summary>
-        [JsonProperty("description")]
-        public string Description { get; set; }
-
-        [JsonProperty("created_at")]
-        public DateTime CreatedAt { get; set; }
+        private ActionListResponse GetActions(string endpoint, ActionListQuery data)
+        {
+            try
+            {
+                return Newtonsoft.Json.JsonConvert.DeserializeObject<ActionListResponse>(PostData<string>(new PostStringRequest(endpoint, _authorization, Newtonsoft.Json.JsonConvert.SerializeObject(data))));
+            }
+            catch (RequestException e)
+            {
+                throw new Exception(e.Message, e);
+            }
+            catch (Exception e)
+            {
+                throw new Exception(e.Message, e);
+            }
+        }
 
         /// <summary>
-        /// Nullable so that an absent or null due date deserializes without error. The same holds
-        /// for CompletedAt.
+        /// Replaces the action's description with putObject.Description. An empty externalRef
+        /// returns without sending a request.
         /// </summary>
-        [JsonProperty("due_at")]
-        public DateTime? DueAt { get; set; }
+        public void ExportMelroroId(string externalRef, ActionImportPutObjectModel putObject)
+        {
+            if (string.IsNullOrEmpty(externalRef))
+            {
+                return;
+            }
+            var task_id = new TaskId(externalRef);
+            var endpoint = $"tasks/v1/actions/{task_id}/description";
+            try
+            {
+                PutData<string>(new PutObjectRequest(endpoint, _authorization,
+                        new UpdateDescriptionModel<string>(putObject.Description)));
+            }
+            catch (RequestException e)
+            {
+                throw new Exception(e.Message, e);
+            }
+            catch (Exception e)
+            {
+                throw new Exception(e.Message, e);
+            }
+        }
 
-        [JsonProperty("priority_id")]
-        public string PriorityId { get; set; }
+        /// <summary>
+        /// Sets the action's status. It returns without a request when the action id or the status
+        /// is empty.
+        /// </summary>
+        public void UpdateOrderStatus(UpdateActionStatusModel updateStatusModel, string actionId)
+        {
+            if(string.IsNullOrEmpty(actionId))
+            {
+                return;
+            }
 
-        [JsonProperty("status_id")]
-        public string StatusId { get; set; }
+            if (string.IsNullOrEmpty(updateStatusModel.Status))
+            {
+                return;
+            }
 
-        [JsonProperty("collaborators")]
-        public List<Collaborator> Collaborators { get; set; }
-
-        [JsonProperty("template_id")]
-        public string TemplateId { get; set; }
-
-        [JsonProperty("inspection")]
-        public Inspection Inspection { get; set; }
-
-        [JsonProperty("inspection_item")]
-        public InspectionItem InspectionItem { get; set; }
-
-        [JsonProperty("site")]
-        public Site Site { get; set; }
-
-        [JsonProperty("modified_at")]
-        public DateTime ModifiedAt { get; set; }
-
-        [JsonProperty("references")]
-        public List<object> References { get; set; }
-
-        [JsonProperty("completed_at")]
-        public DateTime? CompletedAt { get; set; }
-
-        [JsonProperty("template_name")]
-        public string TemplateName { get; set; }
-
-        [JsonProperty("status")]
-        public Status Status { get; set; }
-
-        [JsonProperty("asset_id")]
-        public string AssetId { get; set; }
-
-        [JsonProperty("asset")]
-        public object Asset { get; set; }
-
-        [JsonProperty("action_label")]
-        public List<object> ActionLabel { get; set; }
-
-        [JsonProperty("unique_id")]
-        public string UniqueId { get; set; }
-
-        [JsonProperty("type")]
-        public string Type { get; set; }
-    }
-
-    public class User
-    {
-        [JsonProperty("user_id")]
-        public string UserId { get; set; }
-
-        [JsonProperty("firstname")]
-        public string Firstname { get; set; }
-
-        [JsonProperty("lastname")]
-        public string Lastname { get; set; }
+            var task_id = new TaskId(actionId);
+            var endpoint = $"tasks/v1/actions/{task_id}/status";
+            try
+            {
+                PutData<string>(new PutObjectRequest(endpoint, _authorization, updateStatusModel));
+            }
+            catch (RequestException e)
+            {
+                throw new Exception(e.Message, e);
+            }
+            catch (Exception e)
+            {
+                throw new Exception(e.Message, e);
+            }
+        }
     }
 }
