@@ -5,7 +5,7 @@ Imports System.Net.Sockets
 ' The socket readers, the gps insert, the purge and the address text the GPS server calls.
 Partial Public Class rekylgpsserver
 
-    ' Trip settings, like the Shared settings in rekylgpsserver.2.vb given by the server's configuration.
+    ' Trip settings, like the Shared settings in rekylgpsserver.Listener.vb given by the server's configuration.
     Private Shared adjustmenttolerancemeters As Integer
     Private Shared addressCacheCoordOffset As Decimal
     Private Shared maximumaverageheadingdeviation As Decimal
