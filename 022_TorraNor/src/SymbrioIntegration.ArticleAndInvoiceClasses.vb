@@ -179,7 +179,7 @@ Partial Public Module SymbrioIntegration
         Public Property InvoiceId As String
         Public Property InvoiceType As String
         Public Property InvoiceStatus As String
-#If False Then ' repeats SymbrioInvoiceHead of SymbrioIntegration.5.vb
+#If False Then ' repeats SymbrioInvoiceHead of SymbrioIntegration.InvoiceEdiClasses.vb
         ''' <summary>
         ''' These are Date values, not nullable. A date absent from the document stays
         ''' Date.MinValue.
