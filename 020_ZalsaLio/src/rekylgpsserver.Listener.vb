@@ -19,7 +19,7 @@ Partial Public Class rekylgpsserver
     Private Shared systemid As String
     Private Shared DSN As String
     Private GPSListener As TcpListener
-    Private Const addressCacheRadius As Integer = &HF
+    Private Const standardIMEILength As Integer = &HF
     Private Shared GPS_PORT As Integer
     Private Shared adminEmail As String
     Private Shared smtpserver As String
@@ -179,7 +179,7 @@ Partial Public Class rekylgpsserver
 
         conn.Close()
 
-        If rVal = 0 And Len(IMEI) = addressCacheRadius Then
+        If rVal = 0 And Len(IMEI) = standardIMEILength Then
             Try
                 Dim sendMail As Boolean = True
 
