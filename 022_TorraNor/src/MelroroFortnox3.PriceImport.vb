@@ -12,17 +12,17 @@ Partial Module MelroroFortnox3
         Call SetConnectionCredentials(externalSyncConfig)
 
         Dim syncStartTime As DateTime
-        Dim isReverseOrder As Boolean
+        Dim resync As Boolean
         ' With Status 2 the run skips the modified-since filter and the update step, so every
         ' fetched price goes to the insert.
-        isReverseOrder = __global__externalSyncConfig.Status = 2
-        syncStartTime = initSync(isReverseOrder, "imported_price")
+        resync = __global__externalSyncConfig.Status = 2
+        syncStartTime = initSync(resync, "imported_price")
 
         Dim Connector As New ExternalSync.Fortnox.APILibrary.Connectors.PriceConnector
 
         Dim prices As ExternalSync.Fortnox.APILibrary.Entities.Prices
 
-        If isReverseOrder = False Then
+        If resync = False Then
             ' Only prices changed since the tolerance-adjusted start time are requested.
             DirectCast(Connector, ExternalSync.Fortnox.APILibrary.EntityConnector(Of Entities.Price, Entities.Prices, Sort.By.Price)).LastModified = ModiefiedTolerance(syncStartTime)
         End If
@@ -89,7 +89,7 @@ Partial Module MelroroFortnox3
 
                     ' Update first and insert only when no row matched this article, price list
                     ' and company.
-                    If isReverseOrder = False Then
+                    If resync = False Then
                         sqlcmd = "update imported_price set dec_price = @dec_price, date_modified = getdate() where str_no = @str_no and str_pricelist = @str_pricelist and int_company = @int_company"
 
                         query = New SqlClient.SqlCommand(sqlcmd, conn2)

@@ -306,18 +306,18 @@ Partial Module MelroroFortnox3
     End Sub
 
     ''' <summary>
-    ''' Imports vouchers for every financial year into imported_voucher, using the VAT codes from
+    ''' Imports vouchers for every financial year into imported_voucher, skipping the accounts listed in
     ''' Parameter3.
     ''' </summary>
     Private Sub InvokeFortnox3VoucherImport(externalSyncConfig As ExternalSyncConfig)
         SetConnectionCredentials(externalSyncConfig)
-        Dim syncStatus As Boolean = __global__externalSyncConfig.Status = 2
-        ' Parameter3 holds a comma-separated list; each element is passed on as one VAT code.
-        Dim vatCodes = Split(__global__externalSyncConfig.Parameter3, ",")
+        Dim resync As Boolean = __global__externalSyncConfig.Status = 2
+        ' Parameter3 holds a comma-separated list; each element is one account whose rows are skipped.
+        Dim ignoreAccountsArray = Split(__global__externalSyncConfig.Parameter3, ",")
         Dim tableName As String = "imported_voucher"
 
 
-        Dim lastModified = initSync(syncStatus, tableName)
+        Dim lastModified = initSync(resync, tableName)
         ' Loaded once per run and passed to every financial year.
         Dim companyPreInvoiceIncomeAccounts = Export.Extensions.GetCompanyPreInvoiceIncomeAccounts(externalSyncConfig, conn2)
         Dim connector = New FinancialYearConnector()
@@ -328,24 +328,24 @@ Partial Module MelroroFortnox3
         ' In status 2 mode financial years are handled newest first, otherwise oldest first. IIf
         ' returns Object, so the result is converted with CInt.
         connector.SortOrder =
-            CInt(IIf(syncStatus, SortOrder.Descending, SortOrder.Ascending))
+            CInt(IIf(resync, SortOrder.Descending, SortOrder.Ascending))
 
         Dim financialYearList = connector.Find()
         For Each financialYearItem As FinancialYearSubset In financialYearList.FinancialYearSubset
-            ProcessFinacialYear(syncStatus, lastModified, financialYearItem, vatCodes, tableName, companyPreInvoiceIncomeAccounts)
+            ProcessFinacialYear(resync, lastModified, financialYearItem, ignoreAccountsArray, tableName, companyPreInvoiceIncomeAccounts)
         Next
     End Sub
 
     Private Sub InvokeFortnox3AllVoucherImport(externalSyncConfig As ExternalSyncConfig)
         SetConnectionCredentials(externalSyncConfig)
-        Dim syncStatus As Boolean = __global__externalSyncConfig.Status = 2
-        ' The single value "includeAll" replaces the configured VAT codes, and rows go to
+        Dim resync As Boolean = __global__externalSyncConfig.Status = 2
+        ' The single value "includeAll" replaces the configured accounts, and rows go to
         ' imported_voucher_all instead of imported_voucher.
-        Dim vatCodes = Split("includeAll", ",")
+        Dim ignoreAccountsArray = Split("includeAll", ",")
         Dim tableName As String = "imported_voucher_all"
 
 
-        Dim lastModified = initSync(syncStatus, tableName)
+        Dim lastModified = initSync(resync, tableName)
         Dim companyPreInvoiceIncomeAccounts = Export.Extensions.GetCompanyPreInvoiceIncomeAccounts(externalSyncConfig, conn2)
         Dim connector = New FinancialYearConnector()
         connector.RequestXml = True
@@ -353,11 +353,11 @@ Partial Module MelroroFortnox3
 
         connector.SortBy = Sort.By.FinancialYear.FromDate
         connector.SortOrder =
-            CInt(IIf(syncStatus, SortOrder.Descending, SortOrder.Ascending))
+            CInt(IIf(resync, SortOrder.Descending, SortOrder.Ascending))
 
         Dim financialYearList = connector.Find()
         For Each financialYearItem As FinancialYearSubset In financialYearList.FinancialYearSubset
-            ProcessFinacialYear(syncStatus, lastModified, financialYearItem, vatCodes, tableName, companyPreInvoiceIncomeAccounts)
+            ProcessFinacialYear(resync, lastModified, financialYearItem, ignoreAccountsArray, tableName, companyPreInvoiceIncomeAccounts)
         Next
     End Sub
 

@@ -19,7 +19,7 @@ Partial Module MelroroFortnox3
 #Region "Import"
 
     ' Vouchers
-    Private Sub ProcessFinacialYear(ByVal resync As Boolean, ByVal currDate As Date, ByVal financialYearItem As APILibrary.Entities.FinancialYearSubset, ByVal igonreAccountsArray As String(), ByVal table As String, preInvoiceIncomeAccounts As List(Of String))
+    Private Sub ProcessFinacialYear(ByVal resync As Boolean, ByVal currDate As Date, ByVal financialYearItem As APILibrary.Entities.FinancialYearSubset, ByVal ignoreAccountsArray As String(), ByVal table As String, preInvoiceIncomeAccounts As List(Of String))
 
         ' Any table other than "imported_voucher_all" is logged under the voucher log name.
         Dim syncLogName As String = If(table.Equals("imported_voucher_all"), "externalSyncImportFortnox3AllVoucher", "externalSyncImportFortnox3Voucher")
@@ -55,7 +55,7 @@ Partial Module MelroroFortnox3
                 Dim totalUnits As String = vouchers.TotalResources
                 For Each voucherItem In vouchers.VoucherSubset
 
-                    ProcessVoucherItem(resync, voucherConnector, voucherItem, igonreAccountsArray, table, syncLogName, preInvoiceIncomeAccounts)
+                    ProcessVoucherItem(resync, voucherConnector, voucherItem, ignoreAccountsArray, table, syncLogName, preInvoiceIncomeAccounts)
 
                     processedUnits += 1
                     ' Progress counts vouchers, not rows, and keeps rising across pages. The total
@@ -80,7 +80,7 @@ Partial Module MelroroFortnox3
 
     End Sub
 
-    Private Sub ProcessVoucherItem(resync As Boolean, voucherConnector As APILibrary.Connectors.VoucherConnector, voucherItem As APILibrary.Entities.VoucherSubset, igonreAccountsArray() As String, table As String, syncLogName As String, preInvoiceIncomeAccounts As List(Of String))
+    Private Sub ProcessVoucherItem(resync As Boolean, voucherConnector As APILibrary.Connectors.VoucherConnector, voucherItem As APILibrary.Entities.VoucherSubset, ignoreAccountsArray() As String, table As String, syncLogName As String, preInvoiceIncomeAccounts As List(Of String))
 
         Log.Debug("Fetching voucher from: {@voucherItem}", voucherItem)
         Try
@@ -100,7 +100,7 @@ Partial Module MelroroFortnox3
             ' advance it, so positions stay stable and can serve in the match key.
             Dim int_row = 0
             For Each voucherRow In voucher.VoucherRows
-                ProcessVoucherRow(voucher, voucherRow, igonreAccountsArray, int_row, resync, table, syncLogName, preInvoiceIncomeAccounts)
+                ProcessVoucherRow(voucher, voucherRow, ignoreAccountsArray, int_row, resync, table, syncLogName, preInvoiceIncomeAccounts)
                 int_row += 1
             Next
 
@@ -109,10 +109,10 @@ Partial Module MelroroFortnox3
         End Try
     End Sub
 
-    Private Sub ProcessVoucherRow(ByVal voucher As APILibrary.Entities.Voucher, ByVal voucherRow As APILibrary.Entities.VoucherRow, ByVal igonreAccountsArray As String(), ByVal int_row As Integer, ByVal resync As Boolean, ByVal table As String, syncLogName As String, preInvoiceIncomeAccounts As List(Of String))
+    Private Sub ProcessVoucherRow(ByVal voucher As APILibrary.Entities.Voucher, ByVal voucherRow As APILibrary.Entities.VoucherRow, ByVal ignoreAccountsArray As String(), ByVal int_row As Integer, ByVal resync As Boolean, ByVal table As String, syncLogName As String, preInvoiceIncomeAccounts As List(Of String))
         ' This filter applies only to "imported_voucher". Rows with project "0" or empty, or with
         ' an ignored account, are skipped. Other tables keep every row.
-        If table.Equals("imported_voucher") AndAlso (voucherRow.Project = "0" Or voucherRow.Project = "" Or igonreAccountsArray.Contains(voucherRow.Account)) Then
+        If table.Equals("imported_voucher") AndAlso (voucherRow.Project = "0" Or voucherRow.Project = "" Or ignoreAccountsArray.Contains(voucherRow.Account)) Then
             Return
         End If
 
