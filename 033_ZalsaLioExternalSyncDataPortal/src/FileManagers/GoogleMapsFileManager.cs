@@ -21,7 +21,7 @@ namespace ZalsaLio.ExternalSync.DataPortal.FileManagers
         /// Only names ending in "zip" are extracted, and the check is case-sensitive. Any other
         /// name except kml returns without doing anything.
         /// </summary>
-        public void Extract(string sourceFile, string nudaf, string targetFolder)
+        public void Extract(string sourceFile, string fileToExtract, string targetFolder)
         {
             if (sourceFile.EndsWith("kml"))
             {
