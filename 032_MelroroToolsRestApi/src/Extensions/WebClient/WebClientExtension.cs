@@ -64,8 +64,8 @@ namespace Melroro.Tools.RestApi.Extensions.WebClient
                 }
                 // The closing delimiter is the boundary followed by "--". With no files, the body
                 // holds only this line.
-                byte[] funclosingBytes = Encoding.ASCII.GetBytes(boundary + "--");
-                requestStream.Write(funclosingBytes, 0, funclosingBytes.Length);
+                byte[] closingBytes = Encoding.ASCII.GetBytes(boundary + "--");
+                requestStream.Write(closingBytes, 0, closingBytes.Length);
             }
 
             // Error statuses throw WebException here, and the caller wraps it.
