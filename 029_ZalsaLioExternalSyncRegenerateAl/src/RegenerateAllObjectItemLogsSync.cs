@@ -184,8 +184,8 @@ where       p.int_status = 1
 
                 // Sets the horizon to the first of the previous month plus 13 months. For example,
                 // on 15 March this gives 1 March of the next year.
-                var now = DateTime.Today.AddMonths(-1);
-                data.MaxIntervalDate = new DateTime(now.Year, now.Month, 1).AddMonths(13);
+                var lastMonth = DateTime.Today.AddMonths(-1);
+                data.MaxIntervalDate = new DateTime(lastMonth.Year, lastMonth.Month, 1).AddMonths(13);
 
                 data.ControlPointStartDate = await GetControlPointStartDate(cancellationToken).ConfigureAwait(false);
 
