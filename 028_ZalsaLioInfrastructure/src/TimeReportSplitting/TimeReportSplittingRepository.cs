@@ -328,7 +328,7 @@ namespace ZalsaLio.Infrastructure.TimeReportSplitting
 	                    JOIN timereport_splitting_link AS tsl ON tsl.int_workorder = geoshape.int_resource
 	                    JOIN timereport_splitting AS ts ON ts.id = tsl.int_timereport_splitting
 	                    WHERE geoshape.int_resourcetype = @geoShapeResourceType
-		                    AND ISNULL(geoshape.bit_deleted, 0) = 0 -- MELRORO-4557: the web marks a removed zone as deleted
+		                    AND ISNULL(geoshape.bit_deleted, 0) = 0 -- the web marks a removed zone as deleted
 		                    AND ts.id = @timeReportSplittingId
 		                    AND ts.int_active = 1 -- splitting is active
 		                    AND tsl.int_type = 1 -- int_workorder is target
