@@ -8,6 +8,6 @@ namespace ZalsaLio.ExternalSync.DataPortal.Imports.Interfaces
         /// <summary>
         /// identityColumn names the feature attribute that becomes each shape's identifier.
         /// </summary>
-        ICollection<GeoShape> ParseGeoShapes(string filePath, string identityColumn);
+        ICollection<GeoShape> ParseGeoShapes(string data, string identityColumn);
     }
 }
