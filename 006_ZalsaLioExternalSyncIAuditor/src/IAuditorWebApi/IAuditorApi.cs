@@ -10,7 +10,7 @@ namespace ZalsaLio.ExternalSync.IAuditor.IAuditorWebApi
     public interface IAuditorApi
     {
         IEnumerable<ActionDto> GetActionList(DateTime fetchFrom);
-        void ExportMelroroId(string externalId, ActionImportPutObjectModel postObject);
+        void ExportMelroroId(string externalId, ActionImportPutObjectModel putObject);
         void UpdateOrderStatus(UpdateActionStatusModel updateStatusModel, string actionId);
     }
 }
