@@ -20,14 +20,14 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.CustomerInvoices
         }
 
         public int? CompanyId => _config.CompanyId;
-        public int? DocumentNumber => Workaround(_invoice.DocumentNumber);
+        public int? DocumentNumber => ParseDocumentNumber(_invoice.DocumentNumber);
         public byte[] Invoice { get; }
 
         /// <summary>
         /// Drops every non-digit before parsing, so "SI-10234" gives 10234. Empty, all-letter or
         /// out-of-range numbers give 0.
         /// </summary>
-        private int Workaround(string documentNumber)
+        private int ParseDocumentNumber(string documentNumber)
         {
             var reg = new Regex("[^\\d]");
             int.TryParse(reg.Replace(documentNumber, ""), out var number);
