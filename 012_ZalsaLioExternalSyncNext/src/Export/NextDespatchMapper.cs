@@ -48,8 +48,8 @@ namespace ZalsaLio.ExternalSync.Next.Export
             workorder.TransportationTypeId = transportationTypeId.Value;
             workorder.FuelTypeId = fuel.FuelTypeId;
             workorder.FuelConsumptionItemUnitId = fuel.ConsumptionItemUnitId;
-            workorder.DistanceItemUnitId = -2;
-            workorder.OperatingTimeItemUnitId = -1;
+            workorder.DistanceItemUnitId = NextItemUnitResolver.BuiltInKilometerId;
+            workorder.OperatingTimeItemUnitId = NextItemUnitResolver.BuiltInHourId;
             workorder.Distance = trip.Distance;
             workorder.OperatingTime = fuel.MeasuredInHours ? OperatingHours(trip) : null;
 

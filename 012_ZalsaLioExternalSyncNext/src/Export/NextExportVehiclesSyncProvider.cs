@@ -159,7 +159,7 @@ namespace ZalsaLio.ExternalSync.Next.Export
                         ResourceId = newResource.Id,
                         FuelTypeId = FuelTypeToNext(vehicle.int_fueltype),
                         Consumption = 0.0M,
-                        MeasureItemUnitId = -2
+                        MeasureItemUnitId = NextItemUnitResolver.BuiltInKilometerId
                     };
 
                     await _api.AddResourceFuel(resourceFuel);
@@ -635,7 +635,7 @@ namespace ZalsaLio.ExternalSync.Next.Export
             var consumptionUnit = NextItemUnitResolver.ById(units, fuel?.ConsumptionUnitId);
             // A missing consumption unit, or one identified as "st", is replaced by a unit looked
             // up from the fuel type.
-            if (consumptionUnit == null || NextItemUnitResolver.Is(consumptionUnit, "st"))
+            if (consumptionUnit == null || NextItemUnitResolver.Is(consumptionUnit, NextItemUnitResolver.Piece))
             {
                 consumptionUnit = NextItemUnitResolver.Find(units, NextItemUnitResolver.FuelConsumptionUnitCodes(fuelTypeId))
                     ?? throw new Exception($"No Next item unit was found for the fuel consumption of fuel type ID={fuelTypeId} (Resource ID={resourceId}).");
@@ -645,7 +645,7 @@ namespace ZalsaLio.ExternalSync.Next.Export
             {
                 FuelTypeId = fuelTypeId,
                 ConsumptionItemUnitId = consumptionUnit.Id,
-                MeasuredInHours = fuel?.MeasureItemUnitId == -1
+                MeasuredInHours = fuel?.MeasureItemUnitId == NextItemUnitResolver.BuiltInHourId
             };
 
             _despatchFuels[resourceId] = despatchFuel;
