@@ -3,6 +3,7 @@ using ZalsaLio.Core.SharedKernel.Configuration;
 using ZalsaLio.Core.Types.Extensions.String.Truncate;
 using ZalsaLio.EntityFramework;
 using ZalsaLio.EntityFramework.Extensions;
+using ZalsaLio.Infrastructure.CustomerImport;
 using System;
 using System.Data.Entity;
 using System.Linq;
@@ -88,8 +89,8 @@ namespace ZalsaLio.Infrastructure.ImportedCustomer
                 // values it was matched on.
                 entity.int_company = dto.Company;
                 entity.str_no = dto.No;
-                entity.str_corporateno =	dto.CorporateNo.Truncate(15);
-                entity.str_assigner = dto.Assigner.Truncate(50);
+                entity.str_corporateno =	dto.CorporateNo.Truncate(CustomerImportMerge.CorporateNoMaxLength);
+                entity.str_assigner = dto.Assigner.Truncate(CustomerImportMerge.NameMaxLength);
                 entity.str_invoice_name = dto.InvoiceName;
                 entity.str_invoice_address1 = dto.InvoiceAddress1;
                 entity.str_invoice_address2 = dto.InvoiceAddress2;
