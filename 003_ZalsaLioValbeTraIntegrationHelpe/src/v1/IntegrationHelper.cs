@@ -144,8 +144,7 @@ namespace ZalsaLio.ValbeTra.IntegrationHelper.v1
                     }
                     var response = client.DownloadString(BASE_URL + url);
                     Log.Information("Get " + url + " response: " + response);
-                    var r = (Newtonsoft.Json.JsonConvert.DeserializeObject<T>(response));
-                    return r;
+                    return Newtonsoft.Json.JsonConvert.DeserializeObject<T>(response);
                 }
             });
         }

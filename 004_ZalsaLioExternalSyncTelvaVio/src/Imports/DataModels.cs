@@ -111,8 +111,7 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Imports
         {
             if (!value.HasValue)
             {
-                decimal returnvalue = 0;
-                return returnvalue;
+                return 0;
             }
             return value;
         }

@@ -26,14 +26,12 @@ namespace ZalsaLio.ExternalSync.IAuditor.Exports
 
         private IEnumerable<IDynamicQuery> ParseDynamicQueries()
         {
-            var parsedFilters = new List<IDynamicQuery>
+            return new List<IDynamicQuery>
             {
                 new DynamicQuery("workorder_company", _config.Company, DynamicQueryOperator.EqualTo),
                 new DynamicQuery("workorder_modified", _config.FetchFrom, DynamicQueryOperator.GreaterOrEqualTo),
                 new DynamicQuery("workorder_externalsystem", _config.ExternalSystem, DynamicQueryOperator.EqualTo),
             };
-
-            return parsedFilters;
         }
     }
 }

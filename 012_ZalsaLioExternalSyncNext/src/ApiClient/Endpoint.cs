@@ -100,9 +100,7 @@ namespace ZalsaLio.ExternalSync.Next.ApiClient
             if (parameters.Any())
                 url.Append("?").Append(queryString);
 
-            var uri = new Uri(url.ToString());
-
-            return uri;
+            return new Uri(url.ToString());
         }
     }
 }

@@ -121,8 +121,7 @@ namespace ZalsaLio.ExternalSync.Next.ApiClient
         public async Task<NextWorkorderRow> AddWorkorderRow(NextWorkorderRowBase row, int? articleId)
         {
             var postHandle = articleId.HasValue ? $"/workorderrow/?articleid={articleId.Value}" : "/workorderrow/";
-            var createdWorkOrder = await PostModel<NextWorkorderRowBase, NextWorkorderRow>(postHandle, row);
-            return createdWorkOrder;
+            return await PostModel<NextWorkorderRowBase, NextWorkorderRow>(postHandle, row);
         }
 
         /// <summary>
@@ -134,54 +133,37 @@ namespace ZalsaLio.ExternalSync.Next.ApiClient
             var postHandle = articleId.HasValue
                 ? $"/workorderrow/{row.Id}?articleid={articleId.Value}"
                 : $"/workorderrow/{row.Id}";
-            var updatedWorkOrderRow = await PutModel<NextWorkorderRowBase, NextWorkorderRow>(postHandle, row);
-            return updatedWorkOrderRow;
+            return await PutModel<NextWorkorderRowBase, NextWorkorderRow>(postHandle, row);
         }
 
         public async Task<NextWorkorderDespatch> AddWorkorderDespatch(int workorderId, NextWorkorderDespatchBase despatch)
         {
-            var createdWorkorderDespatch =
-                await PostModel<NextWorkorderDespatchBase, NextWorkorderDespatch>($"/workorder/{workorderId}/despatch/", despatch);
-
-            return createdWorkorderDespatch;
+            return await PostModel<NextWorkorderDespatchBase, NextWorkorderDespatch>($"/workorder/{workorderId}/despatch/", despatch);
         }
 
         public async Task<NextWorkorderDespatch> GetWorkorderDespatch(int workorderId, int despatchId)
         {
-            var despatch = await GetModel<NextWorkorderDespatch>($"/workorder/{workorderId}/despatch/{despatchId}");
-
-            return despatch;
+            return await GetModel<NextWorkorderDespatch>($"/workorder/{workorderId}/despatch/{despatchId}");
         }
 
         public async Task<NextWorkorderDespatch> UpdateWorkorderDespatch(int workorderId, int despatchId, NextWorkorderDespatchBase despatch)
         {
-            var updatedWorkorderDespatch =
-                await PutModel<NextWorkorderDespatchBase, NextWorkorderDespatch>($"/workorder/{workorderId}/despatch/{despatchId}", despatch);
-
-            return updatedWorkorderDespatch;
+            return await PutModel<NextWorkorderDespatchBase, NextWorkorderDespatch>($"/workorder/{workorderId}/despatch/{despatchId}", despatch);
         }
 
         public async Task<NextWorkorderDespatch> AddAdditionalWorkorderDespatch(int additionalWorkorderId, NextWorkorderDespatchBase despatch)
         {
-            var createdWorkorderDespatch =
-                await PostModel<NextWorkorderDespatchBase, NextWorkorderDespatch>($"/additionalworkorder/{additionalWorkorderId}/despatch/", despatch);
-
-            return createdWorkorderDespatch;
+            return await PostModel<NextWorkorderDespatchBase, NextWorkorderDespatch>($"/additionalworkorder/{additionalWorkorderId}/despatch/", despatch);
         }
 
         public async Task<NextWorkorderDespatch> GetAdditionalWorkorderDespatch(int additionalWorkorderId, int despatchId)
         {
-            var despatch = await GetModel<NextWorkorderDespatch>($"/additionalworkorder/{additionalWorkorderId}/despatch/{despatchId}");
-
-            return despatch;
+            return await GetModel<NextWorkorderDespatch>($"/additionalworkorder/{additionalWorkorderId}/despatch/{despatchId}");
         }
 
         public async Task<NextWorkorderDespatch> UpdateAdditionalWorkorderDespatch(int additionalWorkorderId, int despatchId, NextWorkorderDespatchBase despatch)
         {
-            var updatedWorkorderDespatch =
-                await PutModel<NextWorkorderDespatchBase, NextWorkorderDespatch>($"/additionalworkorder/{additionalWorkorderId}/despatch/{despatchId}", despatch);
-
-            return updatedWorkorderDespatch;
+            return await PutModel<NextWorkorderDespatchBase, NextWorkorderDespatch>($"/additionalworkorder/{additionalWorkorderId}/despatch/{despatchId}", despatch);
         }
 
         /// <summary>
@@ -250,19 +232,13 @@ namespace ZalsaLio.ExternalSync.Next.ApiClient
         public async Task<NextResource> AddResource(NextResource resource)
         {
             var url = "/resource/";
-            var createdResource =
-                await PostModel<NextResource, NextResource>(url, resource);
-
-            return createdResource;
+            return await PostModel<NextResource, NextResource>(url, resource);
         }
 
         public async Task<NextResource> UpdateResource(int id, NextResource resource)
         {
             var url = $"/resource/{id}";
-            var updatedResource =
-                await PutModel<NextResource, NextResource>(url, resource);
-
-            return updatedResource;
+            return await PutModel<NextResource, NextResource>(url, resource);
         }
 
         /// <summary>
@@ -272,19 +248,13 @@ namespace ZalsaLio.ExternalSync.Next.ApiClient
         public async Task<NextResource> UpdateResourceTypes(int id, NextResourceTypes types)
         {
             var url = $"/resource/{id}";
-            var updatedResource =
-                await PutModel<NextResourceTypes, NextResource>(url, types);
-
-            return updatedResource;
+            return await PutModel<NextResourceTypes, NextResource>(url, types);
         }
 
         public async Task<NextResourceFuel> AddResourceFuel(NextResourceFuelBase resource)
         {
             var url = $"/resource/fuel";
-            var createdResource =
-                await PostModel<NextResourceFuelBase, NextResourceFuel>(url, resource);
-
-            return createdResource;
+            return await PostModel<NextResourceFuelBase, NextResourceFuel>(url, resource);
         }
 
         public async Task<List<NextResourceFuel>> ListResourceFuels(int resourceId)
@@ -295,10 +265,7 @@ namespace ZalsaLio.ExternalSync.Next.ApiClient
         public async Task<NextResourceFuel> UpdateResourceFuel(int id, NextResourceFuelBase resourceFuel)
         {
             var url = $"/resource/fuel/{id}";
-            var updatedResource =
-                await PutModel<NextResourceFuelBase, NextResourceFuel>(url, resourceFuel);
-
-            return updatedResource;
+            return await PutModel<NextResourceFuelBase, NextResourceFuel>(url, resourceFuel);
         }
 
         public async Task<List<NextItemUnit>> ListItemUnits()
@@ -338,8 +305,7 @@ namespace ZalsaLio.ExternalSync.Next.ApiClient
                     absoluteUrl = response.RequestMessage.RequestUri.AbsoluteUri;
                     responseString = await response.Content.ReadAsStringAsync();
                     response.EnsureSuccessStatusCode();
-                    var result = JsonSerializer.Deserialize<R>(responseString, jsonOptions);
-                    return result;
+                    return JsonSerializer.Deserialize<R>(responseString, jsonOptions);
                 }
             }
             catch (Exception e)
@@ -370,8 +336,7 @@ namespace ZalsaLio.ExternalSync.Next.ApiClient
                     absoluteUrl = response.RequestMessage.RequestUri.AbsoluteUri;
                     responseString = await response.Content.ReadAsStringAsync();
                     response.EnsureSuccessStatusCode();
-                    var result = JsonSerializer.Deserialize<T>(responseString, jsonOptions);
-                    return result;
+                    return JsonSerializer.Deserialize<T>(responseString, jsonOptions);
                 }
             }
             catch (Exception e)
@@ -400,8 +365,7 @@ namespace ZalsaLio.ExternalSync.Next.ApiClient
                     absoluteUrl = response.RequestMessage.RequestUri.AbsoluteUri;
                     responseString = await response.Content.ReadAsStringAsync();
                     response.EnsureSuccessStatusCode();
-                    var result = JsonSerializer.Deserialize<R>(responseString, jsonOptions);
-                    return result;
+                    return JsonSerializer.Deserialize<R>(responseString, jsonOptions);
                 }
             }
             catch (Exception e)

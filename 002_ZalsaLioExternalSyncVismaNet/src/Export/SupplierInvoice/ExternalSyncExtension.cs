@@ -115,7 +115,7 @@ namespace ZalsaLio.ExternalSync.VismaNet.Export.SupplierInvoice
 
             // Dates that are missing or do not parse are sent as DateTime.MinValue rather than
             // left out.
-            var supplierInvoice = new SupplierInvoiceRequest
+            return new SupplierInvoiceRequest
             {
                 documentType = new Value<string>(typeOfInvoice == "F" ? "Invoice" : "DebitAdj"),
                 description = new Value<string>(root.Element("str_description")?.Value),
@@ -130,8 +130,6 @@ namespace ZalsaLio.ExternalSync.VismaNet.Export.SupplierInvoice
                 note = new Value<string>(note),
                 invoiceLines = invoiceLines.ToArray(),
             };
-
-            return supplierInvoice;
         }
 
         /// <summary>

@@ -30,8 +30,6 @@ public class ImportPricesFactory : IExternalSyncFactory
     {
         var config = new ImportPricesConfig(syncConfig);
         var client = new VismaNetApiClient(config);
-        var external = new ImportPrices(config, client, _service, _priceListService);
-
-        return external;
+        return new ImportPrices(config, client, _service, _priceListService);
     }
 }

@@ -26,8 +26,6 @@ public class ImportProfitCentersFactory : IExternalSyncFactory
     {
         var config   = new ImportProfitCentersConfig(syncConfig);
         var client   = new VismaNetApiClient(config);
-        var external = new ImportProfitCenters(config, client, _service);
-
-        return external;
+        return new ImportProfitCenters(config, client, _service);
     }
 }

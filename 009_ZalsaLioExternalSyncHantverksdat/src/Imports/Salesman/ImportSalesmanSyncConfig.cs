@@ -40,8 +40,7 @@ namespace ZalsaLio.ExternalSync.Hantverksdata.Imports.Salesman
                 // line yields an empty entry.
                 if (!string.IsNullOrEmpty(_syncConfig.Parameter7))
                 {
-                    var accessGroups = Regex.Split(_syncConfig.Parameter7, Environment.NewLine);
-                    return accessGroups;
+                    return Regex.Split(_syncConfig.Parameter7, Environment.NewLine);
                 }
 
                 return Enumerable.Empty<string>();
