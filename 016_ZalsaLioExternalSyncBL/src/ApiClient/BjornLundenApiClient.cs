@@ -87,9 +87,7 @@ namespace ZalsaLio.ExternalSync.BL.ApiClient
                     throw new BjornLundenApiException(uri, response);
                 }
 
-                var apiResponse = await response.Content.ReadAsStringAsync();
-
-                return apiResponse;
+                return await response.Content.ReadAsStringAsync();
             }
         }
 
@@ -119,9 +117,7 @@ namespace ZalsaLio.ExternalSync.BL.ApiClient
             fileContent.Headers.Add("Content-Type", "application/octet-stream");
             fileContent.Headers.Add("Content-Disposition", $"form-data; name=\"file\"; filename=\"{fileName}\"");
             content.Add(fileContent, "file", fileName);
-            var result = await Post<TResponse>(url, content);
-
-            return result;
+            return await Post<TResponse>(url, content);
         }
 
         /// <summary>

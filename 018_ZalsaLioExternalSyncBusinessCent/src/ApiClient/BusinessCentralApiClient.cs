@@ -195,9 +195,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.ApiClient
                     throw new BusinessCentralApiException(uri, response, jsonRequest);
 
                 var responseJson = await response.Content.ReadAsStringAsync();
-                var responseObj = JsonConvert.DeserializeObject<TResponse>(responseJson);
-
-                return responseObj;
+                return JsonConvert.DeserializeObject<TResponse>(responseJson);
             }
         }
 
@@ -236,9 +234,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.ApiClient
                     throw new BusinessCentralApiException(endpoint.AbsoluteUri, response, jsonRequest);
 
                 var responseJson = await response.Content.ReadAsStringAsync();
-                var responseObj = JsonConvert.DeserializeObject<TResponse>(responseJson);
-
-                return responseObj;
+                return JsonConvert.DeserializeObject<TResponse>(responseJson);
             }
         }
     }

@@ -29,8 +29,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Authentication
             try
             {
                 var split = url.Split('/');
-                var tenantId = string.Join("/", split[4], split[5]);
-                return tenantId;
+                return string.Join("/", split[4], split[5]);
             }catch(Exception e)
             {
                 throw new Exception("Badly formatted URL. Check configuration.", e);

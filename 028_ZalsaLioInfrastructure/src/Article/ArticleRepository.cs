@@ -436,8 +436,7 @@ public class ArticleRepository : IArticleRepository
     private static int GetArticleType(Entities db)
     {
         // 0 is the fallback passed in when "default_article_type" is not set.
-        var retVal = db.meta_setting.GetValue("default_article_type", 0);
-        return retVal;
+        return db.meta_setting.GetValue("default_article_type", 0);
     }
 
     private static int GetArticleCategory(Entities db, int? dtoArticleCategory)

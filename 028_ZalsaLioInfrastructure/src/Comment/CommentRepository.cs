@@ -35,8 +35,7 @@ namespace ZalsaLio.Infrastructure.Comment
 
 				// The ids are materialized here because the context is disposed when the method
 				// returns.
-				var commentsList = commentsQuery.ToList();
-	            return commentsList;
+				return commentsQuery.ToList();
             };
         }
 

@@ -31,9 +31,7 @@ namespace ZalsaLio.Infrastructure.Company
                         Name = x.str_name
                     });
 
-                List<ICompanyDtoResult> companies = companyQuery.ToList();
-
-                return companies;
+                return companyQuery.ToList();
             };
         }
 

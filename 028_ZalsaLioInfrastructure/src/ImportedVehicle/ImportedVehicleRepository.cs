@@ -107,8 +107,7 @@ public class ImportedVehicleRepository : IImportedVehicleRepository
         {
             // ToList runs the query before the context is disposed. Returning the query itself
             // would fail on first enumeration after the using block ends.
-            var allVehicles = ctx.imported_vehicle.Select(x => x.LicensePlate).ToList();
-            return allVehicles;
+            return ctx.imported_vehicle.Select(x => x.LicensePlate).ToList();
         }
     }
 

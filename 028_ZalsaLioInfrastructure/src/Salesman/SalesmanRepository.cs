@@ -401,8 +401,7 @@ namespace ZalsaLio.Infrastructure.Salesman
             using (var db = Entities.ConnectToSqlServer(_systemOptions.DatabaseConnectionString))
             {
                 // Null when no salesman has this id.
-                var name = db.salesman.Where(x => x.id == id).Select(x => x.str_name).FirstOrDefault();
-                return name;
+                return db.salesman.Where(x => x.id == id).Select(x => x.str_name).FirstOrDefault();
             }
         }
 
@@ -473,7 +472,7 @@ namespace ZalsaLio.Infrastructure.Salesman
                 // GetUsersWithoutPortalAdminConnection. It returns portal-linked users that no
                 // longer qualify. In C# && binds tighter than ||, so the first clause reads
                 // "status is neither 0 nor 1".
-                var query = db.salesman
+                return db.salesman
                     .Where(x => x.str_portaladmin_userid != null)
                     .Where(x => x.int_status != 0 && x.int_status != 1 ||
                                 x.int_company == null ||
@@ -495,8 +494,6 @@ namespace ZalsaLio.Infrastructure.Salesman
                         PortalAdminSubdivisionId = x.Company != null ? x.Company.int_portaladmin_subdivision : default
                     })
                     .ToList();
-
-                return query;
             }
         }
 

@@ -65,14 +65,13 @@ namespace ZalsaLio.Infrastructure.Workorder
                 }
 
                 // Missing project segments are reported as 0, not null.
-                var reference = new ReferenceSegments
+                return new ReferenceSegments
                 {
                     WorkorderId = workorder?.Id,
                     Project0 = workorder.Project0 ?? default(int),
                     Project1 = workorder.Project1 ?? default(int),
                     Project2 = workorder.Project2 ?? default(int)
                 };
-                return reference;
             }
         }
 
@@ -868,10 +867,7 @@ namespace ZalsaLio.Infrastructure.Workorder
 
             // The stored XML may hold several top-level elements. It is wrapped in a root so it
             // parses as one document. Malformed content throws here and aborts the caller.
-            var xmlObjectValues =
-                XDocument.Parse("<root>" + $"{objectValue.str_xmldata}" +
-                                "</root>").Descendants("resource");
-            return xmlObjectValues;
+            return XDocument.Parse("<root>" + $"{objectValue.str_xmldata}" + "</root>").Descendants("resource");
         }
 
         private static void CreateExternalSyncExportPost(Entities db, ZalsaLio.EntityFramework.Workorder workorder)
