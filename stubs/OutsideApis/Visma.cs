@@ -172,8 +172,7 @@ static class ODataFilter
         if (string.IsNullOrWhiteSpace(filter)) return _ => true;
         var tokens = Regex.Matches(filter, @"'(?:[^']|'')*'|\(|\)|,|[^\s(),]+").Select(m => m.Value).ToList();
         int i = 0;
-        var test = Or();
-        return test;
+        return Or();
 
         Func<JsonObject, bool> Or()
         {
