@@ -91,7 +91,7 @@ namespace ZalsaLio.ExternalSync.Postmark.ReadEmailStatus
                                     emailReceiver.int_status = (int)EmailStatusTypeEnum.Failed;
                                     emailReceiver.time_modified = DateTime.Now;
                                     emailReceiver.str_error = bounce.Description;
-                                    emailReceiver.int_error_code = (int)bounce.Type;
+                                    emailReceiver.int_error_code = bounce.Type;
                                     entities.Entry(emailReceiver).State = System.Data.Entity.EntityState.Modified;
                                     entities.SaveChanges();
                                 }

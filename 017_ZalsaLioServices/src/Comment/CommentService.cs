@@ -75,7 +75,7 @@ namespace ZalsaLio.Services.Comment
             SalesmanEmail = model.SalesmanEmail;
             CommentById = model.CommentById;
             CommentBy = model.CommentBy;
-            CommentDate = model.CommentDate != null ? (DateTime?) model.CommentDate : null;
+            CommentDate = model.CommentDate != null ? model.CommentDate : null;
             Category = model.Category;
         }
 

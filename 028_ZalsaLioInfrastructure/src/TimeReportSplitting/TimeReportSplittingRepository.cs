@@ -425,9 +425,9 @@ namespace ZalsaLio.Infrastructure.TimeReportSplitting
                                 timeReportSplittingLink => timeReportSplittingLink.WorkorderId, geoShape => geoShape.ResourceId,
                                 (timeReportSplittingLink, geoShape) => new
                                 {
-                                    GroupId = (int)(timeReportSplittingLink.GroupId ?? 0),
+                                    GroupId = timeReportSplittingLink.GroupId ?? 0,
                                     WorkorderId = (int)geoShape.ResourceId,
-                                    OverheadDistributionPercentage = (decimal)(timeReportSplittingLink.PercentageShare ?? 0),
+                                    OverheadDistributionPercentage = timeReportSplittingLink.PercentageShare ?? 0,
                                     MinutesRequiredInZone = timeReportSplittingLink.MinutesRequiredInZone,
                                     ApplyMinimumChargeAfterwards = timeReportSplittingLink.ApplyMinimumChargeAfterwards,
                                 }

@@ -697,7 +697,7 @@ namespace ZalsaLio.Infrastructure.Workorder
                     {
                         WorkorderId = x.Id,
                         ExternalReference = x.ExternalReference,
-                        Status = (WorkorderStatus) x.Status
+                        Status = x.Status
                     }).ToList();
             }
         }
@@ -707,7 +707,7 @@ namespace ZalsaLio.Infrastructure.Workorder
             using (var db = Entities.ConnectToSqlServer(_systemOptions.DatabaseConnectionString))
             {
                 return db.Workorder.Where(x => x.CompanyId == company & x.ExternalReference == extRef)
-                    .Select(x => new ExternalReferenceDtoResult {WorkorderId = x.Id, ExternalReference = x.ExternalReference, Status = (WorkorderStatus) x.Status})
+                    .Select(x => new ExternalReferenceDtoResult {WorkorderId = x.Id, ExternalReference = x.ExternalReference, Status = x.Status})
                     .FirstOrDefault();
             }
         }
