@@ -21,7 +21,7 @@ namespace ZalsaLio.Container
             {
                 return AssemblyFinder.Assemblies[startsWith];
             }
-            List<Assembly> appAssemblies = AppDomain.CurrentDomain.GetAssemblies().Where((Func<Assembly, bool>)(x => x.FullName.StartsWith(startsWith))).ToList<Assembly>();
+            List<Assembly> appAssemblies = AppDomain.CurrentDomain.GetAssemblies().Where(x => x.FullName.StartsWith(startsWith)).ToList<Assembly>();
             Stack<Assembly> assemblies = new Stack<Assembly>();
             foreach (Assembly appAssembly in appAssemblies.ToArray())
                 assemblies.Push(appAssembly);
@@ -30,17 +30,17 @@ namespace ZalsaLio.Container
             // loading twice, which also ends the walk on reference cycles.
             while (assemblies.Count > 0)
             {
-                foreach (AssemblyName otherAssembly in ((IEnumerable<AssemblyName>)assemblies.Pop().GetReferencedAssemblies()).Where<AssemblyName>((Func<AssemblyName, bool>)(x => x.FullName.StartsWith(startsWith))).Where<AssemblyName>((Func<AssemblyName, bool>)(x => appAssemblies.All<Assembly>((Func<Assembly, bool>)(loaded => loaded.FullName != x.FullName)))))
+                foreach (AssemblyName otherAssembly in assemblies.Pop().GetReferencedAssemblies().Where<AssemblyName>(x => x.FullName.StartsWith(startsWith)).Where<AssemblyName>(x => appAssemblies.All<Assembly>(loaded => loaded.FullName != x.FullName)))
                 {
                     Assembly assembly = Assembly.Load(otherAssembly);
                     appAssemblies.Add(assembly);
                     assemblies.Push(assembly);
                 }
             }
-            string[] loadedPaths = appAssemblies.Select<Assembly, string>((Func<Assembly, string>)(a => a.Location)).ToArray<string>();
+            string[] loadedPaths = appAssemblies.Select<Assembly, string>(a => a.Location).ToArray<string>();
             // Last, loads matching DLLs in the base directory that nothing referenced. Paths are
             // compared ignoring case, as Windows file names are.
-            Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, startsWith + "*.dll").Where<string>((Func<string, bool>)(r => !((IEnumerable<string>)loadedPaths).Contains<string>(r, (IEqualityComparer<string>)StringComparer.InvariantCultureIgnoreCase))).ToList<string>().ForEach((Action<string>)(path => appAssemblies.Add(AppDomain.CurrentDomain.Load(AssemblyName.GetAssemblyName(path)))));
+            Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, startsWith + "*.dll").Where<string>(r => !loadedPaths.Contains<string>(r, StringComparer.InvariantCultureIgnoreCase)).ToList<string>().ForEach(path => appAssemblies.Add(AppDomain.CurrentDomain.Load(AssemblyName.GetAssemblyName(path))));
             AssemblyFinder.Assemblies.Add(startsWith, appAssemblies.ToArray());
             return appAssemblies.ToArray();
         }

@@ -45,8 +45,8 @@ namespace ZalsaLio.Container
 
         private IHost CreateHost()
         {
-            return new HostBuilder().ConfigureAppConfiguration((Action<IConfigurationBuilder>)this.Configuration)
-                .ConfigureServices((Action<HostBuilderContext, IServiceCollection>)this.ConfigureServices)
+            return new HostBuilder().ConfigureAppConfiguration(this.Configuration)
+                .ConfigureServices(this.ConfigureServices)
                 .UseServiceProviderFactory<ContainerBuilder>((IServiceProviderFactory<ContainerBuilder>)new AutofacServiceProviderFactory())
                 .UseSerilog(new Action<HostBuilderContext, LoggerConfiguration>((ctx, config) => ConfigureSerilog(ctx, config, _version)))
                 .ConfigureContainer<ContainerBuilder>(new Action<ContainerBuilder>(this.ConfigureContainer))
@@ -62,16 +62,16 @@ namespace ZalsaLio.Container
             SystemOptions options = new SystemOptions();
             // Bound by hand because the logger is configured before the service provider exists.
             // Values missing from the ini file and database end up empty.
-            hostingContext.Configuration.GetSection("Options").Bind((object)options);
+            hostingContext.Configuration.GetSection("Options").Bind(options);
 
             loggerConfiguration.WriteToSeqIfConfigured(hostingContext.Configuration);
 
-            loggerConfiguration.Enrich.WithProperty("Version", (object)version);
+            loggerConfiguration.Enrich.WithProperty("Version", version);
             loggerConfiguration.Enrich.WithMachineName();
             loggerConfiguration.Enrich.FromLogContext();
-            loggerConfiguration.Enrich.WithProperty("Group", (object)options.Group);
-            loggerConfiguration.Enrich.WithProperty("SystemId", (object)options.SystemId);
-            loggerConfiguration.Enrich.WithProperty("SystemName", (object)options.SystemName);
+            loggerConfiguration.Enrich.WithProperty("Group", options.Group);
+            loggerConfiguration.Enrich.WithProperty("SystemId", options.SystemId);
+            loggerConfiguration.Enrich.WithProperty("SystemName", options.SystemName);
         }
 
         private void Configuration(IConfigurationBuilder builder)
@@ -88,11 +88,11 @@ namespace ZalsaLio.Container
 
         private void ConfigureServices(HostBuilderContext hostingContext, IServiceCollection services)
         {
-            services.AddLogging((Action<ILoggingBuilder>)(log => log.AddSerilog()));
+            services.AddLogging(log => log.AddSerilog());
             services.AddOptions();
             // Bound when IOptions<SystemOptions> is first resolved, from the fully built
             // configuration.
-            services.Configure<SystemOptions>((Action<SystemOptions>)(options => hostingContext.Configuration.GetSection("Options").Bind((object)options)));
+            services.Configure<SystemOptions>(options => hostingContext.Configuration.GetSection("Options").Bind(options));
             services.AddScoped<IFileSystem, FileSystem>();
             services.AddMemoryCache();
             services.AddHttpClient();
@@ -102,20 +102,20 @@ namespace ZalsaLio.Container
         {
             // Each resolve gets a new client from the factory, so the factory manages the
             // underlying handlers.
-            builder.Register<HttpClient>((Func<IComponentContext, HttpClient>)(c => c.Resolve<IHttpClientFactory>().CreateClient())).As<HttpClient>();
+            builder.Register<HttpClient>(c => c.Resolve<IHttpClientFactory>().CreateClient()).As<HttpClient>();
             // Every scanned type is registered under all its interfaces. Autofac uses the last
             // registration of a service as the default, so the explicit registrations below
             // override scanned ones.
             builder.RegisterAssemblyTypes(AssemblyFinder.FindAssemblies())
                 .AsImplementedInterfaces();
             builder
-                .Register<SystemOptions>((Func<IComponentContext, SystemOptions>)
-                    (ctx => ctx.Resolve<IOptions<SystemOptions>>().Value))
+                .Register<SystemOptions>(
+                    ctx => ctx.Resolve<IOptions<SystemOptions>>().Value)
                 .As<ISystemOptions>();
             // ApiCentral comes from the database setting or its default; the secret comes from the
             // secrets file.
-            builder.Register<CentralMailRepository>((Func<IComponentContext, CentralMailRepository>)
-                (ctx => new CentralMailRepository(ctx.Resolve<IOptions<SystemOptions>>().Value.ApiCentral, CentralSecret.Value)))
+            builder.Register<CentralMailRepository>(
+                ctx => new CentralMailRepository(ctx.Resolve<IOptions<SystemOptions>>().Value.ApiCentral, CentralSecret.Value))
                 .As<ICentralMailRepository>();
         }
     }
