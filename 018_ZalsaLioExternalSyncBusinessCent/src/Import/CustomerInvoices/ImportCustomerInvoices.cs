@@ -54,7 +54,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.CustomerInvoices
 
             var invoices = _client.List<SalesInvoice>(endpoint).Result.ToList();
 
-            var isAnyOrInactive = false;
+            var hasImported = false;
             foreach (var invoice in invoices)
             {
                 // Ledger lines for this invoice's document number on accounts whose number starts
@@ -123,10 +123,10 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.CustomerInvoices
                 }
 
                 // Counted even when no ledger lines matched.
-                isAnyOrInactive = true;
+                hasImported = true;
             }
 
-            return Completed(isAnyOrInactive);
+            return Completed(hasImported);
         }
     }
 }

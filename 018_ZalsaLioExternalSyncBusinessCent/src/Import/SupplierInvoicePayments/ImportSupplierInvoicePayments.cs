@@ -44,14 +44,14 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.SupplierInvoicePayments
             var invoicePayments = _client.List<SupplierInvoicePayment>(endpoint);
 
             // Set by the first imported payment, so an empty fetch yields Completed(false).
-            var isAnyOrInactive = false;
+            var hasImported = false;
             foreach (var supInvPayment in invoicePayments.Result)
             {
                 _service.Import(new ImportSupplierInvoicePaymentsModel(_config, supInvPayment));
-                isAnyOrInactive = true;
+                hasImported = true;
             }
 
-            return Completed(isAnyOrInactive);
+            return Completed(hasImported);
         }
     }
 }

@@ -47,16 +47,16 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.SupplierInvoices
 
             var invoices = _client.List<PurchaseInvoice>(endpoint);
 
-            var isAnyOrInactive = false;
+            var hasImported = false;
             foreach (var supInv in invoices.Result)
             {
                 var projectSegments = _projectSegmentsParser.Parse(supInv.Project);
 
                 _service.Import(new ImportSupplierInvoicesModel(_config, supInv, projectSegments));
-                isAnyOrInactive = true;
+                hasImported = true;
             }
 
-            return Completed(isAnyOrInactive);
+            return Completed(hasImported);
         }
     }
 }
