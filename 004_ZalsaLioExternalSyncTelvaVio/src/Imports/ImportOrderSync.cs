@@ -34,38 +34,38 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Imports
             _logger.LogInformation("Started Telvavio Import webshop order");
 
             // A null order list is treated as empty.
-            var csAtomworkorders = _telvaVioApi.FetchOrderList()?.ToList() ?? new List<ImportedOrderDto>().ToList();
-            _logger.LogTrace(" TelvaVio Import Updates Number of updated workorders:" + csAtomworkorders.Count());
+            var orderList = _telvaVioApi.FetchOrderList()?.ToList() ?? new List<ImportedOrderDto>().ToList();
+            _logger.LogTrace(" TelvaVio Import Updates Number of updated workorders:" + orderList.Count());
 
             // With no orders, no article lists are fetched and nothing is exported.
-            if (!csAtomworkorders.Any())
+            if (!orderList.Any())
             {
                 return NoChanges();
             }
 
             var importSuccessful = false;
-            foreach (var csAtomworkorder in csAtomworkorders)
+            foreach (var imported in orderList)
             {
                 // A null article list becomes empty, so the order is still imported without rows.
-                var articleList = _telvaVioApi.FetchArticleList(csAtomworkorder.Item.F_id)?.ToList() ??
+                var articleList = _telvaVioApi.FetchArticleList(imported.Item.F_id)?.ToList() ??
                                   new List<ImportedArticleDto>().ToList();
 
                 _logger.LogTrace(" TelvaVio Import Updates Number of updated article rows:" + articleList.Count());
-                var result = _workorderImportService.Import(new TelvavioWorkOrderDynamicMappingModel(csAtomworkorder, articleList, _config));
+                var result = _workorderImportService.Import(new TelvavioWorkOrderDynamicMappingModel(imported, articleList, _config));
                 // A failed import is only logged. The loop moves on and nothing is sent back for
                 // that order.
                 if (!result.Success)
                 {
-                    _logger.LogInformation(csAtomworkorder.Item.F_id + " is not saved to db,probably already exists");
+                    _logger.LogInformation(imported.Item.F_id + " is not saved to db,probably already exists");
                 }
                 else
                 {
                     importSuccessful = true;
-                    _logger.LogTrace(csAtomworkorder.Item.F_id + " is saved to db");
-                    _logger.LogTrace($"Exporting melroro{result.Result.Id} to telvavio {csAtomworkorder.Item.F_id}");
+                    _logger.LogTrace(imported.Item.F_id + " is saved to db");
+                    _logger.LogTrace($"Exporting melroro{result.Result.Id} to telvavio {imported.Item.F_id}");
                     // Runs only after a successful save, since the id comes from the saved work
                     // order.
-                    _telvaVioApi.ExportMelroroId(result.Result.Id, csAtomworkorder.Item.F_id);
+                    _telvaVioApi.ExportMelroroId(result.Result.Id, imported.Item.F_id);
 
                 } 
             }
