@@ -162,15 +162,15 @@ namespace ZalsaLio.ExternalSync.Agresso
 
             if (searchCriterias != null)
             {
-                foreach (var searchCriteria1 in searchCriterias)
+                foreach (var criteria in searchCriterias)
                 {
                     // Find matching import criteria
-                    var wsSearchCriteria = searchCriteria.SearchCriteriaPropertiesList.FirstOrDefault(x => x.ColumnName.Equals(searchCriteria1.ColumnName, StringComparison.OrdinalIgnoreCase));
+                    var wsSearchCriteria = searchCriteria.SearchCriteriaPropertiesList.FirstOrDefault(x => x.ColumnName.Equals(criteria.ColumnName, StringComparison.OrdinalIgnoreCase));
                     if (wsSearchCriteria != null)
                     {
-                        wsSearchCriteria.FromValue = searchCriteria1.FromValue;
-                        wsSearchCriteria.ToValue = searchCriteria1.ToValue;
-                        wsSearchCriteria.RestrictionType = searchCriteria1.RestrictionType;
+                        wsSearchCriteria.FromValue = criteria.FromValue;
+                        wsSearchCriteria.ToValue = criteria.ToValue;
+                        wsSearchCriteria.RestrictionType = criteria.RestrictionType;
                     }
                 }
             }

@@ -26,14 +26,14 @@ namespace ZalsaLio.ExternalSync.MicrosoftEntra
                 ExternalSyncConfigId = config.Id,
                 Resync = config.Resync
             };
-            var _1 = config.Company ?? throw new ArgumentException("external_sync_config.int_company is required");
-            var _2 = config.Parameter1?.Trim() ?? throw new ArgumentException("external_sync_config.str_parameter1 (TenantId) is required");
-            var _3 = config.Parameter2?.Trim() ?? throw new ArgumentException("external_sync_config.str_parameter2 (ClientId) is required");
-            var _4 = config.Parameter3?.Trim() ?? throw new ArgumentException("external_sync_config.str_parameter3 (ClientSecret) is required");
-            result.CompanyId = _1;
-            result.TenantId = _2;
-            result.ClientId = _3;
-            result.ClientSecret = _4;
+            var companyId = config.Company ?? throw new ArgumentException("external_sync_config.int_company is required");
+            var tenantId = config.Parameter1?.Trim() ?? throw new ArgumentException("external_sync_config.str_parameter1 (TenantId) is required");
+            var clientId = config.Parameter2?.Trim() ?? throw new ArgumentException("external_sync_config.str_parameter2 (ClientId) is required");
+            var clientSecret = config.Parameter3?.Trim() ?? throw new ArgumentException("external_sync_config.str_parameter3 (ClientSecret) is required");
+            result.CompanyId = companyId;
+            result.TenantId = tenantId;
+            result.ClientId = clientId;
+            result.ClientSecret = clientSecret;
             // Only the exact string "1" enables it. Null, "true" or " 1" leave it false.
             result.SyncManagers = config.Parameter4 == "1";
             // A blank or whitespace link becomes null, which makes GetUsers do a full fetch.

@@ -407,7 +407,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Export
 
             foreach (var metadata in invoiceFileList)
             {
-                var document1 = new Document()
+                var attachmentDocument = new Document()
                 {
                     ExternalDocId = metadata.Id.ToString(),
                     DocType = "BILAGA_SO13",
@@ -425,13 +425,13 @@ namespace ZalsaLio.ExternalSync.Agresso.Export
 
                 // The index refers to the PDF by the same name under a fixed share path, not under
                 // saveFilePath where it is written.
-                document1.Pages.Page.Add(new Page()
+                attachmentDocument.Pages.Page.Add(new Page()
                 {
                     PageNo = "1",
                     Filename = Path.Combine(@"\\fileserver.example\data$\Shared\System\Import\Attachments", documentName)
                 });
 
-                document.Documents.Document.Add(document1);
+                document.Documents.Document.Add(attachmentDocument);
                 File.WriteAllBytes(Path.Combine(saveFilePath, documentName), metadata.InvoiceBlob);
             }
 

@@ -82,8 +82,8 @@ namespace ZalsaLio.ExternalSync.Agresso.Export
 
                     // str_data holds child elements without a root, so it is wrapped before
                     // parsing. Malformed data throws into the catch below.
-                    var xx = XDocument.Parse("<Timereport>" + externalSync.str_data + "</Timereport>");
-                    var timeReport = xx.Root.Deserialize<ZalsaLio.EntityFramework.Export.Models.Timereport.Timereport>();
+                    var xmlDoc = XDocument.Parse("<Timereport>" + externalSync.str_data + "</Timereport>");
+                    var timeReport = xmlDoc.Root.Deserialize<ZalsaLio.EntityFramework.Export.Models.Timereport.Timereport>();
 
                     // A missing status becomes -1 instead of throwing.
                     var CurrentStatus = (TimereportStatus)(timeReport.Int_status ?? -1);

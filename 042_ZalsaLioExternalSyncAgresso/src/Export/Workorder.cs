@@ -30,8 +30,8 @@ namespace ZalsaLio.ExternalSync.Agresso.Export
                 try
                 {
                     // str_data is a root-less fragment, so it is wrapped before parsing.
-                    var xx = XDocument.Parse("<Workorder>" + externalSync.str_data + "</Workorder>");
-                    var workorder = xx.Root.Deserialize<ZalsaLio.EntityFramework.Export.Models.Workorder.Workorder>();
+                    var xmlDoc = XDocument.Parse("<Workorder>" + externalSync.str_data + "</Workorder>");
+                    var workorder = xmlDoc.Root.Deserialize<ZalsaLio.EntityFramework.Export.Models.Workorder.Workorder>();
                     // FFF drops trailing zero fractions, so milliseconds may print with fewer than
                     // three digits.
                     var dateTimeFormat = "yyyy-MM-dd HH:mm:ss.FFF";

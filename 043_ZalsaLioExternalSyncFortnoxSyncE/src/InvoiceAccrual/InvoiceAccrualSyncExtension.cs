@@ -297,9 +297,9 @@ public class InvoiceAccrualSyncExtension {
             // The key is the plain concatenation of project, cost center and account, so rows with
             // the same three values add to one credit.
             var key = $"{project}{costCenter}{incomeAccount}";
-            if (result.TryGetValue(key, out var row1))
+            if (result.TryGetValue(key, out var existingRow))
             {
-                row1.Credit += amount;
+                existingRow.Credit += amount;
             }
             else
             {

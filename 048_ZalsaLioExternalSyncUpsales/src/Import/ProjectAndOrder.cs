@@ -678,16 +678,16 @@ namespace ZalsaLio.ExternalSync.Upsales.Import {
         private static string GetProjectComment(Order model) {
             var comment = new List<string>();
 
-            var fakturaKommentar2 = GetCustomValue(model.custom, CustomFieldType.FakturaKommentar, string.Empty);
+            var fakturaKommentar = GetCustomValue(model.custom, CustomFieldType.FakturaKommentar, string.Empty);
             
-            if (string.IsNullOrEmpty(fakturaKommentar2))
+            if (string.IsNullOrEmpty(fakturaKommentar))
                 return string.Join(Environment.NewLine, comment.ToArray());
 
             // The empty first item plus the separator put two line breaks before the heading.
             // Without a comment value, the result is an empty string.
             comment.Add(Environment.NewLine);
             comment.Add("Fakturakommentar:");
-            comment.Add(fakturaKommentar2);
+            comment.Add(fakturaKommentar);
 
             return string.Join(Environment.NewLine, comment.ToArray());
         }

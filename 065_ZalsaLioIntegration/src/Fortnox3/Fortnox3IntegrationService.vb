@@ -163,8 +163,8 @@ Public Class Fortnox3IntegrationService
                             .dec_pricebuy = toSQLdec(tempArticle.PurchasePrice),
                             .str_name = Left(toSQLstr(tempArticle.Description), 255)
                         })
-                    Catch ree As IO.IOException
-                        HandleSynkException(syncConfig, $"ERROR  {ree.Message}")
+                    Catch ex As IO.IOException
+                        HandleSynkException(syncConfig, $"ERROR  {ex.Message}")
                         ' Retry
                         done = False
                     End Try

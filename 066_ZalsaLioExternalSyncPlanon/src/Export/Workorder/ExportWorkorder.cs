@@ -104,11 +104,11 @@ namespace ZalsaLio.ExternalSync.Planon.Export.Workorder
                         external_requestor = _config.Planon_External_Requestor
                     };
 
-                    var response1 = _client.Post<WorkOrderRequest, WorkOrderResponse>(endpoint, request).GetAwaiter().GetResult();
+                    var orderResponse = _client.Post<WorkOrderRequest, WorkOrderResponse>(endpoint, request).GetAwaiter().GetResult();
 
                     // Without a number there is nothing to store. The workorder stays unlinked and
                     // is picked up again next run.
-                    if (response1 == null || string.IsNullOrWhiteSpace(response1.number))
+                    if (orderResponse == null || string.IsNullOrWhiteSpace(orderResponse.number))
                     {
                         _sb.AppendLine($"        ERROR!!! Response is undefined.");
                         continue;
@@ -116,8 +116,8 @@ namespace ZalsaLio.ExternalSync.Planon.Export.Workorder
 
                     // Links the local workorder to the Planon order number under this system's
                     // name.
-                    _workorderService.SetExternalData(workorder.Id, _config.SystemName, response1.number);
-                    _sb.AppendLine($"        Success. ExternalReference = {response1.number}");
+                    _workorderService.SetExternalData(workorder.Id, _config.SystemName, orderResponse.number);
+                    _sb.AppendLine($"        Success. ExternalReference = {orderResponse.number}");
                 }
                 catch (PlanonApiException ex)
                 {

@@ -38,7 +38,7 @@ namespace ZalsaLio.ExternalSync.KlarPris.Imports.CustomerWholesalers
             // surfaces here unwrapped. ToList fetches the result once for the checks and loop
             // below.
             var wholesalers = _klarPrisApiClient.GetCustomerWholesalers(endpoint).GetAwaiter().GetResult().ToList();
-            bool rerRfresh = false;
+            bool refresh = false;
 
             // An empty list ends the run with no changes, before anything is logged.
             if (!wholesalers.Any())
@@ -63,13 +63,13 @@ namespace ZalsaLio.ExternalSync.KlarPris.Imports.CustomerWholesalers
             // no names.
             if (categoriesList.Any() || suppliersList.Any())
             {
-                rerRfresh = true;
+                refresh = true;
                 var imports = string.Join(",", suppliersList.ToArray());
                 _logger.LogInformation($"Suppliers imported:{imports}");
                 var categories = string.Join(",", categoriesList.ToArray());
                 _logger.LogInformation($"Categories imported:{categories}");
             }
-            return Completed(rerRfresh);
+            return Completed(refresh);
         }
     }
 }

@@ -222,10 +222,10 @@ Namespace Dynamics.Nav.Actions
                 tmpArticleNo = myRow.str_article_no
                 Dim tmpLineAmount As Double = Double.Parse(myRow.dec_price) * qty
 
-                Dim arno2 As String = "Item"
+                Dim lineType As String = "Item"
                 TypeArticleNo = tmpArticleNo
                 If myRow.str_category = "Arbetstid" Then
-                    arno2 = "Resource"
+                    lineType = "Resource"
                     TypeArticleNo = tmpManager
                 End If
 
@@ -236,7 +236,7 @@ Namespace Dynamics.Nav.Actions
                         .ProjectNo = tmpProject,
                         .PostingDate = Left(Now.Date, 10),
                         .DocumentNo = tmpDocumentNo,
-                        .Type = arno2,
+                        .Type = lineType,
                         .No = TypeArticleNo,
                         .Description = Left(syncObj.str_description, 50),
                         .Quantity = $"{qty}",
@@ -337,12 +337,12 @@ Namespace Dynamics.Nav.Actions
                         tmpLineAmount = 0
                     End If
 
-                    Dim arno2 As String = "Item"
+                    Dim lineType As String = "Item"
                     TypeArticleNo = tmpArticleNo
                     ' Work-time rows post as a Resource under the salesman number. ResourceGroupNo
                     ' still carries the article number.
                     If myRow.Descendants(XName.Get("str_category", "")).Value = "Arbetstid" Then
-                        arno2 = "Resource"
+                        lineType = "Resource"
                         TypeArticleNo = tmpManager
                     End If
 
@@ -353,7 +353,7 @@ Namespace Dynamics.Nav.Actions
                             .ProjectNo = tmpProject,
                             .PostingDate = Left(Now().Date, 10),
                             .DocumentNo = tmpDocumentNo,
-                            .Type = arno2,
+                            .Type = lineType,
                             .No = TypeArticleNo,
                             .Description = Left(xDoc.Descendants(XName.Get("str_description", "")).Value, 50),
                             .Quantity = $"{qty}",
@@ -434,13 +434,13 @@ Namespace Dynamics.Nav.Actions
                         tmpLineAmount = 0
                     End If
 
-                    Dim tmpSalesmanFunc2 As String = myRow.Descendants(XName.Get("int_salesman_out", "")).Value
+                    Dim tmpSalesmanOut As String = myRow.Descendants(XName.Get("int_salesman_out", "")).Value
 
-                    Dim arno2 As String = "Item"
+                    Dim lineType As String = "Item"
                     TypeArticleNo = tmpArticleNo
                     If myRow.Descendants(XName.Get("str_category", "")).Value = "Arbetstid" Then
-                        arno2 = "Resource"
-                        TypeArticleNo = tmpSalesmanFunc2
+                        lineType = "Resource"
+                        TypeArticleNo = tmpSalesmanOut
                     End If
 
                     tmpLine = New TimeTransactionJobJournalLine With {
@@ -450,7 +450,7 @@ Namespace Dynamics.Nav.Actions
                             .ProjectNo = tmpProject,
                             .PostingDate = Left(Now().Date, 10),
                             .DocumentNo = tmpDocumentNo,
-                            .Type = arno2,
+                            .Type = lineType,
                             .No = TypeArticleNo,
                             .Quantity = $"{qty}",
                             .UnitCost = UnitCost,
