@@ -44,27 +44,27 @@ namespace ZalsaLio.ExternalSync.MicrosoftEntra
         {
             try {
 
-                var request = new MessageLogger("MicrosoftEntra.UsersSync");
+                var log = new MessageLogger("MicrosoftEntra.UsersSync");
                 var anyChanges = false;
 
-                using (var r = request.Section("SyncUsers"))
+                using (var r = log.Section("SyncUsers"))
                 {
                     anyChanges |= SyncUsers(r).GetAwaiter().GetResult();
                 }
 
-                using (var r = request.Section("SyncManagers"))
+                using (var r = log.Section("SyncManagers"))
                 {
                     // SyncManagers has no per-row catch, so a failing repository call here stops
                     // the run before groups are synced.
                     anyChanges |= SyncManagers(r, default).GetAwaiter().GetResult();
                 }
 
-                using (var r = request.Section("SyncGroups"))
+                using (var r = log.Section("SyncGroups"))
                 {
                     anyChanges |= SyncGroups(r, default).GetAwaiter().GetResult();
                 }
 
-                var message = request.Format();
+                var message = log.Format();
                 logger.LogInformation(@"{message}", message);
 
                 return Completed(anyChanges); ;

@@ -604,7 +604,7 @@ namespace ZalsaLio.ExternalSync.Upsales.Import {
                 return description.Truncate(50);
             }
 
-            var rightInput = description.Substring(0, lastIndex);
+            var leftSide = description.Substring(0, lastIndex);
             var rightSide = description.Substring(lastIndex);
 
             // If the text from the last dash does not match the pattern, it is not treated as a
@@ -616,7 +616,7 @@ namespace ZalsaLio.ExternalSync.Upsales.Import {
             // A description of 50 characters or more that ends in a dash suffix keeps the suffix
             // whole and shortens only the text before it. For example, 60 characters ending in "-
             // 1234" (6 characters) become the first 44 characters plus "- 1234", exactly 50.
-            return rightInput.Substring(0, 50 - rightSide.Length) + rightSide;
+            return leftSide.Substring(0, 50 - rightSide.Length) + rightSide;
         }
 
         private static int GetNextProject2(Entities db, List<meta_setting> settings, int project0, int project1) {

@@ -7,10 +7,10 @@ namespace ZalsaLio.Core.Types.DecryptedString
 
         public string DecryptedValue => _decryption.Decrypt(_value);
 
-        public DecryptedString(string value, IDecryption encryption = null)
+        public DecryptedString(string value, IDecryption decryption = null)
         {
             _value = value;
-            _decryption = encryption ?? Decryption.None;
+            _decryption = decryption ?? Decryption.None;
         }
     }
 }
