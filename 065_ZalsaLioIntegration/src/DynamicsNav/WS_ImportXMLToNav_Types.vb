@@ -1,7 +1,7 @@
 Namespace DynamicsNav
 ''' <summary>
 ''' Request and reply bodies of WS_ImportXMLToNav_Port: each Post*Xml operation takes the XML
-''' text as txtXml and answers with return_value (see Export.MakeSoupXml and the reply parsing
+''' text as txtXml and answers with return_value (see Export.MakeSoapXml and the reply parsing
 ''' in the callers). get_IsSingleInstance takes nothing.
 ''' </summary>
 Public Class NavXmlRequest

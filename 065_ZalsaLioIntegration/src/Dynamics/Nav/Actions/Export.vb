@@ -71,7 +71,7 @@ Namespace Dynamics.Nav.Actions
         ''' element name, so it must be a valid XML name matching a codeunit operation. The ws
         ''' namespace must match the one in the SOAPAction header.
         ''' </summary>
-        Private Function MakeSoupXml(xmlData As String, soapaction As String) As String
+        Private Function MakeSoapXml(xmlData As String, soapaction As String) As String
             Dim xmlEnvelope As String =
                     "<?xml version=""1.0"" encoding=""utf-8""?>" &
                     "<soapenv:Envelope xmlns:soapenv=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:ws=""urn:microsoft-dynamics-schemas/codeunit/WS_ImportXMLToNav"">" &
@@ -98,7 +98,7 @@ Namespace Dynamics.Nav.Actions
                 ' building the HttpClientHandler.
                 Dim credentials As New NetworkCredential(UserName, Password)
 
-                Dim soup As String = MakeSoupXml(EscapeXml(xmlData), soapaction)
+                Dim soapXml As String = MakeSoapXml(EscapeXml(xmlData), soapaction)
 
                 Dim request As WebRequest
                 request = WebRequest.CreateHttp(url)
@@ -108,17 +108,17 @@ Namespace Dynamics.Nav.Actions
                 request.Headers.Add("SOAPAction",
                                     $"urn:microsoft-dynamics-schemas/codeunit/WS_ImportXMLToNav:{soapaction}")
                 request.ContentType = "text/xml; charset=utf-8"
-                request.ContentLength = soup.Length
+                request.ContentLength = soapXml.Length
                 ' Content length must be the UTF-8 byte count, not the character count. Each å, ä
                 ' or ö takes two bytes, so "Försäkring" is 10 characters but 12 bytes. A length
                 ' that differs from the bytes written makes the request fail.
-                request.ContentLength = encoding.GetBytes(soup).Length
+                request.ContentLength = encoding.GetBytes(soapXml).Length
                 request.Method = "POST"
 
                 Dim dataStream As Stream = request.GetRequestStream()
                 ' Writes exactly ContentLength bytes, so the array written must be the same
                 ' encoding of the same envelope that set the length.
-                dataStream.Write(encoding.GetBytes(soup), 0, request.ContentLength)
+                dataStream.Write(encoding.GetBytes(soapXml), 0, request.ContentLength)
                 dataStream.Close()
 
                 ' Set before GetResponse, so the 5-minute limit (300000 ms) covers the wait for

@@ -23,11 +23,11 @@ namespace ZalsaLio.ExternalSync.Edi.Suppliers.LindAb.EdiNote
         {
             edi = null;
             // remove all line breaks
-            var editFactString = input
+            var ediFactString = input
                 .Replace("\r\n", string.Empty)
                 .Replace("\n", string.Empty)
                 .Replace("\r", string.Empty);
-            var inputSuccess = EdiFactReader.TryCreateReader(editFactString, out var reader);
+            var inputSuccess = EdiFactReader.TryCreateReader(ediFactString, out var reader);
             if (!inputSuccess)
             {
                 return false;

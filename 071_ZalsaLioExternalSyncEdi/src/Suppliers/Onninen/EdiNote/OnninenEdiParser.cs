@@ -23,12 +23,12 @@ namespace ZalsaLio.ExternalSync.Edi.Suppliers.Onninen.EdiNote
         {
             edi = null;
             // remove all line breaks, since Onninen do not follow the standard around this
-            var editFactString = input
+            var ediFactString = input
                 .Replace("\r\n", string.Empty)
                 .Replace("\n", string.Empty)
                 .Replace("\r", string.Empty);
             // Returns false, with edi left null, when the text cannot be read as EDIFACT.
-            var inputSuccess = EdiFactReader.TryCreateReader(editFactString, out var reader);
+            var inputSuccess = EdiFactReader.TryCreateReader(ediFactString, out var reader);
             if (!inputSuccess)
             {
                 return false;
