@@ -49,7 +49,7 @@ namespace ZalsaLio.Core.SharedKernel.Tests
 
             Assert.IsType<ProjectReferenceSegmentsParser>(strategy.Create(ReferenceType.Project));
             Assert.True(strategy.Create(ReferenceType.Unknown).TryParse("7", out var segments));
-            Assert.Equal(8, ((IProjectSegments)segments).Project1);
+            Assert.Equal(8, segments.Project1);
         }
     }
 }

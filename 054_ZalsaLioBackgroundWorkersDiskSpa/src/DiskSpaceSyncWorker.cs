@@ -16,7 +16,7 @@ namespace ZalsaLio.BackgroundWorkers.DiskSpace
 		private readonly IDiskspaceService _diskSpaceService;
 
 		public DiskSpaceSyncWorker(ILogger<DiskSpaceSyncWorker> logger, IDiskspaceService diskSpaceService) :
-			base(logger, (CultureInfo)null)
+			base(logger, null)
 		{
 			this._diskSpaceService = diskSpaceService;
 		}

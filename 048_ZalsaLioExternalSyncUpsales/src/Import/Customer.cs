@@ -177,7 +177,7 @@ namespace ZalsaLio.ExternalSync.Upsales.Import
                 anyUpdates = true;
                 
                 //Update or new
-                var customer = lstCustomers.FirstOrDefault(x => x.str_no == account.id.ToString()) ?? ((ImportedCustomer)Mapping.MapToDbObject(new ImportedCustomer(), account));
+                var customer = lstCustomers.FirstOrDefault(x => x.str_no == account.id.ToString()) ?? Mapping.MapToDbObject(new ImportedCustomer(), account);
 
                 customer.str_corporateno = GetCustomValue(account.custom, AccountCustomFieldType.Orgnumber, string.Empty).Truncate(15);
                 // The org-number custom field wins, and account.orgNo is used only when that field

@@ -19,7 +19,7 @@ namespace ZalsaLio.EntityFramework.Mapping
         {
             foreach (var property in model.GetType().GetProperties())
             {
-                var mapToAttribute = (MapToAttribute)Attribute.GetCustomAttributes(property, typeof(MapToAttribute), false).Cast<MapToAttribute>().FirstOrDefault();
+                var mapToAttribute = Attribute.GetCustomAttributes(property, typeof(MapToAttribute), false).Cast<MapToAttribute>().FirstOrDefault();
                 if (mapToAttribute != null)
                 {
                     var dbProp = dbObject.GetType().GetProperty(mapToAttribute.Property);

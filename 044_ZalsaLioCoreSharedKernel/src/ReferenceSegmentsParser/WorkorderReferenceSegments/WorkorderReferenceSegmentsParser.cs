@@ -44,19 +44,18 @@ namespace ZalsaLio.Core.SharedKernel.ReferenceSegmentsParser.WorkorderReferenceS
         }
 
         /// <summary>
-        /// The project getters cast the wrapped segments to IProjectSegments. The object the
-        /// repository returns must implement that interface, or the getters throw
-        /// InvalidCastException.
+        /// The project getters read the wrapped segments, whose type IReferenceSegments already
+        /// includes IProjectSegments.
         /// </summary>
         public class WorkorderSegmentsReferenceResult : IReferenceSegments, IProjectSegments
         {
             private readonly IReferenceSegments _referenceSegments;
             
-            public int Project0 => ((IProjectSegments)_referenceSegments).Project0;
+            public int Project0 => _referenceSegments.Project0;
 
-            public int Project1 => ((IProjectSegments)_referenceSegments).Project1;
+            public int Project1 => _referenceSegments.Project1;
 
-            public int Project2 => ((IProjectSegments)_referenceSegments).Project2;
+            public int Project2 => _referenceSegments.Project2;
 
             public int? WorkorderId => _referenceSegments.WorkorderId;
 

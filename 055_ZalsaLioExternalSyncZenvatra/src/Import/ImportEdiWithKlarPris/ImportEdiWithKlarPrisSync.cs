@@ -191,7 +191,7 @@ namespace ZalsaLio.ExternalSync.Zenvatra.Import.ImportEdiWithKlarPris
                 hasDoneAnyChanges = true;
             }
 
-            return Completed(hasDoneAnyChanges, (Action<ExternalSyncResultBuilder>)null);
+            return Completed(hasDoneAnyChanges, null);
         }
 
         private string ReadFileContent(string filename)
