@@ -94,8 +94,7 @@ namespace ZalsaLio.ExternalSync.Melroro.ValbeTra
                 return string.Empty;
             }
 
-            var concat = " AND " + string.Join(" AND ", queriesSource);
-            return concat;
+            return " AND " + string.Join(" AND ", queriesSource);
         }
     }
 }

@@ -89,9 +89,7 @@ namespace Evdatix
             var responseJson = await response.Content.ReadAsStringAsync();
             // An empty Tur throws ArgumentOutOfRangeException, and a missing Tur throws
             // NullReferenceException.
-            var result = JsonSerializer.Deserialize<EvdatixResponse>(responseJson).Tur[0];
- 
-            return result;
+            return JsonSerializer.Deserialize<EvdatixResponse>(responseJson).Tur[0];
         }
  
         /// <summary>

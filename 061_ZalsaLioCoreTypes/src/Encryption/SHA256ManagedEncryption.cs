@@ -11,9 +11,7 @@ namespace ZalsaLio.Core.Types.Encryption
         {
             SHA256Managed crypt = new SHA256Managed();
             string hash = String.Empty;
-            var result = crypt.ComputeHash(Encoding.Default.GetBytes(input)).Aggregate(hash, (current, theByte) => current + theByte.ToString("x2"));
-
-            return result;
+            return crypt.ComputeHash(Encoding.Default.GetBytes(input)).Aggregate(hash, (current, theByte) => current + theByte.ToString("x2"));
         }
 
     }

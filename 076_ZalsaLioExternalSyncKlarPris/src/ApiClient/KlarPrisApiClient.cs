@@ -39,9 +39,7 @@ namespace ZalsaLio.ExternalSync.KlarPris.ApiClient
                 var content = await response.Content.ReadAsStringAsync();
                 // Expects a JSON array of wholesalers. The body is read only after a success
                 // status.
-                var wholesalers = JsonConvert.DeserializeObject<IEnumerable<CustomerWholeSaler>>(content);
-
-                return wholesalers;
+                return JsonConvert.DeserializeObject<IEnumerable<CustomerWholeSaler>>(content);
             }
         }
     }

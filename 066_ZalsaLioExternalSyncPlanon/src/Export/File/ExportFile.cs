@@ -140,12 +140,10 @@ namespace ZalsaLio.ExternalSync.Planon.Export.File
         /// </summary>
         private Endpoint PlanonWorkorderEndpoint(string workorderNumber)
         {
-            var endpoint = new Endpoint(_config.Url, "PlanonSuppliers/orders")
+            return new Endpoint(_config.Url, "PlanonSuppliers/orders")
             {
                 WorkorderNumber = workorderNumber
             };
-
-            return endpoint;
         }
 
         private async Task<List<FileInfoResponse>> GetMelroroWorkorderFiles(IExternalWorkorderUpdatesModelResult workorder)

@@ -39,10 +39,8 @@ namespace ZalsaLio.ExternalSync.SympaHr.Imports.Employee
 				if (!string.IsNullOrEmpty(_syncConfig.Parameter7))
 				{
 					// Trim also strips the '\r' of CRLF lines, so "1\r\n2" gives 1 and 2.
-					var numbers = Regex.Split(_syncConfig.Parameter7, "[,\n]")
+					return Regex.Split(_syncConfig.Parameter7, "[,\n]")
 						.Select(x => x.Trim().ToLong()).ToList();
-
-					return numbers;
 				}
 
 				return Enumerable.Empty<long>();

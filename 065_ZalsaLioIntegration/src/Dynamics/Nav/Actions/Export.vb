@@ -72,7 +72,7 @@ Namespace Dynamics.Nav.Actions
         ''' namespace must match the one in the SOAPAction header.
         ''' </summary>
         Private Function MakeSoapXml(xmlData As String, soapaction As String) As String
-            Dim xmlEnvelope As String =
+            Return _
                     "<?xml version=""1.0"" encoding=""utf-8""?>" &
                     "<soapenv:Envelope xmlns:soapenv=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:ws=""urn:microsoft-dynamics-schemas/codeunit/WS_ImportXMLToNav"">" &
                         "<soapenv:Body>" &
@@ -81,7 +81,6 @@ Namespace Dynamics.Nav.Actions
                             $"</ws:{soapaction}>" &
                         "</soapenv:Body>" &
                     "</soapenv:Envelope>"
-            Return xmlEnvelope
         End Function
 
 
