@@ -58,8 +58,8 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                         // With 100 or more new articles, only 100 are added and time_sync is left
                         // as is. For example, with 130 new articles, 100 are added now and the
                         // rest on later runs.
-                        exitProperly = comparer.Added.Count < 100;
-                        foreach (var entry in comparer.Added.Take(100))
+                        exitProperly = comparer.Added.Count < GlobalSettings.BATCH;
+                        foreach (var entry in comparer.Added.Take(GlobalSettings.BATCH))
                         {
                             var imported_article = Mapping.MapToDbObject(new EntityFramework.ImportedArticle(), entry);
                             imported_article.int_company = syncConfig.int_company;
@@ -68,8 +68,8 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                         #endregion Add
 
                         #region Change
-                        exitProperly = exitProperly && comparer.Changes.Count < 100;
-                        foreach (var change in comparer.Changes.Take(100))
+                        exitProperly = exitProperly && comparer.Changes.Count < GlobalSettings.BATCH;
+                        foreach (var change in comparer.Changes.Take(GlobalSettings.BATCH))
                         {
                             Mapping.MapToDbObject(change.DbObject, change.Model);
                         }

@@ -80,9 +80,9 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
 
                         // Example: 250 added records gives false. 100 are inserted and the other
                         // 150 still show up as added next run, because the sync time is not moved.
-                        allSynced = customerCompareResult.Added.Count < 100; // we sync only 100 at a time allthough on next sync time its the same
+                        allSynced = customerCompareResult.Added.Count < GlobalSettings.BATCH; // we sync only 100 at a time allthough on next sync time its the same
 
-                        foreach (ZalsaLio.ExternalSync.Agresso.Import.Models.Customer newCustomer in customerCompareResult.Added.Take(100))
+                        foreach (ZalsaLio.ExternalSync.Agresso.Import.Models.Customer newCustomer in customerCompareResult.Added.Take(GlobalSettings.BATCH))
                         {
                             // A row that fails Validate is logged and skipped instead of failing
                             // the whole batch.
@@ -104,11 +104,11 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                         }
 
                         /* update existing customers */
-                        allSynced = allSynced && customerCompareResult.Changes.Count < 100; // we sync only 100 at a time allthough on next sync time its the same
+                        allSynced = allSynced && customerCompareResult.Changes.Count < GlobalSettings.BATCH; // we sync only 100 at a time allthough on next sync time its the same
                         // Each change is mapped onto the tracked stored row, so the SaveChanges
                         // call below writes it. time_modified is stamped only when Validate
                         // passes.
-                        foreach (CompareChange<ImportedCustomer, ZalsaLio.ExternalSync.Agresso.Import.Models.Customer> customerChange in customerCompareResult.Changes.Take(100))
+                        foreach (CompareChange<ImportedCustomer, ZalsaLio.ExternalSync.Agresso.Import.Models.Customer> customerChange in customerCompareResult.Changes.Take(GlobalSettings.BATCH))
                         {
                             Mapping.MapToDbObject<ImportedCustomer>(customerChange.DbObject, customerChange.Model);
                             if (Validate(customerChange.DbObject))

@@ -60,8 +60,8 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                         modified = true;
 
                         #region Add
-                        exitProperly = comparer.Added.Count < 100;
-                        foreach (var entry in comparer.Added.Take(100))
+                        exitProperly = comparer.Added.Count < GlobalSettings.BATCH;
+                        foreach (var entry in comparer.Added.Take(GlobalSettings.BATCH))
                         {
                             var imported_price = Mapping.MapToDbObject(new imported_price(), entry);
 
@@ -78,8 +78,8 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                         // If either list reaches 100, exitProperly stays false. Then time_sync
                         // does not move, and the next run reprocesses the same window to work
                         // through the backlog.
-                        exitProperly = exitProperly && comparer.Changes.Count < 100;
-                        foreach (var change in comparer.Changes.Take(100))
+                        exitProperly = exitProperly && comparer.Changes.Count < GlobalSettings.BATCH;
+                        foreach (var change in comparer.Changes.Take(GlobalSettings.BATCH))
                         {
                             Mapping.MapToDbObject(change.DbObject, change.Model);
                         }

@@ -71,9 +71,9 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                         // Example: 100 added gives false, because the limit check is strictly
                         // below 100. The sync time then waits for a later run with a smaller
                         // backlog.
-                        allSynced = projectCompareResult.Added.Count < 100; // we sync only 100 at a time allthough on next sync time its the same
+                        allSynced = projectCompareResult.Added.Count < GlobalSettings.BATCH; // we sync only 100 at a time allthough on next sync time its the same
 
-                        foreach (ZalsaLio.ExternalSync.Agresso.Import.Models.Project newProject in projectCompareResult.Added.Take(100))
+                        foreach (ZalsaLio.ExternalSync.Agresso.Import.Models.Project newProject in projectCompareResult.Added.Take(GlobalSettings.BATCH))
                         {
                             imported_project importedProject = Mapping.MapToDbObject<imported_project>(new imported_project(), newProject);
                             importedProject.int_company = syncConfig.int_company;
@@ -83,8 +83,8 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                         }
 
                         /* update existing projects */
-                        allSynced = allSynced && projectCompareResult.Changes.Count < 100; // we sync only 100 at a time allthough on next sync time its the same
-                        foreach (CompareChange<imported_project, ZalsaLio.ExternalSync.Agresso.Import.Models.Project> projectChange in projectCompareResult.Changes.Take(100))
+                        allSynced = allSynced && projectCompareResult.Changes.Count < GlobalSettings.BATCH; // we sync only 100 at a time allthough on next sync time its the same
+                        foreach (CompareChange<imported_project, ZalsaLio.ExternalSync.Agresso.Import.Models.Project> projectChange in projectCompareResult.Changes.Take(GlobalSettings.BATCH))
                         {
                             Mapping.MapToDbObject<imported_project>(projectChange.DbObject, projectChange.Model);
                             projectChange.DbObject.time_modified = DateTime.Now;

@@ -62,8 +62,8 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                         // This is true only when all new rows fit in this run. With 250 new rows,
                         // 100 are handled and time_sync stays put, so the next run reads the same
                         // window and picks up the rest.
-                        exitProperly = comparer.Added.Count < 100;
-						foreach (var entry in comparer.Added.Take(100))
+                        exitProperly = comparer.Added.Count < GlobalSettings.BATCH;
+						foreach (var entry in comparer.Added.Take(GlobalSettings.BATCH))
                         {
                             var imported_supplier = Mapping.MapToDbObject(new imported_supplier(), entry);
 
@@ -94,8 +94,8 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
 
                         #region Change
 
-                        exitProperly = exitProperly && comparer.Changes.Count < 100;
-                        foreach (var change in comparer.Changes.Take(100))
+                        exitProperly = exitProperly && comparer.Changes.Count < GlobalSettings.BATCH;
+                        foreach (var change in comparer.Changes.Take(GlobalSettings.BATCH))
                         {
                             Mapping.MapToDbObject(change.DbObject, change.Model);
                             change.DbObject.time_modified = DateTime.Now;
