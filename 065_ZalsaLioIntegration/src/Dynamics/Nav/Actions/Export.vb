@@ -71,8 +71,8 @@ Namespace Dynamics.Nav.Actions
         ''' element name, so it must be a valid XML name matching a codeunit operation. The ws
         ''' namespace must match the one in the SOAPAction header.
         ''' </summary>
-        Private Function MakeSoupXml(xmlData As String, soapaction As String) As String
-            Dim xmlEnvelope As String =
+        Private Function MakeSoapXml(xmlData As String, soapaction As String) As String
+            Return _
                     "<?xml version=""1.0"" encoding=""utf-8""?>" &
                     "<soapenv:Envelope xmlns:soapenv=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:ws=""urn:microsoft-dynamics-schemas/codeunit/WS_ImportXMLToNav"">" &
                         "<soapenv:Body>" &
@@ -81,7 +81,6 @@ Namespace Dynamics.Nav.Actions
                             $"</ws:{soapaction}>" &
                         "</soapenv:Body>" &
                     "</soapenv:Envelope>"
-            Return xmlEnvelope
         End Function
 
 
@@ -98,7 +97,7 @@ Namespace Dynamics.Nav.Actions
                 ' building the HttpClientHandler.
                 Dim credentials As New NetworkCredential(UserName, Password)
 
-                Dim soup As String = MakeSoupXml(EscapeXml(xmlData), soapaction)
+                Dim soapXml As String = MakeSoapXml(EscapeXml(xmlData), soapaction)
 
                 Dim request As WebRequest
                 request = WebRequest.CreateHttp(url)
@@ -108,17 +107,17 @@ Namespace Dynamics.Nav.Actions
                 request.Headers.Add("SOAPAction",
                                     $"urn:microsoft-dynamics-schemas/codeunit/WS_ImportXMLToNav:{soapaction}")
                 request.ContentType = "text/xml; charset=utf-8"
-                request.ContentLength = soup.Length
+                request.ContentLength = soapXml.Length
                 ' Content length must be the UTF-8 byte count, not the character count. Each å, ä
                 ' or ö takes two bytes, so "Försäkring" is 10 characters but 12 bytes. A length
                 ' that differs from the bytes written makes the request fail.
-                request.ContentLength = encoding.GetBytes(soup).Length
+                request.ContentLength = encoding.GetBytes(soapXml).Length
                 request.Method = "POST"
 
                 Dim dataStream As Stream = request.GetRequestStream()
                 ' Writes exactly ContentLength bytes, so the array written must be the same
                 ' encoding of the same envelope that set the length.
-                dataStream.Write(encoding.GetBytes(soup), 0, request.ContentLength)
+                dataStream.Write(encoding.GetBytes(soapXml), 0, request.ContentLength)
                 dataStream.Close()
 
                 ' Set before GetResponse, so the 5-minute limit (300000 ms) covers the wait for
@@ -222,10 +221,10 @@ Namespace Dynamics.Nav.Actions
                 tmpArticleNo = myRow.str_article_no
                 Dim tmpLineAmount As Double = Double.Parse(myRow.dec_price) * qty
 
-                Dim arno2 As String = "Item"
+                Dim lineType As String = "Item"
                 TypeArticleNo = tmpArticleNo
                 If myRow.str_category = "Arbetstid" Then
-                    arno2 = "Resource"
+                    lineType = "Resource"
                     TypeArticleNo = tmpManager
                 End If
 
@@ -236,7 +235,7 @@ Namespace Dynamics.Nav.Actions
                         .ProjectNo = tmpProject,
                         .PostingDate = Left(Now.Date, 10),
                         .DocumentNo = tmpDocumentNo,
-                        .Type = arno2,
+                        .Type = lineType,
                         .No = TypeArticleNo,
                         .Description = Left(syncObj.str_description, 50),
                         .Quantity = $"{qty}",
@@ -337,12 +336,12 @@ Namespace Dynamics.Nav.Actions
                         tmpLineAmount = 0
                     End If
 
-                    Dim arno2 As String = "Item"
+                    Dim lineType As String = "Item"
                     TypeArticleNo = tmpArticleNo
                     ' Work-time rows post as a Resource under the salesman number. ResourceGroupNo
                     ' still carries the article number.
                     If myRow.Descendants(XName.Get("str_category", "")).Value = "Arbetstid" Then
-                        arno2 = "Resource"
+                        lineType = "Resource"
                         TypeArticleNo = tmpManager
                     End If
 
@@ -353,7 +352,7 @@ Namespace Dynamics.Nav.Actions
                             .ProjectNo = tmpProject,
                             .PostingDate = Left(Now().Date, 10),
                             .DocumentNo = tmpDocumentNo,
-                            .Type = arno2,
+                            .Type = lineType,
                             .No = TypeArticleNo,
                             .Description = Left(xDoc.Descendants(XName.Get("str_description", "")).Value, 50),
                             .Quantity = $"{qty}",
@@ -434,13 +433,13 @@ Namespace Dynamics.Nav.Actions
                         tmpLineAmount = 0
                     End If
 
-                    Dim tmpSalesmanFunc2 As String = myRow.Descendants(XName.Get("int_salesman_out", "")).Value
+                    Dim tmpSalesmanOut As String = myRow.Descendants(XName.Get("int_salesman_out", "")).Value
 
-                    Dim arno2 As String = "Item"
+                    Dim lineType As String = "Item"
                     TypeArticleNo = tmpArticleNo
                     If myRow.Descendants(XName.Get("str_category", "")).Value = "Arbetstid" Then
-                        arno2 = "Resource"
-                        TypeArticleNo = tmpSalesmanFunc2
+                        lineType = "Resource"
+                        TypeArticleNo = tmpSalesmanOut
                     End If
 
                     tmpLine = New TimeTransactionJobJournalLine With {
@@ -450,7 +449,7 @@ Namespace Dynamics.Nav.Actions
                             .ProjectNo = tmpProject,
                             .PostingDate = Left(Now().Date, 10),
                             .DocumentNo = tmpDocumentNo,
-                            .Type = arno2,
+                            .Type = lineType,
                             .No = TypeArticleNo,
                             .Quantity = $"{qty}",
                             .UnitCost = UnitCost,
