@@ -1,5 +1,5 @@
 -- Schema of the product's SQL Server database (T-SQL, schema dbo). Tables: the EF6 model of
--- 062_ZalsaLioEntityFramework (entity class name or [Table] name, mapped columns, EF's column types and
+-- ZalsaLioEntityFramework (entity class name or [Table] name, mapped columns, EF's column types and
 -- keys), widened by the columns the raw SQL of the C# and VB parts reads and writes; then the tables only
 -- the raw SQL uses; then the views. Seed rows a run needs are not here: see stubs/SqlServer/seed.sql.
 -- external_sync maps [int_writebackid ] with a trailing space, as ExternalSync.cs does; SQL Server ignores
