@@ -2,7 +2,7 @@
 // (001). None of this is part of the product. POST /a1/sms (one-way), /a1/conversations (two-way: token, reply_url) and
 // /a1/calls (from, to, voice_start, whenhangup, timeout) are form posts with Basic credentials; each is kept in "sms",
 // "conversations" or "calls" with its fields, a new id, its time and direction, and answered with that record, keyed
-// as the workers read it (Id, Created, From, To, Direction, ...: 001 reads them case-sensitively). A post without
+// as the workers read it (Id, Created, From, To, Direction, ...). A post without
 // credentials gets 401, one whose "to" is not a phone number (+ and digits) 400 with the gateway's message.
 using System.Text.Json.Nodes;
 using System.Text.RegularExpressions;

@@ -72,7 +72,7 @@ namespace ZalsaLio.BackgroundWorkers.PhoneCall.Clients
                     throw new HttpRequestException();
                 }
 
-                sendPhoneCallDtoResult = JsonSerializer.Deserialize<SendPhoneCallDtoResult>(response.Content.ReadAsStringAsync().Result);
+                sendPhoneCallDtoResult = JsonSerializer.Deserialize<SendPhoneCallDtoResult>(response.Content.ReadAsStringAsync().Result, new JsonSerializerOptions { PropertyNameCaseInsensitive = true });
             }
             catch (Exception ex)
             {
