@@ -90,7 +90,7 @@ namespace ZalsaLio.ExternalSync.VismaNet.ApiClient.Import {
         [JsonProperty("cashDiscount")]
         public decimal CashDiscount { get; set; }
 
-        [JsonProperty("discountcashDiscountInCurrencyTotal")]
+        [JsonProperty("cashDiscountInCurrency")]
         public decimal CashDiscountInCurrency { get; set; }
         public string customerRefNumber { get; set; }
         public string invoiceText { get; set; }
