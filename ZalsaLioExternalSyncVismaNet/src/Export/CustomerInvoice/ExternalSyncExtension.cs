@@ -61,7 +61,7 @@ public static class ExternalSyncExtension
         // extension without modifying the original model.
         var subAccountRoot = new XElement(root);
 
-        subAccountRoot.Add(root.Attributes().ToArray());
+        subAccountRoot.ReplaceAttributes(root.Attributes().ToArray());
 
         var isDeductionOfVat = root.Element("int_buildservice")?.Value == "1";
         
