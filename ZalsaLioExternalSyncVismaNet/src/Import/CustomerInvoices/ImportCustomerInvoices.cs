@@ -72,8 +72,9 @@ namespace ZalsaLio.ExternalSync.VismaNet.Import.CustomerInvoices
                     // Lines are grouped by project segment value and summed per group. For
                     // example, lines of 100 and 50 on project A and 30 on project B give two rows,
                     // 150 and 30.
-                    foreach (var invLinesGroup in customerInvoice.invoiceLines.GroupBy(invoiceLine => invoiceLine.SubAccount.Segments?.First(x => x.segmentId == _config.ProjectNumberSegmentId).segmentValue))
+                    foreach (var invLinesGroup in customerInvoice.invoiceLines.GroupBy(invoiceLine => invoiceLine.SubAccount.Segments?.FirstOrDefault(x => x.segmentId == _config.ProjectNumberSegmentId)?.segmentValue))
                     {
+                        if (invLinesGroup.Key == null) continue;
                         var invoiceLines = invLinesGroup.First();
                         var invoiceLinesSum = invLinesGroup.Sum(p => p.Amount);
                         var projectNumber = invoiceLines.SubAccount.Segments.First(x => x.segmentId == _config.ProjectNumberSegmentId).segmentValue;
@@ -110,8 +111,9 @@ namespace ZalsaLio.ExternalSync.VismaNet.Import.CustomerInvoices
             {
                 if (creditNote.lines.Any(line => line.SubAccount.Segments?.Any(seg => seg.segmentId == _config.ProjectNumberSegmentId && !string.IsNullOrWhiteSpace(seg.segmentValue)) ?? false))
                 {
-                    foreach (var invLinesGroup in creditNote.lines.GroupBy(invoiceLine => invoiceLine.SubAccount.Segments?.First(x => x.segmentId == _config.ProjectNumberSegmentId).segmentValue))
+                    foreach (var invLinesGroup in creditNote.lines.GroupBy(invoiceLine => invoiceLine.SubAccount.Segments?.FirstOrDefault(x => x.segmentId == _config.ProjectNumberSegmentId)?.segmentValue))
                     {
+                        if (invLinesGroup.Key == null) continue;
                         var invoiceLines = invLinesGroup.First();
                         var invoiceLinesSum = invLinesGroup.Sum(p => p.Amount);
                         var projectNumber = invoiceLines.SubAccount.Segments.First(x => x.segmentId == _config.ProjectNumberSegmentId).segmentValue;
