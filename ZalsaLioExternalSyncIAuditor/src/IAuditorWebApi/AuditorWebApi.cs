@@ -26,7 +26,7 @@ namespace ZalsaLio.ExternalSync.IAuditor.IAuditorWebApi
 
         /// <summary>
         /// Returns the actions that are in progress or to do and were created at or after
-        /// fetchFrom. It keeps paging until the reported total is reached.
+        /// fetchFrom. It keeps paging until the reported total is reached or a page comes back empty.
         /// </summary>
         public IEnumerable<ActionDto> GetActionList(DateTime fetchFrom)
         {
@@ -68,6 +68,10 @@ namespace ZalsaLio.ExternalSync.IAuditor.IAuditorWebApi
                 var result = GetActions("tasks/v1/actions/list", query);
                 total = result.Total;
                 actions.AddRange(result.Actions);
+                if (result.Actions.Count == 0)
+                {
+                    break;
+                }
                 query.Offset += result.Actions.Count;
             }
             while (query.Offset < total);
