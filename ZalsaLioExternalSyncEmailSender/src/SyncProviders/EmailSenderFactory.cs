@@ -82,7 +82,7 @@ public class EmailSender : ISyncProvider
                 emailBuilder.AddParagraph(paragraph);
             }
             
-            foreach (var attachmentUrl in AttachmentUrls!)
+            foreach (var attachmentUrl in AttachmentUrls ?? Enumerable.Empty<string>())
             {
                 var downloadResult = fileDownloader.Download(attachmentUrl);
      
@@ -143,7 +143,7 @@ public class EmailSender : ISyncProvider
                 db.SaveChanges();
             }
             
-            foreach (var cc in Cc!)
+            foreach (var cc in Cc ?? Enumerable.Empty<string>())
             {
                 var receiver = new ZalsaLio.EntityFramework.email_log_receiver
                 {
