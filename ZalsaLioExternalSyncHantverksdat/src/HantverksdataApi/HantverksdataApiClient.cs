@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using System.Collections.Specialized;
+using System.Globalization;
 using System.Net;
 using System.Text.Json;
 using ZalsaLio.ExternalSync.Hantverksdata.Imports.Workorder;
@@ -51,12 +52,12 @@ namespace ZalsaLio.ExternalSync.Hantverksdata.HantverksdataApi
         {
             try
             {
-                // The body is read as a string and parsed here; fetchFrom is formatted with the
-                // current culture's default date format.
+                // The body is read as a string and parsed here; fetchFrom is formatted as a
+                // sortable date and time, independent of the current culture.
                 var context = GetData<string>(
                     new GetRequestByNameValueCollection("api/v1/Orders/basicOrderInfo", _authorization, new NameValueCollection()
                     {
-                        { "updatedAfterDateTime", $"{fetchFrom}" }
+                        { "updatedAfterDateTime", fetchFrom.ToString("s", CultureInfo.InvariantCulture) }
                     }));
 
                 return JsonSerializer.Deserialize<List<ImportedWorkorderDto>>(context);
