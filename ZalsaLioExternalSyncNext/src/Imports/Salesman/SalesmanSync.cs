@@ -36,13 +36,13 @@ namespace ZalsaLio.ExternalSync.Next.Imports.Salesman
         public override IExternalSyncResult Run()
         {
             // Blank emails are dropped. An email is kept only if every user sharing it changed
-            // after FetchFrom. Sorting on Active puts false first, so an inactive user wins: for
-            // an active and an inactive user with the same email, the inactive one is imported.
+            // after FetchFrom. Sorting on Active descending puts true first, so an active user wins: for
+            // an active and an inactive user with the same email, the active one is imported.
             var salesmen = _nextApi
                 .GetSalesmen(_config.FetchFrom)
                 .Where(x => !string.IsNullOrEmpty(x.Email))
                 .GroupBy(x => x.Email).Where(x => x.All(y => y.Changed > _config.FetchFrom))
-                .Select(x => x.OrderBy(z => z.Active).FirstOrDefault()).ToList();
+                .Select(x => x.OrderByDescending(z => z.Active).FirstOrDefault()).ToList();
             var skipped = 0;
             var duplicates = 0;
             foreach (var salesman in salesmen)
