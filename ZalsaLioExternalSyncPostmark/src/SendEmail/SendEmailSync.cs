@@ -12,8 +12,8 @@ using EmailReceiverTypeEnum = ZalsaLio.Core.Types.Enums.EmailLogReceiverType;
 namespace ZalsaLio.ExternalSync.Postmark.SendEmail
 {
     /// <summary>
-    /// Sends every Waiting receiver's e-mail. All status changes in a run are written by the single
-    /// SaveChanges at the end.
+    /// Sends every Waiting receiver's e-mail. The status changes of each e-mail are written by a
+    /// SaveChanges right after that e-mail is handled.
     /// </summary>
     public class SendEmailSync : ISync
     {
@@ -119,11 +119,11 @@ namespace ZalsaLio.ExternalSync.Postmark.SendEmail
                         }
 
                         entities.Entry(email).State = System.Data.Entity.EntityState.Modified;
+                        entities.SaveChanges();
                     }
 
-                    // If this save fails, or an exception escapes the loop before it (an
-                    // attachment, say), no status is stored. Mails already accepted by the service
-                    // then stay Waiting and are sent again on the next run.
+                    // Each e-mail's status is already stored inside the loop, so mails accepted by
+                    // the service earlier in the run keep their status if a later step fails.
                     entities.SaveChanges();
                 }
             }
