@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Net.Http;
 using System.Net.Http.Headers;
+using System.Threading;
 using System.Threading.Tasks;
 using Newtonsoft.Json;
 using ZalsaLio.ExternalSync.BL.ApiClient.Interface;
@@ -13,9 +14,11 @@ namespace ZalsaLio.ExternalSync.BL.Authentication.Oauth2
         private readonly IBjornLundenOauth2Credentials _credentials;
         /// <summary>
         /// Static, so every instance in the process shares one cached token and reuses it until
-        /// ExpiresOn passes.
+        /// ExpiresOn passes or other credentials ask for a token.
         /// </summary>
         private static TokenResponse _authentication;
+        private static string _authenticationKey;
+        private static readonly SemaphoreSlim _authenticationLock = new SemaphoreSlim(1, 1);
 
         public OAuth2Authentication(IBjornLundenOauth2Credentials credentials)
         {
@@ -27,15 +30,27 @@ namespace ZalsaLio.ExternalSync.BL.Authentication.Oauth2
             // Set before the token request, so that request also gets the 12-hour limit.
             client.Timeout = TimeSpan.FromHours(12);
 
-            // A token is fetched only when none is cached or its local expiry time has passed.
-            if (_authentication == null || _authentication.ExpiresOn < DateTime.Now)
+            // A token is fetched only when none is cached for these credentials or its local expiry time has passed.
+            var key = _credentials.Authority + "\n" + _credentials.ClientId + "\n" + _credentials.ClientSecret;
+            TokenResponse authentication;
+            await _authenticationLock.WaitAsync();
+            try
             {
-                _authentication = await GetAccessToken(client);
+                if (_authentication == null || _authenticationKey != key || _authentication.ExpiresOn < DateTime.Now)
+                {
+                    _authentication = await GetAccessToken(client);
+                    _authenticationKey = key;
+                }
+                authentication = _authentication;
+            }
+            finally
+            {
+                _authenticationLock.Release();
             }
             
             // Accept and AcceptCharset are cleared before adding so each holds a single value.
             client.DefaultRequestHeaders.Accept.Clear();
-            client.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", _authentication.AccessToken);
+            client.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", authentication.AccessToken);
             client.DefaultRequestHeaders.Accept.Add(new MediaTypeWithQualityHeaderValue("application/json"));
             client.DefaultRequestHeaders.AcceptCharset.Clear();
             client.DefaultRequestHeaders.AcceptCharset.Add(new StringWithQualityHeaderValue("utf-8"));
