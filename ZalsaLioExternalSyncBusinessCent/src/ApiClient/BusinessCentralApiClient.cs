@@ -81,6 +81,10 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.ApiClient
 
                 // Get the data with the retrieved URI
                 response = await client.GetAsync(link.ReadLink);
+
+                if (!response.IsSuccessStatusCode)
+                    throw new BusinessCentralApiException(response.RequestMessage.RequestUri, response);
+
                 return await response.Content.ReadAsByteArrayAsync();
             }
         }
