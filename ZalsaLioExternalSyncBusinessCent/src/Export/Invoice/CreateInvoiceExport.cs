@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
 using System.Xml.Linq;
 using ZalsaLio.Core.Services.Attachment;
@@ -120,13 +121,13 @@ public class CreateInvoiceExport : BaseExport
             {
                 line.TypeOfRow = "A";
                 line.ImportedArticleNumber = item.Element("str_imported_articleno")?.Value;
-                // Values that cannot be parsed become 0, and parsing follows the current culture's
+                // Values that cannot be parsed become 0, and parsing uses the invariant culture's
                 // decimal separator.
-                line.Quantity = decimal.TryParse(item.Element("dec_quantity")?.Value, out var quantity) ? quantity : 0m;
+                line.Quantity = decimal.TryParse(item.Element("dec_quantity")?.Value, NumberStyles.Number, CultureInfo.InvariantCulture, out var quantity) ? quantity : 0m;
                 line.Unit = item.Element("str_unit")?.Value;
-                line.Price = decimal.TryParse(item.Element("dec_price")?.Value, out var price) ? price : 0m;
-                line.PriceSum = decimal.TryParse(item.Element("dec_pricesum")?.Value, out var priceSum) ? priceSum : 0m; 
-                line.Discount = decimal.TryParse(item.Element("dec_discount")?.Value, out var discount) ? discount : 0m;
+                line.Price = decimal.TryParse(item.Element("dec_price")?.Value, NumberStyles.Number, CultureInfo.InvariantCulture, out var price) ? price : 0m;
+                line.PriceSum = decimal.TryParse(item.Element("dec_pricesum")?.Value, NumberStyles.Number, CultureInfo.InvariantCulture, out var priceSum) ? priceSum : 0m; 
+                line.Discount = decimal.TryParse(item.Element("dec_discount")?.Value, NumberStyles.Number, CultureInfo.InvariantCulture, out var discount) ? discount : 0m;
             }
 
             invoice.Lines.Add(line);
