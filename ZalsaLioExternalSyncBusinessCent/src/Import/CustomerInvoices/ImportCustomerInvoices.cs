@@ -110,6 +110,8 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.CustomerInvoices
                                 EntityGuid = invoice.DraftId
                             };
                             break;
+                        default:
+                            continue;
                     }
 
                     // This runs once per project group, so an invoice split over several projects
