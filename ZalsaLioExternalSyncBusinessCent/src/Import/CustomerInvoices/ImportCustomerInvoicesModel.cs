@@ -51,12 +51,12 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.CustomerInvoices
         private static string SetInvoiceType(decimal sum) => Math.Sign(sum) is -1 ? "K" : "F";
 
         /// <summary>
-        /// Only all-digit numbers parse: "10234" gives 10234 and "SI-10234" gives 0, unlike
-        /// ImportPdfModel, which strips letters first. Empty input reaches int.Parse and throws.
+        /// The first run of digits parses: "10234" and "SI-10234" both give 10234, like
+        /// ImportPdfModel, which strips letters first. Input without digits, including empty input, gives 0.
         /// </summary>
         private static int ParseToInt(string input)
         {
-            if (!input.All(char.IsDigit))
+            if (!input.Any(char.IsDigit))
                 return 0;
 
             var value = Regex.Match(input, @"\d+").Value;
