@@ -53,8 +53,8 @@ public class ImportDiscounts : BaseExternalSync
             // Drops rows starting after today or ended before today; an ending date of
             // DateTime.MinValue is treated as open-ended.
             var pricesToRemove = prices.Where(x =>
-                DateTime.Parse(x.StartingDate) > DateTime.Today || (DateTime.Parse(x.EndingDate) < DateTime.Today &&
-                                                          DateTime.Parse(x.EndingDate) != DateTime.MinValue));
+                ParseDateOrMin(x.StartingDate) > DateTime.Today || (ParseDateOrMin(x.EndingDate) < DateTime.Today &&
+                                                          ParseDateOrMin(x.EndingDate) != DateTime.MinValue));
             prices = prices.Except(pricesToRemove).ToList();
         }
 
@@ -69,5 +69,10 @@ public class ImportDiscounts : BaseExternalSync
         
         // Reports results only when at least one row was imported.
         return Completed(hasResults);
+    }
+
+    private static DateTime ParseDateOrMin(string value)
+    {
+        return DateTime.TryParse(value, out var date) ? date : DateTime.MinValue;
     }
 }
