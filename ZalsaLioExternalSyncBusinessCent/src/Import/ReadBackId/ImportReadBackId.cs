@@ -58,12 +58,12 @@ public class ImportReadBackId : BaseExternalSync
             {
                 // Both checks run for every draft; each returns false at once unless the draft has
                 // the matching ObjectType and a Created date.
-                if (!ImportedInvoiceUpdated(draft))
+                if (ImportedInvoiceUpdated(draft))
                 {
                     anyChange = true;
                 }
                 
-                if (!ImportedSupplierInvoiceUpdated(draft))
+                if (ImportedSupplierInvoiceUpdated(draft))
                 {
                     anyChange = true;
                 }
