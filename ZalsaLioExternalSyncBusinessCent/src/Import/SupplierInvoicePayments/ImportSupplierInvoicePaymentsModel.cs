@@ -30,13 +30,13 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.SupplierInvoicePayments
         public int? Reference => null;
         public Guid? Guid => _invoicePayment.Guid;
         /// <summary>
-        /// Accepts only all-digit numbers: "10234" gives 10234 and "PAY-10234" gives 0. An empty
-        /// string passes the digit check and makes int.Parse throw, as do null and numbers beyond
-        /// int range.
+        /// Takes the first run of digits: "10234" and "PAY-10234" both give 10234. A string with
+        /// no digit, including an empty string, gives 0. Null and numbers beyond int range make
+        /// int.Parse throw.
         /// </summary>
         private static int ParseToInt(string input)
         {
-            if (!input.All(char.IsDigit))
+            if (!input.Any(char.IsDigit))
                 return 0;
 
             var value = Regex.Match(input, @"\d+").Value;
