@@ -154,7 +154,7 @@ namespace ZalsaLio.ExternalSync.BriljantAsp
                             rlf.fnr as documentNo, 
                             rlf.dat as invoiceDate, 
                             rle.namn as supplierName, 
-                            rlf.bel as [sum], 
+                            rtr.bel as [sum], 
                             rlf.bel + rlf.moms as invoiceTotal, 
                             rlf.ref as supplierInvoiceNo, 
                             iif (rlf.bel < 0, 'K', 'F') as invoiceType,
@@ -170,8 +170,9 @@ namespace ZalsaLio.ExternalSync.BriljantAsp
 
             var response = _client.GetData("dr", _clientId, sql);
 
-            // Sum is the absolute net amount, while InvoiceTotal keeps the sign. For example, bel
-            // -200 with moms -50 gives Sum 200, InvoiceTotal -250 and type 'K'.
+            // Sum is the absolute transaction amount, while InvoiceTotal keeps the sign. For example,
+            // a transaction of -200 on an invoice with bel -200 and moms -50 gives Sum 200,
+            // InvoiceTotal -250 and type 'K'.
             return response.Rows.Cast<DataRow>()
                 .Select(rs => new BriljantAspSupplierInvoice
                 {
