@@ -25,9 +25,10 @@ namespace ZalsaLio.Infrastructure.ImportedPrice
         {
             using (var context = Entities.ConnectToSqlServer(_systemOptions.DatabaseConnectionString))
             {
+                var no = dto.No.Truncate(20);
                 var item = context.imported_price.FirstOrDefault(x =>
                     x.int_company == dto.Company &&
-                    x.str_no == dto.No &&
+                    x.str_no == no &&
                     x.str_pricelist == dto.PriceList);
 
                 if (item == null)
@@ -47,7 +48,7 @@ namespace ZalsaLio.Infrastructure.ImportedPrice
 
                 // This is read before the state is forced to Modified below, which would make
                 // every existing row count as changed.
-                var result = context.ChangeTracker.HasChanges();
+                var result = item.id == 0 || context.ChangeTracker.HasChanges();
 
                 context.Entry(item).State = item.id == 0
                     ? System.Data.Entity.EntityState.Added
