@@ -130,13 +130,19 @@ namespace ZalsaLio.Infrastructure.ImportedSupplierInvoice
                         x.int_project1 == projectSegments.Project1 &&
                         x.int_project2 == projectSegments.Project2
                     );
-                    var recordToImport = exists ? context.imported_supplierinvoice.FirstOrDefault(x =>
+                    var recordToImport = context.imported_supplierinvoice.Local.FirstOrDefault(x =>
                         x.int_documentno == supplierInvoice.DocumentNo &&
                         x.int_company == supplierInvoice.CompanyId &&
                         x.int_project0 == projectSegments.Project0 &&
                         x.int_project1 == projectSegments.Project1 &&
                         x.int_project2 == projectSegments.Project2
-                    ) : null;
+                    ) ?? (exists ? context.imported_supplierinvoice.FirstOrDefault(x =>
+                        x.int_documentno == supplierInvoice.DocumentNo &&
+                        x.int_company == supplierInvoice.CompanyId &&
+                        x.int_project0 == projectSegments.Project0 &&
+                        x.int_project1 == projectSegments.Project1 &&
+                        x.int_project2 == projectSegments.Project2
+                    ) : null);
                     // A new record gets only its key fields here. The project segments and other
                     // values are assigned below for both new and existing records.
                     if (recordToImport == null)
@@ -208,9 +214,9 @@ namespace ZalsaLio.Infrastructure.ImportedSupplierInvoice
                 recordToImport.dec_sum = dto.Sum;
                 recordToImport.dec_total = dto.Total;
                 recordToImport.time_paid = dto.Paid;
-                // ToShortDateString uses the current culture. A null InvoiceDate becomes
-                // DateTime.MinValue's short date.
-                recordToImport.time_supplierinvoicedate = dto.InvoiceDate.GetValueOrDefault().ToShortDateString();
+                // Stored as a yyyy-MM-dd string, like the batch import. A null InvoiceDate is
+                // stored as null.
+                recordToImport.time_supplierinvoicedate = dto.InvoiceDate?.ToString("yyyy-MM-dd");
                 recordToImport.str_supplierinvoicetype = dto.SupplierInvoiceType;
                 // Names longer than 50 characters are cut to the first 50. Null or empty names are
                 // stored as they are.
