@@ -36,7 +36,7 @@ namespace ZalsaLio.Infrastructure.Resources
                 from object_property
                 where str_name = @customText;
 
-                declare @sql nvarchar(256) = 'SELECT Id AS ResourceId, ' + @field + ' AS GeoShapeIdentifiersString \
+                declare @sql nvarchar(max) = 'SELECT Id AS ResourceId, ' + @field + ' AS GeoShapeIdentifiersString \
                 FROM ' + @table + ' WHERE ' + @field + ' IS NOT NULL AND ' + @field + ' != '''' AND str_customtext30 = @identifier'
                 
                 execute sp_executesql @sql, N'@identifier nvarchar(max)', @identifier = @melroroIdentifier";
@@ -44,6 +44,7 @@ namespace ZalsaLio.Infrastructure.Resources
             using (var context = Entities.ConnectToSqlServer(_systemOptions.DatabaseConnectionString))
             {
                 var results = new List<IResourceDtoResult>();
+                var matched = false;
                 // The field's prefix decides which result type is built. Fields with no known
                 // prefix are passed over.
                 foreach (var x in resourceDto.MappingFields)
@@ -69,7 +70,8 @@ namespace ZalsaLio.Infrastructure.Resources
                             }
                         }
 
-                        return results;
+                        matched = true;
+                        continue;
                     }
                     if (x.StartsWith("project_"))
                     {
@@ -87,7 +89,8 @@ namespace ZalsaLio.Infrastructure.Resources
                             }
                         }
 
-                        return results;
+                        matched = true;
+                        continue;
                     }
 
                     if (x.StartsWith("vehicle_"))
@@ -106,9 +109,12 @@ namespace ZalsaLio.Infrastructure.Resources
                             }
                         }
 
-                        return results;
+                        matched = true;
                     }
                 }
+
+                if (matched)
+                    return results;
             }
 
             // Reached when no mapping field carries a known prefix, including an empty list;
