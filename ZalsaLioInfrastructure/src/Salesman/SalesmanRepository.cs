@@ -69,7 +69,7 @@ namespace ZalsaLio.Infrastructure.Salesman
                 // first salesman with that exact name is used.
                 return string.IsNullOrEmpty(name)
                     ? (int?)null
-                    : db.salesman.Where(x => x.str_name == name).Select(x => x.id).FirstOrDefault();
+                    : db.salesman.Where(x => x.str_name == name).Select(x => (int?)x.id).FirstOrDefault();
             });
 
             var getIdByObjectPropertyName = new Func<Entities, string, string, int?>((db, propertyName, value) =>
@@ -552,13 +552,13 @@ namespace ZalsaLio.Infrastructure.Salesman
                         Name = x.str_name,
                         Email = x.str_email,
                         Mobile = x.str_mobile,
-                        CompanyId = x.int_company.Value,
+                        CompanyId = x.int_company.GetValueOrDefault(),
                         IsActive = x.int_status == 0 || x.int_status == 1,
                         IsoLanguage = x.str_iso_language,
                         Username = x.str_username,
                         PortalAdminUserDbId = int.TryParse(x.str_oauth_identity, out int parsedDbId) ? (int?)parsedDbId : null,
                         PortalAdminUserId = x.str_portaladmin_userid,
-                        PortalAdminSubdivisionId = x.Company.int_portaladmin_subdivision
+                        PortalAdminSubdivisionId = x.Company != null ? x.Company.int_portaladmin_subdivision : default
                     })
                     .ToList();
             }
