@@ -1,5 +1,6 @@
 using ZalsaLio.Infrastructure.SupplierInvoice.JSpecModels.Wrappers;
 using System;
+using System.Globalization;
 using System.Text.Json;
 using System.Text.Json.Serialization;
 
@@ -26,7 +27,7 @@ namespace ZalsaLio.Infrastructure.SupplierInvoice.JSpecModels.Converters
                 // its EndObject as a converter must.
                 case JsonTokenType.StartObject:
                     var attributes = JsonSerializer.Deserialize<JSpecValueAttributes>(ref reader, options);
-                    return decimal.Parse(attributes?.Value?.Replace(".", ",") ?? "0");
+                    return decimal.Parse(attributes?.Value ?? "0", NumberStyles.Number, CultureInfo.InvariantCulture);
                 case JsonTokenType.Null:
                     return null;
                 default:
