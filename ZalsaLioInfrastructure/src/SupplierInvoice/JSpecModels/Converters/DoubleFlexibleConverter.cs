@@ -1,5 +1,6 @@
 using ZalsaLio.Infrastructure.SupplierInvoice.JSpecModels.Wrappers;
 using System;
+using System.Globalization;
 using System.Text.Json;
 using System.Text.Json.Serialization;
 
@@ -24,7 +25,7 @@ namespace ZalsaLio.Infrastructure.SupplierInvoice.JSpecModels.Converters
                     return reader.GetDouble();
                 case JsonTokenType.StartObject:
                     var attributes = JsonSerializer.Deserialize<JSpecValueAttributes>(ref reader, options);
-                    return double.Parse(attributes?.Value?.Replace(".", ",") ?? "0");
+                    return double.Parse(attributes?.Value ?? "0", CultureInfo.InvariantCulture);
                 case JsonTokenType.Null:
                     return null;
                 default:
