@@ -489,7 +489,7 @@ namespace ZalsaLio.Infrastructure.TimeReportSplitting
                 // imported number and name. The exception is thrown only when no article has this
                 // number.
                 return db.article.Where(a => a.str_no == articleNumber).SelectMany(
-                article => db.article_imported_link.Where(ail => article.id == ail.int_article).DefaultIfEmpty(),
+                article => db.article_imported_link.Where(ail => article.id == ail.int_article && ail.int_company == companyId).DefaultIfEmpty(),
                 (article, articleImportedLink) => new
                 {
                     article,
