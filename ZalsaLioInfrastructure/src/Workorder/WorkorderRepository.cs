@@ -123,7 +123,7 @@ namespace ZalsaLio.Infrastructure.Workorder
                     // Tried only after the exact number fails: the first two characters are
                     // dropped and the rest is cut to 10. Example: "AB1234567890123" is retried as
                     // "1234567890".
-                    string custNoSepTrimmed = custNoSep.Substring(2).Truncate(10);
+                    string custNoSepTrimmed = custNoSep.Length >= 2 ? custNoSep.Substring(2).Truncate(10) : custNoSep;
                     importedCustomer =
                         db.imported_customer.FirstOrDefault(x =>
                             x.str_corporateno == custNoSep && x.int_company == workorder.CompanyId) ??
