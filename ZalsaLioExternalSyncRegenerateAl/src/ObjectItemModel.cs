@@ -195,7 +195,7 @@ namespace ZalsaLio.ExternalSync.RegenerateAllObjectItemLogs
                 if (dateInYear > end)
                     yield break;
 
-                if (dateInYear >= start)
+                if (dateInYear >= start.Date)
                     yield return dateInYear;
 
                 years += this.Step;
