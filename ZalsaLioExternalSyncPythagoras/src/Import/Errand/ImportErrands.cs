@@ -120,7 +120,7 @@ namespace ZalsaLio.ExternalSync.Pythagoras.Import.Errand
 
             foreach (var item in _config.IgnoreRestrictions)
             {
-                if (errand.ErrandValueMap.TryGetValue(item.Key, out var errandValue))
+                if (errand.ErrandValueMap.TryGetValue(item.Key, out var errandValue) && errandValue != null)
                 {
                     // An ignore key that is absent from the errand does not reject it.
                     if (item.Value.Any(x => x == errandValue.SearchableValue))
