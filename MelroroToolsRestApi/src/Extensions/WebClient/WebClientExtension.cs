@@ -42,24 +42,24 @@ namespace Melroro.Tools.RestApi.Extensions.WebClient
             {
                 foreach (var postFile in files)
                 {
-                    byte[] boundarybytes = Encoding.ASCII.GetBytes(boundary + System.Environment.NewLine);
+                    byte[] boundarybytes = Encoding.ASCII.GetBytes(boundary + "\r\n");
                     requestStream.Write(boundarybytes, 0, boundarybytes.Length);
 
                     // The form and file names are written as UTF-8 inside quotes. The other part
                     // headers are ASCII.
-                    string headerTemplate = string.Format("Content-Disposition: form-data; name=\"{0}\"; filename=\"{1}\"{2}", postFile.FormName, postFile.Filename, System.Environment.NewLine);
+                    string headerTemplate = string.Format("Content-Disposition: form-data; name=\"{0}\"; filename=\"{1}\"{2}", postFile.FormName, postFile.Filename, "\r\n");
                     byte[] headerbytes = Encoding.UTF8.GetBytes(headerTemplate);
                     requestStream.Write(headerbytes, 0, headerbytes.Length);
 
                     // The doubled newline leaves a blank line that separates the part headers from
                     // the file bytes.
-                    headerTemplate = string.Format("Content-Type: {0}{1}{1}", postFile.ContentType, System.Environment.NewLine);
+                    headerTemplate = string.Format("Content-Type: {0}{1}{1}", postFile.ContentType, "\r\n");
                     headerbytes = Encoding.ASCII.GetBytes(headerTemplate);
                     requestStream.Write(headerbytes, 0, headerbytes.Length);
 
                     postFile.Stream.CopyTo(requestStream);
 
-                    byte[] endfileBytes = Encoding.ASCII.GetBytes(System.Environment.NewLine);
+                    byte[] endfileBytes = Encoding.ASCII.GetBytes("\r\n");
                     requestStream.Write(endfileBytes, 0, endfileBytes.Length);
                 }
                 // The closing delimiter is the boundary followed by "--". With no files, the body
