@@ -44,6 +44,7 @@ namespace ZalsaLio.ExternalSync.DataPortal.Imports.Dataportal
                         throw new IOException($"Archive entry '{entry.FullName}' is outside the target folder.");
                     }
 
+                    Directory.CreateDirectory(Path.GetDirectoryName(destinationPath));
                     // Without an overwrite flag, this throws if the file already exists.
                     entry.ExtractToFile(destinationPath);
                 }
