@@ -177,14 +177,11 @@ public class TimeReportSplitter : ITimeReportSplitter
             var trackingCoordinates =
                 _splittingService.GetCoordinatesFromTimeReportLine(line.Id, targetWorkorderId).ToList();
             _logger.LogInformation($"Processing tracking id: {trackingCoordinates.FirstOrDefault()?.TrackingId}");
-            // A single coordinate without a ResourceId marks an untracked line. Such a line is
-            // left out of the result, so neither split path counts or distributes it.
-            if (trackingCoordinates.Count == 1 && trackingCoordinates.First().ResourceId == null)
-            {
-                continue;
-            }
-
-            var result = ProcessLine(trackingCoordinates.ToArray());
+            // A single coordinate without a ResourceId marks an untracked line. Such a line gets
+            // only an empty overhead entry, so it is still counted and distributed without tracking.
+            var result = trackingCoordinates.Count == 1 && trackingCoordinates.First().ResourceId == null
+                ? new Dictionary<int, IReadOnlyCollection<IReadOnlyCollection<ICoordinateModelResult>>> {{-1, []}}
+                : ProcessLine(trackingCoordinates.ToArray());
             // This must run after ProcessLine, which guarantees that the -1 key exists for the
             // reassigned segments.
             ReassignTooShortSegmentsToOverhead(result);
@@ -571,7 +568,7 @@ public class TimeReportSplitter : ITimeReportSplitter
             {
                 matchingWorkorders = ids;
             }
-            else if (targetWorkordersByArticle.Values.Any())
+            else if (targetWorkordersByArticle.Values.Any(workorderIds => workorderIds.Any()))
             {
                 matchingWorkorders = targetWorkordersByArticle.Values.SelectMany(id => id).ToHashSet();
             }
