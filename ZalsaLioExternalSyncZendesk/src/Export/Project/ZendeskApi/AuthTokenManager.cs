@@ -21,6 +21,7 @@ namespace ZalsaLio.ExternalSync.Zendesk.Export.Project.ZendeskApi
         public string token_type { get; set; }
         public string scope { get; set; }
         public int refresh_token_expires_in { get; set; }
+        public int? expires_in { get; set; }
     }
     /// <summary>
     /// Returns a company's access token, refreshing and saving it when the stored one is near
@@ -50,8 +51,8 @@ namespace ZalsaLio.ExternalSync.Zendesk.Export.Project.ZendeskApi
 
         public string GetAccessToken()
         {
-            // The lifetime given to the repository comes from refresh_token_expires_in.
-            var savedTokenResult = _tokenRepository.GetToken<AuthToken>(new GetTokenModel(_companyId, ExternalSystem), token => TimeSpan.FromSeconds(token.refresh_token_expires_in));
+            // The lifetime given to the repository comes from expires_in, or refresh_token_expires_in when absent.
+            var savedTokenResult = _tokenRepository.GetToken<AuthToken>(new GetTokenModel(_companyId, ExternalSystem), token => TimeSpan.FromSeconds(token.expires_in ?? token.refresh_token_expires_in));
             // This code can only refresh an existing token, so having no stored token is fatal.
             if (savedTokenResult.Token == null)
             {
