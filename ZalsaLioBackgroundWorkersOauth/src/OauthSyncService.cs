@@ -34,17 +34,20 @@ public class OauthSyncService : IOauthSyncService
         // ApiAdmin is joined without a separator, so it must end with a slash.
         var getRequest = new HttpRequestMessage(HttpMethod.Get, _systemOptions.ApiAdmin + "api/oauth/" + _systemOptions.SystemId);
         var getResult = await SendAsync(getRequest);
-        // A 404 ends the run before any identity is added.
+        // A 404 means none are registered yet, so every local identity is added.
+        OauthResponse[] existingOauths;
         if (getResult.StatusCode == HttpStatusCode.NotFound)
         {
             // no oauths registered
-            return;
+            existingOauths = Array.Empty<OauthResponse>();
         }
-
-        // Any other failure throws here, before anything is changed.
-        getResult.EnsureSuccessStatusCode();
-        var content = await getResult.Content.ReadAsStringAsync();
-        var existingOauths = JsonSerializer.Deserialize<OauthResponse[]>(content);
+        else
+        {
+            // Any other failure throws here, before anything is changed.
+            getResult.EnsureSuccessStatusCode();
+            var content = await getResult.Content.ReadAsStringAsync();
+            existingOauths = JsonSerializer.Deserialize<OauthResponse[]>(content);
+        }
         var oauthIdentities = _salesmanRepository.OauthIdentities();
 
         foreach (var oauthIdentity in oauthIdentities)
