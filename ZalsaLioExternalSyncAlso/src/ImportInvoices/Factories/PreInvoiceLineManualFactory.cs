@@ -43,8 +43,12 @@ namespace ZalsaLio.ExternalSync.Also.ImportInvoices.Factories
 
 
             // Article prices take precedence, and the charge's prices apply only where the
-            // article's are null. ContractId must be numeric, because Convert.ToInt32 throws
-            // otherwise.
+            // article's are null. A non-numeric or empty ContractId gives WorkorderId 0.
+            int workorderId;
+            if (!int.TryParse(charge.ContractId, out workorderId))
+            {
+                workorderId = 0;
+            }
             return new PreInvoiceLineManualModel()
             {
                 Price = article.dec_price ?? charge.SalesPriceOfUnit, //Försäljningspris
@@ -54,7 +58,7 @@ namespace ZalsaLio.ExternalSync.Also.ImportInvoices.Factories
                     Created = charge.BillingStartDate,
                     Name = charge.ServiceName,
                     ArticleNo = charge.MaterialNumber,
-                    WorkorderId = System.Convert.ToInt32(charge.ContractId),
+                    WorkorderId = workorderId,
                     Quantity = charge.UDRCValue,
                     UnitModel = unit,
                     NoCost = true
