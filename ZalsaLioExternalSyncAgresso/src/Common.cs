@@ -39,8 +39,9 @@ namespace ZalsaLio.ExternalSync.Agresso
                 System.IO.Directory.CreateDirectory(LOG_FOLDER);
             }
             // One file per view per day, and a later save on the same day overwrites it. The date
-            // part follows the current culture's short date format.
-            doc.Save(LOG_FOLDER + viewname + "-" + DateTime.Now.ToShortDateString() + ".xml");
+            // part follows the current culture's short date format, with characters not allowed in
+            // a file name replaced by '-'.
+            doc.Save(LOG_FOLDER + viewname + "-" + string.Join("-", DateTime.Now.ToShortDateString().Split(Path.GetInvalidFileNameChars())) + ".xml");
         }
 
         /// <summary>
@@ -142,11 +143,14 @@ namespace ZalsaLio.ExternalSync.Agresso
 
             StringBuilder builder = new StringBuilder(buffer.Length);
 
-            // Peek returns -1 at the end of input. Each chunk is written in full before the next
-            // read.
+            // Peek returns -1 at the end of input. Each chunk is written before the next read,
+            // except an '&' at its end that the next chunk decides.
+            int carry = 0;
             while (reader.Peek() >= 0)
             {
-                for (int read = reader.Read(buffer, 0, buffer.Length), index = 0; index < read; index++)
+                int read = carry + reader.Read(buffer, carry, buffer.Length - carry);
+                carry = 0;
+                for (int index = 0; index < read; index++)
                 {
                     bool match = false;
                     foreach (char key in patterns.Keys)
@@ -155,14 +159,22 @@ namespace ZalsaLio.ExternalSync.Agresso
                         {
                             for (int j = 1; j < patterns[key].Length; j++)
                             {
-                                if (buffer[index + j] != patterns[key][j])
+                                // A pattern that runs past this chunk is decided with the next
+                                // one: its start is moved to the front of the buffer.
+                                if (index + j >= read && reader.Peek() >= 0)
                                 {
-                                    if (!match)
-                                    {
-                                        builder.Append(buffer[index]);
-                                    }
-                                    builder.Append(patterns[key][j]);
+                                    carry = read - index;
+                                    Array.Copy(buffer, index, buffer, 0, carry);
+                                    index = read;
                                     match = true;
+                                    break;
+                                }
+
+                                if (index + j >= read || buffer[index + j] != patterns[key][j])
+                                {
+                                    builder.Append(patterns[key]);
+                                    match = true;
+                                    break;
                                 }
                             }
                         }
