@@ -39,6 +39,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Export
             public string Project { get; set; }
             public string Account { get; set; }
             public string Mapping { get; set; }
+            public bool Reversal { get; set; }
 
             public Task(short DcFlag, string Project, string Account, string Mapping)
             {
@@ -98,12 +99,12 @@ namespace ZalsaLio.ExternalSync.Agresso.Export
                     if (PreviousStatus == TimereportStatus.Approved && CurrentStatus != TimereportStatus.Approved)
                     {
                         //Reversal
-                        Tasks.Add(new Task(DcFlag_Credit, timeReport.Str_project, Project, AddWorkOrderCredit));
+                        Tasks.Add(new Task(DcFlag_Credit, timeReport.Str_project, Project, AddWorkOrderCredit) { Reversal = true });
                         // Together with the credit above, this pair swaps the signs of the
                         // approval pair below, so the earlier posting nets out. The mapping
                         // follows the sign: debit uses AddDocumentCredit and credit uses
                         // AddWorkOrderCredit.
-                        Tasks.Add(new Task(DcFlag_Debit, timeReport.Str_project, Account, AddDocumentCredit));
+                        Tasks.Add(new Task(DcFlag_Debit, timeReport.Str_project, Account, AddDocumentCredit) { Reversal = true });
                     }
                     else if (PreviousStatus == TimereportStatus.Approved && CurrentStatus == TimereportStatus.Approved)
                     {
@@ -115,8 +116,8 @@ namespace ZalsaLio.ExternalSync.Agresso.Export
                         // The project changed while the report stayed approved. These reverse
                         // against the previous project, and the block below posts again on the new
                         // one, giving four tasks.
-                        Tasks.Add(new Task(DcFlag_Credit, timeReport.Str_project_previous, Project, AddWorkOrderCredit));
-                        Tasks.Add(new Task(DcFlag_Debit, timeReport.Str_project_previous, Account, AddDocumentCredit));
+                        Tasks.Add(new Task(DcFlag_Credit, timeReport.Str_project_previous, Project, AddWorkOrderCredit) { Reversal = true });
+                        Tasks.Add(new Task(DcFlag_Debit, timeReport.Str_project_previous, Account, AddDocumentCredit) { Reversal = true });
                     }
 
                     //All normal orders, so when a time report is approved we need the mapping of it as well
@@ -215,9 +216,9 @@ namespace ZalsaLio.ExternalSync.Agresso.Export
                                     agrTransactionRow.GLAnalysis.Dim7 = mappedData.ContainsKey("Dim7") ? mappedData["Dim7"] : string.Empty;
 
                                     // Debit rows prefer the row's voucher account and credit rows
-                                    // prefer its counteraccount. Either falls back to the task
-                                    // account when empty.
-                                    if (task.DcFlag == DcFlag_Debit)
+                                    // prefer its counteraccount; reversal rows take the opposite.
+                                    // Either falls back to the task account when empty.
+                                    if ((task.DcFlag == DcFlag_Debit) != task.Reversal)
                                         agrTransactionRow.GLAnalysis.Account = string.IsNullOrEmpty(row.Str_voucher_account) ? task.Account : row.Str_voucher_account;
                                     else
                                         agrTransactionRow.GLAnalysis.Account = string.IsNullOrEmpty(row.Str_voucher_counteraccount) ? task.Account : row.Str_voucher_counteraccount;
@@ -289,13 +290,16 @@ namespace ZalsaLio.ExternalSync.Agresso.Export
                 {
                     // The config error is saved first. If that save throws, the sync record keeps
                     // no error.
-                    var mySyncConfig = e.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id);
-                    mySyncConfig.str_syncerror = ex.Message;
-                    e.SaveChanges();
+                    using (Entities ec = Entities.ConnectToSqlServer(dsn))
+                    {
+                        var mySyncConfig = ec.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id);
+                        mySyncConfig.str_syncerror = ex.Message;
+                        ec.SaveChanges();
 
-                    var mySyncObject = e.ExternalSyncs.FirstOrDefault(x => x.id == externalSync.id);
-                    mySyncObject.str_error = ex.Message;
-                    e.SaveChanges();
+                        var mySyncObject = ec.ExternalSyncs.FirstOrDefault(x => x.id == externalSync.id);
+                        mySyncObject.str_error = ex.Message;
+                        ec.SaveChanges();
+                    }
 
                     Log.Error(ex, ex.Message);
                 }
