@@ -61,7 +61,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                                     .ToList() // if you don't use the ToList method, it'll remain an IEnumerable<XElement>, meaning it won't use the Root xml when deserializing
                                     .Deserialize<ZalsaLio.ExternalSync.Agresso.Import.Models.Customer>();
 
-                    xmlDataImport
+                    xmlDataImport = xmlDataImport
                         .Where(x => Convert.ToDateTime(x.Last_update) >= dtmFetchFrom)
                         .ToList();
 
@@ -105,14 +105,14 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
 
                         /* update existing customers */
                         allSynced = allSynced && customerCompareResult.Changes.Count < GlobalSettings.BATCH; // we sync only 100 at a time allthough on next sync time its the same
-                        // Each change is mapped onto the tracked stored row, so the SaveChanges
-                        // call below writes it. time_modified is stamped only when Validate
-                        // passes.
+                        // A change that passes Validate is mapped onto the tracked stored row, so
+                        // the SaveChanges call below writes it. time_modified is stamped only when
+                        // Validate passes.
                         foreach (CompareChange<ImportedCustomer, ZalsaLio.ExternalSync.Agresso.Import.Models.Customer> customerChange in customerCompareResult.Changes.Take(GlobalSettings.BATCH))
                         {
-                            Mapping.MapToDbObject<ImportedCustomer>(customerChange.DbObject, customerChange.Model);
-                            if (Validate(customerChange.DbObject))
+                            if (Validate(Mapping.MapToDbObject<ImportedCustomer>(new ImportedCustomer(), customerChange.Model)))
                             {
+                                Mapping.MapToDbObject<ImportedCustomer>(customerChange.DbObject, customerChange.Model);
                                 customerChange.DbObject.time_modified = DateTime.Now;
                                 managedToSyncSomething = true;
                             }
