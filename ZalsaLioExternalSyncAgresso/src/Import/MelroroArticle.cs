@@ -171,6 +171,8 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                 {
                     // Rows saved before the failure stay committed, because every step calls
                     // SaveChanges on its own. Only the exception message is recorded.
+                    foreach (var entry in db.ChangeTracker.Entries().Where(e => e.State != System.Data.Entity.EntityState.Unchanged).ToList())
+                        entry.State = System.Data.Entity.EntityState.Detached;
                     var syncConfigCurrent = db.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id);
                     syncConfigCurrent.str_syncerror = ex.Message;
                     db.SaveChanges();
