@@ -45,12 +45,20 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
 
                     foreach (Models.Project model in projectResult.Added)
                     {
+                        int projectPart1, projectPart2;
+                        if (model.Dim_value == null || model.Dim_value.Length < 3
+                            || !int.TryParse(model.Dim_value.Substring(0, 2), out projectPart1)
+                            || !int.TryParse(model.Dim_value.Substring(2), out projectPart2))
+                        {
+                            continue;
+                        }
+
                         var newProject = new project()
                         {
                             str_project = model.Dim_value,
                             int_project0 = Convert.ToInt32(DateTime.Now.ToString("yy")),
-                            int_project1 = Convert.ToInt32(model.Dim_value.Substring(0, 2)),
-                            int_project2 = Convert.ToInt32(model.Dim_value.Substring(2)),
+                            int_project1 = projectPart1,
+                            int_project2 = projectPart2,
                             int_company = syncConfig.int_company,
                             int_status = 1,
                             time_start = model.Period_from.Length == 6 ? DateTime.ParseExact(model.Period_from, "yyyyMM", CultureInfo.InvariantCulture) : (DateTime?)null,
@@ -103,6 +111,11 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                 }
                 catch (Exception ex)
                 {
+                    foreach (var entry in db.ChangeTracker.Entries().Where(e => e.State == System.Data.Entity.EntityState.Added).ToList())
+                    {
+                        entry.State = System.Data.Entity.EntityState.Detached;
+                    }
+
                     var syncConfigCurrent = db.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id);
                     syncConfigCurrent.str_syncerror = ex.Message;
                     db.SaveChanges();
