@@ -40,6 +40,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                     }
 
                     DateTime dtmFetchFrom = syncConfig.time_sync ?? DateTime.MinValue;
+                    DateTime dtmSyncStart = DateTime.Now;
 
 
                     bool managedToSyncSomething = false;
@@ -96,7 +97,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                     // The sync time advances only when both batches held the whole backlog.
                     if (managedToSyncSomething && allSynced)
                     {
-                        agressoData.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id).time_sync = DateTime.Now;
+                        agressoData.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id).time_sync = dtmSyncStart;
                         agressoData.SaveChanges();
                     }
 
@@ -108,8 +109,11 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                 catch (Exception ex)
                 {
                     // The error is not logged, only written to str_syncerror.
-                    agressoData.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id).str_syncerror = ex.Message;
-                    agressoData.SaveChanges();
+                    using (Entities errorData = Entities.ConnectToSqlServer(dsn))
+                    {
+                        errorData.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id).str_syncerror = ex.Message;
+                        errorData.SaveChanges();
+                    }
                 }
             }
         }
