@@ -122,9 +122,12 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                     // time_sync is not advanced here; only the error message is saved on the sync
                     // config.
                     Log.Error(e, e.Message);
-                    var dbconfig = entities.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id);
-                    dbconfig.str_syncerror = e.Message;
-                    entities.SaveChanges();
+                    using (Entities errorEntities = Entities.ConnectToSqlServer(dsn))
+                    {
+                        var dbconfig = errorEntities.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id);
+                        dbconfig.str_syncerror = e.Message;
+                        errorEntities.SaveChanges();
+                    }
                 }
             }
         }
