@@ -383,7 +383,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                 // A "*" matches by the prefix before the first star. For example, "45*" matches
                 // accounts "4510" and "45". "*" alone matches every account. Rows are tried in
                 // list order, so an earlier wildcard wins over a later exact match.
-                if (currentConfig.str_account_number.Contains("*") && invoice.Account.StartsWith(currentConfig.str_account_number.Substring(0, currentConfig.str_account_number.IndexOf("*", StringComparison.CurrentCulture))))
+                if (currentConfig.str_account_number != null && currentConfig.str_account_number.Contains("*") && invoice.Account.StartsWith(currentConfig.str_account_number.Substring(0, currentConfig.str_account_number.IndexOf("*", StringComparison.CurrentCulture))))
                 {
                     return currentConfig;
                 }
