@@ -112,6 +112,10 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                 catch (Exception ex)
                 {
                     Log.Error(ex, ex.Message);
+                    foreach (var entry in entities.ChangeTracker.Entries().Where(e => e.State != System.Data.Entity.EntityState.Unchanged).ToList())
+                    {
+                        entry.State = System.Data.Entity.EntityState.Detached;
+                    }
                     var theSync = entities.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id);
                     theSync.str_syncerror = ex.Message;
                     entities.SaveChanges();
