@@ -114,8 +114,9 @@ public class InvoiceAccrualSyncExtension {
             _logger.LogInformation("Accrual with period: {period} and times: {times}", periodResult, timeResult);
 
             // An empty period means the interval matched no case in the switch, which leaves times
-            // at 0. Throwing here keeps that 0 from being used as a divisor below.
-            if (string.IsNullOrEmpty(periodResult)) {
+            // at 0, and an end within the start month that is not its last day also gives times 0.
+            // Throwing here keeps that 0 from being used as a divisor below.
+            if (string.IsNullOrEmpty(periodResult) || timeResult <= 0) {
                 throw new Exception($"Not able to set period and times for accrual. " +
                                     $"Period {periodResult} Times {timeResult}");
             }
