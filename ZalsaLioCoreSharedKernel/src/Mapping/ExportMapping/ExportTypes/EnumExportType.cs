@@ -14,8 +14,9 @@ public class EnumExportType : BaseExportType
 
     protected override ValueTuple<Type, object> Execute(ExportTypeMeta meta)
     {
-        // Assigned without conversion, unlike the value handler.
-        meta.CurrentPropertyInfo?.SetValue(meta.CurrentTarget, meta.Value);
+        // Text values are parsed into the enum; other values are assigned without conversion.
+        var value = meta.Value is string text ? Enum.Parse(meta.PropertyType, text) : meta.Value;
+        meta.CurrentPropertyInfo?.SetValue(meta.CurrentTarget, value);
         return new ValueTuple<Type, object>(null, null);
     }
 }
