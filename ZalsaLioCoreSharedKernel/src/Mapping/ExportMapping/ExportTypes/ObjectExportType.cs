@@ -10,12 +10,13 @@ public class ObjectExportType : BaseExportType
     }
 
     /// <summary>
-    /// Catch-all handler. It always creates a new instance and replaces any existing value, so the
+    /// Catch-all handler. It reuses an existing value when present, otherwise it creates a new instance, so the
     /// type needs a parameterless constructor.
     /// </summary>
     protected override ValueTuple<Type, object> Execute(ExportTypeMeta meta)
     {
-        var currentInstance = Activator.CreateInstance(meta.PropertyType);
+        var currentInstance = meta.CurrentPropertyInfo?.GetValue(meta.CurrentTarget)
+            ?? Activator.CreateInstance(meta.PropertyType);
         meta.CurrentPropertyInfo?.SetValue(meta.CurrentTarget, currentInstance);
 
         return new ValueTuple<Type, object>(meta.PropertyType, currentInstance);
