@@ -1,5 +1,6 @@
 using System;
 using System.ComponentModel;
+using System.Globalization;
 using ZalsaLio.Core.Types.DynamicMapping.ModelValueMappingField;
 using ZalsaLio.Core.Types.ModelValueMapping;
 
@@ -68,7 +69,7 @@ public abstract class BaseModelValueMappingFieldFactory<TFieldType> : IModelValu
         converter = TypeDescriptor.GetConverter(typeof(TFieldType));
         if (converter.CanConvertFrom(value.GetType()) && converter.IsValid(value))
         {
-            convertedValue = (TFieldType)converter.ConvertFrom(value);
+            convertedValue = (TFieldType)converter.ConvertFrom(null, CultureInfo.InvariantCulture, value);
             return true;
         }
 
