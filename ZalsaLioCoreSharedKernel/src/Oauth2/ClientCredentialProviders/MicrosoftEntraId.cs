@@ -27,7 +27,11 @@ namespace ZalsaLio.Core.SharedKernel.Oauth2.ClientCredentialProviders
             }
 
             client.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", _authentication.AccessToken);
-            client.DefaultRequestHeaders.Accept.Add(new MediaTypeWithQualityHeaderValue("application/json"));
+            var jsonAccept = new MediaTypeWithQualityHeaderValue("application/json");
+            if (!client.DefaultRequestHeaders.Accept.Contains(jsonAccept))
+            {
+                client.DefaultRequestHeaders.Accept.Add(jsonAccept);
+            }
             
             return client;
         }
