@@ -28,9 +28,10 @@ namespace ZalsaLio.Core.SharedKernel.Oauth2.ClientCredentialProviders
                 _authentication = await GetAccessToken();
 
             client.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", _authentication.AccessToken);
-            // Adds to the existing Accept list, so each call on the same client appends another
-            // entry.
-            client.DefaultRequestHeaders.Accept.Add(new MediaTypeWithQualityHeaderValue("application/json"));
+            // Adds to the existing Accept list only when the entry is not already present.
+            var jsonAccept = new MediaTypeWithQualityHeaderValue("application/json");
+            if (!client.DefaultRequestHeaders.Accept.Contains(jsonAccept))
+                client.DefaultRequestHeaders.Accept.Add(jsonAccept);
             return client;
         }
 
