@@ -18,8 +18,8 @@ namespace ZalsaLio.Core.SharedKernel.Oauth2.ClientCredentialProviders
         }
 
         /// <summary>
-        /// Same per-instance caching as PowerOfficeGo, with no locking. Accept is appended on each
-        /// call.
+        /// Same per-instance caching as PowerOfficeGo, with no locking. Accept is added once per
+        /// client.
         /// </summary>
         public async Task<HttpClient> Authenticate(HttpClient client)
         {
@@ -27,7 +27,9 @@ namespace ZalsaLio.Core.SharedKernel.Oauth2.ClientCredentialProviders
                 _authentication =  await GetAccessToken();
 
             client.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", _authentication.AccessToken);
-            client.DefaultRequestHeaders.Accept.Add(new MediaTypeWithQualityHeaderValue("application/json"));
+            var jsonAccept = new MediaTypeWithQualityHeaderValue("application/json");
+            if (!client.DefaultRequestHeaders.Accept.Contains(jsonAccept))
+                client.DefaultRequestHeaders.Accept.Add(jsonAccept);
             return client;
         }
 
