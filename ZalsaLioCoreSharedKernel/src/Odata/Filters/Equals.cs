@@ -27,7 +27,7 @@ namespace ZalsaLio.Core.SharedKernel.Odata.Filters
         
         public static FilterBase<TModel> Value<TMember>(Expression<Func<TModel, TMember>> nameFunc, bool value)
         {
-            return new Equals<TModel>($"{GetName(nameFunc)} eq {value}");
+            return new Equals<TModel>($"{GetName(nameFunc)} eq {(value ? "true" : "false")}");
         }
         
         public static FilterBase<TModel> Value<TMember>(Expression<Func<TModel, TMember>> nameFunc, Guid value)
