@@ -32,7 +32,14 @@ namespace ZalsaLio.ExternalSync.Zennoto
             {
                 // Each round drains the store, so positions that arrive during the five-second
                 // sleep go out in the next round.
-                Send();
+                try
+                {
+                    Send();
+                }
+                catch (Exception ex)
+                {
+                    Log.Error(ex, "Sending gps data to zennoto failed");
+                }
                 System.Threading.Thread.Sleep(TimeSpan.FromSeconds(5));
             }
         }
