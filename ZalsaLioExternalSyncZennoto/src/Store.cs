@@ -50,7 +50,7 @@ namespace ZalsaLio.ExternalSync.Zennoto
             }
 
             // return valid positions
-            return copyList.Where(x => DateTime.UtcNow > x.timestamp.AddSeconds(TimeSpan.FromSeconds(-VALID_IN_SECONDS).TotalSeconds) && x.speed > MINUMUM_SPEED).ToList();
+            return copyList.Where(x => DateTime.UtcNow > x.timestamp.AddSeconds(TimeSpan.FromSeconds(-VALID_IN_SECONDS).TotalSeconds) && DateTime.UtcNow < x.timestamp.AddSeconds(VALID_IN_SECONDS) && x.speed > MINUMUM_SPEED).ToList();
         }
     }
 }
