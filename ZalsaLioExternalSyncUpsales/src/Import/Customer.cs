@@ -102,6 +102,8 @@ namespace ZalsaLio.ExternalSync.Upsales.Import
             catch (Exception ex)
             {
                 // The error message is stored on the config row, and time_sync is left unchanged.
+                foreach (var entry in db.ChangeTracker.Entries().Where(x => x.State != System.Data.Entity.EntityState.Unchanged).ToList())
+                    entry.State = System.Data.Entity.EntityState.Detached;
                 db.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id).str_syncerror = ex.Message;
                 db.SaveChanges();
                 Log.Error(ex, ex.Message);
