@@ -149,6 +149,10 @@ namespace ZalsaLio.ExternalSync.Upsales.Import
                 catch (Exception ex)
                 {
                     // Earlier per-item saves stay committed; only the message is kept.
+                    foreach (var entry in _db.ChangeTracker.Entries().Where(e => e.State != EntityState.Unchanged).ToList())
+                    {
+                        entry.State = EntityState.Detached;
+                    }
                     _db.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id).str_syncerror = ex.Message;
                     _db.SaveChanges();
                 }
