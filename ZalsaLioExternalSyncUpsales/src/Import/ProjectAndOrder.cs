@@ -583,6 +583,10 @@ namespace ZalsaLio.ExternalSync.Upsales.Import {
                     // Any exception ends the whole run. Its message goes to str_syncerror and
                     // time_sync stays as it was. Orders already saved by earlier SaveChanges calls
                     // remain, because each order is saved in several separate steps.
+                    foreach (var entry in db.ChangeTracker.Entries()
+                                 .Where(x => x.State != System.Data.Entity.EntityState.Unchanged).ToList()) {
+                        entry.State = System.Data.Entity.EntityState.Detached;
+                    }
                     var syncConfigRecord = db.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id);
                         syncConfigRecord.str_syncerror = e.Message;
                         Log.Error(e, e.Message);
