@@ -58,10 +58,11 @@ namespace ZalsaLio.ExternalSync.Melroro.ValbeTra
                 {
                     // Every operator other than EqualTo becomes "ne".
                     string relationalOperator = dtoQuery.Operator == Operator.Equals ? "eq" : "ne";
-                    filter.Append(" and ");
-                    // Example: Property "status", EqualTo, Values [1, 2] appends " and status eq 1
-                    // or status eq 2". The or-terms are not wrapped in parentheses.
+                    filter.Append(dtoQuery.Values.Length > 1 ? " and (" : " and ");
+                    // Example: Property "status", EqualTo, Values [1, 2] appends " and (status eq 1
+                    // or status eq 2)". Several or-terms are wrapped in parentheses; a single term is not.
                     filter.Append(string.Join(" or ", dtoQuery.Values.Select(x => $"{dtoQuery.Property} {relationalOperator} {x}")));
+                    if (dtoQuery.Values.Length > 1) filter.Append(")");
                 }
             }
 
