@@ -50,10 +50,15 @@ public class EntraApi : IEntraApi
         // so ManagerId stays null.
         var url = $"{BaseUrl}users?$select=id&$expand=manager($select=id)";
 
-        var response = await Get<SelectModel<UserManagerModel>>(url, cancellationToken).ConfigureAwait(false);
+        while (url != null)
+        {
+            var response = await Get<DeltaModel<UserManagerModel>>(url, cancellationToken).ConfigureAwait(false);
 
-        foreach (var user in response.Value)
-            result.Add(new UsersManagersResponse { UserId = user.Id, ManagerId = user.Manager?.Id });
+            foreach (var user in response.Value)
+                result.Add(new UsersManagersResponse { UserId = user.Id, ManagerId = user.Manager?.Id });
+
+            url = response.NextLink;
+        }
 
         return result;
     }
@@ -70,8 +75,14 @@ public class EntraApi : IEntraApi
     public async Task<List<string>> GetGroupMemberIds(string groupId, CancellationToken cancellationToken)
     {
         var url = $"{BaseUrl}groups/{groupId}/members?$select=id";
-        var response = await Get<DeltaModel<GroupMemberModel>>(url, cancellationToken).ConfigureAwait(false);
-        return response.Value.Select(m => m.Id).ToList();
+        var ids = new List<string>();
+        while (url != null)
+        {
+            var response = await Get<DeltaModel<GroupMemberModel>>(url, cancellationToken).ConfigureAwait(false);
+            ids.AddRange(response.Value.Select(m => m.Id));
+            url = response.NextLink;
+        }
+        return ids;
     }
 
     private string GetAuthenticationUrl()
