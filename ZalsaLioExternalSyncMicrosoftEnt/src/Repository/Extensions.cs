@@ -42,7 +42,7 @@ namespace ZalsaLio.ExternalSync.MicrosoftEntra.Repository
             var result = await command.ExecuteScalarAsync(cancellationToken);
             // This is an unboxing cast, so T must be the exact CLR type of the column: an int
             // column read as ExecuteScalar<long> throws InvalidCastException.
-            return result != null ? (T)result : default;
+            return result != null && result != DBNull.Value ? (T)result : default;
         }
 
         /// <summary>
