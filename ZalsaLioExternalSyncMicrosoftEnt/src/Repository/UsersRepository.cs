@@ -324,7 +324,7 @@ insert into access_link (
                     reader.GetNullableString("SalesmanName"),
                     reader.GetString("SalesmanExternalId"),
                     reader.GetInt32("AccessGroupId"),
-                    reader.GetString("AccessGroupExternalReference"));
+                    reader.GetNullableString("AccessGroupExternalReference"));
 
             public MelroroGroupUserModelTemp(int salesmanId, string salesmanName, string salesmanExternalId, int accessGroupId, string accessGroupExternalReference)
             {
