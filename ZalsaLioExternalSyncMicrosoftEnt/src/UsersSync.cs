@@ -136,7 +136,7 @@ namespace ZalsaLio.ExternalSync.MicrosoftEntra
                 await repository.SetExternalSyncConfigParameterValue(
                     config.ExternalSyncConfigId,
                     UsersSyncConfig.USERS_NEXT_LINK_PARAMETER_NAME,
-                    allUsers.NextLink,
+                    allUsers.NextLink ?? allUsers.DeltaLink,
                     ct).ConfigureAwait(false);
 
                 return allUsers.Value;

@@ -10,6 +10,8 @@ namespace ZalsaLio.ExternalSync.MicrosoftEntra.Api.Models
     {
         [JsonPropertyName("@odata.nextLink")]
         public string NextLink { get; set; }
+        [JsonPropertyName("@odata.deltaLink")]
+        public string DeltaLink { get; set; }
         public List<T> Value { get; set; }
     }
 }
