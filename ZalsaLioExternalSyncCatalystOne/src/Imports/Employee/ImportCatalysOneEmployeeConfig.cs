@@ -57,7 +57,7 @@ namespace ZalsaLio.ExternalSync.CatalystOne.Imports.Employee
             // One filter per line, as "Field=v1,v2". Lines without exactly one '=' are dropped.
             // Empty values are removed before trimming, so " " survives as "". Filters left with
             // no values are dropped.
-            return Regex.Split(input, Environment.NewLine)
+            return Regex.Split(input, "\r\n|\r|\n")
                 .ToList()
                 .Where(line => line.Count(c => c == '=') == 1)
                 .Select(line => line.Split('='))
