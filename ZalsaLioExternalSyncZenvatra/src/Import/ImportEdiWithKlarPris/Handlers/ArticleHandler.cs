@@ -109,9 +109,9 @@ namespace ZalsaLio.ExternalSync.Zenvatra.Import.ImportEdiWithKlarPris.Handlers
 
             var result = _klarPrisApi.SearchProducts(endpoint).GetAwaiter().GetResult().ToList();
 
-            // Only a hit whose Number equals the article number exactly (ordinal, case-sensitive)
+            // Only a hit whose Number equals the trimmed article number searched for (ordinal, case-sensitive)
             // is used. Other search hits are ignored.
-            return result.FirstOrDefault(x => x.Number == ediLine.ArticleNo);
+            return result.FirstOrDefault(x => x.Number == ediLine.ArticleNo.Trim());
         }
 
         private IImportMelroroArticleModel MappProductToMelroroArticle(Product product, EdiNoteDto edi, int wholeSalerId, int category)
