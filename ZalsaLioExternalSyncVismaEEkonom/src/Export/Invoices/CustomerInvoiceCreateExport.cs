@@ -62,8 +62,8 @@ public class CustomerInvoiceCreateExport : IVismaEEkonomiExportProvider
         _companyId = config.CompanyId;
         // The configured text is normalised before parsing: "25%" becomes 25 and "25,5" becomes
         // 25.5.
-        _vatPercentage = config.PrivateCustomerVatPercentage.Replace("%", string.Empty).Replace(',', '.')
-            .ToDecimal();
+        _vatPercentage = config.PrivateCustomerVatPercentage?.Replace("%", string.Empty).Replace(',', '.')
+            .ToDecimal() ?? 0;
         _config = config;
     }
     public IExternalSyncExportResult Execute(IExternalSyncModelResult model)
