@@ -60,7 +60,7 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi
             // The stored token is reused until the margin before expiry. Example: it expires at
             // 12:00:00 with a margin of 120, so it is refreshed from 11:58:00 on. A missing expiry
             // counts as already expired.
-            if (dtoResult.Expires.GetValueOrDefault().AddSeconds(-expireMarginSeconds) >= DateTime.Now)
+            if (dtoResult.Expires.HasValue && dtoResult.Expires.Value.AddSeconds(-expireMarginSeconds) >= DateTime.Now)
             {
                 return dtoResult.Token.access_token;
             }
