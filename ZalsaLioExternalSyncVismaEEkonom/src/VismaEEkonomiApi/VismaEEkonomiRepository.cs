@@ -288,7 +288,8 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi
 		public IEnumerable<Voucher> GetSupplierInvoicePayment(DateTime? fetchFrom)
 		{
 			return Get<Voucher>("/v2/vouchers", new ODataFilter<Voucher>(
-						Equals<Voucher>.Value(x => x.VoucherType, "11")));
+				DateGreaterThan<Voucher>.Value(v => v.ModifiedUtc, fetchFrom?.ToUniversalTime()))
+					.And(Equals<Voucher>.Value(x => x.VoucherType, "11")));
 		}
 
 		/// <summary>
