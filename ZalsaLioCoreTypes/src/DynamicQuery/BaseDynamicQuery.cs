@@ -108,7 +108,7 @@ namespace ZalsaLio.Core.Types.DynamicQuery
                 var underlyingType = IsNullableType(type) ? Nullable.GetUnderlyingType(type) : type;            
                 return (T)Convert.ChangeType(value, underlyingType);
             }
-            catch
+            catch when (value == null)
             {
                 return default(T);
             }        
