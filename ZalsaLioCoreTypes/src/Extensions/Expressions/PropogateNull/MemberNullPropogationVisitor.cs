@@ -7,7 +7,7 @@ namespace ZalsaLio.Core.Types.Extensions.Expressions.PropogateNull
     {
         protected override Expression VisitMember(MemberExpression node)
         {
-            if (node.Expression == null || !IsNullable(node.Expression.Type) || !IsNullable(node.Type))
+            if (node.Expression == null || !IsNullable(node.Expression.Type))
             {
                 return base.VisitMember(node);
             }
@@ -15,7 +15,7 @@ namespace ZalsaLio.Core.Types.Extensions.Expressions.PropogateNull
             var expr = Visit(node.Expression);
             var isNullTest = Expression.Equal(expr, Expression.Constant(null, expr.Type));
             var nullableResultExpression = Expression.MakeMemberAccess(expr, node.Member);
-            var nullResult = Expression.Constant(null, node.Type);
+            var nullResult = Expression.Default(node.Type);
             return Expression.Condition(isNullTest, nullResult, node);
         }
 
