@@ -24,7 +24,7 @@ namespace ZalsaLio.Core.Types.Extensions.Object.ToSafeValue
 
 			if (value != null)
 			{
-				if (actualType == typeof(Double) || actualType == typeof(Double?) || actualType == typeof(decimal) || actualType == typeof(decimal?))
+				if (actualType == typeof(Double) || actualType == typeof(Double?) || actualType == typeof(float) || actualType == typeof(float?) || actualType == typeof(decimal) || actualType == typeof(decimal?))
 				{
 					// Every separator in the text is swapped, thousands separators included. Under
 					// a "." culture "2,98" becomes "2.98", and "1,234.5" becomes "1.234.5".
