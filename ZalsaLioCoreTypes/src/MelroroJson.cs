@@ -177,9 +177,9 @@ public static class MelroroJson
         public DateTimeConverter(Func<DateTime, string>? formatter = null, Func<string, DateTime>? parser = null)
         {
             _formatter = formatter ?? FormatDateTime;
-            // DateTime.Parse turns a trailing Z into local time, so a UTC value written by
-            // FormatDateTime reads back with Kind Local.
-            _parser = parser ?? (value => DateTime.Parse(value, CultureInfo.InvariantCulture));
+            // RoundtripKind keeps a trailing Z as UTC, so a UTC value written by
+            // FormatDateTime reads back with Kind Utc.
+            _parser = parser ?? (value => DateTime.Parse(value, CultureInfo.InvariantCulture, DateTimeStyles.RoundtripKind));
         }
 
         public override DateTime Read(ref Utf8JsonReader reader, Type typeToConvert, JsonSerializerOptions options)
@@ -213,7 +213,7 @@ public static class MelroroJson
         public NullableDateTimeConverter(Func<DateTime, string>? formatter = null, Func<string, DateTime>? parser = null)
         {
             _formatter = formatter ?? FormatDateTime;
-            _parser = parser ?? (value => DateTime.Parse(value, CultureInfo.InvariantCulture));
+            _parser = parser ?? (value => DateTime.Parse(value, CultureInfo.InvariantCulture, DateTimeStyles.RoundtripKind));
         }
 
         public override DateTime? Read(ref Utf8JsonReader reader, Type typeToConvert, JsonSerializerOptions options)
