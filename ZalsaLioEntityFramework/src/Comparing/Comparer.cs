@@ -76,13 +76,13 @@ namespace ZalsaLio.EntityFramework.Comparing
                 {
                     var objValueString = GetValue(dbObj, map.DbObjectProperty, map);
 
-                    // Values are joined with no separator, so "1"+"23" and "12"+"3" both give
-                    // "123".
-                    cmpObj.Hash += objValueString;
+                    // Each value is prefixed with its length, so "1"+"23" and "12"+"3" give
+                    // different keys.
+                    cmpObj.Hash += objValueString.Length + ":" + objValueString;
 
                     if (map.IsIdentity)
                     {
-                        cmpObj.Identity += objValueString;
+                        cmpObj.Identity += objValueString.Length + ":" + objValueString;
                     }
                 }
 
@@ -103,22 +103,24 @@ namespace ZalsaLio.EntityFramework.Comparing
             foreach (var modelObj in modelList)
             {
                 CompareObject cmpObj = new CompareObject();
+                bool hasIdentityValue = false;
 
                 foreach (var map in mapping)
                 {
                     var objValueString = GetValue(modelObj, map.ExternalObjectPropery, map);
 
-                    cmpObj.Hash += objValueString;
+                    cmpObj.Hash += objValueString.Length + ":" + objValueString;
 
                     if (map.IsIdentity)
                     {
-                        cmpObj.Identity += objValueString;
+                        cmpObj.Identity += objValueString.Length + ":" + objValueString;
+                        hasIdentityValue |= objValueString.Length > 0;
                     }
                 }
 
                 // Incoming rows without identity are dropped completely. An empty-identity stored
                 // row then has no match, so it lands in Removed.
-                if (!String.IsNullOrEmpty(cmpObj.Identity))
+                if (hasIdentityValue)
                 {
                     modelHashed.Add(cmpObj);
 
