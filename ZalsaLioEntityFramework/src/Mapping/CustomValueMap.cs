@@ -166,7 +166,7 @@ namespace ZalsaLio.EntityFramework.Mapping
 
                 for (var i = mappedPath.Paths.Length - 2; i >= 0; i--)
                 {
-                    elements = elements?.Where(x => string.Equals(x.Parent?.Name.ToString(), mappedPath.Paths[i], StringComparison.OrdinalIgnoreCase)).ToList();
+                    elements = elements?.Where(x => string.Equals(x.Ancestors().ElementAtOrDefault(mappedPath.Paths.Length - 2 - i)?.Name.ToString(), mappedPath.Paths[i], StringComparison.OrdinalIgnoreCase)).ToList();
                 }
 
                 if (!(elements?.Any() ?? false))
