@@ -136,7 +136,7 @@ namespace ZalsaLio.EntityFramework.Mapping
             typeof(TimeSpan),
             typeof(Guid)
                 }.Contains(type) ||
-                Convert.GetTypeCode(type) != TypeCode.Object ||
+                Type.GetTypeCode(type) != TypeCode.Object ||
                 (type.IsGenericType && type.GetGenericTypeDefinition() == typeof(Nullable<>) && IsSimpleType(type.GetGenericArguments()[0]));
         }
     }
