@@ -111,6 +111,8 @@ namespace ZalsaLio.EntityFramework
             // Precision 11, scale 8 keeps 3 integer digits but 8 decimals, e.g. 59.12345678.
             modelBuilder.Entity<gps_fee_waypoint>().Property(p => p.dec_latitude).HasPrecision(11, 8);
             modelBuilder.Entity<gps_fee_waypoint>().Property(p => p.dec_longitude).HasPrecision(11, 8);
+            modelBuilder.Entity<gps_fee_waypoint>().Property(p => p.dec_imported_longitude).HasPrecision(11, 8);
+            modelBuilder.Entity<gps_fee_waypoint>().Property(p => p.dec_imported_latitude).HasPrecision(11, 8);
             modelBuilder.Entity<TimeReportSplittingLink>().Property(p => p.PercentageShare).HasPrecision(14, 2);
 
             // Scale 0 gives dec_total no decimal places, unlike dec_invoice_total with 2.

@@ -21,11 +21,10 @@ namespace ZalsaLio.EntityFramework
         public Nullable<int> int_checkpoint_group { get; set; }
         public Nullable<int> int_checkpoint_tresholdwindow_minutes { get; set; }
         /// <summary>
-        /// These are public fields, not properties, so Entity Framework neither loads nor saves
-        /// these two values.
+        /// The longitude and latitude as they were imported.
         /// </summary>
-        public Nullable<decimal> dec_imported_longitude;
-        public Nullable<decimal> dec_imported_latitude;
+        public Nullable<decimal> dec_imported_longitude { get; set; }
+        public Nullable<decimal> dec_imported_latitude { get; set; }
         public string str_external_system { get; set; }
         public string str_external_reference { get; set; }
     }
