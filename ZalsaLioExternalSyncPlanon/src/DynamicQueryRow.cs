@@ -51,9 +51,10 @@ namespace ZalsaLio.ExternalSync.Planon
         {
             var op = FormatOperator(Operator);
 
-            // Property "status" with values "1" and "2" under Equals gives "status eq 1 or status
-            // eq 2".
-            sb.Append(string.Join(" or ", Values.Select(x => $"{Property} {op} {x}")));
+            // Property "status" with values "1" and "2" under Equals gives "(status eq 1 or status
+            // eq 2)".
+            var joined = string.Join(" or ", Values.Select(x => $"{Property} {op} {x}"));
+            sb.Append(Values.Length > 1 ? $"({joined})" : joined);
         }
         /// <summary>
         /// Parse only produces Equals and NotEquals. The other cases are reachable only through
