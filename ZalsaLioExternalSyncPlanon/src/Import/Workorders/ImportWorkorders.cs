@@ -84,7 +84,9 @@ public class ImportWorkorders : BaseExternalSync
                 // configured entry can equal, so such an order is skipped.
                 if (_config.WorkorderStatuses.Count > 0)
                 {
-                    var workorderStatus = workorderDetails.status?.Substring(0, 3).ToUpperInvariant() ?? "";
+                    var workorderStatus = workorderDetails.status is { Length: > 3 } status
+                        ? status.Substring(0, 3).ToUpperInvariant()
+                        : workorderDetails.status?.ToUpperInvariant() ?? "";
                     if (!_config.WorkorderStatuses.Contains(workorderStatus))
                         continue;
                 }
@@ -221,7 +223,7 @@ public class ImportWorkorders : BaseExternalSync
             }
 
             // Nothing is uploaded when there are no attachments. Files go under "filer/".
-            if (files.Count > 0)
+            if (files.Count > 0 && importedWorkorder.Data is not null)
                 await _melroro.Workorder.FilesUploadIfNotExists(importedWorkorder.Data.Id, "filer/", files);
         }
         catch
