@@ -87,7 +87,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Import.SyrerioOrder
             
             // The system id comes from the space's parent, so without a space no system is
             // fetched.
-            var spatiSystemId = fi2Space?.Fi2SpaceParentobject?.Fi2ParentIds?.Fi2Id;
+            var spatiSystemId = fi2Space?.Fi2SpaceParentobject?.Fi2Item == "fi2spatisystem" ? fi2Space.Fi2SpaceParentobject.Fi2ParentIds?.Fi2Id : null;
 
             var fi2SpatiSystem = string.IsNullOrEmpty(spatiSystemId) ? null : await _fastApiClient.GetFi2SpatiSystemAsync(spatiSystemId);
 
