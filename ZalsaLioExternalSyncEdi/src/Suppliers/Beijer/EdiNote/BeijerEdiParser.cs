@@ -73,8 +73,8 @@ public class BeijerEdiParser : IEdiParser
 
         // The ?. chain makes price a decimal?, which is why PriceBuy casts it. A missing
         // PriceAmount gives 0.
-        var price = line["PriceNeb"]?["PriceAmount"] != null ?
-            line["PriceNeb"]?["PriceAmount"]?.InnerText.ParseCultureIndependentDecimal() :
+        var price = (line["PriceNeB"] ?? line["PriceNeb"])?["PriceAmount"] != null ?
+            (line["PriceNeB"] ?? line["PriceNeb"])?["PriceAmount"]?.InnerText.ParseCultureIndependentDecimal() :
             DEFAULT_VALUE;
 
         // Unit may be null here, whereas the Bevego parser substitutes an empty string.
