@@ -50,6 +50,11 @@ namespace ZalsaLio.ExternalSync.Edi.Suppliers.Dahl.EdiNote
         /// </summary>
         protected override bool IsValidSupplierName(Shared.EdiNote.Edi edi, string supplierName)
         {
+			if (edi.SupplierName == null)
+			{
+				return false;
+			}
+
 			return edi.SupplierName.ToUpper().Contains(supplierName.ToUpper());
 		} 
     }
