@@ -69,7 +69,7 @@ namespace ZalsaLio.ExternalSync.Edi.Suppliers.Elkedjan.ArticlePrice
             var discounts = ParseDiscounts(discountInput);
 
             // Parse the article file
-            var lines = Regex.Split(articleInput, Environment.NewLine);
+            var lines = Regex.Split(articleInput, "\r\n|\n|\r");
 
             foreach (var line in lines)
             {
