@@ -71,6 +71,11 @@ namespace ZalsaLio.ExternalSync.Ordrestyring.Api
 
                 var cases = client.SendQueryAsync<CasesResponse.DataResponse>(query).GetAwaiter().GetResult();
 
+                if (cases.Errors != null && cases.Errors.Any())
+                {
+                    throw new Exception(string.Join(Environment.NewLine, cases.Errors.Select(x => x.Message)));
+                }
+
                 // A null Data or an empty page ends paging. A page shorter than the limit does
                 // not, so one extra request is always made.
                 if (cases.Data == null || cases.Data.Cases.Items.Any() == false)
