@@ -132,7 +132,7 @@ namespace ZalsaLio.BackgroundWorkers.DatabaseMaintenance.GenerateCheckpointLogs
         /// </summary>
         IEnumerable<DateTime> MonthlySpecificDay(DateTime start, DateTime end)
         {
-            var currentDate = NextMonthDay(start, DayOfMonth ?? 0);
+            var currentDate = NextMonthDay(start, DayOfMonth ?? 1);
             while (currentDate <= end)
             {
                 yield return currentDate;
