@@ -23,7 +23,14 @@ namespace Melroro.Zennoto
         {
             while (true)
             {
-                Send();
+                try
+                {
+                    Send();
+                }
+                catch (WebException ex)
+                {
+                    Log.Write(string.Format("Sending gps data to zennoto failed: {0} ", ex.Message), "zalsalio", true, true);
+                }
                 Thread.Sleep(TimeSpan.FromSeconds(5));
             }
         }
