@@ -20,15 +20,21 @@ namespace Melroro.Zennoto
 
         public void Add(GPSPosition gpsPosition)
         {
-            _gpsPositions.Add(gpsPosition);
+            lock (_gpsPositions)
+            {
+                _gpsPositions.Add(gpsPosition);
+            }
         }
 
         public List<GPSPosition> FetchValidPosition()
         {
             var gpsPositions = new List<GPSPosition>();
-            gpsPositions.AddRange(_gpsPositions);
+            lock (_gpsPositions)
+            {
+                gpsPositions.AddRange(_gpsPositions);
 
-            _gpsPositions.Clear();
+                _gpsPositions.Clear();
+            }
 
             return gpsPositions.Where(x => DateTime.UtcNow > x.timestamp.AddSeconds(TimeSpan.FromSeconds(-VALID_IN_SECONDS).Seconds) && x.speed > MINUMUM_SPEED).ToList();
         }
