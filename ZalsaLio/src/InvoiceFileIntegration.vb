@@ -43,7 +43,7 @@ Module InvoiceFileIntegration
                             ' The reader must be closed before conn2 is used again for the
                             ' time_sync update.
                             reader.Close()
-                            Dim fStream As New FileStream(file, FileMode.Open, FileAccess.Read)
+                            Using fStream As New FileStream(file, FileMode.Open, FileAccess.Read)
                             ' A file larger than Int32.MaxValue bytes overflows here and is moved
                             ' to the error folder.
                             Dim contents As Integer = Convert.ToInt32(fStream.Length)
@@ -54,6 +54,7 @@ Module InvoiceFileIntegration
                             currParam.Value = fileData
                             cmd.Parameters.Add(currParam)
                             cmd.ExecuteNonQuery()
+                            End Using
 
                             ' The file is moved only after the blob write succeeds; any exception
                             ' before this sends it to the error folder instead.
