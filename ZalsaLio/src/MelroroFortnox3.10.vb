@@ -38,8 +38,8 @@ Partial Module MelroroFortnox3
 				customerPage = connector.Find()
 			Catch ex As System.IO.IOException
 				Serilog.Log.Error(ex, ex.Message)
-				' The page number is not advanced, so the same page is requested again.
-				Continue Do
+				' The import stops here, as it does on a connector error.
+				Return
 			End Try
 
 			If connector.HasError = True Then
