@@ -35,6 +35,7 @@ Partial Module MelroroFortnox3
         fortnoxConnector.SortOrder = Order.ascending
         Dim pagecount As Integer = 0
         Dim resourcecount As Integer = 0
+        Dim hasInvoiceError As Boolean = False
 
         ' Pages start at 1, and the loop runs at least once. With TotalPages = 3 it fetches pages
         ' 1, 2 and 3.
@@ -258,12 +259,15 @@ Partial Module MelroroFortnox3
                         Next
                     End If
                 Catch ex As Exception
+                    Log.Error(ex, $"ERROR externalSyncImportFortnox3Invoice: DocumentNumber {invoiceSubset.DocumentNumber}: {ex.Message}")
+                    hasInvoiceError = True
                 End Try
                 ' Counted even when the invoice was skipped or its block threw.
                 resourcecount += 1
                 ' The sync time advances after each invoice rather than once at the end, so an
-                ' aborted run keeps the progress made so far.
-                UpdateSyncTime(externalSyncConfig)
+                ' aborted run keeps the progress made so far. It stops advancing once an invoice
+                ' fails to store, so that invoice is fetched again on the next run.
+                If Not hasInvoiceError Then UpdateSyncTime(externalSyncConfig)
             Next
         Loop While pagecount < toSQLint(invoices.TotalPages)
     End Sub
@@ -302,6 +306,10 @@ Partial Module MelroroFortnox3
                 Dim invoice As SupplierInvoicePayment
 
                 invoice = fortnoxConnector.Get(invoicesubset.Number)
+                If fortnoxConnector.HasError Then
+                    Log.Error($"ERROR externalSyncImportFortnox3SupplierinvoicePayment: Number {invoicesubset.Number}: {fortnoxConnector.Error.Message}")
+                    Continue For
+                End If
                 ' An empty AmountCurrency becomes Nothing, which converts to 0. Other values go
                 ' through the same dot-to-comma culture-dependent parse.
                 Dim amount As Double = CDbl(If(invoice.AmountCurrency = "", Nothing, CDbl(Replace(invoice.AmountCurrency, ".", ","))))
