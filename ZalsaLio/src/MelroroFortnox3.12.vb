@@ -63,10 +63,16 @@ Partial Module MelroroFortnox3
                 ' full Get response.
                 Dim paymentResponse As RsAPI.Entities.InvoicePayment = PMC.Get(payment.Number)
 
-                ' CDbl follows the current locale, so the dot decimal is turned into a comma
-                ' first, e.g. "1250.50" becomes "1250,50". An empty amount gives Nothing, which as
+                ' A failed Get skips only that payment. The rest continue.
+                If PMC.HasError Then
+                    Log.Information(String.Format("Fortnox Error on invoice payment import: {0} payment item: {1}", PMC.Error.Message, payment.Number))
+                    Continue For
+                End If
+
+                ' The amount uses a dot decimal, e.g. "1250.50", so it is parsed with the
+                ' invariant culture. An empty amount gives Nothing, which as
                 ' a Double is 0.
-                Dim amountConverted As Double = If(paymentResponse.AmountCurrency = "", Nothing, CDbl(Replace(paymentResponse.AmountCurrency, ".", ",", 1, -1, CompareMethod.Binary)))
+                Dim amountConverted As Double = If(paymentResponse.AmountCurrency = "", Nothing, Double.Parse(paymentResponse.AmountCurrency, System.Globalization.CultureInfo.InvariantCulture))
                 Dim rownum As Integer = paymentResponse.Number
 
                 Dim importRownumCount As Integer = paymentResponse.WriteOffs.Count
@@ -130,7 +136,7 @@ Partial Module MelroroFortnox3
                         For Each PaymentWriteOff In paymentResponse.WriteOffs
 
                             Dim writeOffrownum As Integer = rownum + increment
-                            Dim writeOffamountConverted As Double = If(paymentResponse.AmountCurrency = "", Nothing, CDbl(Replace(PaymentWriteOff.Amount, ".", ",", 1, -1, CompareMethod.Binary)))
+                            Dim writeOffamountConverted As Double = If(PaymentWriteOff.Amount = "", Nothing, Double.Parse(PaymentWriteOff.Amount, System.Globalization.CultureInfo.InvariantCulture))
 
                             ' The payment's insert command is reused for each write-off, with
                             ' fresh parameters.
@@ -148,6 +154,7 @@ Partial Module MelroroFortnox3
                             End If
 
                             rownumCount += 1
+                            increment += 1
 
                         Next
 
@@ -205,6 +212,12 @@ Partial Module MelroroFortnox3
             For Each project In projects.ProjectSubset
 
                 Dim projectresponse As RsAPI.Entities.Project = PMC.Get(project.ProjectNumber)
+
+                ' A failed Get skips only that project. The rest continue.
+                If PMC.HasError Then
+                    Log.Information(String.Format("Fortnox Error on project import: {0} project item: {1}", PMC.Error.Message, project.ProjectNumber))
+                    Continue For
+                End If
 
                 Dim affectedRows As Integer = 0
 
