@@ -78,7 +78,7 @@ Partial Module MelroroFortnox3
                     '--- Update
                     '----------------------------------------------
 
-                    If status <> SyncStatus.Full_Provisioning Then
+                    If Not resync Then
                         supplierRespons = "update imported_supplier " &
                         "set str_organisation_number = @organisationNumber, " &
                         "str_bgiro = @bgiro, " &
