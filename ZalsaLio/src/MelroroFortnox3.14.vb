@@ -41,6 +41,7 @@ Partial Module MelroroFortnox3
         Dim page = 0
         Dim updatedRows As Integer = 0
         Dim supplierinvoiceinfo As SupplierInvoices
+        Dim invoiceGetFailed As Boolean = False
         Do
             ' Pages are 1-based. The body runs for page 1 even when TotalPages is 0, and the loop
             ' stops once page reaches TotalPages.
@@ -49,6 +50,7 @@ Partial Module MelroroFortnox3
             supplierinvoiceinfo = connector.Find
             If connector.HasError Then
                 Log.Error("ERROR externalSyncImportFortnox3Supplierinvoice: " & connector.Error.Message)
+                Exit Sub
             End If
             Dim numberOfSupplierInvoices As Integer = supplierinvoiceinfo.TotalResources
 
@@ -57,11 +59,12 @@ Partial Module MelroroFortnox3
                 ' A failed Get skips only this invoice. UpdateSyncTime is not called for it.
                 If connector.HasError Then
                     Log.Information(String.Format("Fortnox Error on supplierinvoice import: {0}", connector.Error.Message))
+                    invoiceGetFailed = True
                 Else
-                    ' The parse depends on the current culture reading a comma as the decimal
-                    ' separator.
-                    Dim _supplierinvoicetotal As Double = CDbl(Replace(supplierinvoicedetails.Total, ".", ",")) ' xml delivers . for some reason
-                    Dim _supplierinvoicevat As Double = CDbl(Replace(supplierinvoicedetails.VAT, ".", ","))
+                    ' The parse reads the point as the decimal separator, whatever the current
+                    ' culture.
+                    Dim _supplierinvoicetotal As Double = Convert.ToDouble(supplierinvoicedetails.Total, System.Globalization.CultureInfo.InvariantCulture) ' xml delivers . for some reason
+                    Dim _supplierinvoicevat As Double = Convert.ToDouble(supplierinvoicedetails.VAT, System.Globalization.CultureInfo.InvariantCulture)
                     ' Both dec_total and dec_invoice_total receive this same unconverted invoice
                     ' total.
                     Dim _supplierinvoicetotalsek As Double = _supplierinvoicetotal
@@ -130,7 +133,7 @@ Partial Module MelroroFortnox3
                                             rowTotal = rowAmount.GetValueOrDefault
                                         Else
                                             ' No Debit and Credit to use.
-                                            rowTotal = CDec(Replace(invoiceRow.Total, ".", ","))
+                                            rowTotal = Convert.ToDecimal(invoiceRow.Total, System.Globalization.CultureInfo.InvariantCulture)
                                             ' projectList holds only the part of each project sum
                                             ' that came from Total because the row had no Debit or
                                             ' Credit. Rows with Debit or Credit never enter it.
@@ -259,9 +262,11 @@ Partial Module MelroroFortnox3
 
                     updatedRows = updatedRows + 1
 
-                    ' The sync time is advanced after every written invoice, not once at the end
-                    ' of the run.
-                    UpdateSyncTime(externalSyncConfig)
+                    ' The sync time is advanced after every written invoice until a Get fails,
+                    ' not once at the end of the run.
+                    If Not invoiceGetFailed Then
+                        UpdateSyncTime(externalSyncConfig)
+                    End If
                 End If
             Next
         Loop While (page < toSQLint(supplierinvoiceinfo.TotalPages))
