@@ -8,11 +8,11 @@ Partial Module MelroroFortnox3
         Dim debitCredit As New Dictionary(Of Integer, String)
         ' With no status or project change, no voucher is built, but the update below still runs.
         If toSQLint(nodeContent(rs2("str_data"), "int_status_previous", "")) <> toSQLint(nodeContent(rs2("str_data"), "int_status", "")) Or nodeContent(rs2("str_data"), "str_project_previous", "") <> nodeContent(rs2("str_data"), "str_project", "") Then
-            ' If the old status was 1, the earlier post is reversed. It goes under the current
-            ' project when the status left 1, or under the previous project when only the project
-            ' changed.
+            ' If the old status was 1, the earlier post is reversed. It goes under the previous
+            ' project, which carried the original post, whether the status left 1 or only the
+            ' project changed.
             If toSQLint(nodeContent(rs2("str_data"), "int_status_previous", "")) = 1 And toSQLint(nodeContent(rs2("str_data"), "int_status", "")) <> 1 Then
-                debitCredit(-1) = nodeContent(rs2("str_data"), "str_project", "")
+                debitCredit(-1) = nodeContent(rs2("str_data"), "str_project_previous", "")
             ElseIf toSQLint(nodeContent(rs2("str_data"), "int_status_previous", "")) = 1 And toSQLint(nodeContent(rs2("str_data"), "int_status", "")) = 1 Then
                 debitCredit(-1) = nodeContent(rs2("str_data"), "str_project_previous", "")
             End If
@@ -85,6 +85,7 @@ Partial Module MelroroFortnox3
             Next
 
             str_debugdata = str_debugdata & Join(debugText.ToArray, vbNewLine)
+            debugText.Clear()
             str_debugdata = ExportVehicleVoucher(rows, voucher, externalSyncConfig, writebackvalue, str_debugdata)
         Next
 
