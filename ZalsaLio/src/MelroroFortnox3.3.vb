@@ -78,9 +78,9 @@ Partial Module MelroroFortnox3
             Dim voucherRows As New List(Of VoucherRow)
 
             Dim rs As SqlDataReader
-            ' Rule lookup: a null column in timereportvoucher_condition matches any value. SQL
-            ' Server sorts NULL before values in ascending order, so TOP 1 prefers a rule with a
-            ' null column over one that matches that column.
+            ' Rule lookup: a null column in timereportvoucher_condition matches any value. The
+            ' order by puts null columns last, so TOP 1 prefers a rule that matches a column over
+            ' one with a null there.
             rs = New SqlCommand("select top 1 str_profitcentre_debit, str_profitcentre_credit " & vbCrLf & _
                                     "from timereportvoucher_condition with(nolock) " & vbCrLf & _
                                     "where (" & vbCrLf & _
@@ -99,7 +99,7 @@ Partial Module MelroroFortnox3
                                     "int_salesman_category = " & toSQLint(nodeContent(rs2("str_data"), "int_salesman_category", "")) & " " & vbCrLf & _
                                     "or int_salesman_category is null " & vbCrLf & _
                                     ") " & vbCrLf & _
-                                    "order by int_workorder_office, int_workorder_project1, int_workorder_ordertype, int_salesman_office, int_salesman_category", conn3).ExecuteReader
+                                    "order by case when int_workorder_office is null then 1 else 0 end, case when int_workorder_project1 is null then 1 else 0 end, case when int_workorder_ordertype is null then 1 else 0 end, case when int_salesman_office is null then 1 else 0 end, case when int_salesman_category is null then 1 else 0 end", conn3).ExecuteReader
 
             If rs.Read Then
                 For i = 0 To occurrences(rs2("str_data"), "<row>") - 1
