@@ -54,10 +54,10 @@ Partial Module MelroroFortnox3
                 stringInvoiceDate = Nothing
             End If
 
-            ' The comparison is strict, so an invoice dated on the locked end date itself still
-            ' passes. An unparsable invoice date becomes Date.MinValue and always throws. An
+            ' The comparison is inclusive, so an invoice dated on the locked end date itself is
+            ' rejected. An unparsable invoice date becomes Date.MinValue and always throws. An
             ' unparsable end date becomes Date.MinValue and never throws.
-            If stringInvoiceDate < stringLockedPeriodDate Then
+            If stringInvoiceDate <= stringLockedPeriodDate Then
                 Throw New Exception($"Perioden är låst t.o.m. {lockedPeriod.EndDate}")
             End If
         End If
@@ -85,7 +85,7 @@ Partial Module MelroroFortnox3
                     Dim isCredit As Boolean = (nodeContent(rs2("str_data"), "str_type_of_invoice", "") = "K")
 
                     Dim level_total = CDbl(CDec(nodeContent(rs2("str_data"), "dec_total", "")))
-                    Dim level_total_vat = CDbl(CDec(nodeContent(rs2("str_data"), "dec_vat_amount", "")))
+                    Dim level_total_vat = If(nodeContent(rs2("str_data"), "dec_vat_amount", "") = "", 0.0, CDbl(CDec(nodeContent(rs2("str_data"), "dec_vat_amount", ""))))
 
                     If isCredit Then
                         ' For a credit invoice ("K") both amounts are negated, e.g. 1250 and 250
@@ -435,6 +435,7 @@ Partial Module MelroroFortnox3
                 ' The invoice number can be set on the accrual only now, once the invoice exists
                 ' remotely.
                 accrual.SupplierInvoiceNumber = invoice.GivenNumber
+                accrual.Description = $"Periodisering av leverantörsfaktura {invoice.GivenNumber}"
                 Dim resultAccrual = accrualConnector.Create(accrual)
                 If accrualConnector.HasError Then
                     Serilog.Log.Error($"FORTNOX ERROR: Error on Insert supplierinvoiceAccruals: ({accrualConnector.Error.Code}) - {accrualConnector.Error.Message}")
@@ -480,14 +481,16 @@ Partial Module MelroroFortnox3
                     ' File.Create truncates, so with several blob rows the last one wins. With no
                     ' rows no file is written before the upload. A DBNull in bin_invoice fails the
                     ' DirectCast.
-                    While docReader.Read
-                        Dim buffer() As Byte = DirectCast(docReader("bin_invoice"), Byte())
-                        Dim output_stream As FileStream = System.IO.File.Create(_filename)
-                        output_stream.Write(buffer, 0, buffer.Length)
-                        output_stream.Close()
-                    End While
-
-                    docReader.Close()
+                    Try
+                        While docReader.Read
+                            Dim buffer() As Byte = DirectCast(docReader("bin_invoice"), Byte())
+                            Dim output_stream As FileStream = System.IO.File.Create(_filename)
+                            output_stream.Write(buffer, 0, buffer.Length)
+                            output_stream.Close()
+                        End While
+                    Finally
+                        docReader.Close()
+                    End Try
 
                     Dim folder = archiveConnector.Find(ArchiveConnector.RootFolder.SupplierInvoices)
 
