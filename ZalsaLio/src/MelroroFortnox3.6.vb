@@ -225,8 +225,8 @@ Partial Module MelroroFortnox3
                         ' A credit invoice sends positive source quantities as negative ones, so a
                         ' quantity of 2 becomes "-2". Hour reporting below then works from the
                         ' negated value.
-                        nextRow.DeliveredQuantity = CStr(toSQLdec(nodeContent(rs2("str_data"), "row[" & i & "]/dec_quantity", "")) * -1)
-                        nextRowLog.Add("DeliveredQuantity: " & toSQLdec(nodeContent(rs2("str_data"), "row[" & i & "]/dec_quantity", "")) * -1)
+                        nextRow.DeliveredQuantity = toSQLdec(Val(toSQLdec(nodeContent(rs2("str_data"), "row[" & i & "]/dec_quantity", ""))) * -1)
+                        nextRowLog.Add("DeliveredQuantity: " & nextRow.DeliveredQuantity)
                     Else
                         nextRow.DeliveredQuantity = toSQLdec(nodeContent(rs2("str_data"), "row[" & i & "]/dec_quantity", ""))
                         nextRowLog.Add("DeliveredQuantity: " & toSQLdec(nodeContent(rs2("str_data"), "row[" & i & "]/dec_quantity", "")))
