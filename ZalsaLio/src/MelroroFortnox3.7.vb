@@ -18,11 +18,14 @@ Partial Module MelroroFortnox3
         Dim fileName As String = String.Empty
         ' If several rows match, the last one wins. If no row matches, Data is left unset and the
         ' name falls back to the id.
-        While reader.Read()
-            fileName = CStr(reader("str_filename"))
-            document.Data = CType(reader("bin_attachment"), Byte())
-        End While
-        reader.Close()
+        Try
+            While reader.Read()
+                fileName = If(IsDBNull(reader("str_filename")), String.Empty, CStr(reader("str_filename")))
+                document.Data = If(IsDBNull(reader("bin_attachment")), Nothing, CType(reader("bin_attachment"), Byte()))
+            End While
+        Finally
+            reader.Close()
+        End Try
         ' An empty file name falls back to the id. For example, id 17 and invoice "1001" give
         ' "attachment_17 Invoice_1001".
         If String.IsNullOrEmpty(fileName) Then
