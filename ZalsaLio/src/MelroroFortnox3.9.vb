@@ -14,7 +14,7 @@ Partial Module MelroroFortnox3
 
     Private Function AddEconomyCustomerConnectionToCrm(int_crm As String, customerNo As String) As Boolean
         Dim sql As String
-        sql = "update crm set str_no = " & Left(toSQLstr(customerNo), FortnoxProjectLeaderMaxLength) & " where id = '" & toSQLint(int_crm) & "' "
+        sql = "update crm set str_no = " & toSQLstr(Left(customerNo, FortnoxProjectLeaderMaxLength)) & " where id = '" & toSQLint(int_crm) & "' "
 
         Try
             query = New SqlClient.SqlCommand(sql, conn3)
@@ -194,23 +194,25 @@ Partial Module MelroroFortnox3
 
 
     Private Sub RefreshFortnoxOauthToken(companyId As Integer, clientId As String, clientSecret As String)
-        Dim client = New HttpClient
-        Dim msg = New HttpRequestMessage(HttpMethod.Post, "https://apps.fortnox.se/oauth-v1/token")
-        Dim base64authorization = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes($"{clientId}:{clientSecret}"))
-        msg.Headers.Add("Authorization", $"Basic {base64authorization}")
-        Dim pairs = New List(Of KeyValuePair(Of String, String))
-        pairs.Add(New KeyValuePair(Of String, String)("grant_type", "refresh_token"))
-        pairs.Add(New KeyValuePair(Of String, String)("refresh_token", ConnectionCredentials.OauthRefreshToken))
-        msg.Content = New FormUrlEncodedContent(pairs)
+        Dim content As String = Nothing
+        Using client = New HttpClient, msg = New HttpRequestMessage(HttpMethod.Post, "https://apps.fortnox.se/oauth-v1/token")
+            Dim base64authorization = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes($"{clientId}:{clientSecret}"))
+            msg.Headers.Add("Authorization", $"Basic {base64authorization}")
+            Dim pairs = New List(Of KeyValuePair(Of String, String))
+            pairs.Add(New KeyValuePair(Of String, String)("grant_type", "refresh_token"))
+            pairs.Add(New KeyValuePair(Of String, String)("refresh_token", ConnectionCredentials.OauthRefreshToken))
+            msg.Content = New FormUrlEncodedContent(pairs)
 
-        Dim response = client.SendAsync(msg).GetAwaiter.GetResult
-        Dim content = response.Content.ReadAsStringAsync.GetAwaiter.GetResult
-        If Not response.IsSuccessStatusCode Then
-            Log.Error($"Fortnox refresh token error: {response}", content)
-        End If
-        ' This throws on a failed refresh, so neither the stored token nor the in-memory
-        ' credentials change.
-        response.EnsureSuccessStatusCode()
+            Using response = client.SendAsync(msg).GetAwaiter.GetResult
+                content = response.Content.ReadAsStringAsync.GetAwaiter.GetResult
+                If Not response.IsSuccessStatusCode Then
+                    Log.Error($"Fortnox refresh token error: {response}", content)
+                End If
+                ' This throws on a failed refresh, so neither the stored token nor the in-memory
+                ' credentials change.
+                response.EnsureSuccessStatusCode()
+            End Using
+        End Using
 
         ' The new token is stored before it is applied in memory.
         Using conn = New SqlClient.SqlConnection(dsn)
