@@ -217,9 +217,8 @@ Partial Module NavIntegration
                             Dim ns = New XmlSerializerNamespaces()
                             ns.Add("", "")
                             Dim resultRequest = ""
-                            ' If serializing throws, the error is only logged and resultRequest
-                            ' stays empty. The file and request steps below then run with that
-                            ' empty string.
+                            ' If serializing throws, the error is logged and rethrown, so the
+                            ' file and request steps below do not run.
                             Try
                                 Dim writer = New StringWriter()
                                 Using xmlWriter = New Integration.Infrastructure.Utilities.XmlTextWriterFull(writer)
@@ -229,6 +228,7 @@ Partial Module NavIntegration
                                 End Using
                             Catch ex6 As Exception
                                 Serilog.Log.Error(ex6, "Error on serializing xmldata to string")
+                                Throw
                             End Try
                             ' The StreamWriter creates the file as soon as it opens, before the
                             ' request is sent. If the request or the response parse throws, the
