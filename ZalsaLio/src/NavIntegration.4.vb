@@ -4,9 +4,9 @@ Imports ZalsaLio.Data.Models
 
 Partial Module NavIntegration
     Private Function GetOrAddUnitInDb(db As MelroroContext, unitName As String, articleUnitId As Integer) As Data.object_value
-        ' The match is by name alone, across every int_property. The new unit's int_no is one
+        ' The match is by name within articleUnitId. The new unit's int_no is one
         ' above the highest int_no within articleUnitId.
-        Dim unitInDb = db.object_value.FirstOrDefault(Function(v) v.str_name = unitName)
+        Dim unitInDb = db.object_value.FirstOrDefault(Function(v) v.int_property = articleUnitId AndAlso v.str_name = unitName)
         If unitInDb Is Nothing Then
             Dim maxId = db.object_value _
                 .Where(Function(v) v.int_property = articleUnitId) _
@@ -181,9 +181,9 @@ Partial Module NavIntegration
         If resynk Then
             filter = String.Empty
         Else
-            ' There is no one-day margin here, unlike GetFilterString. Entries whose posting date
-            ' equals fromDate's day are excluded.
-            filter = String.Format("Posting_Date gt DateTime'{0}'", fromDate.ToString("yyyy-MM-dd"))
+            ' As in GetFilterString, the day before fromDate is sent so that entries whose posting
+            ' date equals fromDate's day are included.
+            filter = String.Format("Posting_Date gt DateTime'{0}'", fromDate.AddDays(-1).ToString("yyyy-MM-dd"))
         End If
         Return filter
     End Function
