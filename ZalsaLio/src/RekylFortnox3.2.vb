@@ -68,7 +68,7 @@ Partial Module RekylFortnox3
             If statusMessage IsNot Nothing Then
                 Throw New Exception(statusMessage)
             End If
-            For Each fortnoxArticle As ArticleSubset In fortnoxArticles.ArticleSubset
+            For Each fortnoxArticle As ArticleSubset In If(fortnoxArticles.ArticleSubset, Enumerable.Empty(Of ArticleSubset)())
                 Dim success As Boolean = True
                 Dim fortnoxArticleUpdated As Article = Nothing
                 ' Only an IOException leads to another try. An API error skips the article through
@@ -134,7 +134,9 @@ Partial Module RekylFortnox3
                                                             "int_houseworktype = " & toSQLint(houseworkType) & " " &
                                 "where str_no = @no " &
                                 "and int_company = '" & RekylCommon.externalSyncConfig.Company & "'"
-                            rows = CreateArticleCommand(oUpdateSQL, fortnoxArticleUpdated).ExecuteNonQuery
+                            Using command As SqlCommand = CreateArticleCommand(oUpdateSQL, fortnoxArticleUpdated)
+                                rows = command.ExecuteNonQuery
+                            End Using
                         End If
                         ' rows is still 0 on a full run, because a full run skips the update and
                         ' always inserts.
@@ -153,7 +155,9 @@ Partial Module RekylFortnox3
                                             toSQLint(housework) & "," &
                                            toSQLint(houseworkType) & "" &
                                ")"
-                            rows = CreateArticleCommand(oUpdateSQL, fortnoxArticleUpdated).ExecuteNonQuery
+                            Using command As SqlCommand = CreateArticleCommand(oUpdateSQL, fortnoxArticleUpdated)
+                                rows = command.ExecuteNonQuery
+                            End Using
                         End If
 
                         ' More than one row means the article number occurs more than once for
@@ -173,7 +177,7 @@ nextObject:
             Next
             ' Pages start at 1. For example, 1200 articles at 500 per page give 3 pages.
             currentPage += 1
-        Loop While currentPage <= toSQLint(fortnoxArticles.TotalPages)
+        Loop While fortnoxArticles Is Nothing OrElse currentPage <= toSQLint(fortnoxArticles.TotalPages)
     End Sub
 
     ''' <summary>
