@@ -107,12 +107,12 @@ Partial Module RekylFortnox3
                     lstaccrualrows.Add("</row> ")
 
                     ' A comma is changed to a point so that "1234,50" and "1234.50" both parse
-                    ' to 1234.50 under the invariant culture. Only AllowDecimalPoint is given,
-                    ' so a leading sign or thousands separators fail the parse. For example,
-                    ' "-100" or "1 234,50" stop the whole post with an exception.
+                    ' to 1234.50 under the invariant culture. A leading sign is allowed, but
+                    ' thousands separators fail the parse. For example,
+                    ' "1 234,50" stops the whole post with an exception.
                     Dim dec_pricesum_Str = dec_pricesum.ToString.Replace(",", ".")
                     Dim rowPriceSum
-                    If Not Decimal.TryParse(dec_pricesum_Str, Globalization.NumberStyles.AllowDecimalPoint, CultureInfo.InvariantCulture, rowPriceSum) Then
+                    If Not Decimal.TryParse(dec_pricesum_Str, Globalization.NumberStyles.AllowDecimalPoint Or Globalization.NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, rowPriceSum) Then
                         Throw New CustomFortnoxExportInvoiceException("Error on create invoice accrual sync postdata.", $"Not able to parse accrual dec_pricesum for row {dec_pricesum}, Invoice {writebackvalue}", $"Not able To parse sum For row {dec_pricesum}, Invoice {writebackvalue}", writebackvalue)
                     End If
                     ' included_total_excl_vat covers only the rows written to the post, while
@@ -365,10 +365,13 @@ Partial Module RekylFortnox3
 
         Dim mergeDocument = New Melroro.Tools.Pdf.AutoMerge.MergeDocument()
         mergeDocument.Name = "1_supplierinvoice_" & supplierInvoiceDocId & "Invoice_" & invoiceDocumentNumber
-        Do While rsInvoiceBo.Read()
-            mergeDocument.Data = rsInvoiceBo("bin_invoice")
-        Loop
-        rsInvoiceBo.Close()
+        Try
+            Do While rsInvoiceBo.Read()
+                mergeDocument.Data = rsInvoiceBo("bin_invoice")
+            Loop
+        Finally
+            rsInvoiceBo.Close()
+        End Try
 
         mergeDocuments.Add(mergeDocument)
 
