@@ -67,7 +67,8 @@ Partial Public Class rekylgpsserver
             End If
 
         Catch ex As Exception
-            Serilog.Log.Information("Could not start TcpListener on port { GPS_PORT }", GPS_PORT)
+            Serilog.Log.Error(ex, "Could not start TcpListener on port {GPS_PORT}", GPS_PORT)
+            Exit Sub
         End Try
 
         Try
@@ -104,7 +105,7 @@ Partial Public Class rekylgpsserver
                 Dim IMEIstatus = getIMEIstatus(IMEI, int_gpsunit, int_vehicle, int_vehicleflags)
                 If (IMEIstatus > 0) Then
 
-                    Dim time_eventtime = "2000-01-01 00:00:00"
+                    Dim time_eventtime = "'2000-01-01 00:00:00'"
                     If str(15) <> "" Then time_eventtime = "'" & Left(str(15), 4) & "-" & Mid(str(15), 5, 2) & "-" & Mid(str(15), 7, 2) & " " & Mid(str(15), 9, 2) & ":" & Mid(str(15), 11, 2) & ":" & Mid(str(15), 13, 2) & "'"
 
                     Dim str_address As String = "null"
@@ -155,13 +156,16 @@ Partial Public Class rekylgpsserver
             conn = New SqlConnection(DSN)
         Catch ex As Exception
             Serilog.Log.Information("GPS [" & Thread.CurrentThread.ManagedThreadId & "] IMEI " & IMEI & ": ERROR on database connection " & ex.Message.ToString)
+            Throw
         End Try
 
+        Dim date_reader As SqlDataReader = Nothing
+        Try
         conn.Open()
 
         Dim date_query As SqlCommand = New SqlCommand("select top 1 gpsunit.id as int_gpsunit, vehicle.id as int_vehicle, isnull(int_vehicleflags, 0) as int_vehicleflags from gpsunit with(nolock) left join vehicle with(nolock) on vehicle.int_gpsunit = gpsunit.id and vehicle.int_deleted = 0 where str_imei = @imei and gpsunit.int_deleted = 0 order by vehicle.time_gpsinstalled desc", conn)
         date_query.Parameters.AddWithValue("@imei", If(CStr(IMEI), ""))
-        Dim date_reader As SqlDataReader = date_query.ExecuteReader()
+        date_reader = date_query.ExecuteReader()
         If date_reader.Read() Then
             Serilog.Log.Information("GPS [" & Thread.CurrentThread.ManagedThreadId & "] IMEI " & IMEI & " gpsunit: " & date_reader.Item("int_gpsunit"))
             int_gpsunit = CInt(date_reader.Item("int_gpsunit"))
@@ -174,10 +178,12 @@ Partial Public Class rekylgpsserver
                 int_vehicleflags = CInt(date_reader.Item("int_vehicleflags"))
             End If
         End If
-        date_reader.Close()
+        Finally
+        If date_reader IsNot Nothing Then date_reader.Close()
         date_reader = Nothing
 
         conn.Close()
+        End Try
 
         If rVal = 0 And Len(IMEI) = standardIMEILength Then
             Try
@@ -229,7 +235,12 @@ Partial Public Class rekylgpsserver
             mailClient.Credentials = AuthInfo
         End If
 
-        mailClient.Send(msg1)
+        Try
+            mailClient.Send(msg1)
+        Finally
+            mailClient.Dispose()
+            msg1.Dispose()
+        End Try
 
         rejectedgpslist.Item(IMEI) = DateTime.Now
     End Sub
