@@ -170,12 +170,15 @@ Partial Public Class rekylgpsserver
                             str_firmware &= Chr(readByteInteger(socket))
                         Next
                         sqlconnection.Open()
+                        Try
                         Dim sqlcommand As New SqlCommand("update gpsunit set str_firmware = @firmware where id = " & int_gpsunit, sqlconnection)
                         ' The reply must hold at least three comma-separated fields, otherwise
                         ' indexing the split throws.
                         sqlcommand.Parameters.AddWithValue("@firmware", Split(str_firmware, ",")(2))
                         sqlcommand.ExecuteNonQuery()
-                        sqlconnection.Close()
+                        Finally
+                            sqlconnection.Close()
+                        End Try
 
                         ' Firmware replies get no acknowledgement, though the trailing four bytes
                         ' are still read.
@@ -372,6 +375,7 @@ Partial Public Class rekylgpsserver
                                     ' and the tag 00000000000044.
                                     str_gps_tag = Right("00000000000000" & CStr(Convert.ToInt64(Mid(str_tempRFID2, 3, 12), 16)), 14)
                                     sqlconnection.Open()
+                                    Try
                                     ' A salesman matches on either the reversed hex string or the
                                     ' last nine digits of the decimal form.
                                     Dim sqlcommand11 As New SqlCommand("select top 1 id from salesman with(nolock) where str_badge = @badge or right(str_badge, " & 9 & ") = @badgedec", sqlconnection)
@@ -394,7 +398,9 @@ Partial Public Class rekylgpsserver
                                         Log.Warning("GPS [" & Thread.CurrentThread.ManagedThreadId & "] IMEI " & IMEI & " OneWire tag " & str_tempRFID2 & " (" & str_gps_tag & ") unknown.")
                                     End If
                                     sqlreader11 = Nothing
-                                    sqlconnection.Close()
+                                    Finally
+                                        sqlconnection.Close()
+                                    End Try
                                 End If
 
                             Case 11, 14
