@@ -170,7 +170,7 @@ Partial Public Class rekylgpsserver
     Public Shared Sub refreshTriggerList(ByRef conn As SqlClient.SqlConnection)
         Try
 
-            triggerList.Clear()
+            Dim newTriggerList As New Hashtable
             conn.Open()
             Dim cmd As New SqlClient.SqlCommand("select int_gpsunit, int_vehicle, str_xmlcondition, str_xmlaction from gps_trigger with(nolock) where int_status = 1", conn)
             Dim reader As SqlClient.SqlDataReader = cmd.ExecuteReader
@@ -179,20 +179,26 @@ Partial Public Class rekylgpsserver
                 ' matching the resourceIdentifier given to testTrigger. A rule with both ids is
                 ' stored under both keys. Appending to an absent key starts from an empty string.
                 If reader("int_gpsunit") > 0 Then
-                    triggerList(6 & "_" & reader("int_gpsunit")) = triggerList(6 & "_" & reader("int_gpsunit")) & "<trigger>" & vbNewLine & reader("str_xmlcondition") & vbNewLine & reader("str_xmlaction") & vbNewLine & "</trigger>" & vbNewLine
+                    newTriggerList(6 & "_" & reader("int_gpsunit")) = newTriggerList(6 & "_" & reader("int_gpsunit")) & "<trigger>" & vbNewLine & reader("str_xmlcondition") & vbNewLine & reader("str_xmlaction") & vbNewLine & "</trigger>" & vbNewLine
                 End If
                 If reader("int_vehicle") > 0 Then
-                    triggerList(5 & "_" & reader("int_vehicle")) = triggerList(5 & "_" & reader("int_vehicle")) & "<trigger>" & vbNewLine & reader("str_xmlcondition") & vbNewLine & reader("str_xmlaction") & vbNewLine & "</trigger>" & vbNewLine
+                    newTriggerList(5 & "_" & reader("int_vehicle")) = newTriggerList(5 & "_" & reader("int_vehicle")) & "<trigger>" & vbNewLine & reader("str_xmlcondition") & vbNewLine & reader("str_xmlaction") & vbNewLine & "</trigger>" & vbNewLine
                 End If
             Loop
             reader.Close()
             reader = Nothing
             conn.Close()
+            triggerList = newTriggerList
             ' Set only after a complete read, so a failed refresh is retried on the next
             ' testTrigger call.
             triggerListTimestamp = Date.Now
         Catch ex As Exception
             Log.Information("refreshTriggerList Error: " & ex.ToString)
+            Try
+                conn.Close()
+            Catch ex2 As Exception
+
+            End Try
         End Try
 
     End Sub
@@ -216,10 +222,11 @@ Partial Public Class rekylgpsserver
                     ' resource row.
                     Dim url = insertvalues(insertvalues(nodeContent(action, "url"), data, "$$"), reader, "%%")
                     Log.Information("URL: " & url)
-                    Dim tempResponse As HttpWebResponse = HttpRequest(url, 60000)
-                    Dim StreamReceive As Stream = tempResponse.GetResponseStream
-                    Dim streamReaderUTF = New StreamReader(StreamReceive, System.Text.Encoding.UTF8)
-                    Log.Information("response: " & streamReaderUTF.ReadToEnd)
+                    Using tempResponse As HttpWebResponse = HttpRequest(url, 60000)
+                        Dim StreamReceive As Stream = tempResponse.GetResponseStream
+                        Dim streamReaderUTF = New StreamReader(StreamReceive, System.Text.Encoding.UTF8)
+                        Log.Information("response: " & streamReaderUTF.ReadToEnd)
+                    End Using
 
                 End If
             End If
