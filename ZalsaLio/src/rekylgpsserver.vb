@@ -113,15 +113,15 @@ Partial Public Class rekylgpsserver
 
                         ' retrieve the coordinates of the last stop that lies before the start of this trip, but not more than the tolerated adjustment meters
                         cnsummary.Open()
-                        ' Four single-row derived tables are cross joined, so if any one is empty
-                        ' no row comes back and the trip is skipped. For example, a vehicle with
-                        ' no earlier stop point gets no row here. The start snaps to the last stop
+                        ' Four single-row derived tables are joined. laststop is outer joined, so a
+                        ' vehicle with no earlier stop point still gets a row; if any other one is
+                        ' empty no row comes back and the trip is skipped. The start snaps to the last stop
                         ' before the trip when that stop lies within adjustmenttolerancemeters,
                         ' else to the trip's first nonzero point. The stop time is the last point
                         ' with bit 2 still set.
                         Dim cmlaststopcoordinates As New SqlCommand("select case when dbo.distance_meters(nonzerostart.dec_latitude, nonzerostart.dec_longitude, laststop.dec_latitude, laststop.dec_longitude) < " & adjustmenttolerancemeters & " then laststop.dec_latitude else nonzerostart.dec_latitude end as start_latitude, case when dbo.distance_meters(nonzerostart.dec_latitude, nonzerostart.dec_longitude, laststop.dec_latitude, laststop.dec_longitude) < " & adjustmenttolerancemeters & " then laststop.dec_longitude else nonzerostart.dec_longitude end as start_longitude, case when dbo.distance_meters(nonzerostart.dec_latitude, nonzerostart.dec_longitude, laststop.dec_latitude, laststop.dec_longitude) < " & adjustmenttolerancemeters & " then laststop.time_timestamp else nonzerostart.time_timestamp end as start_timestamp, " & _
                             "nonzerostop.dec_latitude as stop_latitude, nonzerostop.dec_longitude as stop_longitude, ignitiononstop.time_timestamp as stop_timestamp " & _
-                            "from ( " & _
+                            "from (select 1 as one) as anchor left join ( " & _
                                 "select top 1 dec_latitude, dec_longitude, time_timestamp " & _
                                 "from gps with(nolock) " & _
                                 "where int_resourcetype = 5 " & _
@@ -139,7 +139,7 @@ Partial Public Class rekylgpsserver
                                     "order by time_timestamp desc " & _
                                     ") & 2 <> 0 " & _
                                 "order by time_timestamp desc " & _
-                            ") as laststop, ( " & _
+                            ") as laststop on 1 = 1, ( " & _
                                 "select top 1 dec_latitude, dec_longitude, time_timestamp " & _
                                 "from gps with(nolock) " & _
                                 "where int_resourcetype = 5 " & _
@@ -437,8 +437,8 @@ Partial Public Class rekylgpsserver
                                                 dr("stop_id") & ", " & _
                                                 "'" & dr("start_timestamp") & "', " & _
                                                 "'" & drlaststop("stop_timestamp") & "', " & _
-                                                "'" & Left(Replace(saddress.ToString, "'", "''"), 255) & "', " & _
-                                                "'" & Left(Replace(endadresse.ToString, "'", "''"), 255) & "', " & _
+                                                "'" & Replace(Left(saddress.ToString, 255), "'", "''") & "', " & _
+                                                "'" & Replace(Left(endadresse.ToString, 255), "'", "''") & "', " & _
                                                 Replace(drdiff("dec_distance"), ",", ".") & ", " & _
                                                 odometerreading & ", " & _
                                                 category & ", " & _
