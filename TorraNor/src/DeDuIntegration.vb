@@ -117,7 +117,7 @@ Module DeDuIntegration
                     Dim organizationNumber As String = "0"
 
                     Dim rsCreditor As SqlDataReader = New SqlCommand("select top 1 str_customtext1 from project where int_project0 = " & toSQLint(xml.Descendants("int_project0")?.Value()) & " and int_project1 = " & toSQLint(xml.Descendants("int_project1")?.Value()) & " and int_project2 = " & toSQLint(xml.Descendants("int_project2")?.Value()), conn3).ExecuteReader()
-                    If rsCreditor.Read() Then
+                    If rsCreditor.Read() AndAlso Not IsDBNull(rsCreditor.Item("str_customtext1")) Then
                         organizationNumber = rsCreditor.Item("str_customtext1")
                     End If
 
