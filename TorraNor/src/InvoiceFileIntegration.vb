@@ -42,11 +42,12 @@ Module InvoiceFileIntegration
 
               ' The whole file is read into memory; a file over Int32.MaxValue bytes makes
               ' Convert.ToInt32 throw, so it goes to the error folder.
-              Dim fileStream As New FileStream(file, FileMode.Open, FileAccess.Read)
-              Dim length As Integer = Convert.ToInt32(fileStream.Length)
-              Dim theBlob() As Byte = New Byte(length - 1) {}
-              fileStream.Read(theBlob, 0, length)
-              fileStream.Close()
+              Dim theBlob() As Byte
+              Using fileStream As New FileStream(file, FileMode.Open, FileAccess.Read)
+                Dim length As Integer = Convert.ToInt32(fileStream.Length)
+                theBlob = New Byte(length - 1) {}
+                fileStream.Read(theBlob, 0, length)
+              End Using
 
               'Add the binary data Parameter(must use the actual size of the length)
               Dim BinParam As New SqlParameter("@invoiceblob", SqlDbType.Binary, theBlob.Length, ParameterDirection.Input.ToString)
