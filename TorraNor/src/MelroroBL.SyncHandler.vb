@@ -207,6 +207,7 @@ Partial Module MelroroBL
 
 
                         Loop
+                        rsBL2.Close()
 
                         If projectToAmount.Count = 0 Then
                             projectToAmount.Add(pt, projectsSum)
@@ -230,7 +231,7 @@ Partial Module MelroroBL
                                                     "str_customername = '" & Left(toSQLstr(rsBL.item("Name")),50)  & "', " & _
                                                     "str_invoicetype = '" & Left(toSQLstr(invoicetype),10)  & "', " & _
                                                     "dec_sum = '" & toSQLdec(aAmount) & "', " & _
-                                                    "dec_invoice_total = '" & order_amount  & "' " & _
+                                                    "dec_invoice_total = '" & toSQLdec(order_amount)  & "' " & _
                                                     "where int_documentno = '" & toSQLstr(rsBL.item("KundFaktId")) & "' " & _
                                                     "and int_company = " & __global__externalSyncConfig.Company & " " & _
                                                     "and int_project0 = " & toSQLint(getProjectSegments(apt, 0)) & " " & _
@@ -250,7 +251,7 @@ Partial Module MelroroBL
                                                 "'" & Left(toSQLstr(rsBL.item("Name")), 50) & "', " & _
                                                 "'" & Left(toSQLstr(invoicetype), 10) & "', " & _
                                                 "'" & toSQLdec(aAmount) & "', " & _
-                                                "'" & order_amount & "', " & _
+                                                "'" & toSQLdec(order_amount) & "', " & _
                                                 toSQLint(getProjectSegments(apt, 0)) & ", " & _
                                                 toSQLint(getProjectSegments(apt, 1)) & ", " & _
                                                 toSQLint(getProjectSegments(apt, 2)) & ", " & _
@@ -269,6 +270,7 @@ Partial Module MelroroBL
                     rsBL.Close
 
                     Call closeblconnection(connbl)
+                    Call closeblconnection(connbl2)
 
                 Catch ex As Exception
                     Serilog.Log.Error(ex, "Error externalSyncImportBLInvoice: " & ex.Message)
@@ -418,7 +420,7 @@ Partial Module MelroroBL
                                 Dim priceToInsert As String = ""
 
                                 Try
-                                    If priceToInsert = "" AndAlso haveDiscountPrice Then
+                                    If priceToInsert = "" AndAlso haveDiscountPrice AndAlso el_el.DiscountPrice.ToString() > "0" AndAlso el_el.DiscountPrice.ToString() <> "0,0000" Then
                                         priceToInsert = el_el.DiscountPrice.ToString()
                                     End If
 
@@ -439,6 +441,7 @@ Partial Module MelroroBL
                                     End If
                                 Catch ex As Exception
                                     Serilog.Log.Error(ex, String.Format("{0}, {1}, {2}, {3}, {4}, {5}", el_el.ProdNr, el_el.OutPrice, el_el.InPrice, el_el.DiscountPercent, el_el.DiscountPrice, el_el.DiscountTg))
+                                    Continue For
                                 End Try
 
                                 Dim int_return As Integer = 0
@@ -789,9 +792,12 @@ Partial Module MelroroBL
                         Dim text = rsBL11.Item("VerTrText")
                         If Trim(text) = "" Then
                             text = rsBL11.Item("VerHuvText")
-                            If InStr(rsBL11.Item("VerHuvText"), "Kundfaktura") > 0 Then
+                            If InStr(rsBL11.Item("VerHuvText"), "Kundfaktura") > 0 AndAlso InStr(rsBL11.Item("VerHuvText"), " ") > 0 Then
                                 int_documentno = Split(rsBL11.Item("VerHuvText"), " ")(1)
                             End If
+                        End If
+                        If Not Regex.IsMatch(int_documentno, "^\s*\d+\s*$") Then
+                            int_documentno = "null"
                         End If
                         'Skip vouchers with account numbers in fortnox. Case 3420.
                         If Not int_accounts_exist_in_fortnox.Contains(toSQLstr(rsBL11.Item("VerTrKto"))) Then
@@ -989,7 +995,7 @@ Partial Module MelroroBL
                                     "0" & _
                                 ")", conn2).ExecuteNonQuery
 
-                                rs2 = New SqlClient.SqlCommand("select scope_identity()", conn2).ExecuteReader
+                                rs2 = New SqlClient.SqlCommand("select max(id) from article with(nolock) where str_no = '" & Left(toSQLstr(rsBL12X.Item("ProdNr")), 50) & "'", conn2).ExecuteReader
                                 If rs2.Read Then articleNo = rs2(0)
                                 rs2.Close()
                             End If
