@@ -31,6 +31,7 @@ Partial Module MelroroBriljant
     End Sub
 
     Private Sub ImportBriljantSuppliers()
+        Dim lr As OleDbDataReader = Nothing
         Try
             CreateTempDatabaseWhenRunningInGroup1(__global__externalSyncConfig.Parameter1)
             OpenBriljantConnection(connBriljant, __global__externalSyncConfig.Parameter1)
@@ -44,7 +45,6 @@ Partial Module MelroroBriljant
             End If
             Dim cnt As Integer = 0
             Dim lcommand As New OleDbCommand("select * from rle", connBriljant)
-            Dim lr As OleDbDataReader
             lr = lcommand.ExecuteReader()
             Dim listColumnNames As List(Of String) = (From Row In Enumerable.Range(0, lr.FieldCount).ToArray() Select lr.GetName(Row)).ToList()
             Dim importedSupplierCount As Integer = 0
@@ -87,6 +87,8 @@ Partial Module MelroroBriljant
             CloseBriljantConnection(connBriljant)
         Catch ex As Exception
             Log.Error(ex, "ERROR externalSyncImportBriljantSuppliers: " & ex.Message.ToString)
+            If lr IsNot Nothing AndAlso Not lr.IsClosed Then lr.Close()
+            If connBriljant IsNot Nothing AndAlso connBriljant.State <> ConnectionState.Closed Then CloseBriljantConnection(connBriljant)
         End Try
     End Sub
 
@@ -102,11 +104,11 @@ Partial Module MelroroBriljant
     End Sub
 
     Private Sub ImportBriljantMelroroArticle()
+        Dim lr As OleDbDataReader = Nothing
         Try
             CreateTempDatabaseWhenRunningInGroup1(__global__externalSyncConfig.Parameter1)
             OpenBriljantConnection(connBriljant, __global__externalSyncConfig.Parameter1)
             Dim lcommand As New OleDbCommand("select * from far", connBriljant)
-            Dim lr As OleDbDataReader
             lr = lcommand.ExecuteReader()
             Dim listColumnNames As List(Of String) = (From Row In Enumerable.Range(0, lr.FieldCount).ToArray() Select lr.GetName(Row)).ToList()
             Dim articleFrittKod3 As String = __global__externalSyncConfig.Parameter2
@@ -116,7 +118,7 @@ Partial Module MelroroBriljant
             While lr.Read()
                 ' Parameter2 is used as a regular expression against fritt3; only matching rows
                 ' are imported or counted.
-                If Regex.IsMatch(lr(articleFrittField3), articleFrittKod3) Then
+                If Regex.IsMatch("" & lr(articleFrittField3), articleFrittKod3) Then
                     Dim sync_key As String = lr("anr")
                     ' Leading zeros are dropped, so "000123" is stored and matched as "123".
                     sync_key = sync_key.TrimStart("0")
@@ -208,8 +210,8 @@ Partial Module MelroroBriljant
                             ' scope_identity in the same batch returns the id of the row just
                             ' inserted.
                             query = New SqlCommand(sql & "; select scope_identity()", conn2)
-                            ' Unlike the update, number and name are passed here at full length.
-                            query.Parameters.AddWithValue("@no", articleno)
+                            ' The number is cut like in the update; the name is passed here at full length.
+                            query.Parameters.AddWithValue("@no", Right(articleno, 16))
                             query.Parameters.AddWithValue("@name", "" & lr("namn"))
                             rs2 = query.ExecuteReader
 
@@ -260,6 +262,9 @@ Partial Module MelroroBriljant
             CloseBriljantConnection(connBriljant)
         Catch ex As Exception
             Log.Error(ex, "ERROR externalSyncImportBriljantMelroroArticle: " & ex.Message.ToString)
+            If rs2 IsNot Nothing AndAlso Not rs2.IsClosed Then rs2.Close()
+            If lr IsNot Nothing AndAlso Not lr.IsClosed Then lr.Close()
+            If connBriljant IsNot Nothing AndAlso connBriljant.State <> ConnectionState.Closed Then CloseBriljantConnection(connBriljant)
         End Try
     End Sub
 
