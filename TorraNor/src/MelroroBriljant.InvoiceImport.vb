@@ -103,7 +103,7 @@ Partial Module MelroroBriljant
                         Dim varVAT = PkLst2Briljant("vbel")
 
                         If Not dicAllProjects.ContainsKey(str_proj) Then
-                            dicAllProjects.Add(str_proj, New Dictionary(Of String, Double) From {{"sum", Double.Parse(varSUM)}, {"vat", Double.Parse(varVAT)}})
+                            dicAllProjects.Add(str_proj, New Dictionary(Of String, Double) From {{"sum", Double.Parse(Replace(varSUM, ".", ","))}, {"vat", Double.Parse(Replace(varVAT, ".", ","))}})
                         Else
                             Try
                                 dicAllProjects(str_proj)("sum") += Double.Parse(Replace(varSUM, ".", ","))
@@ -219,6 +219,15 @@ Partial Module MelroroBriljant
         Catch ex As Exception
 
             Serilog.Log.Error(ex, "ERROR externalSyncImportBriljantInvoice: " & ex.Message.ToString)
+
+        Finally
+
+            If connBriljant2 IsNot Nothing AndAlso connBriljant2.State <> ConnectionState.Closed Then
+                CloseBriljantConnection(connBriljant2)
+            End If
+            If connBriljant IsNot Nothing AndAlso connBriljant.State <> ConnectionState.Closed Then
+                CloseBriljantConnection(connBriljant)
+            End If
 
         End Try
 
