@@ -155,6 +155,7 @@ Partial Module MelroroBriljant
     End Sub
 
     Private Sub ImportBriljantProjects()
+        Dim reader As System.Data.OleDb.OleDbDataReader = Nothing
         Try
             ' temp db når det är grupp 1 (tidningar med ekonomikonstellation 'basproi' som stöder multiuser)
             CreateTempDatabaseWhenRunningInGroup1(__global__externalSyncConfig.Parameter1)
@@ -162,9 +163,10 @@ Partial Module MelroroBriljant
             ' to the temp path in group 1.
             OpenBriljantConnection(connBriljant, __global__externalSyncConfig.Parameter1)
             Dim cmd2 As SqlClient.SqlCommand
-            Dim reader As System.Data.OleDb.OleDbDataReader
             Dim counter As Int32
             Dim rowCounter As Int32
+            Dim cmd As New System.Data.OleDb.OleDbCommand("select * from tpr", connBriljant)
+            reader = cmd.ExecuteReader
             ' Status 2 is a resync. This company's rows not marked int_nodelete are deleted, and
             ' every source row is then inserted without an update attempt.
             If int_status = 2 Then
@@ -173,8 +175,6 @@ Partial Module MelroroBriljant
                 cmd2.ExecuteNonQuery()
             End If
             counter = 0
-            Dim cmd As New System.Data.OleDb.OleDbCommand("select * from tpr", connBriljant)
-            reader = cmd.ExecuteReader
             rowCounter = 0
             While reader.Read
                 Dim updatedRows As Integer = 0
@@ -243,6 +243,9 @@ Partial Module MelroroBriljant
             CloseBriljantConnection(connBriljant)
         Catch e As Exception
             Log.Error(e, "ERROR externalSyncImportBriljantProjects: " & e.Message.ToString)
+        Finally
+            If reader IsNot Nothing AndAlso Not reader.IsClosed Then reader.Close()
+            If connBriljant IsNot Nothing Then CloseBriljantConnection(connBriljant)
         End Try
     End Sub
 
