@@ -472,10 +472,9 @@ Module MelroroBriljantASP
                                         toSQLint(type_id) & ", " & _
                                         "0" & _
                                     ")"
-                            query = New SqlClient.SqlCommand(articleQuery, conn2)
-                            query.ExecuteNonQuery()
+                            query = New SqlClient.SqlCommand(articleQuery & "; select scope_identity()", conn2)
                             'select id of article
-                            rs2 = New SqlClient.SqlCommand("select scope_identity()", conn2).ExecuteReader
+                            rs2 = query.ExecuteReader
                             If rs2.Read Then
                                 articleId = CInt(rs2(0))
                             End If
@@ -739,7 +738,7 @@ Module MelroroBriljantASP
                 End If
 
                 Dim query2 As String = "select * from rtr where vtyp = 33 and ver = " & invoiceNumber
-                Dim data2 As DataTable = GetBriljantSoapClient(clientPath, username, password).GetData("dr", clientId, query2)
+                Dim data2 As DataTable = svc.GetData("dr", clientId, query2)
                 For Each row2 In data2.Rows
                     If row2.Item("proj") <> "" And row2.Item("proj") <> "0" Then
                         project = row2.Item("proj")
@@ -1146,7 +1145,7 @@ Module MelroroBriljantASP
                     Dim rowBel As Object = row2.Item("bel")
                     Dim rowVat As Object = row2.Item("vbel")
                     If Not rowData.ContainsKey(rowProj) Then
-                        rowData.Add(rowProj, New Dictionary(Of String, Double) From {{"sum", Double.Parse(rowBel)}, {"vat", Double.Parse(rowVat)}})
+                        rowData.Add(rowProj, New Dictionary(Of String, Double) From {{"sum", Double.Parse(Replace(rowBel, ".", ","))}, {"vat", Double.Parse(Replace(rowVat, ".", ","))}})
                     Else
                         Try
                             rowData(rowProj)("sum") += Double.Parse(Replace(rowBel, ".", ","))
