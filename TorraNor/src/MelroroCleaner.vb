@@ -78,7 +78,11 @@ Module MelroroCleaner
                 If File.Exists(mailFile) Then
                     mailFileInfo = New FileInfo(mailFile)
                     If Now.Subtract(mailFileInfo.LastWriteTime).TotalDays > 30 Then
-                        File.Delete(mailFile)
+                        Try
+                            File.Delete(mailFile)
+                        Catch ex2 As Exception
+                            Log.Error(ex2, "ERROR cleanMailData " + ex2.Message)
+                        End Try
                     End If
 
                 End If
