@@ -147,10 +147,10 @@ Public Module MelroroEdiImport
         ''' Given a supplier key/value, return the ArticleSupplierId
         ''' </summary>
         Public Shared Function ResolveArticleSupplierNumber(parameterKey As String, parameterValue As String) As Integer
-            ' Matches by substring: "UNB3" and "4522" search for "%UNB3=4522%", the form
+            ' Matches a whole "&"-separated entry: "UNB3" and "4522" search for "UNB3=4522", the form
             ' AddArticleSupplier stores.
             Dim s = String.Format("{0}={1}", parameterKey, parameterValue)
-            Dim q = "select top 1 int_no from object_value where str_parameter like '%' + @parameter + '%' and int_property = (select id from object_property where str_name = 'article_supplier')"
+            Dim q = "select top 1 int_no from object_value where '&' + str_parameter + '&' like '%&' + @parameter + '&%' and int_property = (select id from object_property where str_name = 'article_supplier')"
             Dim ret As Integer
 
             Using connection As New SqlConnection(dsn)
@@ -181,6 +181,7 @@ Public Module MelroroEdiImport
 
             If IO.File.Exists(targetFile) Then IO.File.Delete(targetFile)
             IO.File.Move(fileFullPath, targetFile)
+            result = True
 
             Return result
         End Function
