@@ -22,7 +22,7 @@ Partial Module MelroroFortnox3
         ' and writebackvalue stays 0.
         If MelroroCommon.toSQLint(MelroroCommon.nodeContent(MelroroCommon.rs2("str_data"), "int_status_previous")) <> MelroroCommon.toSQLint(MelroroCommon.nodeContent(MelroroCommon.rs2("str_data"), "int_status")) Or MelroroCommon.nodeContent(MelroroCommon.rs2("str_data"), "str_project_previous") <> MelroroCommon.nodeContent(MelroroCommon.rs2("str_data"), "str_project") Then
             If MelroroCommon.toSQLint(MelroroCommon.nodeContent(MelroroCommon.rs2("str_data"), "int_status_previous")) = 1 And MelroroCommon.toSQLint(MelroroCommon.nodeContent(MelroroCommon.rs2("str_data"), "int_status")) <> 1 Then
-                myDictionary(-1) = MelroroCommon.nodeContent(MelroroCommon.rs2("str_data"), "str_project")
+                myDictionary(-1) = MelroroCommon.nodeContent(MelroroCommon.rs2("str_data"), "str_project_previous")
             ElseIf MelroroCommon.toSQLint(MelroroCommon.nodeContent(MelroroCommon.rs2("str_data"), "int_status_previous")) = 1 And MelroroCommon.toSQLint(MelroroCommon.nodeContent(MelroroCommon.rs2("str_data"), "int_status")) = 1 Then
                 myDictionary(-1) = MelroroCommon.nodeContent(MelroroCommon.rs2("str_data"), "str_project_previous")
             End If
@@ -107,6 +107,7 @@ Partial Module MelroroFortnox3
             Next
 
             str_debugdata += Join(forlist.ToArray, vbNewLine)
+            forlist.Clear()
             ' The debug text is passed on and replaced by the returned text, so it builds up
             ' across both posts.
             str_debugdata = ExportVehicleVoucher(listrows, node, externalSyncConfig, writebackvalue, str_debugdata)
