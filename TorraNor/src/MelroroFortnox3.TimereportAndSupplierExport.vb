@@ -24,7 +24,7 @@ Partial Module MelroroFortnox3
         If (MelroroCommon.toSQLint(nodeContent(rs2.Item("str_data"), "int_status_previous", "")) <> toSQLint(nodeContent(rs2.Item("str_data"), "int_status", "")) Or nodeContent(rs2.Item("str_data"), "str_project_previous", "") <> nodeContent(rs2.Item("str_data"), "str_project", "")) Then
             If toSQLint(nodeContent(rs2.Item("str_data"), "int_status_previous", "")) = 1 And toSQLint(nodeContent(rs2.Item("str_data"), "int_status", "")) <> 1 Then
                 ' If previous was invoiced and new entry is not invoiced...
-                dicCorrection(-1) = nodeContent(rs2.Item("str_data"), "str_project", "")
+                dicCorrection(-1) = nodeContent(rs2.Item("str_data"), "str_project_previous", "")
 
             ElseIf toSQLint(nodeContent(rs2.Item("str_data"), "int_status_previous", "")) = 1 And toSQLint(nodeContent(rs2.Item("str_data"), "int_status", "")) = 1 Then
                 ' If both previous and new entry is invoiced...
@@ -84,6 +84,7 @@ Partial Module MelroroFortnox3
                                         ") " & vbCrLf &
                                         "order by int_workorder_office, int_workorder_project1, int_workorder_ordertype, int_salesman_office, int_salesman_category", conn3).ExecuteReader()
 
+            Try
             ' With no matching rule no rows are built, and the voucher is skipped further
             ' down.
             If ruleReader.Read() Then
@@ -144,7 +145,9 @@ Partial Module MelroroFortnox3
                 Next
             End If
 
-            ruleReader.Close()
+            Finally
+                ruleReader.Close()
+            End Try
 
             ' str_debugdata is passed ByVal. The appended text reaches the caller only through
             ' the return value, and it is included in the export error message.
