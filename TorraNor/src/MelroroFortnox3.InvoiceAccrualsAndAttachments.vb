@@ -98,9 +98,9 @@ Partial Module MelroroFortnox3
 
                     Dim decvalue As Object
                     ' Commas become dots, so "1234,50" parses as 1234.50. With only
-                    ' AllowDecimalPoint, a sign, spaces or grouping such as "-10.00" or "1.234,50"
-                    ' fail to parse and abort the whole post.
-                    If Not Decimal.TryParse(dec_pricesum.ToString().Replace(",", "."), System.Globalization.NumberStyles.AllowDecimalPoint, System.Globalization.CultureInfo.InvariantCulture, decvalue) Then
+                    ' AllowDecimalPoint and AllowLeadingSign, "-10.00" parses, while spaces or grouping
+                    ' such as "1.234,50" fail to parse and abort the whole post.
+                    If Not Decimal.TryParse(dec_pricesum.ToString().Replace(",", "."), System.Globalization.NumberStyles.AllowDecimalPoint Or System.Globalization.NumberStyles.AllowLeadingSign, System.Globalization.CultureInfo.InvariantCulture, decvalue) Then
                         Throw New CustomFortnoxExportInvoiceException("Error on create invoice accrual sync postdata.", String.Format("Not able to parse accrual dec_pricesum for row {0}, Invoice {1}", dec_pricesum, writebackvalue),
                                                               String.Format("Not able To parse sum For row {0}, Invoice {1}", dec_pricesum, writebackvalue), writebackvalue)
                     End If
