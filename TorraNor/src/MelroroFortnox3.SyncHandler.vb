@@ -213,8 +213,9 @@ Partial Module MelroroFortnox3
     End Function
 
     Private Sub RefreshFortnoxOauthToken(companyId As Integer, clientId As String, clientSecret As String)
-        Dim client As New HttpClient
-        Dim request As New HttpRequestMessage(HttpMethod.Post, "https://apps.fortnox.se/oauth-v1/token")
+        Dim tokenData As String
+        Using client As New HttpClient
+        Using request As New HttpRequestMessage(HttpMethod.Post, "https://apps.fortnox.se/oauth-v1/token")
         Dim base64Auth As String = Convert.ToBase64String(
             Encoding.UTF8.GetBytes($"{clientId}:{clientSecret}"))
 
@@ -228,8 +229,8 @@ Partial Module MelroroFortnox3
         requestContent.Add(New KeyValuePair(Of String, String)("refresh_token", ConnectionCredentials.OauthRefreshToken))
 
         request.Content = New FormUrlEncodedContent(requestContent)
-        Dim response = client.SendAsync(request).GetAwaiter().GetResult()
-        Dim tokenData As String = response.Content.ReadAsStringAsync().GetAwaiter().GetResult()
+        Using response = client.SendAsync(request).GetAwaiter().GetResult()
+        tokenData = response.Content.ReadAsStringAsync().GetAwaiter().GetResult()
 
         ' The response body is logged before EnsureSuccessStatusCode throws. On failure the stored
         ' token stays unchanged.
@@ -237,6 +238,9 @@ Partial Module MelroroFortnox3
             Log.Error($"Fortnox refresh token error: {response}", tokenData)
         End If
         response.EnsureSuccessStatusCode()
+        End Using
+        End Using
+        End Using
 
         ' Update token in database
         Using conn = New SqlConnection(dsn)
