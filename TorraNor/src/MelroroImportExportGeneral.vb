@@ -33,7 +33,7 @@ Module MelroroImportExportGeneral
             Dim ignoreDuplicate As String = externalSyncConfig.Parameter9
 
             Try
-                If filespec.Substring(0, 4).ToUpperInvariant = "HTTP" Or filespec.Substring(0, 5) = "HTTPS" Then
+                If filespec.StartsWith("HTTP", StringComparison.OrdinalIgnoreCase) OrElse filespec.StartsWith("HTTPS", StringComparison.Ordinal) Then
                     ' HTTP download
                     Dim filespec_url As String = filespec
                     Dim httpclient As New WebClient()
@@ -187,7 +187,7 @@ Module MelroroImportExportGeneral
 
                         ' move processed file
                         If File.Exists(filespec & "processed\" & viewname) Then
-                            File.Move(filename, filespec & "processed\" & Left(viewname, Len(viewname) - Len(fileext)) & "-" & Replace(Replace(Replace(Now, ":", ""), "-", ""), " ", "-") & fileext)
+                            File.Move(filename, filespec & "processed\" & Left(viewname, Len(viewname) - Len(fileext)) & "-" & Now.ToString("yyyyMMdd-HHmmss") & fileext)
                         Else
                             File.Move(filename, filespec & "processed\" & viewname)
                         End If
