@@ -127,7 +127,7 @@ Module MelroroOcabskador
         If UBound(patharr) >= 1 Then
             Dim pathstr As String = ""
             If patharr(0) = "project" Then
-                Dim rs2 = New SqlCommand("select id from projectview with(nolock) where int_company = " & int_company & " and str_project = '" & toSQLint(patharr(1)) & "'", conn3).ExecuteReader()
+                Dim rs2 = New SqlCommand("select id from projectview with(nolock) where int_company = " & int_company & " and str_project = '" & Replace(patharr(1), "'", "''") & "'", conn3).ExecuteReader()
                 pathok = rs2.Read()
                 rs2.Close()
                 pathstr = patharr(1)
@@ -189,7 +189,8 @@ Module MelroroOcabskador
                     Select Case (nodename)
                         Case ("order")
                             Dim sync_ocabskador_projectindex = 1
-                            ' Each pass renders the current row of rs and then advances it. The
+                            ' Each pass renders the current row of rs and then, while the file has
+                            ' room for more, advances it. The
                             ' first order uses the row the caller in syncHandlerOcabskador already
                             ' read, and every row consumed here is skipped by that caller's loop.
                             While sync_ocabskador_projectindex <= sync_ocabskador_projectsperfile
@@ -197,7 +198,8 @@ Module MelroroOcabskador
                                     Left(vbTab & vbTab & vbTab, indent) & "<" & nodename & ">" & vbCrLf &
                                     ocabskadorXMLTree(node.childnodes, nodeindent, nodepath, rs, sync_ocabskador_fieldmapping, sync_ocabskador_projectsperfile) &
                                     Left(vbTab & vbTab & vbTab, indent) & "</" & nodename & ">" & vbCrLf
-                                If rs.read = False Then
+                                sync_ocabskador_projectindex = sync_ocabskador_projectindex + 1
+                                If sync_ocabskador_projectindex <= sync_ocabskador_projectsperfile AndAlso rs.read = False Then
                                     sync_ocabskador_projectindex = sync_ocabskador_projectsperfile + 1
                                 End If
                             End While
@@ -209,7 +211,7 @@ Module MelroroOcabskador
                             rs2 = New SqlCommand("select * from salesman with(nolock) where id = (select top 1 int_manager from workorderview with(nolock) where int_status <> " & 5 & " and int_project0 = " & rs("int_project0") & " " &
                                             "and int_project1 = " & rs("int_project1") & " " &
                                             "and int_project2 = " & rs("int_project2") & " " &
-                                            ") or exists (" &
+                                            "order by id) or exists (" &
                                             "select top 1 id " &
                                             "from timereportview with(nolock) " &
                                             "where int_status = " & 1 & " " &
@@ -235,7 +237,7 @@ Module MelroroOcabskador
                             Dim rs2 As SqlDataReader
                             ' Time-report lines and article-order lines of the project's work
                             ' orders, shaped to the same columns so one field mapping serves both.
-                            ' Columns a branch lacks are filled with '', null or 0. UNION drops
+                            ' Columns a branch lacks are filled with '', null or 0. UNION ALL keeps
                             ' rows that are identical in every column.
                             Dim cmd As New SqlCommand("select @str_project as str_project, " &
                                 "(" &
@@ -268,7 +270,7 @@ Module MelroroOcabskador
                                 "and int_project2 = " & rs("int_project2") & " " &
                                 "and id = int_workorder " &
                                 ") " &
-                                "union " &
+                                "union all " &
                                 "select @str_project as str_project, " &
                                 "(" &
                                 "select top 1 str_parameter " &
