@@ -24,7 +24,7 @@ Module MelroroPdfMerge
             Dim foldersfound As String()
             Dim index As Integer = 0
 
-            Dim ms1 As Byte()
+            Dim ms1 As Byte() = Nothing
             Try
                 'Loops folders and locates any in folders without their out folder
                 foldersfound = Directory.GetDirectories(merge_base_path & merge_std_folder).Select(Function(dir) dir).Where(Function(dir) Text.RegularExpressions.Regex.IsMatch(dir, "_in$")).ToArray
@@ -102,7 +102,7 @@ Module MelroroPdfMerge
                                 Serilog.Log.Error(exblob, $"Error reading pdf for blob update in pdfmerge from file at path {mergepath}")
                             End Try
 
-                            Dim sqlcon As New SqlClient.SqlConnection(MelroroCommon.dsn)
+                            Using sqlcon As New SqlClient.SqlConnection(MelroroCommon.dsn)
 
                             sqlcon.Open()
                             Dim BlobCommand As SqlClient.SqlCommand
@@ -121,6 +121,7 @@ Module MelroroPdfMerge
                             BlobCommand.Parameters.Add(BlobParameter)
                             BlobCommand.ExecuteNonQuery()
                             sqlcon.Close()
+                            End Using
                         End If
 
                     End If
@@ -187,6 +188,7 @@ Module MelroroPdfMerge
 
         Catch ex As Exception
             Serilog.Log.Error(ex, ex.Message)
+            Throw
         End Try
     End Sub
     ''' <summary>
