@@ -71,6 +71,9 @@ Module MelroroSyncHandler
 LabelStartAgain:
         Try
             Log.Information("syncHandler started")
+            If conn2 IsNot Nothing Then conn2.Dispose()
+            If conn3 IsNot Nothing Then conn3.Dispose()
+            If conn4 IsNot Nothing Then conn4.Dispose()
             conn2 = New SqlClient.SqlConnection(dsn)
             conn3 = New SqlClient.SqlConnection(dsn)
             conn4 = New SqlClient.SqlConnection(dsn)
@@ -289,7 +292,7 @@ LabelStartAgain:
                                                                         For Each radSegment As String In Split(rader, "<rad", -1, CompareMethod.Binary)
                                                                             Dim ledtext = nodeContent(radSegment, "ledtext", "")
                                                                             Dim data = nodeContent(radSegment, "data", "")
-                                                                            If ledtext <> "" Then htChecklist.Add(ledtext, data)
+                                                                            If ledtext <> "" AndAlso Not htChecklist.ContainsKey(ledtext) Then htChecklist.Add(ledtext, data)
                                                                         Next
                                                                         If conn3.State <> ConnectionState.Open Then conn3.Open()
 
