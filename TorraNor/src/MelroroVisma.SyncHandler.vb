@@ -187,7 +187,7 @@ Partial Module MelroroVisma
         Serilog.Log.Information("rRowData after adkSetData head_rows {rRowData}", rRowData)
 
         'Check what we have placed in there
-        For i = 0 To rowcount
+        For i = 0 To rowcount - 1
             'Set the n:th new row into the datatable.
             Dim rRow As Integer
             rRow = Api.AdkGetDataRow(rRowData, i)
@@ -286,6 +286,7 @@ Partial Module MelroroVisma
         Else
             ' If the first record cannot be read, an empty dictionary is returned.
             Serilog.Log.Information("returning empty articleaccounting dictionary")
+            Api.AdkDeleteStruct(pData)
             Return accountingDict
         End If
 
