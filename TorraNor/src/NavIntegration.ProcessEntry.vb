@@ -288,11 +288,12 @@ Partial Module NavIntegration
                                     Throw
                                 End Try
                             Else
-                                Dim sw As TextWriter = New StreamWriter(
+                                Using sw As TextWriter = New StreamWriter(
                                     Path.Combine(
                                     syncdataFolder,
                                     $"Project-{rs2("int_writebackid").Trim()}-{ct:yyyyMMddHHmmssFFFF}.xml"))
-                                s.Serialize(sw, projList, ns)
+                                    s.Serialize(sw, projList, ns)
+                                End Using
                             End If
                         Catch ex As Exception
                             Serilog.Log.Error(ex, String.Format("Error createing files for project {0}", ex.Message))
@@ -361,9 +362,10 @@ Partial Module NavIntegration
                                         Throw
                                     End Try
                                 Else
-                                    Dim testplustw As TextWriter =
+                                    Using testplustw As TextWriter =
                                         New StreamWriter(Path.Combine(syncdataFolder, $"TimeReport-Plus-{rs2("int_writebackid").Trim()}-{ctPlus:yyyyMMddHHmmssFFFF}.xml"))
-                                    serializerPlus.Serialize(testplustw, plusTimeReport, ns)
+                                        serializerPlus.Serialize(testplustw, plusTimeReport, ns)
+                                    End Using
                                 End If
                             Catch ex As Exception
                                 ' In this branch a failed post is handed to HandleSynkException
@@ -425,15 +427,17 @@ Partial Module NavIntegration
                                             Throw
                                         End Try
                                     Else
-                                        Dim testtw As TextWriter = New StreamWriter(
+                                        Using testtw As TextWriter = New StreamWriter(
                                             Path.Combine(syncdataFolder, $"TimeReport-Minus-{rs2("int_writebackid").Trim()}-{ct:yyyyMMddHHmmssFFFF}.xml"))
-                                        serializer.Serialize(testtw, minusTimeReport, ns)
+                                            serializer.Serialize(testtw, minusTimeReport, ns)
+                                        End Using
                                     End If
                                 Catch ex As Exception
                                     HandleSynkException(externalSyncConfig, String.Format("Error creating minus post: ${0} ${1} ${2}" _
                                                                       , ex.Message _
                                                                       , ex.InnerException?.Message _
                                                                       , ex.StackTrace))
+                                    Throw
                                 End Try
                                 ' project WAS changed post PLUS to new project
                                 allRequest &= $"plus post{vbCrLf}"
@@ -477,10 +481,11 @@ Partial Module NavIntegration
                                             Throw
                                         End Try
                                     Else
-                                        Dim testtw As TextWriter =
+                                        Using testtw As TextWriter =
                                             New StreamWriter(
                                             Path.Combine(syncdataFolder, $"TimeReport-Plus-{rs2("int_writebackid").Trim()}-{ct:yyyyMMddHHmmssFFFF}.xml"))
-                                        serializer.Serialize(testtw, plusTimeReport, ns)
+                                            serializer.Serialize(testtw, plusTimeReport, ns)
+                                        End Using
                                     End If
                                 Catch ex As Exception
                                     HandleSynkException(externalSyncConfig, String.Format("Error creating plus post: ${0} ${1} ${2}" _
@@ -489,8 +494,8 @@ Partial Module NavIntegration
                                                                       , ex.StackTrace))
                                 End Try
                             Catch ex As Exception
-                                ' Only failures outside the two inner posts reach this catch,
-                                ' since each post has its own handler above.
+                                ' A failed minus post is rethrown to this catch after its
+                                ' handler above; a failed plus post is only handled above.
                                 Throw New Exception(String.Format("Error exporting time report {0} - {1}", ex.Message, ex.InnerException?.Message), ex)
                             End Try
                         End If
@@ -570,9 +575,10 @@ Partial Module NavIntegration
                                             Throw
                                         End Try
                                     Else
-                                        Dim testplustw As TextWriter =
+                                        Using testplustw As TextWriter =
                                             New StreamWriter(Path.Combine(syncdataFolder, $"TimeReport-Plus-{rs2("int_writebackid").Trim()}-{ctPlus:yyyyMMddHHmmssFFFF}.xml"))
-                                        serializerPlus.Serialize(testplustw, transactionPlusPost, ns)
+                                            serializerPlus.Serialize(testplustw, transactionPlusPost, ns)
+                                        End Using
                                     End If
                                 End If
                                 If (minusPost) Then
@@ -615,9 +621,10 @@ Partial Module NavIntegration
                                             Throw
                                         End Try
                                     Else
-                                        Dim testminustw As TextWriter _
+                                        Using testminustw As TextWriter _
                                                 = New StreamWriter(Path.Combine(syncdataFolder, $"TimeReport-Minus-{rs2("int_writebackid").Trim()}-{ctMinus:yyyyMMddHHmmssFFFF}.xml"))
-                                        serializerMinus.Serialize(testminustw, transactionMinusPost, ns2)
+                                            serializerMinus.Serialize(testminustw, transactionMinusPost, ns2)
+                                        End Using
                                     End If
                                 End If
                             Catch ex As Exception
@@ -687,11 +694,12 @@ Partial Module NavIntegration
                                     Throw
                                 End Try
                             Else
-                                Dim sw As TextWriter _
+                                Using sw As TextWriter _
                                    = New StreamWriter(
                                    Path.Combine(syncdataFolder,
                                    $"Invoice-{rs2("int_writebackid").Trim()}-{ct:yyyyMMddHHmmssFFFF}.xml"))
-                                s.Serialize(sw, lines, ns)
+                                    s.Serialize(sw, lines, ns)
+                                End Using
                             End If
                         Catch ex As Exception
                             Throw New Exception(String.Format("Error createing files for invoice {0}", ex.Message), ex)
@@ -770,11 +778,12 @@ Partial Module NavIntegration
                                     End Try
 
                                 Else
-                                    Dim sw As TextWriter _
+                                    Using sw As TextWriter _
                                = New StreamWriter(
                                Path.Combine(syncdataFolder,
                                $"Supplierinvoice-{rs2("int_writebackid").Trim()}-{ct:yyyyMMddHHmmssFFFF}.xml"))
-                                    s.Serialize(sw, navSupplierInvoice, ns)
+                                        s.Serialize(sw, navSupplierInvoice, ns)
+                                    End Using
                                 End If
                             Catch ex As Exception
                                 Dim errmsg = String.Format("Error createing files for supplierinvoice {0}", ex.Message)
@@ -846,11 +855,12 @@ Partial Module NavIntegration
                                 End Try
 
                             Else
-                                Dim sw As TextWriter _
+                                Using sw As TextWriter _
                                = New StreamWriter(
                                Path.Combine(syncdataFolder,
                                $"Invoice-{rs2("int_writebackid").Trim()}-{ct:yyyyMMddHHmmssFFFF}.xml"))
-                                s.Serialize(sw, lines, ns)
+                                    s.Serialize(sw, lines, ns)
+                                End Using
                             End If
                         Catch ex As Exception
                             Throw New Exception(String.Format("Error createing files for articleorder {0}", ex.Message), ex)
