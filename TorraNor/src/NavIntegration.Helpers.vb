@@ -29,9 +29,9 @@ Partial Module NavIntegration
 
 
     Private Function GetOrAddUnitInDb(db As MelroroContext, unitName As String, ByVal articleUnitId As Integer) As object_value
-        ' The match is on name only, across every object_value row, whatever its int_property.
+        ' The match is on name, among the object_value rows under this unit property.
         Dim doesUnitExist As object_value =
-            db.object_value.FirstOrDefault(Function(v) v.str_name = unitName)
+            db.object_value.FirstOrDefault(Function(v) v.int_property = articleUnitId AndAlso v.str_name = unitName)
 
         If doesUnitExist Is Nothing Then
 
@@ -235,7 +235,7 @@ Partial Module NavIntegration
             Return String.Empty
         Else
             ' Compares against fromDate's date only, with the time dropped.
-            Return $"Posting_Date gt DateTime'{fromDate.ToString("yyyy-MM-dd")}'"
+            Return $"Posting_Date ge DateTime'{fromDate.ToString("yyyy-MM-dd")}'"
         End If
     End Function
 
