@@ -172,7 +172,7 @@ Partial Module MelroroBL
                             ' Pt.Id is taken from str_project, so a project without a number is
                             ' refused. The exception text reaches str_error through the outer
                             ' Catch.
-                            If nodeContent(rs2("str_data"), "str_project", vbNullChar) = "" Then
+                            If nodeContent(rs2("str_data"), "str_project", "") = "" Then
                                 Throw New Exception("Projekt måste ha ett projektnummer för att kunna exporteras")
                             End If
                             ' KundId takes str_no, with the same 8-character cut used for
@@ -861,6 +861,7 @@ Partial Module MelroroBL
                                     lopnr = 0
                                 End If
                                 If rs2("int_task") = 0 Or CStr(lopnr) <> CStr(rs2("str_updateid")) Then
+                                    rsdup.Close()
                                     Throw New Exception("Det finns redan en leverantörsfaktura från samma leverantör med samma fakturanummer.")
                                 End If
                             End If
@@ -1032,6 +1033,9 @@ Partial Module MelroroBL
                                 Dim rsx As OleDbDataReader = New OleDbCommand("select Id from LevFakt where LopNr = " & toSQLint(meritkst), connbl).ExecuteReader
                                 If rsx.Read Then
                                     meritid = rsx("Id")
+                                Else
+                                    rsx.Close()
+                                    Throw New Exception("Leverantörsfakturan med löpnummer " & meritkst & " finns inte i bokföringen.")
                                 End If
                                 rsx.Close()
 
@@ -1039,7 +1043,7 @@ Partial Module MelroroBL
                                 ' Attesterad here depends on status "3" only, not on exportAll.
                                 If nodeContent(rs2("str_data"), "int_status", vbNullChar) <> "4" Then
                                     sql = "update LevFakt set " & vbNewLine & _
-                                        "LevId = '" & toSQLstr(Left(nodeContent(Trim(rs2("str_data")), "str_supplier_number", ""), 8)) & "', " & vbNewLine & _
+                                        "LevId = '" & toSQLstr(Left(Trim(nodeContent(rs2("str_data"), "str_supplier_number", "")), 8)) & "', " & vbNewLine & _
                                         "FaktNr = '" & toSQLstr(Left(Trim(invoiceno), 30)) & "', " & vbNewLine & _
                                         "FaktDatum = " & FaktDatum & ", " & vbNewLine & _
                                         "FfDatum = " & FaktFFD & ", " & vbNewLine & _
@@ -1219,6 +1223,7 @@ Partial Module MelroroBL
                 ' neither time_completed nor str_error on the entry.
                 Serilog.Log.Error(ex2, ex2.ToString())
             End Try
+            closeblconnection(connbl)
         End Try
     End Sub
 
