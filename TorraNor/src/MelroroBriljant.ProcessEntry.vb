@@ -75,7 +75,6 @@ Partial Module MelroroBriljant
               ' .txt file from this branch is always complete. The GUID keeps names unique when
               ' the same id is exported again, so the append flag never adds to an older file.
               Dim fullPath As String = exportFolder & "\" & sPath
-              Dim sw As System.IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(fullPath, True)
 
               'we create the files in order.
               'tested import with the following format but only got partial import (they only read 2000 first rows)
@@ -303,8 +302,10 @@ Partial Module MelroroBriljant
               ' would shift the columns.
               valuProjectContent.Add(String.Join(";", toExport.ToArray))
 
-              sw.Write(String.Join(vbNewLine, valuProjectContent.ToArray))
-              sw.Close()
+              Using sw As System.IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(fullPath, True)
+                sw.Write(String.Join(vbNewLine, valuProjectContent.ToArray))
+                sw.Close()
+              End Using
 
               ' Renames "project-42-<guid>.temp" to "project-42-<guid>.txt" in the same folder.
               System.IO.File.Move(fullPath, System.IO.Path.Combine(System.IO.Path.GetDirectoryName(fullPath), System.IO.Path.GetFileNameWithoutExtension(fullPath)) + ".txt")
@@ -322,9 +323,8 @@ Partial Module MelroroBriljant
               'id of projects.
               Dim projectUniqueContentField As String = "Frittalfa10"
 
-              Dim sPath As String = String.Format("project-{0}-{1}.txt", nodeContent(rs2("str_data"), "id", "xxx"), System.Guid.NewGuid().ToString())
+              Dim sPath As String = String.Format("project-{0}-{1}.temp", nodeContent(rs2("str_data"), "id", "xxx"), System.Guid.NewGuid().ToString())
               Dim fullPath As String = exportFolder & "\" & sPath
-              Dim sw As System.IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(fullPath, True)
 
               Dim valuProjectContent As New List(Of String)
               Dim valueProjectlayout1 As New Dictionary(Of String, String)
@@ -402,8 +402,10 @@ Partial Module MelroroBriljant
                 End If
               Next
               valuProjectContent.Add(String.Join(";", toExport.ToArray))
-              sw.Write(String.Join(vbNewLine, valuProjectContent.ToArray))
-              sw.Close()
+              Using sw As System.IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(fullPath, True)
+                sw.Write(String.Join(vbNewLine, valuProjectContent.ToArray))
+                sw.Close()
+              End Using
               System.IO.File.Move(fullPath, System.IO.Path.Combine(System.IO.Path.GetDirectoryName(fullPath), System.IO.Path.GetFileNameWithoutExtension(fullPath)) + ".txt")
 
               If rs2("int_task") = 0 Then
@@ -452,7 +454,6 @@ Partial Module MelroroBriljant
 
           Dim sPath As String = String.Format("invoice-{0}-{1}.temp", nodeContent(rs2("str_data"), "id", "xxx"), System.Guid.NewGuid().ToString())
           Dim fullPath As String = exportFolder & "\" & sPath
-          Dim sw2 = My.Computer.FileSystem.OpenTextFileWriter(fullPath, True)
 
           Dim toExport As New List(Of String)
           ' Holds the whole str_data payload; every invoice and row field below is read from it.
@@ -803,7 +804,7 @@ Partial Module MelroroBriljant
                 End If
 
                 'momskod
-                If Not valueProjectContent8.ContainsKey(Array.IndexOf(valueProjectlayout4, "Artikelnummer")) Then
+                If valueProjectContent8(Array.IndexOf(valueProjectlayout4, "Artikelnummer")) = "" Then
                   valueProjectContent8(Array.IndexOf(valueProjectlayout4, "Momskod")) = "25"
                 End If
                 valueProjectContent8(Array.IndexOf(valueProjectlayout4, "Projektnr")) = iProjectno
@@ -901,8 +902,10 @@ where       I.id = {0}", si), conn4)
           End If
 
 
-          sw2.Write(String.Join(vbNewLine, toExport.ToArray))
-          sw2.Close()
+          Using sw2 = My.Computer.FileSystem.OpenTextFileWriter(fullPath, True)
+            sw2.Write(String.Join(vbNewLine, toExport.ToArray))
+            sw2.Close()
+          End Using
 
           System.IO.File.Move(fullPath, System.IO.Path.Combine(System.IO.Path.GetDirectoryName(fullPath), System.IO.Path.GetFileNameWithoutExtension(fullPath)) + ".txt")
 
@@ -943,7 +946,6 @@ where       I.id = {0}", si), conn4)
 
               Dim sPath As String = String.Format("supplierinvoice-{0}-{1}.temp", nodeContent(rs2("str_data"), "id", "xxx"), System.Guid.NewGuid().ToString())
               Dim fullPath As String = exportFolder & "\" & sPath
-              Dim sw2 = My.Computer.FileSystem.OpenTextFileWriter(fullPath, True)
 
               Dim toExport As New List(Of String)
               ' Parameter16 = "1" puts a "Prel" line before the header.
@@ -1274,8 +1276,10 @@ where       I.id = {0}", si), conn4)
               End If
 
               Try
-                sw2.Write(String.Join(vbNewLine, toExport.ToArray))
-                sw2.Close()
+                Using sw2 = My.Computer.FileSystem.OpenTextFileWriter(fullPath, True)
+                  sw2.Write(String.Join(vbNewLine, toExport.ToArray))
+                  sw2.Close()
+                End Using
                 System.IO.File.Move(fullPath, System.IO.Path.Combine(System.IO.Path.GetDirectoryName(fullPath), System.IO.Path.GetFileNameWithoutExtension(fullPath)) + ".txt")
               Catch ex As Exception
                 Dim em As String = String.Format("Error on writing data to file {0} - {1} - {2}", ex.Message, ex.InnerException?.Message, ex.StackTrace)
