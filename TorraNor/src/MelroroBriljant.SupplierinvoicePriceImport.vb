@@ -167,6 +167,7 @@ Partial Module MelroroBriljant
             Call CloseBriljantConnection(connBriljant)
 
         Catch ex As Exception
+            Call CloseBriljantConnection(connBriljant)
             Log.Error(ex, "ERROR externalSyncImportBriljantSupplierinvoice: " & ex.Message.ToString())
         End Try
 
@@ -264,6 +265,7 @@ Partial Module MelroroBriljant
             While rdr3.Read()
                 pricelists.Add(rdr3("plnr"))
             End While
+            rdr3.Close()
 
             ' Fetch default price if no pricelist price exists
             Dim sql As String = "select article.anr as articleNumber, article.pris1 as defaultPrice, fpl.pris as pricelistPrice, article.plnr as pricelist from
@@ -378,7 +380,9 @@ order by article.anr, article.plnr"
                 timepaid = toSQLstr(rdr("timepaid"))
                 invrest = rdr("invrest")
 
-                timepaid = timepaid.Substring(0, 4) & "-" & timepaid.Substring(4, 2) & "-" & timepaid.Substring(6, 2)
+                If timepaid.Length >= 8 Then
+                    timepaid = timepaid.Substring(0, 4) & "-" & timepaid.Substring(4, 2) & "-" & timepaid.Substring(6, 2)
+                End If
 
                 ' ONLY PAID INVOICES
                 If invrest = 0 Then
