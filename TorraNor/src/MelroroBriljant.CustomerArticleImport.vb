@@ -55,7 +55,7 @@ Partial Module MelroroBriljant
 
 		While reader.Read()
 
-			Dim kadr3 As String = If(reader("kadr3") = "", "", Replace(reader("kadr3"), "  ", " "))
+			Dim kadr3 As String = If(IsDBNull(reader("kadr3")) OrElse reader("kadr3") = "", "", Replace(reader("kadr3"), "  ", " "))
 			' The postcode is three digits, an optional space, then two digits. From "Box 7  123
 			' 45 Town", the double space becomes single, giving postcode "123 45" and city "Town".
 			Dim invoice_postcode As String = System.Text.RegularExpressions.Regex.Match(kadr3, "\d{3}\s?\d{2}").Value
@@ -71,7 +71,7 @@ Partial Module MelroroBriljant
 			End If
 
 			' pricelist
-			Dim str_pricelist As String = reader(strNoCol)
+			Dim str_pricelist As String = If(IsDBNull(reader(strNoCol)), "", CStr(reader(strNoCol)))
 
 			' A customer with an empty price list gets the customer number as the price list name,
 			' but only if imported_pricelist has a list with that number for this company.
@@ -104,9 +104,8 @@ Partial Module MelroroBriljant
 
 			Dim updatedRows = 0
 			Dim sql_query = ""
-			' During a resync the update is skipped and every source row goes straight to the
-			' insert below.
-			If int_status <> 2 Then
+			' The update also runs during a resync, where only rows kept by int_nodelete can
+			' match.
 				sql_query =
 					"update imported_customer set str_corporateno = @corporateno, str_assigner = @assigner, " &
 					"str_invoice_name = @invoice_name, str_invoice_address1 = @invoice_address1, str_invoice_address2 = @invoice_address2, " &
@@ -117,10 +116,8 @@ Partial Module MelroroBriljant
 				Dim updateCommand As New SqlCommand(sql_query, conn2)
 				AddCustomerParameters(updateCommand, reader, str_no, invoice_postcode, invoice_city, str_pricelist)
 				updatedRows = updateCommand.ExecuteNonQuery()
-			End If
 
-			' Zero rows means no customer matched str_no and company, or a resync skipped the
-			' update, so the row is inserted.
+			' Zero rows means no customer matched str_no and company, so the row is inserted.
 			If updatedRows = 0 Then
 				sql_query =
 					"insert into imported_customer (int_company, str_no, str_corporateno, str_assigner, " &
@@ -157,6 +154,7 @@ Partial Module MelroroBriljant
 		CloseBriljantConnection(connBriljant)
 	Catch ex As Exception
 		Log.[Error](ex, "ERROR externalSyncImportBriljantCustomer: " & ex.Message.ToString())
+		CloseBriljantConnection(connBriljant)
 	End Try
 	End Sub
 
@@ -195,7 +193,6 @@ Partial Module MelroroBriljant
 			Dim sql_query = ""
 
 			' The article is matched on number and company only.
-			If int_status <> 2 Then
 				sql_query = "update imported_article set dec_pricebuy = @pricebuy, " &
 							"str_name = @name " &
 							"where str_no = @no " &
@@ -203,7 +200,6 @@ Partial Module MelroroBriljant
 				Dim updateCommand As New SqlCommand(sql_query, conn2)
 				AddArticleParameters(updateCommand, reader, str_no)
 				updatedRows = updateCommand.ExecuteNonQuery()
-			End If
 
 			If updatedRows = 0 Then
 				sql_query = "insert into imported_article (str_no, dec_pricebuy, str_name, int_company) " &
@@ -230,6 +226,7 @@ Partial Module MelroroBriljant
 
 	Catch ex As Exception
 		Log.[Error](ex, "ERROR externalSyncImportBriljantArticle: " & ex.Message.ToString())
+		CloseBriljantConnection(connBriljant)
 	End Try
 	End Sub
 
