@@ -44,15 +44,15 @@ Partial Module MelroroFortnox3
             DirectCast(Connector, ExternalSync.Fortnox.APILibrary.EntityConnector(Of Entities.Price, Entities.Prices, Sort.By.Price)).SortOrder = Fortnox.APILibrary.Sort.Order.Ascending
 
             Try
-                ' On an IO or web failure x is not advanced, so the same page is requested again.
+                ' An IO or web failure ends the whole import, like a failed list request below.
                 prices = Connector.Find()
 
             Catch ioEx As System.IO.IOException
                 Serilog.Log.Error(ioEx, ioEx.Message)
-                Continue Do
+                Exit Sub
             Catch wEx As System.Net.WebException
                 Serilog.Log.Error(wEx, wEx.Message)
-                Continue Do
+                Exit Sub
             End Try
 
             If Connector.HasError Then
