@@ -40,6 +40,7 @@ Partial Module MelroroFortnox3
             results = fortnoxSupplierInvoiceConnector.Find()
             If fortnoxSupplierInvoiceConnector.HasError Then
                 Log.Error("ERROR externalSyncImportFortnox3Supplierinvoice: " & fortnoxSupplierInvoiceConnector.Error.Message)
+                Exit Sub
             End If
             Dim TotalNumberOfRecords As Integer = results.TotalResources
 
@@ -276,7 +277,7 @@ nextSupplierinvoiceItem:
             results = fortnoxPriceListConnector.Find()
             If fortnoxPriceListConnector.HasError Then
                 Log.Error("ERROR externalSyncImportFortnox3Pricelist: " & fortnoxPriceListConnector.Error.Message)
-                ' Unlike the supplier invoice import, a page error ends the whole import. Price
+                ' As in the supplier invoice import, a page error ends the whole import. Price
                 ' lists already written stay written.
                 Exit Sub
             End If
