@@ -54,7 +54,7 @@ Partial Module MelroroFortnox3
                 Serilog.Log.Error(ex, ex.Message)
                 ' A transport failure ends the whole import. Articles saved from earlier pages
                 ' stay in the database.
-                Exit Do
+                Exit Sub
             End Try
 
             Dim TotalItems = Articles.TotalResources
@@ -67,7 +67,7 @@ Partial Module MelroroFortnox3
             ' The restriction pattern is re-read from the configuration on every page.
             restrictionRegexParse = RekylCommon.externalSyncConfig.Parameter3
 
-            If IsDBNull(restrictionRegexParse) Then
+            If restrictionRegexParse Is Nothing Then
                 restrictionRegexParse = ""
             End If
 
@@ -92,7 +92,7 @@ Partial Module MelroroFortnox3
                         updatedRekylArticles = updatedRekylArticles + "," + fortnoxArticle.ArticleNumber
 
                         ' Only update article if note contains restriction
-                        If Not System.Text.RegularExpressions.Regex.IsMatch(fortnoxArticle.Note.ToUpper, restrictionRegexParse.ToUpper) And restrictionRegexParse <> "" Then
+                        If restrictionRegexParse <> "" AndAlso Not System.Text.RegularExpressions.Regex.IsMatch(If(fortnoxArticle.Note, "").ToUpper, restrictionRegexParse.ToUpper) Then
                             ' An empty restriction lets every article through. Otherwise the note
                             ' must match the configured pattern, both sides upper-cased.
                             Continue For
@@ -151,7 +151,7 @@ Partial Module MelroroFortnox3
                             ' Without a manufacturer, no supplier is looked up or created and the
                             ' article gets supplier 0.
                             If Not String.IsNullOrEmpty(manufacturer) Then
-                                Dim supplierCommand As New SqlCommand("select int_no from object_value where int_property = (select id from object_property where str_name = 'article_supplier') and str_name like @name", conn2)
+                                Dim supplierCommand As New SqlCommand("select int_no from object_value where int_property = (select id from object_property where str_name = 'article_supplier') and str_name = @name", conn2)
                                 supplierCommand.Parameters.AddWithValue("@name", manufacturer)
                                 rs2 = supplierCommand.ExecuteReader
                                 Try
@@ -167,7 +167,7 @@ Partial Module MelroroFortnox3
                                         addedSuppliers += 1
 
                                         ' get rekyl object_property id
-                                        cmdSQL = New SqlCommand("select int_no from object_value where int_property = (select id from object_property where str_name = 'article_supplier') and str_name like @name", conn2)
+                                        cmdSQL = New SqlCommand("select int_no from object_value where int_property = (select id from object_property where str_name = 'article_supplier') and str_name = @name", conn2)
                                         cmdSQL.Parameters.AddWithValue("@name", manufacturer)
                                         Serilog.Log.Information(cmdSQL.CommandText)
                                         rs2 = cmdSQL.ExecuteReader
@@ -315,7 +315,7 @@ Partial Module MelroroFortnox3
                                             toSQLint(houseWorkType) & "," &
                                             toSQLdec(fortnoxArticle.QuantityInStock) &
                                             "" &
-                                            ")", conn2)
+                                            "); select scope_identity()", conn2)
                                         insertArticleCommand.Parameters.AddWithValue("@no", Left(fortnoxArticle.ArticleNumber, 255))
                                         insertArticleCommand.Parameters.AddWithValue("@name", Left(description, 255))
                                         insertArticleCommand.Parameters.AddWithValue("@badge", Left(fortnoxArticle.EAN, FortnoxProjectLeaderMaxLength))
@@ -325,8 +325,7 @@ Partial Module MelroroFortnox3
                                         insertArticleCommand.Parameters.AddWithValue("@euvataccount", Left(fortnoxArticle.EUVATAccount, 6))
                                         insertArticleCommand.Parameters.AddWithValue("@exportaccount", Left(fortnoxArticle.ExportAccount, 6))
                                         insertArticleCommand.Parameters.AddWithValue("@purchaseaccount", Left(fortnoxArticle.PurchaseAccount, 6))
-                                        insertArticleCommand.ExecuteNonQuery()
-                                        rs2 = New SqlCommand("select scope_identity()", conn2).ExecuteReader
+                                        rs2 = insertArticleCommand.ExecuteReader
                                         If rs2.Read Then
                                             article_id = rs2(0)
                                         End If
@@ -338,7 +337,7 @@ Partial Module MelroroFortnox3
                                 ' id was obtained.
                                 If article_id > 0 Then
 
-                                    Dim updatedArticleId As String = Left(toSQLstr(fortnoxArticle.ArticleNumber), 255)
+                                    Dim updatedArticleId As String = Left(fortnoxArticle.ArticleNumber, 255)
 
                                     Dim externalArticleId As String
                                     Dim externalArticleLinkId As Integer
@@ -370,14 +369,10 @@ Partial Module MelroroFortnox3
                                 End If
                             Catch ex As Exception
                                 Serilog.Log.Error("ERROR externalSyncImportFortnox3RekylArticle: " + ex.Message)
+                                If rs2 IsNot Nothing AndAlso Not rs2.IsClosed Then rs2.Close()
                             End Try
 
                         End If
-                        ' The sync time is recorded after each processed article rather than once
-                        ' at the end, so an aborted run keeps the progress of the articles already
-                        ' handled. Articles skipped by the note restriction never reach this call,
-                        ' while articles skipped by the sync key do.
-                        RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
                     End If
                 End If
 
@@ -387,6 +382,10 @@ Partial Module MelroroFortnox3
             page += 1
 
         Loop While page <= toSQLint(Articles.TotalPages)
+
+        ' The sync time is recorded once, after every page has been processed, so an aborted
+        ' run is fetched again from the previous sync time.
+        RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
 
 
     End Sub
