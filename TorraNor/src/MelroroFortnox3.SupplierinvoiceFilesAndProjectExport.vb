@@ -43,8 +43,8 @@ Partial Module MelroroFortnox3
         ' If several rows are returned, the last one wins. If none are returned, Data stays unset
         ' and the name falls back to the attachment id.
         While attachmentFileDataReader.Read()
-            attachmentFileName = attachmentFileDataReader.Item("str_filename")
-            mergeDocument.Data = DirectCast(attachmentFileDataReader.Item("bin_attachment"), Byte())
+            attachmentFileName = If(IsDBNull(attachmentFileDataReader.Item("str_filename")), String.Empty, CStr(attachmentFileDataReader.Item("str_filename")))
+            mergeDocument.Data = If(IsDBNull(attachmentFileDataReader.Item("bin_attachment")), Nothing, DirectCast(attachmentFileDataReader.Item("bin_attachment"), Byte()))
         End While
         ' The reader is closed before returning because conn3 is shared and can hold only one open
         ' reader at a time.
