@@ -162,7 +162,7 @@ Partial Module MelroroFortnox3
 
             page = page + 1
 
-        Loop While page <= toSQLint(fortnoxItems.TotalPages)
+        Loop While fortnoxItems Is Nothing OrElse page <= toSQLint(fortnoxItems.TotalPages)
     End Sub
 
 End Module
