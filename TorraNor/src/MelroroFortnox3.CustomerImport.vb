@@ -111,7 +111,7 @@ Partial Module MelroroFortnox3
                 UpdateSyncTime(externalSyncConfig)
             Next
             currentPage += 1
-        Loop While currentPage <= toSQLint(customers.TotalPages)
+        Loop While customers Is Nothing OrElse currentPage <= toSQLint(customers.TotalPages)
     End Sub
 
     ''' <summary>
