@@ -79,16 +79,16 @@ Partial Module MelroroFortnox3
                         Dim projectsums As New Dictionary(Of String, Dictionary(Of String, Double))
                         For Each row As ZalsaLio.ExternalSync.Fortnox.APILibrary.Entities.InvoiceRow In inv.InvoiceRows
                             Try
-                                ' And and Or do not short-circuit, so TotalExcludingVAT is parsed
-                                ' for every row. An unparsable value ends the whole invoice
-                                ' through the Row loop error. A row counts if it has a project or
-                                ' a non-zero amount.
-                                If ((Not row.Project = "") And Not row.Project = Nothing) Or Math.Abs(Double.Parse(Replace(row.TotalExcludingVAT, ".", ","))) > 0.0 Then
-                                    If Not projectsums.ContainsKey(row.Project) Then
+                                ' TotalExcludingVAT is parsed here only for rows without a project
+                                ' and with a non-empty amount. An unparsable value ends the whole
+                                ' invoice through the Row loop error. A row counts if it has a
+                                ' project or a non-zero amount.
+                                If ((Not row.Project = "") And Not row.Project = Nothing) OrElse (Not row.TotalExcludingVAT = "" AndAlso Math.Abs(Double.Parse(Replace(row.TotalExcludingVAT, ".", ","))) > 0.0) Then
+                                    If Not projectsums.ContainsKey(If(row.Project, "")) Then
                                         Try
                                             ' vat is the row's percentage applied to its net
                                             ' amount. For example, VAT 25 on 1000.00 gives 250.
-                                            projectsums.Add(row.Project, New Dictionary(Of String, Double) From {
+                                            projectsums.Add(If(row.Project, ""), New Dictionary(Of String, Double) From {
                                                 {"sum", Double.Parse(Replace(row.TotalExcludingVAT, ".", ","))},
                                                 {"vat", Double.Parse(Replace(row.VAT, ".", ",")) / 100.0 * Double.Parse(Replace(row.TotalExcludingVAT, ".", ","))}
                                                 })
@@ -104,8 +104,8 @@ Partial Module MelroroFortnox3
                                     Else
                                         Try
 
-                                            projectsums.Item(row.Project).Item("sum") += Double.Parse(Replace(row.TotalExcludingVAT, ".", ","))
-                                            projectsums.Item(row.Project).Item("vat") += Double.Parse(Replace(row.VAT, ".", ",")) / 100.0 * Double.Parse(Replace(row.TotalExcludingVAT, ".", ","))
+                                            projectsums.Item(If(row.Project, "")).Item("sum") += Double.Parse(Replace(row.TotalExcludingVAT, ".", ","))
+                                            projectsums.Item(If(row.Project, "")).Item("vat") += Double.Parse(Replace(row.VAT, ".", ",")) / 100.0 * Double.Parse(Replace(row.TotalExcludingVAT, ".", ","))
                                         Catch ex As Exception
                                             Throw New Exception("Summation error", ex)
                                         End Try
@@ -322,7 +322,7 @@ Partial Module MelroroFortnox3
                     End If
 
                 Catch ex As Exception
-
+                    Log.Error(ex, $"ERROR externalSyncImportFortnox3Invoice: DocumentNumber {invSubset.DocumentNumber}: {ex.Message}")
                 End Try
                 ' Both the counter and the sync time advance for every invoice, including skipped
                 ' and failed ones.
@@ -380,8 +380,13 @@ Partial Module MelroroFortnox3
 
                 supplierinvoicePayment = connector.Get(supplierinvoicePaymentSubset.Number)
 
+                If connector.HasError Then
+                    Log.Information($"Fortnox Error on import of supplier invoice payment with Number {supplierinvoicePaymentSubset.Number}: {connector.Error.Message}")
+                    Continue For
+                End If
+
                 ' The amount uses the same period-to-comma conversion before being parsed.
-                Dim dblINVtotal As Double = CDbl(IIf(supplierinvoicePayment.AmountCurrency = "", Nothing, CDbl(Replace(supplierinvoicePayment.AmountCurrency, ".", ","))))
+                Dim dblINVtotal As Double = CDbl(If(supplierinvoicePayment.AmountCurrency = "", Nothing, CDbl(Replace(supplierinvoicePayment.AmountCurrency, ".", ","))))
                 ' The payment number serves as the row number in the key.
                 Dim intpaymentrow As Integer = CInt(supplierinvoicePayment.Number)
 
