@@ -76,6 +76,10 @@ Partial Module MelroroFortnox3
 				' Find returns only subsets, so each record is fetched again in full. That costs
 				' one extra request per record.
 				FortnoxDbItemData = FortnoxDbConnector.[Get](FortnoxDbSubset.Number)
+				If FortnoxDbConnector.HasError = True Then
+					Serilog.Log.Information($"Fortnox Error on invoice payment import: {FortnoxDbConnector.Error.Message} payment item: {FortnoxDbSubset.Number.ToString()}")
+					Continue For
+				End If
 
 				' CDbl parses with the current culture, so the dot is swapped for a comma first:
 				' "1234.50" becomes "1234,50", which reads as 1234.5 under a comma-decimal
@@ -137,10 +141,10 @@ Partial Module MelroroFortnox3
 						' Write-off row numbers are the payment Number plus 100 plus a running
 						' count that is never reset during this run. Payment 7 with two write-offs
 						' gives 107 and 108, and a later payment 9 then starts at 9 + 102 = 111.
-						a = 100 + WriteOffCount
 						For Each writeoff As InvoiceWriteOff In FortnoxDbItemData.WriteOffs
+							a = 100 + WriteOffCount
 							writeoffid = myNumber + a
-							amount = If(FortnoxDbItemData.AmountCurrency = "", Nothing, CDbl(Replace(writeoff.Amount, ".", ",")))
+							amount = If(writeoff.Amount = "", Nothing, CDbl(Replace(writeoff.Amount, ".", ",")))
 							' The insert command is reused for each write-off. Its parameters are
 							' cleared first so that AddWithValue does not add the same names a
 							' second time.
@@ -224,6 +228,10 @@ Partial Module MelroroFortnox3
 				For Each FortnoxDbSubset In FortnoxDbItems.ProjectSubset
 					Dim FortnoxDbItemData As Project
 					FortnoxDbItemData = FortnoxDbConnector.[Get](FortnoxDbSubset.ProjectNumber)
+					If FortnoxDbConnector.HasError = True Then
+						Serilog.Log.Information($"Fortnox Error on project import: {FortnoxDbConnector.Error.Message} project item: {FortnoxDbSubset.ProjectNumber.ToString()}")
+						Continue For
+					End If
 
 					' Only the Completed status counts as closed. Every other status is stored as
 					' 0.
