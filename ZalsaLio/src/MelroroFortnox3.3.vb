@@ -31,11 +31,12 @@ Partial Module MelroroFortnox3
         If toSQLint(nodeContent(rs2("str_data"), "int_status_previous", "")) <> toSQLint(nodeContent(rs2("str_data"), "int_status", "")) _
            Or nodeContent(rs2("str_data"), "str_project_previous", "") <> nodeContent(rs2("str_data"), "str_project", "") Then
 
-            ' Status moved away from 1, so the earlier posting is reversed against str_project.
+            ' Status moved away from 1, so the earlier posting is reversed against the previous
+            ' project, which carried it.
             If toSQLint(nodeContent(rs2("str_data"), "int_status_previous", "")) = 1 _
                 And toSQLint(nodeContent(rs2("str_data"), "int_status", "")) <> 1 Then
 
-                postsDictionary(-1) = nodeContent(rs2("str_data"), "str_project", "")
+                postsDictionary(-1) = nodeContent(rs2("str_data"), "str_project_previous", "")
 
             ElseIf toSQLint(nodeContent(rs2("str_data"), "int_status_previous", "")) = 1 _
                 And toSQLint(nodeContent(rs2("str_data"), "int_status", "")) = 1 Then
