@@ -459,7 +459,7 @@ Module MelroroBriljantASP
                             articleQuery = "insert into article (" & _
                                         "str_no, str_name, int_unit, dec_pricebuy, dec_price, int_no, int_category, int_producttype, time_created, int_deleted, int_type, int_flags" & _
                                     ") values (" & _
-                                        "'" & toSQLstr(number) & "', " & _
+                                        "'" & Left(toSQLstr(Right(number, 16)), 50) & "', " & _
                                         "'" & toSQLstr(row.Item("namn")) & "', " & _
                                         toSQLint(unitId) & ", " & _
                                         "0, " & _
