@@ -381,7 +381,7 @@ Module MelroroBriljantASP
             Dim rowCount = 0
 
             For Each row In data.Rows
-                If Regex.IsMatch(CStr(row.Item(dynfieldContains)), ignoreContains) Then
+                If Regex.IsMatch("" & row.Item(dynfieldContains), ignoreContains) Then
                     Dim number As String = CStr(row.Item("anr"))
                     number = number.TrimStart(CChar("0"))
                     Dim rnumber As String = number
