@@ -105,4 +105,28 @@ Public Class Fortnox3Tests
             Assert.Equal("41", cmd.ExecuteScalar())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub TimereportExport_ReversesAnEntryThatLeavesInvoicedOnTheProjectItWasBookedOn()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Dim queued As Integer
+        Using connection As New SqlConnection(dsn), cmd As New SqlCommand("insert into timereportvoucher_condition (str_profitcentre_debit, str_profitcentre_credit) values ('D1', 'C1'); " &
+                "insert into external_sync (int_company, int_objecttype, int_task, time_created, str_data) values (@c, 8, 1, getdate(), " &
+                "'<id>5</id><int_status_previous>1</int_status_previous><int_status>0</int_status><str_project_previous>P1</str_project_previous><str_project>P2</str_project>" &
+                "<time_date>2026-12-01</time_date><row><str_voucher_account>4010</str_voucher_account><str_voucher_counteraccount>4011</str_voucher_counteraccount>" &
+                "<str_name>Arbete</str_name><dec_pricebuy>150</dec_pricebuy><dec_quantity>2</dec_quantity></row>'); select max(id) from external_sync", connection)
+            connection.Open()
+            cmd.Parameters.AddWithValue("@c", company)
+            queued = CInt(cmd.ExecuteScalar())
+        End Using
+        Dim sent As New List(Of String)
+        Dim answers As New Dictionary(Of String, String) From {{"/3/vouchers", "{""Voucher"":{""VoucherNumber"":""12"",""VoucherSeries"":""A""}}"}}
+        Dim config = New ExternalSyncConfig With {.ResourceType = 73, .Company = company, .Status = 1, .Parameter1 = "secret", .Parameter2 = "token", .Parameter11 = "A", .Parameter12 = "1"}
+        ' The entry was invoiced on P1 and is now neither invoiced nor on P1: one minus post, its debit line on P1.
+        Assert.Equal("12", RunSync(config, answers, sent, $"select str_updateid from external_sync where id = {queued} and time_completed is not null"))
+        Dim voucher = sent.Single(Function(s) s.StartsWith("POST /3/vouchers "))
+        Assert.Contains("""Credit"":""300"",""Debit"":""0"",""Project"":""P1""", voucher)
+        Assert.DoesNotContain("P2", voucher)
+    End Sub
 End Class
