@@ -153,4 +153,36 @@ Public Class SyncModuleTests
         ' An unpaid invoice (rest left, no payment date) gives no payment and doesn't stop the paid one.
         Assert.Equal("2001 400.00 2026-12-10", Rows($"select int_documentno, dec_sum, time_payment_date from imported_supplierinvoice_payment where int_company = {company}"))
     End Sub
+
+    <Fact>
+    Public Sub BriljantAsp_ArticleImportKeepsOneArticleForALongNumberAndPassesOverARowWithoutFritt3()
+        Dim company = Rnd.Next(100000, Integer.MaxValue)
+        Dim table As New DataTable("t")
+        For Each column In {"anr", "namn", "enh", "fritt3"}
+            table.Columns.Add(column, GetType(String))
+        Next
+        table.Rows.Add("77", "Utan märkning", "st", Nothing)
+        table.Rows.Add($"5{company:D10}123456", "Rör 22 mm", "st", "X")
+        Dim b As XNamespace = "Briljant"
+        Using server As New LocalServer(Sub(c)
+                                            If c.Request.Headers("Authorization") Is Nothing Then
+                                                c.Response.AddHeader("WWW-Authenticate", "Basic realm=""b""")
+                                                LocalServer.Reply(c, 401, "")
+                                                Return
+                                            End If
+                                            LocalServer.Body(c)
+                                            Dim result As New StringWriter()
+                                            Call New XmlSerializer(GetType(DataTable), New XmlRootAttribute("GetDataResult") With {.Namespace = "Briljant"}).Serialize(result, table)
+                                            c.Response.ContentType = "text/xml; charset=utf-8"
+                                            LocalServer.Reply(c, 200, "<s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/""><s:Body><GetDataResponse xmlns=""Briljant"">" &
+                                                XDocument.Parse(result.ToString()).Root.ToString() & "</GetDataResponse></s:Body></s:Envelope>")
+                                        End Sub)
+            Start(New ExternalSyncConfig With {.ResourceType = 231, .Company = company, .Status = 1, .Parameter2 = "X", .Parameter3 = server.Url & "b.asmx", .Parameter4 = "u", .Parameter5 = "p", .Parameter6 = "7"})
+            MelroroBriljantASP.syncHandlerBriljantASP()
+            MelroroBriljantASP.syncHandlerBriljantASP()
+        End Using
+
+        ' Briljant's number is longer than the 16 characters an article is matched by; the second run finds the first run's article.
+        Assert.Equal($"{company:D10}123456 Rör 22 mm 5{company:D10}123456", Rows($"select a.str_no, a.str_name, l.str_imported_articleno from article a join article_imported_link l on l.int_article = a.id where a.str_no like '%{company:D10}%' or l.int_company = {company}"))
+    End Sub
 End Class
