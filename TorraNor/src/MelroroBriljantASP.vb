@@ -1045,7 +1045,9 @@ Module MelroroBriljantASP
                 timepaid = toSQLstr(row.Item("timepaid"))
 
                 Dim invrest As Decimal = row("invrest")
-                timepaid = timepaid.Substring(0, 4) & "-" & timepaid.Substring(4, 2) & "-" & timepaid.Substring(6, 2)
+                If timepaid.Length >= 8 Then
+                    timepaid = timepaid.Substring(0, 4) & "-" & timepaid.Substring(4, 2) & "-" & timepaid.Substring(6, 2)
+                End If
 
                 If invrest = 0 Then
                     ' This is a payment. we've only got one of thoose in briljant
