@@ -85,6 +85,46 @@ Public Class Fortnox3Tests
     End Sub
 
     <Fact>
+    Public Sub InvoiceImport_KeepsAnInvoiceWithATextRowAndARowWithoutProject()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Dim answers As New Dictionary(Of String, String) From {
+            {"/3/invoices", "{""Invoices"":[{""DocumentNumber"":""9"",""NoxFinans"":false}],""MetaInformation"":{""@TotalPages"":1}}"},
+            {"/3/invoices/9", "{""Invoice"":{""DocumentNumber"":""9"",""CustomerName"":""Bygg AB"",""InvoiceDate"":""2026-12-01"",""DueDate"":""2026-12-31"",""InvoiceType"":""INVOICE"",""Sent"":true,""Cancelled"":false," &
+                """Total"":""1250"",""TotalToPay"":""1250"",""TotalVAT"":""250"",""InvoiceRows"":[{""Project"":""101"",""TotalExcludingVAT"":""600"",""VAT"":""25""}," &
+                "{""Description"":""Tack för beställningen"",""TotalExcludingVAT"":"""",""VAT"":""0""},{""TotalExcludingVAT"":""400"",""VAT"":""25""}]}}"}}
+        Dim config = New ExternalSyncConfig With {.ResourceType = 68, .Company = company, .Status = 1, .Parameter1 = "secret", .Parameter2 = "token"}
+        Assert.Equal("9  400.00, 9 101 600.00", RunSync(config, answers, New List(Of String),
+            $"select int_documentno, str_project, dec_sum from imported_invoice where int_company = {company} order by str_project"))
+    End Sub
+
+    <Fact>
+    Public Sub RekylArticleImport_AddsANewActiveArticleWithItsImportLink()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Dim number = $"R{company}"
+        Dim answers As New Dictionary(Of String, String) From {
+            {"/3/articles", $"{{""Articles"":[{{""ArticleNumber"":""{number}""}}],""MetaInformation"":{{""@TotalResources"":1,""@TotalPages"":1,""@CurrentPage"":1}}}}"},
+            {$"/3/articles/{number}", $"{{""Article"":{{""ArticleNumber"":""{number}"",""Description"":""Kabel 3x1,5"",""Unit"":""m"",""Active"":true,""VAT"":""25"",""PurchasePrice"":""12""}}}}"}}
+        Dim config = New ExternalSyncConfig With {.Id = 7, .ResourceType = 74, .Company = company, .Status = 1, .Parameter1 = "secret", .Parameter2 = "token"}
+        Assert.Equal($"Kabel 3x1,5 {number}", RunSync(config, answers, New List(Of String),
+            $"select a.str_name, l.str_imported_articleno from article a join article_imported_link l on l.int_article = a.id and l.int_company = {company} where a.str_no = '{number}'"))
+    End Sub
+
+    <Fact>
+    Public Sub InvoicePaymentImport_StoresEachPaymentAndEachOfItsWriteOffsOnItsOwnRow()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Dim answers As New Dictionary(Of String, String) From {
+            {"/3/invoicepayments", "{""InvoicePayments"":[{""Number"":""7""},{""Number"":""8""}],""MetaInformation"":{""@TotalResources"":2,""@TotalPages"":1,""@CurrentPage"":1}}"},
+            {"/3/invoicepayments/7", "{""InvoicePayment"":{""Number"":""7"",""InvoiceNumber"":""41"",""AmountCurrency"":""1000"",""PaymentDate"":""2026-12-10"",""WriteOffs"":[{""Amount"":""50""},{""Amount"":""""}]}}"}}
+        Dim config = New ExternalSyncConfig With {.Id = 7, .ResourceType = 153, .Company = company, .Status = 1, .Parameter1 = "secret", .Parameter2 = "token"}
+        ' Payment 8 can't be fetched (404): it is left out and payment 7 is still stored.
+        Assert.Equal("41 7 1000.00, 41 107 50.00, 41 108 0.00", RunSync(config, answers, New List(Of String),
+            $"select int_documentno, int_rownum, dec_sum from imported_invoice_payment where int_company = {company} order by int_rownum"))
+    End Sub
+
+    <Fact>
     Public Sub Export_CreatesTheQueuedCustomerAndKeepsItAsFortnoxReturnsIt()
         dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
         Dim company = New Random().Next(100000, Integer.MaxValue)
