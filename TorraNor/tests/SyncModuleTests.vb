@@ -122,6 +122,29 @@ Public Class SyncModuleTests
     End Sub
 
     <Fact>
+    Public Sub Nav_ATimeReportMovedToAnotherProjectIsNotPostedThereWhenNavRefusesTheMinusPost()
+        Dim company = Rnd.Next(100000, Integer.MaxValue)
+        Dim posts As New List(Of String)
+        Dim ws As XNamespace = "urn:microsoft-dynamics-schemas/codeunit/WS_ImportXMLToNav"
+        Using server As New LocalServer(Sub(c)
+                                            SyncLock posts : posts.Add(XDocument.Parse(LocalServer.Body(c)).Descendants().First(Function(e) e.Name.LocalName = "Body").Elements().First().Name.LocalName) : End SyncLock
+                                            LocalServer.Reply(c, 200, New XElement(XName.Get("Envelope", "http://schemas.xmlsoap.org/soap/envelope/"), New XElement(ws + "PostProjectJournalLineXml_Result", New XElement(ws + "return_value",
+                                                "<ProjectJournalLineAnswer><TransactionStatus>FALSE</TransactionStatus><Messages><Message>Perioden är stängd</Message></Messages></ProjectJournalLineAnswer>"))).ToString())
+                                        End Sub)
+            Start(New ExternalSyncConfig With {.ResourceType = 189, .Company = company, .Status = 1, .Parameter1 = server.Url & "ws", .Parameter2 = "D/u", .Parameter3 = "p", .Parameter4 = "1"})
+            Dim queued = Run("insert into external_sync (int_company, int_objecttype, int_task, int_writebackid, time_created, str_data) values " &
+                $"({company}, 8, 1, 5, getdate(), '<id>5</id><int_status>1</int_status><int_status_previous>1</int_status_previous><str_project>200</str_project><str_project_previous>100</str_project_previous>" &
+                "<int_salesman>3</int_salesman><int_office>1</int_office><str_description>Montage</str_description>" &
+                "<row><dec_quantity>2</dec_quantity><int_nocost>0</int_nocost><int_exclude>0</int_exclude><dec_pricebuy>300</dec_pricebuy><dec_price>500</dec_price><str_article_no>TID</str_article_no></row>'); select max(id) from external_sync")
+            NavIntegration.SyncHandlerNav(Nothing)
+
+            ' Only the refused minus post was sent; the row keeps the error and waits for its next try.
+            Assert.Equal({"PostProjectJournalLineXml"}, posts)
+            Assert.Equal(1, CInt(Run($"select count(*) from external_sync where id = {queued} and time_completed is null and str_error like '%Perioden är stängd%'")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub BriljantAsp_ImportsThePaymentsOfPaidSupplierInvoices()
         Dim company = Rnd.Next(100000, Integer.MaxValue)
         Dim sql As String = Nothing
@@ -184,5 +207,35 @@ Public Class SyncModuleTests
 
         ' Briljant's number is longer than the 16 characters an article is matched by; the second run finds the first run's article.
         Assert.Equal($"{company:D10}123456 Rör 22 mm 5{company:D10}123456", Rows($"select a.str_no, a.str_name, l.str_imported_articleno from article a join article_imported_link l on l.int_article = a.id where a.str_no like '%{company:D10}%' or l.int_company = {company}"))
+    End Sub
+
+    <Fact>
+    Public Sub BriljantAsp_ImportsThePaymentsOfSettledInvoicesAlsoWithoutAPaymentDate()
+        Dim company = Rnd.Next(100000, Integer.MaxValue)
+        Dim table As New DataTable("t")
+        For Each column In {"documentno", "invxmoms", "invrest", "timepaid"}
+            table.Columns.Add(column, If(column = "timepaid", GetType(String), GetType(Integer)))
+        Next
+        table.Rows.Add(3002, 300, 0, "")
+        table.Rows.Add(3001, 400, 0, "20261210")
+        Dim b As XNamespace = "Briljant"
+        Using server As New LocalServer(Sub(c)
+                                            If c.Request.Headers("Authorization") Is Nothing Then
+                                                c.Response.AddHeader("WWW-Authenticate", "Basic realm=""b""")
+                                                LocalServer.Reply(c, 401, "")
+                                                Return
+                                            End If
+                                            Dim result As New StringWriter()
+                                            Call New XmlSerializer(GetType(DataTable), New XmlRootAttribute("GetDataResult") With {.Namespace = "Briljant"}).Serialize(result, table)
+                                            c.Response.ContentType = "text/xml; charset=utf-8"
+                                            LocalServer.Reply(c, 200, "<s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/""><s:Body><GetDataResponse xmlns=""Briljant"">" &
+                                                XDocument.Parse(result.ToString()).Root.ToString() & "</GetDataResponse></s:Body></s:Envelope>")
+                                        End Sub)
+            Start(New ExternalSyncConfig With {.ResourceType = 240, .Company = company, .Status = 1, .Parameter2 = server.Url & "b.asmx", .Parameter3 = "u", .Parameter4 = "p", .Parameter5 = "7"})
+            MelroroBriljantASP.syncHandlerBriljantASP()
+        End Using
+
+        ' A settled invoice without a payment date is stored without one and doesn't stop the next.
+        Assert.Equal("3001 400.00 2026-12-10, 3002 300.00 ", Rows($"select int_documentno, dec_sum, time_payment_date from imported_invoice_payment where int_company = {company} order by int_documentno"))
     End Sub
 End Class
