@@ -117,10 +117,6 @@ Partial Module MelroroFortnox3
 
                     nr += 1
 
-                    ' Sync time is stored after every written price, so an interrupted run keeps
-                    ' what it already imported.
-                    Call RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
-
 
                 End If
             Next
@@ -128,6 +124,7 @@ Partial Module MelroroFortnox3
             ' the first pass.
             x += 1
         Loop While x <= toSQLint(prices.TotalPages)
+        Call RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
 
 
     End Sub
