@@ -58,8 +58,7 @@ Partial Module MelroroFortnox3
                         doContinue = False
                         numberOfTriesGettingCustomerDetails += 1
                         ' The sixth failure ends the retries with customerFull still Nothing. That
-                        ' customer gets no database write but is still counted and the sync time
-                        ' still advances.
+                        ' customer gets no database write but is still counted.
                         If numberOfTriesGettingCustomerDetails > 5 Then
                             doContinue = True
                             Log.[Error]("ERROR: Exceded the number of tries getting customer " & iCustomer.CustomerNumber)
@@ -106,12 +105,10 @@ Partial Module MelroroFortnox3
                     End If
                 End If
                 numberOfCustomersImported += 1
-                ' The sync time is stored after every customer, so an interrupted run keeps the
-                ' progress it made.
-                UpdateSyncTime(externalSyncConfig)
             Next
             currentPage += 1
         Loop While customers Is Nothing OrElse currentPage <= toSQLint(customers.TotalPages)
+        UpdateSyncTime(externalSyncConfig)
     End Sub
 
     ''' <summary>
