@@ -86,8 +86,7 @@ Partial Module MelroroFortnox3
 
                     Dim dbase_only = dbaseonly_temp
 
-                    ' Inactive articles are neither updated nor inserted, but still count and
-                    ' still advance the sync time.
+                    ' Inactive articles are neither updated nor inserted, but still count.
                     If fortnoxItem.Active = "true" Then
 
                         Dim updatedRows As Integer = 0
@@ -153,9 +152,6 @@ Partial Module MelroroFortnox3
                     End If
 
                     i = i + 1
-                    ' Sync time is stored after every article, so progress made before a later
-                    ' failure is kept.
-                    RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
                 End If
 
             Next
@@ -163,6 +159,7 @@ Partial Module MelroroFortnox3
             page = page + 1
 
         Loop While fortnoxItems Is Nothing OrElse page <= toSQLint(fortnoxItems.TotalPages)
+        RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
     End Sub
 
 End Module
