@@ -49,8 +49,7 @@ Partial Module MelroroFortnox3
                 resultsDetail = fortnoxSupplierInvoiceConnector.Get(resultSubset.GivenNumber)
                 If fortnoxSupplierInvoiceConnector.HasError Then
                     Log.Information(String.Format("Fortnox Error on supplierinvoice import: {0}", fortnoxSupplierInvoiceConnector.Error.Message))
-                    ' A failed detail fetch skips only this invoice. It is not counted, and the
-                    ' sync time is not advanced for it.
+                    ' A failed detail fetch skips only this invoice. It is not counted.
                     GoTo nextSupplierinvoiceItem
                 End If
 
@@ -63,8 +62,7 @@ Partial Module MelroroFortnox3
 
                 Dim updatedRows As Integer = 0 'Number of updated rows
                 ' Only invoices whose Cancelled value converts to 0 produce rows. Cancelled
-                ' invoices still count as handled and advance the sync time, but their existing
-                ' rows are left untouched.
+                ' invoices still count as handled, but their existing rows are left untouched.
                 Select Case CInt(toSQLint(resultsDetail.Cancelled))
                     Case 0
                         'Is the invoice converted to Rekyl's local currency on this particular project?
@@ -241,12 +239,10 @@ Partial Module MelroroFortnox3
                     Case Else
                 End Select
                 handledItems += 1
-                ' The sync time is advanced after every invoice that was fetched, including
-                ' cancelled ones.
-                RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
 nextSupplierinvoiceItem:
             Next
         Loop While page < toSQLint(results.TotalPages)
+        RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
     End Sub
     ''' <summary>
     ''' Pages through price lists and updates or inserts one imported_pricelist row per code and
@@ -287,8 +283,7 @@ nextSupplierinvoiceItem:
                 Dim resultsDetail As ZalsaLio.ExternalSync.Fortnox.APILibrary.Entities.PriceList = fortnoxPriceListConnector.Get(resultSubset.Code)
                 If fortnoxPriceListConnector.HasError Then
                     Log.Information(String.Format("Fortnox Error on price list import: {0}", fortnoxPriceListConnector.Error.Message))
-                    ' A failed detail fetch skips only this price list, and the sync time is not
-                    ' advanced for it.
+                    ' A failed detail fetch skips only this price list.
                     GoTo nextPriceListItem
                 End If
 
@@ -329,11 +324,10 @@ nextSupplierinvoiceItem:
 
                 handledItems += 1
 
-                RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
-
 nextPriceListItem:
             Next
         Loop While (page < toSQLint(results.TotalPages))
+        RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
 
     End Sub
 End Module
