@@ -324,14 +324,12 @@ Partial Module MelroroFortnox3
                 Catch ex As Exception
                     Log.Error(ex, $"ERROR externalSyncImportFortnox3Invoice: DocumentNumber {invSubset.DocumentNumber}: {ex.Message}")
                 End Try
-                ' Both the counter and the sync time advance for every invoice, including skipped
-                ' and failed ones.
+                ' The counter advances for every invoice, including skipped and failed ones.
                 counter += 1
-
-                RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
             Next
 
         Loop While pageCounter < toSQLint(invoices.TotalPages)
+        RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
 
     End Sub
 	
@@ -437,12 +435,11 @@ Partial Module MelroroFortnox3
 
                 counter += 1
 
-                ' The sync time is stamped after every payment that was handled.
-                RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
   
             Next
 
         Loop While pageIndex < toSQLint(supplierinvoicesPayment.TotalPages)
+        RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
 
     End Sub
 	
