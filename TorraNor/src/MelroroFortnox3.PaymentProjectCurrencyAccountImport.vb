@@ -167,13 +167,10 @@ Partial Module MelroroFortnox3
 				End If
 
 				processed += 1
-
-				' Sync time is recorded after every record rather than once at the end.
-				UpdateSyncTime(externalSyncConfig)
-
 			Next
 
 		Loop While page < toSQLint(FortnoxDbItems.TotalPages)
+		UpdateSyncTime(externalSyncConfig)
 
 	End Sub
 
@@ -312,11 +309,10 @@ Partial Module MelroroFortnox3
 
 					processed += 1
 
-					UpdateSyncTime(externalSyncConfig)
-
 				Next
 			End If
 		Loop While page < toSQLint(FortnoxDbItems.TotalPages)
+		UpdateSyncTime(externalSyncConfig)
 
 	End Sub
 
@@ -542,14 +538,13 @@ Partial Module MelroroFortnox3
 						End If
 
 						processed += 1
-
-						UpdateSyncTime(externalSyncConfig)
 					End If
                 Next
 
             End If
 
         Loop While page < toSQLint(FortnoxDbItems.TotalPages)
+        UpdateSyncTime(externalSyncConfig)
 
 	End Sub
 
