@@ -128,13 +128,11 @@ Partial Module MelroroFortnox3
                     End If
 
                     costCenterItemCount += 1
-                    ' The sync time is saved after every stored item, not once at the end of the
-                    ' run.
-                    RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
                 End If
             Next
 
         Loop While pageIndex < toSQLint(costCenterPage.TotalPages)
+        RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
 
     End Sub
 
@@ -269,7 +267,6 @@ Partial Module MelroroFortnox3
                     End If
 
                     supplierCount += 1
-                    RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
                 End If
             Next
 
@@ -278,6 +275,7 @@ Partial Module MelroroFortnox3
             pageIndex += 1
 
         Loop While pageIndex <= toSQLint(supplierPage.TotalPages)
+        RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
 
     End Sub
 
