@@ -42,6 +42,42 @@ Public Class Fortnox3Tests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CustomerImport_KeepsTheSyncTimeWhenALaterPageCantBeRead()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Dim configId As Integer
+        Using connection As New SqlConnection(dsn), cmd As New SqlCommand("insert into external_sync_config (int_company, int_resourcetype, int_status, time_sync) values (@c, 67, 1, '2026-12-01'); select max(id) from external_sync_config", connection)
+            connection.Open()
+            cmd.Parameters.AddWithValue("@c", company)
+            configId = CInt(cmd.ExecuteScalar())
+        End Using
+        ' Page 1 lists customer 1 of two pages; page 2 fails.
+        Using fortnox As New LocalServer(Sub(c)
+                                             If c.Request.Url.AbsolutePath = "/3/customers/1" Then
+                                                 LocalServer.Reply(c, 200, "{""Customer"":{""CustomerNumber"":""1"",""Name"":""Bygg AB"",""City"":""Lund"",""Active"":true}}")
+                                             ElseIf c.Request.QueryString("page") = "1" Then
+                                                 LocalServer.Reply(c, 200, "{""Customers"":[{""CustomerNumber"":""1""}],""MetaInformation"":{""@TotalResources"":2,""@TotalPages"":2,""@CurrentPage"":1}}")
+                                             Else
+                                                 LocalServer.Reply(c, 503, "")
+                                             End If
+                                         End Sub)
+            ConnectionSettings.BaseUrl = fortnox.Url
+            conn2 = New SqlConnection(dsn) : conn2.Open()
+            Dim config = New ExternalSyncConfig With {.Id = configId, .ResourceType = 67, .Company = company, .Status = 1, .Sync = New DateTime(2026, 12, 1), .Parameter1 = "secret", .Parameter2 = "token"}
+            __global__externalSyncConfig = config
+            MelroroFortnox3.syncHandlerFortnox3(config)
+        End Using
+        Using connection As New SqlConnection(dsn), cmd As New SqlCommand($"select (select count(*) from imported_customer where int_company = {company}), (select convert(varchar(10), time_sync, 120) from external_sync_config where id = {configId})", connection)
+            connection.Open()
+            Using reader = cmd.ExecuteReader()
+                reader.Read()
+                ' Customer 1 is stored; the next run asks again from 2026-12-01, so the customers of page 2 aren't missed.
+                Assert.Equal("1 2026-12-01", $"{reader(0)} {reader(1)}")
+            End Using
+        End Using
+    End Sub
+
     ''' <summary>The config run as the sync loop runs it (in __global__externalSyncConfig, the program's connections
     ''' open), against a LocalServer that answers each path from answers (404 otherwise) and keeps what was sent;
     ''' returns the rows of query, one "a b c" line each.</summary>
