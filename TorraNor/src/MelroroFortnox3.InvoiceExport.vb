@@ -245,8 +245,8 @@ Partial Module MelroroFortnox3
                         ' Credit quantities are negated, for example 3 becomes -3. The log shows
                         ' the negated value.
                         If externalSyncObjectv31.Credit Then
-                            br.DeliveredQuantity = MelroroCommon.toSQLdec(MelroroCommon.nodeContent(MelroroCommon.rs2("str_data"), "row[" & i & "]/dec_quantity")) * -1
-                            dataRowValuesAdded.Add("DeliveredQuantity: " & MelroroCommon.toSQLdec(MelroroCommon.nodeContent(MelroroCommon.rs2("str_data"), "row[" & i & "]/dec_quantity")) * -1)
+                            br.DeliveredQuantity = MelroroCommon.toSQLdec(Val(MelroroCommon.toSQLdec(MelroroCommon.nodeContent(MelroroCommon.rs2("str_data"), "row[" & i & "]/dec_quantity"))) * -1)
+                            dataRowValuesAdded.Add("DeliveredQuantity: " & br.DeliveredQuantity)
                         Else
                             br.DeliveredQuantity = MelroroCommon.toSQLdec(MelroroCommon.nodeContent(MelroroCommon.rs2("str_data"), "row[" & i & "]/dec_quantity"))
                             dataRowValuesAdded.Add("DeliveredQuantity: " & MelroroCommon.toSQLdec(MelroroCommon.nodeContent(MelroroCommon.rs2("str_data"), "row[" & i & "]/dec_quantity")))
