@@ -185,7 +185,7 @@ Partial Module MelroroFortnox3
                     Dim result As Integer = 0
                     ' Status 2 skips the update, so result stays 0 and the insert runs for every
                     ' fetched supplier.
-                    If syncStatus <> 2 Then
+                    If Not onlyCheckIfNotPresent Then
                         sql = "update imported_supplier set " &
                               "str_organisation_number = @orgnr, " &
                               "str_bgiro = @bg, " &
