@@ -61,9 +61,9 @@ Partial Module MelroroFortnox3
             debuglist.Add("VoucherSeries: " & voucher.VoucherSeries)
 
             Dim vouchRows As New List(Of ZalsaLio.ExternalSync.Fortnox.APILibrary.Entities.VoucherRow)
-            ' A NULL column in a condition row matches any value. In SQL Server, ascending
-            ' order puts NULL first, so among matching rules the one with NULL in the leading
-            ' order-by columns is taken.
+            ' A NULL column in a condition row matches any value. The order by puts null
+            ' columns last, so among matching rules one that matches a column is taken over one
+            ' with NULL there.
             Dim ruleReader As SqlDataReader = New SqlClient.SqlCommand("select top 1 str_profitcentre_debit, str_profitcentre_credit " & vbCrLf &
                                         "from timereportvoucher_condition with(nolock) " & vbCrLf &
                                         "where (" & vbCrLf &
@@ -82,7 +82,7 @@ Partial Module MelroroFortnox3
                                         "int_salesman_category = " & toSQLint(nodeContent(rs2.Item("str_data"), "int_salesman_category", "")) & " " & vbCrLf &
                                         "or int_salesman_category is null " & vbCrLf &
                                         ") " & vbCrLf &
-                                        "order by int_workorder_office, int_workorder_project1, int_workorder_ordertype, int_salesman_office, int_salesman_category", conn3).ExecuteReader()
+                                        "order by case when int_workorder_office is null then 1 else 0 end, case when int_workorder_project1 is null then 1 else 0 end, case when int_workorder_ordertype is null then 1 else 0 end, case when int_salesman_office is null then 1 else 0 end, case when int_salesman_category is null then 1 else 0 end", conn3).ExecuteReader()
 
             Try
             ' With no matching rule no rows are built, and the voucher is skipped further
