@@ -78,7 +78,7 @@ Partial Module MelroroFortnox3
             If Not DateTime.TryParse(RekylCommon.nodeContent(RekylCommon.rs2("str_data"), "str_invoice_date"), invoiceDate) Then
                 invoiceDate = DateTime.MinValue
             End If
-            If (invoiceDate < lockedDate) Then
+            If (invoiceDate <= lockedDate) Then
                 Throw New Exception($"Perioden är låst t.o.m. {period.EndDate}")
             End If
         End If
@@ -106,7 +106,7 @@ Partial Module MelroroFortnox3
                     'Check if credit is set. Credit invoices has to have total and vat with minus or change type of invoice
                     Dim credit As Boolean = If(RekylCommon.nodeContent(RekylCommon.rs2("str_data"), "str_type_of_invoice", "") = "K", True, False)
                     Dim total As Double = CDec(RekylCommon.nodeContent(RekylCommon.rs2("str_data"), "dec_total", ""))
-                    Dim vat As Double = CDec(RekylCommon.nodeContent(RekylCommon.rs2("str_data"), "dec_vat_amount", ""))
+                    Dim vat As Double = If(RekylCommon.nodeContent(RekylCommon.rs2("str_data"), "dec_vat_amount", "") = "", 0, CDec(RekylCommon.nodeContent(RekylCommon.rs2("str_data"), "dec_vat_amount", "")))
 
                     ' Credit invoices ("K") carry a negative total and VAT. For example, 1250 and
                     ' 250 become -1250 and -250.
@@ -445,6 +445,7 @@ Partial Module MelroroFortnox3
 
                 If accrualCreate Then
                     accrual.SupplierInvoiceNumber = invoice.GivenNumber
+                    accrual.Description = $"Periodisering av leverantörsfaktura {invoice.GivenNumber}"
                     accrualConnector.Create(accrual)
                     If (accrualConnector.HasError) Then
                         Log.Error($"FORTNOX ERROR: Error on Insert supplierinvoiceAccruals: ({accrualConnector.Error.Code}) - {accrualConnector.Error.Message}")
@@ -494,14 +495,16 @@ Partial Module MelroroFortnox3
 
                         ' Each returned row rewrites the same temp file, so the last row wins. If
                         ' no row is found, no file is written.
-                        While sqlReader.Read()
-                            Dim fileData = CType(sqlReader("bin_invoice"), Byte())
-                            Dim fs As FileStream = System.IO.File.Create(fileName)
-                            fs.Write(fileData, 0, fileData.Length)
-                            fs.Close()
-                        End While
-
-                        sqlReader.Close()
+                        Try
+                            While sqlReader.Read()
+                                Dim fileData = CType(sqlReader("bin_invoice"), Byte())
+                                Dim fs As FileStream = System.IO.File.Create(fileName)
+                                fs.Write(fileData, 0, fileData.Length)
+                                fs.Close()
+                            End While
+                        Finally
+                            sqlReader.Close()
+                        End Try
 
                         'Post file
                         Dim rootFolder As Folder = archiveConnector.Find(ArchiveConnector.RootFolder.Leverantörsfakturor)
