@@ -233,7 +233,7 @@ Partial Module MelroroFortnox3
     ''' update threw. More than one matching row is logged but still returns True.
     ''' </summary>
     Private Function AddEconomyCustomerConnectionToCrm(int_crm As String, ByVal customerNo As String) As Boolean
-        Dim updateStatement As String = "update crm set str_no = '" & Left(toSQLstr(customerNo), FortnoxProjectLeaderMaxLength) & "' where id = '" & toSQLint(int_crm) & "' "
+        Dim updateStatement As String = "update crm set str_no = '" & toSQLstr(Left(customerNo, FortnoxProjectLeaderMaxLength)) & "' where id = '" & toSQLint(int_crm) & "' "
         Try
             query = New SqlCommand(updateStatement, conn3)
             Dim RowsAffected = query.ExecuteNonQuery()
