@@ -259,6 +259,7 @@ Partial Module NavIntegration
                                 End Using
                             Catch ex As Exception
                                 Serilog.Log.Error(ex, "Error on serializing xmldata to string")
+                                Throw
                             End Try
 
                             If (sendRequests) Then
