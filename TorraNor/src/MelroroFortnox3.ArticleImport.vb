@@ -57,7 +57,7 @@ Partial Module MelroroFortnox3
                 Throw New Exception(errorMessage)
             End If
 
-            For Each article In fortnoxItems.ArticleSubset
+            For Each article In If(fortnoxItems.ArticleSubset, Enumerable.Empty(Of ArticleSubset)())
 
                 Dim succeded As Boolean = True
                 ' Retries the Get without limit while it throws IOException; a service error
