@@ -358,12 +358,15 @@ Partial Module MelroroFortnox3
         ' For id "42" and invoice 1001 the name is "1_supplierinvoice_42Invoice_1001".
         document.Name = "1_supplierinvoice_" & supplierInvoiceDocId & "Invoice_" & invoiceDocumentNumber & ""
         ' When several blob rows match, the last one read wins.
-        Do While rd_doc.Read()
-            document.Data = DirectCast(rd_doc("bin_invoice"), Byte())
-        Loop
-        ' The reader must be closed before conn3 runs another command, since a connection without
-        ' multiple active result sets allows only one open reader.
-        rd_doc.Close()
+        Try
+            Do While rd_doc.Read()
+                document.Data = DirectCast(rd_doc("bin_invoice"), Byte())
+            Loop
+        Finally
+            ' The reader must be closed before conn3 runs another command, since a connection without
+            ' multiple active result sets allows only one open reader.
+            rd_doc.Close()
+        End Try
         result.Add(document)
         Return result
     End Function
