@@ -56,11 +56,30 @@ Public Class TripSummaryStepsTests
         Assert.Equal({(40D, 40D), (45D, 45D)}, charges)
     End Sub
 
+    ''' <summary>
+    ''' A vehicle whose earlier stop has no trip before it (its first point, ignition off) still gets its trip
+    ''' summarised, the trip starting at its own first point.
+    ''' </summary>
+    <Fact>
+    Public Sub AddressLookup_SummarisesATripWithNoEarlierStopFromTheTripsFirstPoint()
+        Dim start = Date.UtcNow.AddHours(-2).Date.AddHours(Date.UtcNow.AddHours(-2).Hour)
+        Dim car = Summarise({(-35, 59.3, 18.0, 0)}, start, Function(n) "{""Tur"":[{""AvgiftsPunkter"":[]}]}", 0)(0)
+        Using connection As New SqlConnection(Environment.GetEnvironmentVariable("MELRORO_TEST_SQL"))
+            connection.Open()
+            Assert.Equal(59.3293D, CDec(New SqlCommand("select dec_latitude_start_actual from gps_summary where int_resource = " & car, connection).ExecuteScalar()))
+        End Using
+    End Sub
+
     ' A listener stands in for the fee and time-zone services (MELRORO_HOSTS, as the start command sets it): the fee
     ' service's n-th call (from 1) gets stations(n), the time-zone service an hour. Each new vehicle (its AutoPASS
     ' discount in percent) gets an active loan of salesman 7 and a trip of 18 minutes; the summariser runs until
     ' their points are processed. Returns the vehicles.
     Private Shared Function Summarise(start As Date, stations As Func(Of Integer, String), ParamArray discounts As Integer()) As Integer()
+        Return Summarise({(-40, 59.3, 18.0, 2), (-35, 59.3, 18.0, 0)}, start, stations, discounts)
+    End Function
+
+    ' The same with the given points (minutes from start, latitude, longitude, flags) before the trip.
+    Private Shared Function Summarise(before As (Integer, Double, Double, Integer)(), start As Date, stations As Func(Of Integer, String), ParamArray discounts As Integer()) As Integer()
         Dim dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
         If dsn Is Nothing Then Throw New Exception("MELRORO_TEST_SQL is not set")
         Dim free As New TcpListener(IPAddress.Loopback, 0)
@@ -97,8 +116,9 @@ Public Class TripSummaryStepsTests
                 loan.Parameters.AddWithValue("@car", car)
                 loan.Parameters.AddWithValue("@from", start.AddDays(-1))
                 loan.ExecuteNonQuery()
-                ' Ignition on, off (the stop before the trip), on for 18 minutes along a straight line, off.
-                For Each p In {(-40, 59.3, 18.0, 2), (-35, 59.3, 18.0, 0)}.Concat(Enumerable.Range(0, 10).Select(Function(i) (2 * i, 59.3293 + i / 9 * 0.0707, 18.0686 + i / 9 * 0.1314, 2))).Concat({(21, 59.4, 18.2, 0)})
+                ' The points before the trip (by default ignition on, then off: the stop before it), then on for 18
+                ' minutes along a straight line, off.
+                For Each p In before.Concat(Enumerable.Range(0, 10).Select(Function(i) (2 * i, 59.3293 + i / 9 * 0.0707, 18.0686 + i / 9 * 0.1314, 2))).Concat({(21, 59.4, 18.2, 0)})
                     Dim cmd As New SqlCommand("insert into gps (int_resourcetype, int_resource, time_timestamp, dec_latitude, dec_longitude, dec_heading, dec_speed, int_flags, int_processed) values (5, @car, @time, @lat, @lon, 45, 60, @flags, 0)", connection)
                     cmd.Parameters.AddWithValue("@car", car)
                     cmd.Parameters.AddWithValue("@time", start.AddMinutes(p.Item1))
