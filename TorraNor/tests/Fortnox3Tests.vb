@@ -205,4 +205,30 @@ Public Class Fortnox3Tests
         Assert.Contains("""Credit"":""300"",""Debit"":""0"",""Project"":""P1""", voucher)
         Assert.DoesNotContain("P2", voucher)
     End Sub
+
+    ''' <summary>A credit invoice's row quantity with decimals goes to Fortnox negated, as the program's sv-SE sync
+    ''' thread sends it.</summary>
+    <Fact>
+    Public Sub Export_SendsACreditInvoiceRowsQuantityNegated()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Using connection As New SqlConnection(dsn), cmd As New SqlCommand("insert into external_sync (int_company, int_objecttype, int_task, time_created, str_data) values (@c, 2, 0, getdate(), " &
+                "'<str_type_of_invoice>K</str_type_of_invoice><time_date>2026-12-01</time_date><str_paycond>30</str_paycond><str_no>41</str_no><str_assigner>Bygg AB</str_assigner><str_manager>Eva</str_manager><str_invoice_name></str_invoice_name><str_invoice_address1></str_invoice_address1><str_invoice_address2></str_invoice_address2><str_invoice_postcode></str_invoice_postcode><str_invoice_city>Lund</str_invoice_city><str_organisation_number></str_organisation_number><int_constructionvat>0</int_constructionvat><str_project></str_project><str_profitcentre></str_profitcentre><str_pricelist></str_pricelist><str_invoicemarking></str_invoicemarking>' + " &
+                "'<row><str_imported_articleno></str_imported_articleno><force_text></force_text><str_name>Arbete</str_name><str_unit>h</str_unit><dec_quantity>2.5</dec_quantity><dec_price>500</dec_price><dec_discount></dec_discount><str_type_of_row></str_type_of_row><int_houseworktype>0</int_houseworktype></row>')", connection)
+            connection.Open()
+            cmd.Parameters.AddWithValue("@c", company)
+            cmd.ExecuteNonQuery()
+        End Using
+        Dim sent As New List(Of String)
+        Dim answers As New Dictionary(Of String, String) From {{"/3/pricelists", "{""PriceLists"":[]}"}, {"/3/invoices", "{""Invoice"":{""DocumentNumber"":""5""}}"}}
+        Dim config = New ExternalSyncConfig With {.ResourceType = 73, .Company = company, .Status = 1, .Parameter1 = "secret", .Parameter2 = "token"}
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("sv-SE", False)
+        Try
+            RunSync(config, answers, sent, $"select id from external_sync where int_company = {company}")
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Contains("""DeliveredQuantity"":""-2.5""", sent.Single(Function(s) s.StartsWith("POST /3/invoices ")))
+    End Sub
 End Class
