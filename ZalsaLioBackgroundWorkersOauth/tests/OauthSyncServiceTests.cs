@@ -41,8 +41,14 @@ public class OauthSyncServiceTests
     }
 
     [Fact]
-    public async Task NothingIsAddedWhenTheSystemHasNoOauthRegistered()
+    public async Task EveryIdentityIsAddedWhenTheSystemHasNoOauthRegistered()
     {
-        Assert.Single(await Sync("none", 404, ""));
+        var u = Db.Random.Next().ToString();
+        Db.Insert("salesman", "str_name, str_oauth_identity", "o" + u, "first" + u);
+
+        var requests = await Sync(u, 404, "");
+
+        Assert.Contains($"POST /api/oauth {{\"SystemId\":\"{u}\",\"OauthIdentity\":\"first{u}\"}}", requests);
+        Assert.DoesNotContain(requests, r => r.StartsWith("DELETE"));
     }
 }
