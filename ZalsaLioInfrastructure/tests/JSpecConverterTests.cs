@@ -1,0 +1,28 @@
+using System.Globalization;
+using System.Text.Json;
+using System.Threading;
+using Xunit;
+using ZalsaLio.Infrastructure.SupplierInvoice.JSpecModels;
+
+namespace ZalsaLio.Infrastructure.Tests
+{
+    public class JSpecConverterTests
+    {
+        [Fact]
+        public void ADotDecimalAmountInAValueObjectKeepsItsValue()
+        {
+            var culture = Thread.CurrentThread.CurrentCulture;
+            Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture;
+            try
+            {
+                var charge = JsonSerializer.Deserialize<JSpecAllowanceCharge>("{\"amount\":{\"value\":\"12.50\"}}");
+
+                Assert.Equal(12.50m, charge.Amount);
+            }
+            finally
+            {
+                Thread.CurrentThread.CurrentCulture = culture;
+            }
+        }
+    }
+}
