@@ -49,6 +49,19 @@ namespace ZalsaLio.BackgroundWorkers.DatabaseMaintenance.Tests
             Assert.Null(Sql($"select id from mcp_external_call where id = {old}"));
         }
 
+        [Fact]
+        public void AMonthlyCheckpointWithoutADayOfMonthFallsOnTheFirst()
+        {
+            var item = new GenerateCheckpointLogs.ObjectItemModel
+            {
+                IntervalType = ZalsaLio.ExternalSync.RegenerateAllObjectItemLogs.Enums.IntervalType.SpecificDayInMonth,
+                Interval = 1,
+                From = new DateTime(2024, 1, 10),
+            };
+
+            Assert.Equal(new[] { new DateTime(2024, 2, 1), new DateTime(2024, 3, 1) }, item.GenerateDates(new DateTime(2024, 1, 1), new DateTime(2024, 3, 31)));
+        }
+
         class Clock : IMaintenanceClock { public DateTime Now { get; set; } }
 
         class Step : GpsUnitDeactivationDate.IGpsUnitDeactivationDateStep, ExternalSyncConfigTerminationDate.IExternalSyncConfigTerminationDateStep,
