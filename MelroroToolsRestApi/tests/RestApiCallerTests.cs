@@ -1,8 +1,10 @@
 using Melroro.Tests;
 using Melroro.Tools.RestApi.AuthorizationTypes;
 using Melroro.Tools.RestApi.Exceptions;
+using Melroro.Tools.RestApi.Extensions.WebClient;
 using Melroro.Tools.RestApi.RequestTypes;
 using Melroro.Tools.RestApi.RestAPICallers;
+using System.Text;
 using Xunit;
 
 namespace Melroro.Tools.RestApi.Tests
@@ -38,6 +40,23 @@ namespace Melroro.Tools.RestApi.Tests
                 var e = Assert.Throws<RequestException>(() => caller.GetData<Item>(new GetRequest("items/2", null)));
                 Assert.Contains("api/items/2", e.Message);
                 Assert.Equal("broken", ((string)e.Data["ResponseBody"]).Trim());
+            }
+        }
+
+        [Fact]
+        public void UploadFilesEndsEveryMultipartLineInCrLf()
+        {
+            string uploaded = null;
+            using (var server = new LocalServer(c =>
+            {
+                uploaded = LocalServer.Body(c);
+                LocalServer.Reply(c, 200, "ok");
+            }))
+            {
+                var caller = new Caller(server.Url + "api/");
+                var file = new UploadFile("file", "a.txt", Encoding.UTF8.GetBytes("hello"), "text/plain");
+                Assert.Equal("ok", caller.UploadFiles<string>(new UploadFileRequest("files", null, new[] { file })));
+                Assert.Contains("\r\nContent-Disposition: form-data; name=\"file\"; filename=\"a.txt\"\r\nContent-Type: text/plain\r\n\r\nhello\r\n--", uploaded);
             }
         }
     }
