@@ -28,6 +28,22 @@ namespace ZalsaLio.EntityFramework.Tests
             Assert.Equal("a2", r.Changes.Single().Model.Name);
         }
 
+        public class NumberAndNameKey
+        {
+            [MapTo("str_no", true)] public string No { get; set; }
+            [MapTo("str_name", true)] public string Name { get; set; }
+        }
+
+        [Fact]
+        public void CompareListKeepsApartKeysWhoseValuesJoinToTheSameText()
+        {
+            var db = new[] { new ImportedArticle { str_no = "1", str_name = "23" } };
+            var r = Comparer.CompareList(db, new[] { new NumberAndNameKey { No = "12", Name = "3" } });
+            Assert.Equal("12", r.Added.Single().No);
+            Assert.Equal("1", r.Removed.Single().str_no);
+            Assert.Empty(r.Changes);
+        }
+
         [Fact]
         public void SyncParameterMapTakesLiteralsAndObjectProperties()
         {
