@@ -48,6 +48,22 @@ namespace ZalsaLio.EntityFramework.Tests
         }
 
         [Fact]
+        public void GpsFeeWaypointKeepsItsImportedCoordinates()
+        {
+            var reference = Guid.NewGuid().ToString("N");
+            using (var db = Entities.ConnectToSqlServer(Dsn))
+            {
+                db.gps_fee_waypoint.Add(new gps_fee_waypoint { str_external_reference = reference, dec_imported_longitude = 18.06512345m, dec_imported_latitude = 59.33212345m });
+                db.SaveChanges();
+            }
+            using (var db = Entities.ConnectToSqlServer(Dsn))
+            {
+                var w = db.gps_fee_waypoint.Single(x => x.str_external_reference == reference);
+                Assert.Equal((18.06512345m, 59.33212345m), (w.dec_imported_longitude.Value, w.dec_imported_latitude.Value));
+            }
+        }
+
+        [Fact]
         public void RawQueriesOfTheProgramsShapesAnswerAsSqlServer()
         {
             var company = new Random().Next(1000000, int.MaxValue);
