@@ -29,8 +29,11 @@ namespace ZalsaLio.ExternalSync.PrilaTra.Api.Authentication
             }
 
             client.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", _authentication.AccessToken);
-            // Accept is appended rather than replaced each time this runs on the same client.
-            client.DefaultRequestHeaders.Accept.Add(new MediaTypeWithQualityHeaderValue("application/json"));
+            var jsonAccept = new MediaTypeWithQualityHeaderValue("application/json");
+            if (!client.DefaultRequestHeaders.Accept.Contains(jsonAccept))
+            {
+                client.DefaultRequestHeaders.Accept.Add(jsonAccept);
+            }
 
             return client;
         }
