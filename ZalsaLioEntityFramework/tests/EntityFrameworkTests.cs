@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Data.Entity.SqlServer;
 using System.IO;
 using System.Linq;
@@ -42,6 +43,29 @@ namespace ZalsaLio.EntityFramework.Tests
             Assert.Equal("12", r.Added.Single().No);
             Assert.Equal("1", r.Removed.Single().str_no);
             Assert.Empty(r.Changes);
+        }
+
+        public class Order
+        {
+            public Customer Customer { get; set; }
+        }
+
+        public class Customer
+        {
+            public Address Address { get; set; }
+        }
+
+        public class Address
+        {
+            public string City { get; set; }
+        }
+
+        [Fact]
+        public void CustomValueMapMatchesAConditionKeyOfThreeSegments()
+        {
+            var mappings = new List<CustomValueMap.ValueMapping> { new CustomValueMap.ValueMapping { XML = "<mapping><upsales property=\"Customer.Address.City\" value=\"Oslo\"/></mapping>", Value = 7 } };
+            var order = new Order { Customer = new Customer { Address = new Address { City = "Oslo" } } };
+            Assert.Equal(7, new CustomValueMap().FindValue("upsales", mappings, order));
         }
 
         [Fact]
