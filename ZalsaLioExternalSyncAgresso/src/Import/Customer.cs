@@ -47,6 +47,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
 
                     // With no recorded sync time, MinValue lets every record qualify.
                     DateTime dtmFetchFrom = syncConfig.time_sync ?? DateTime.MinValue;
+                    DateTime dtmSyncStart = DateTime.Now;
 
                     // managedToSyncSomething becomes true only when a record passes Validate. The
                     // sync time advances only if this and allSynced are both true.
@@ -129,7 +130,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                         ExternalSyncConfig dbConfig = agressoData.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id);
                         if (dbConfig != null)
                         {
-                            dbConfig.time_sync = DateTime.Now;
+                            dbConfig.time_sync = dtmSyncStart;
                         }
                         agressoData.SaveChanges();
                     }
