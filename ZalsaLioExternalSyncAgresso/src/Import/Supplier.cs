@@ -41,6 +41,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                     }
 
                     DateTime dtmFetchFrom = syncConfig.time_sync ?? DateTime.MinValue;
+                    DateTime dtmSyncStart = DateTime.Now;
 
                     #region Extracting data
 
@@ -109,7 +110,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                     if (modified && exitProperly)
                     {
                         var dbconfig = entities.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id);
-                        dbconfig.time_sync = DateTime.Now;
+                        dbconfig.time_sync = dtmSyncStart;
                         entities.SaveChanges();
                     }
                     entries = null;
