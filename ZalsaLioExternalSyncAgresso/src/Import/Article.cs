@@ -97,9 +97,12 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                 {
                     // The error text is saved on the sync config. time_sync is unchanged, so the
                     // next run covers the same window again.
-                    var dbconfig = entities.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id);
-                    dbconfig.str_syncerror = e.Message;
-                    entities.SaveChanges();
+                    using (Entities errorEntities = Entities.ConnectToSqlServer(dsn))
+                    {
+                        var dbconfig = errorEntities.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id);
+                        dbconfig.str_syncerror = e.Message;
+                        errorEntities.SaveChanges();
+                    }
                 }
             }
         }
