@@ -102,9 +102,12 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                 catch (Exception e)
                 {
                     // Only the message is kept on the sync config; time_sync is not touched.
-                    var dbconfig = entities.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id);
-                    dbconfig.str_syncerror = e.Message;
-                    entities.SaveChanges();
+                    using (Entities errorEntities = Entities.ConnectToSqlServer(dsn))
+                    {
+                        var dbconfig = errorEntities.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id);
+                        dbconfig.str_syncerror = e.Message;
+                        errorEntities.SaveChanges();
+                    }
                 }
             }
         }
