@@ -146,8 +146,11 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                     // Only the message is stored on the config row; the full exception goes to the
                     // log.
                     Log.Error(ex, ex.Message);
-                    agressoData.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id).str_syncerror = ex.Message;
-                    agressoData.SaveChanges();
+                    using (Entities errorData = Entities.ConnectToSqlServer(dsn))
+                    {
+                        errorData.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id).str_syncerror = ex.Message;
+                        errorData.SaveChanges();
+                    }
                 }
             }
         }
