@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Services.SupplierInvoice;
 using ZalsaLio.Core.Types.__ExternalSync;
@@ -77,8 +78,7 @@ public class CreateSupplierInvoiceExport : BaseExport
 
     /// <summary>
     /// Numeric fields that are missing or cannot be parsed become 0. Missing text fields stay null.
-    /// decimal.TryParse uses the current culture, so the decimal separator in the data must match
-    /// it.
+    /// decimal.TryParse uses the invariant culture, so the data's decimal separator is a point.
     /// </summary>
     private static SupplierInvoiceRequest MapToSupplierInvoice(IExternalSyncModelResult model)
     {
@@ -96,8 +96,8 @@ public class CreateSupplierInvoiceExport : BaseExport
             DueDate = document.Element("str_due_date")?.Value,
             CurrencyCode = document.Element("str_currency_code")?.Value,
             ConstructionVat = int.TryParse(document.Element("int_constructionvat")?.Value, out var iConstructionVat) ? iConstructionVat : 0,
-            Total = decimal.TryParse(document.Element("dec_total")?.Value, out var dTotal) ? dTotal : 0m,
-            VatAmount = decimal.TryParse(document.Element("dec_vat_amount")?.Value, out var dVatAmount) ? dVatAmount : 0m,
+            Total = decimal.TryParse(document.Element("dec_total")?.Value, NumberStyles.Number, CultureInfo.InvariantCulture, out var dTotal) ? dTotal : 0m,
+            VatAmount = decimal.TryParse(document.Element("dec_vat_amount")?.Value, NumberStyles.Number, CultureInfo.InvariantCulture, out var dVatAmount) ? dVatAmount : 0m,
             CreditNumber = document.Element("str_credit_number")?.Value,
             DeliveryDate = document.Element("str_delivery_date")?.Value,
             Hash = document.Element("str_hash")?.Value,
@@ -116,8 +116,8 @@ public class CreateSupplierInvoiceExport : BaseExport
             {
                 // A failed parse leaves 0. Amount is sent as its absolute value, so -250.00 is
                 // sent as 250.00 and the sign of the row is not carried.
-                _ = decimal.TryParse(item.Element("dec_amount")?.Value, out decimal decAmount);
-                _ = decimal.TryParse(item.Element("int_vat")?.Value, out decimal intVat);
+                _ = decimal.TryParse(item.Element("dec_amount")?.Value, NumberStyles.Number, CultureInfo.InvariantCulture, out decimal decAmount);
+                _ = decimal.TryParse(item.Element("int_vat")?.Value, NumberStyles.Number, CultureInfo.InvariantCulture, out decimal intVat);
 
                 // Accrual fields are sent only when time_accrual_start_date parses as a date.
                 // Otherwise the row goes out as a plain line with the accrual fields unset.
