@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient.Export;
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
 using System.Xml.Linq;
 
@@ -146,8 +147,8 @@ public static class ExternalSyncExtension
     public static CustomerInvoiceLine CreateCustomerInvoiceLine(this XElement line, string accountNumber)
     {
         // Parse quantity and price
-        decimal.TryParse(line.Element("dec_quantity")?.Value, out var quantity);
-        decimal.TryParse(line.Element("dec_price")?.Value, out var unitPrice);
+        decimal.TryParse(line.Element("dec_quantity")?.Value, NumberStyles.Number, CultureInfo.InvariantCulture, out var quantity);
+        decimal.TryParse(line.Element("dec_price")?.Value, NumberStyles.Number, CultureInfo.InvariantCulture, out var unitPrice);
 
         // Calculate manual amount
         var manualAmount = quantity * unitPrice;
@@ -161,7 +162,7 @@ public static class ExternalSyncExtension
             uom = new Value<string>(line.Element("str_unit")?.Value),
             unitPriceInCurrency = new Value<decimal>(unitPrice),
             discountPercent = new Value<decimal>(
-                decimal.TryParse(line.Element("dec_discount")?.Value, out var d) ? d : decimal.Zero),
+                decimal.TryParse(line.Element("dec_discount")?.Value, NumberStyles.Number, CultureInfo.InvariantCulture, out var d) ? d : decimal.Zero),
             manualAmountInCurrency = new Value<decimal>(manualAmount),
             operation = "Insert",
             itemType = line.ParseValueMapping("int_housework", HouseWorkMapping),
