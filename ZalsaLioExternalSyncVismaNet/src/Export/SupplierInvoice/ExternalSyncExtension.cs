@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using ZalsaLio.Core.Services.ExternalSync;
 using ZalsaLio.Core.Types.Extensions.String.ToInt;
 using System.Linq;
@@ -36,8 +37,8 @@ namespace ZalsaLio.ExternalSync.VismaNet.Export.SupplierInvoice
                 if (row.Element("int_insertspcs")?.Value == "1")
                 {
                     // A missing or unparseable amount becomes 0, and the line is still sent.
-                    // Parsing uses the current culture.
-                    var amount = decimal.TryParse(row.Element("dec_amount")?.Value, out var dec)
+                    // Parsing uses the invariant culture, so the decimal separator is a point.
+                    var amount = decimal.TryParse(row.Element("dec_amount")?.Value, NumberStyles.Number, CultureInfo.InvariantCulture, out var dec)
                         ? dec
                         : decimal.Zero;
 
@@ -163,7 +164,7 @@ namespace ZalsaLio.ExternalSync.VismaNet.Export.SupplierInvoice
         {
             // Always returns a value: a missing or unparseable dec_vat_amount yields 0, never
             // null.
-            decimal.TryParse((model.Data.Root ?? throw new Exception("No data in IExternalSyncModelResult.")).Element("dec_vat_amount")?.Value, out var sum);
+            decimal.TryParse((model.Data.Root ?? throw new Exception("No data in IExternalSyncModelResult.")).Element("dec_vat_amount")?.Value, NumberStyles.Number, CultureInfo.InvariantCulture, out var sum);
             return sum;
         }
     }
