@@ -53,8 +53,8 @@ public class ImportPrices : BaseExternalSync
             // A price is dropped if it starts after today or ended before today; an ending date
             // equal to DateTime.MinValue counts as open-ended and is kept.
             var pricesToRemove = prices.Where(x =>
-                DateTime.Parse(x.StartingDate) > DateTime.Today || (DateTime.Parse(x.EndingDate) < DateTime.Today &&
-                                                                    DateTime.Parse(x.EndingDate) !=
+                ParseDateOrMin(x.StartingDate) > DateTime.Today || (ParseDateOrMin(x.EndingDate) < DateTime.Today &&
+                                                                    ParseDateOrMin(x.EndingDate) !=
                                                                     DateTime.MinValue));
             prices = prices.Except(pricesToRemove).ToList();
         }
@@ -70,5 +70,10 @@ public class ImportPrices : BaseExternalSync
 
         // Reports results only when at least one price was imported.
         return Completed(hasResults);
+    }
+
+    private static DateTime ParseDateOrMin(string value)
+    {
+        return DateTime.TryParse(value, out var date) ? date : DateTime.MinValue;
     }
 }
