@@ -116,6 +116,23 @@ namespace ZalsaLio.ExternalSync.Agresso.Tests
         }
 
         [Fact]
+        public void TimereportExportReversesAnUnapprovedReportOnTheAccountsItWasPostedTo()
+        {
+            int company = Rnd.Next(100000, int.MaxValue);
+            var wo = Workorder.Create(company, w => w.Custom5 = 9);
+            using (var db = Db()) { db.Workorder.Add(wo); db.SaveChanges(); }
+            Queue(company, 8, $"<id>72</id><int_status>0</int_status><int_status_previous>1</int_status_previous><int_workorder>{wo.Id}</int_workorder><str_project>P7</str_project><time_date>{DateTime.Today:yyyy-MM-dd}</time_date>"
+                + "<row><str_name>Work</str_name><dec_quantity>2.5</dec_quantity><dec_pricebuy>400</dec_pricebuy><str_voucher_account>4010</str_voucher_account><str_voucher_counteraccount>2990</str_voucher_counteraccount></row>");
+            var dir = Folder();
+            Assert.NotNull(Run(215, company, c => { c.str_parameter4 = dir; c.str_parameter11 = "'TR'yyyyMMdd'##'"; c.str_parameter7 = "Dim1=WorkorderCustom5OrSalesmanCategory"; c.str_parameter8 = "Dim2=workorder.str_project"; }).time_sync);
+            XNamespace agr = "http://services.agresso.com/schema/ABWTransaction/2011/11/14", lib = "http://services.agresso.com/schema/ABWSchemaLib/2011/11/14";
+            var t = XDocument.Load(Directory.GetFiles(dir).Single()).Descendants(agr + "Transaction").ToList();
+            // The approval posted 1000 to 4010 and -1000 to 2990; the reversal takes them back from the same accounts.
+            Assert.Equal(new[] { "-1000", "1000" }, t.Select(x => decimal.Parse(x.Element(agr + "Amounts").Element(lib + "Amount").Value).ToString("0")));
+            Assert.Equal(new[] { "4010", "2990" }, t.Select(x => x.Element(agr + "GLAnalysis").Element(lib + "Account").Value));
+        }
+
+        [Fact]
         public void ExportWritesAQueuedInvoiceAsAnAbwOrder()
         {
             int company = Rnd.Next(100000, int.MaxValue);
