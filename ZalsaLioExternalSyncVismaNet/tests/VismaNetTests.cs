@@ -70,6 +70,9 @@ namespace ZalsaLio.ExternalSync.VismaNet.Tests
 
         const string Meta = "\"metadata\":{\"totalCount\":2}";
         const string Lines = "[{\"amount\":100,\"subAccount\":{\"segments\":[{\"segmentId\":1,\"segmentValue\":\"PC\"},{\"segmentId\":2,\"segmentValue\":\"2001\"}]}}]";
+        /// <summary>A project line, and a line off the project segment: one whose segments lack it, one without segments.</summary>
+        const string LinesWithoutSegment = "[{\"amount\":100,\"subAccount\":{\"segments\":[{\"segmentId\":2,\"segmentValue\":\"2001\"}]}},{\"amount\":5,\"subAccount\":{\"segments\":[{\"segmentId\":1,\"segmentValue\":\"PC\"}]}}]";
+        const string LinesWithoutSegments = "[{\"amount\":100,\"subAccount\":{\"segments\":[{\"segmentId\":2,\"segmentValue\":\"2001\"}]}},{\"amount\":5,\"subAccount\":{}}]";
 
         /// <summary>Each import as the strategy creates it for the config, the token taken from the LocalServer that stands in for
         /// connect.visma.com and the API; each reply is "path prefix|json": both records answered are stored for the company.</summary>
@@ -80,6 +83,8 @@ namespace ZalsaLio.ExternalSync.VismaNet.Tests
         [InlineData(365, "imported_invoice_payment", "v1/customerPayment|[{\"type\":\"Payment\",\"paymentLines\":[{\"refNbr\":\"1\",\"amountPaid\":5}]," + Meta + "},{\"type\":\"Payment\",\"paymentLines\":[{\"refNbr\":\"2\",\"amountPaid\":5}]," + Meta + "}]")]
         [InlineData(366, "imported_invoice", "v1/customerinvoice/|%PDF", "v1/customerCreditNote/|%PDF",
             "v1/customerinvoice|[{\"referenceNumber\":\"101\",\"customer\":{\"name\":\"K\"},\"invoiceLines\":" + Lines + "," + Meta + "}]", "v1/customerCreditNote|[{\"referenceNumber\":\"102\",\"customer\":{\"name\":\"K\"},\"lines\":" + Lines + "}]")]
+        [InlineData(366, "imported_invoice", "v1/customerinvoice/|%PDF", "v1/customerCreditNote/|%PDF",
+            "v1/customerinvoice|[{\"referenceNumber\":\"103\",\"customer\":{\"name\":\"K\"},\"invoiceLines\":" + LinesWithoutSegment + "," + Meta + "}]", "v1/customerCreditNote|[{\"referenceNumber\":\"104\",\"customer\":{\"name\":\"K\"},\"lines\":" + LinesWithoutSegments + "}]")]
         [InlineData(367, "imported_customer", "v1/customer|[{\"number\":\"10001\",\"name\":\"A\",\"status\":\"Active\",\"mainContact\":{},\"mainAddress\":{},\"invoiceContact\":{},\"creditTerms\":{},\"customerClass\":{}," + Meta + "},{\"number\":\"10002\",\"name\":\"B\",\"status\":\"Active\",\"mainContact\":{},\"mainAddress\":{},\"invoiceContact\":{},\"creditTerms\":{},\"customerClass\":{}," + Meta + "}]")]
         [InlineData(368, "imported_pricelist", "v1/customer|[{\"number\":\"1\",\"priceClass\":{\"id\":\"K\",\"description\":\"Kommun\"}," + Meta + "},{\"number\":\"2\",\"priceClass\":{\"id\":\"G\",\"description\":\"Gross\"}," + Meta + "}]")]
         [InlineData(369, "imported_price", "v1/customerSalesPrice|[{\"priceCode\":\"K\",\"inventoryId\":\"A1\",\"price\":9," + Meta + "},{\"priceCode\":\"K\",\"inventoryId\":\"A2\",\"price\":8," + Meta + "}]")]
