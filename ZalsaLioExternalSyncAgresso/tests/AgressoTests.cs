@@ -204,6 +204,14 @@ namespace ZalsaLio.ExternalSync.Agresso.Tests
         }
 
         [Fact]
+        public void SanitizingKeepsAnEscapedAmpersandThatSpansTwoChunks()
+        {
+            // The reader is read 2048 characters at a time: the '&' is the 2047th, so "amp;" begins the next chunk.
+            var text = "<a>" + new string('x', 2043) + "&amp;b</a>";
+            Assert.Equal(new string('x', 2043) + "&b", Common.SanitizeXmlString(text).Root.Value);
+        }
+
+        [Fact]
         public void InvoiceImportRecordsInvoicesOfNumberedPreinvoices()
         {
             int company = Rnd.Next(100000, int.MaxValue), docNo = Rnd.Next(100000, int.MaxValue);
