@@ -24,7 +24,7 @@ namespace ZalsaLio.ExternalSync.Also.ImportInvoices
             foreach (var customer in customers)
             {
                 errorList.AddRange(customer.Charges.Where(charge => 
-                _workorders.All(x => x.Id != Convert.ToInt32(charge.ContractId)))
+                _workorders.All(x => x.Id != (int.TryParse(charge.ContractId, out var workorderId) ? workorderId : 0)))
                     .Select(charge => new WorkorderValidationError() { 
                         Company = customer.CompanyName,
                         ServiceName = charge.ServiceName
