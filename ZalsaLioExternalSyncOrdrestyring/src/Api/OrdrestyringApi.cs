@@ -133,6 +133,11 @@ namespace ZalsaLio.ExternalSync.Ordrestyring.Api
                 // Field names here must match the JsonProperty names on User.
                 var users = client.SendQueryAsync<UsersResponse>(query).GetAwaiter().GetResult();
 
+                if (users.Errors != null && users.Errors.Any())
+                {
+                    throw new Exception(string.Join(Environment.NewLine, users.Errors.Select(x => x.Message)));
+                }
+
                 if (users.Data == null || users.Data.Users.Items.Any() == false)
                 {
                     break;
