@@ -217,7 +217,7 @@ namespace ZalsaLio.BackgroundWorkers.DatabaseMaintenance.GenerateCheckpointLogs
                     yield break;
                 }
 
-                if (nextYear >= start)
+                if (nextYear >= start.Date)
                 {
                     yield return nextYear;
                 }
