@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Threading;
 using Melroro.Tests;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
@@ -17,13 +18,18 @@ namespace ZalsaLio.ExternalSync.IAuditor.Tests
         static readonly Random Rnd = new Random();
         static Entities Db() => Entities.ConnectToSqlServer(ProgramServices.Dsn);
 
-        static IExternalSyncResult Run(int type, int company, string reply, List<string> log)
+        static IExternalSyncResult Run(int type, int company, string reply, List<string> log) => Run(type, company, post => reply, log);
+
+        /// <summary>reply gets the number of the POST (1 for the first) and answers it; null answers 500.</summary>
+        static IExternalSyncResult Run(int type, int company, Func<int, string> reply, List<string> log)
         {
+            int posts = 0;
             using (var api = new LocalServer(c =>
             {
                 var r = c.Request;
                 lock (log) log.Add($"{r.HttpMethod} {r.Url.AbsolutePath} {r.Headers["Authorization"]} {LocalServer.Body(c)}");
-                LocalServer.Reply(c, 200, r.HttpMethod == "POST" ? reply : "\"ok\"");
+                var body = r.HttpMethod == "POST" ? reply(Interlocked.Increment(ref posts)) : "\"ok\"";
+                LocalServer.Reply(c, body == null ? 500 : 200, body ?? "");
             }))
             {
                 var config = new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = type, Company = company, Parameter1 = api.Url, Parameter2 = "tok",
@@ -52,6 +58,21 @@ namespace ZalsaLio.ExternalSync.IAuditor.Tests
                 Assert.Contains($"PUT /tasks/v1/actions/{known}/description Bearer tok {{\"description\":\"Old Ordernummer: {wo.Id}\"}}", log);
             }
             Assert.Contains($"PUT /tasks/v1/actions/{unknown}/description Bearer tok {{\"description\":\"Old Ordernummer: saknas\"}}", log);
+        }
+
+        [Fact]
+        public void ImportStopsPagingAtAnEmptyPageBelowTheReportedTotal()
+        {
+            int company = Rnd.Next(100000, int.MaxValue);
+            string id = Guid.NewGuid().ToString();
+            using (var db = Db()) { db.project.Add(new project { int_company = company, str_project = company.ToString(), time_created = DateTime.Now }); db.SaveChanges(); }
+            var log = new List<string>();
+            // The service reports three actions but sends one; the next page is empty, and a third list request would get 500.
+            Assert.True(Run(308, company, post => post == 1 ? "{\"actions\":[" + Task(id, "North yard - " + company) + "],\"total\":3}"
+                : post == 2 ? "{\"actions\":[],\"total\":3}" : null, log).Changes);
+
+            Assert.Equal(2, log.Count(x => x.StartsWith("POST /tasks/v1/actions/list")));
+            using (var db = Db()) Assert.Equal("action_" + id.Replace("-", ""), db.Workorder.Single(x => x.CompanyId == company).ExternalReference);
         }
 
         [Fact]
