@@ -13,12 +13,12 @@ namespace ZalsaLio.ExternalSync.EmailSender.Tests
     {
         private static readonly string Dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL");
 
-        private static ExternalSyncConfig AddConfig(int resourceType, string subject, string attachmentUrls)
+        private static ExternalSyncConfig AddConfig(int resourceType, string subject, string attachmentUrls, string cc = "c@x.test")
         {
             using (var db = Entities.ConnectToSqlServer(Dsn))
             {
                 var c = db.ExternalSyncConfigs.Add(new ExternalSyncConfig { int_resourcetype = resourceType, str_parameter1 = subject, str_parameter2 = "me@x.test",
-                    str_parameter3 = "a@x.test; b@x.test", str_parameter4 = "c@x.test", str_parameter7 = "Hello\r\rBye", str_parameter8 = attachmentUrls });
+                    str_parameter3 = "a@x.test; b@x.test", str_parameter4 = cc, str_parameter7 = "Hello\r\rBye", str_parameter8 = attachmentUrls });
                 db.SaveChanges();
                 return c;
             }
@@ -53,6 +53,26 @@ namespace ZalsaLio.ExternalSync.EmailSender.Tests
                     Assert.Equal(new[] { "a@x.test:0:0", "b@x.test:0:0", "c@x.test:1:0" }, receivers);
                 }
                 Assert.NotNull(Reload(config.id).time_sync);
+            }
+        }
+
+        [Fact]
+        public void RunQueuesAMailWithoutAttachmentsOrCopies()
+        {
+            var subject = Guid.NewGuid().ToString("N");
+            var config = AddConfig(246, subject, null, cc: null);
+
+            SyncHandler.Run(Dsn, config);
+
+            Assert.Null(Reload(config.id).str_syncerror);
+            using (var db = Entities.ConnectToSqlServer(Dsn))
+            {
+                var log = db.email_log.Single(x => x.str_subject == subject);
+                Assert.False(log.int_draft_state);
+                Assert.False(db.email_log_attachment.Any(x => x.int_email_log_id == log.id));
+                var receivers = db.email_log_receiver.Where(x => x.int_email_log_id == log.id).OrderBy(x => x.id).ToList()
+                    .Select(x => $"{x.str_receiver}:{x.int_receiver_type}:{x.int_status}");
+                Assert.Equal(new[] { "a@x.test:0:0", "b@x.test:0:0" }, receivers);
             }
         }
 
