@@ -91,6 +91,27 @@ namespace ZalsaLio.ExternalSync.Also.Tests
         }
 
         [Fact]
+        public void RunMailsAChargeWithAnEmptyContractIdInsteadOfStopping()
+        {
+            var key = Guid.NewGuid().ToString("N").Substring(0, 10);
+            var json = "[{\"CompanyName\":\"C" + key + "\",\"BillingInterval\":\"3/2026\",\"Charges\":["
+                + "{\"AccountId\":1,\"ServiceName\":\"E" + key + "\",\"MaterialNumber\":\"M" + key + "\",\"BillableParameter\":\"CSP licenses\",\"ContractId\":\"\",\"UDRCValue\":1,\"BillingStartDate\":\"2026-03-01T00:00:00\"}]}]";
+            using (var api = new FakeApi(r => r.Url.AbsolutePath == "/GetSessionToken" ? "\"tok\"" : r.Url.AbsolutePath == "/getlatestinvoices" ? json : null))
+            {
+                var cfg = Config(api.Url);
+
+                SyncHandler.Run(Dsn, cfg);
+
+                using (var db = Db())
+                {
+                    Assert.Null(db.ExternalSyncConfigs.Single(x => x.id == cfg.id).str_syncerror);
+                    Assert.False(db.preinvoice_line_manual.Any(x => x.str_article_no == "M" + key));
+                    Assert.True(db.email_log.Any(x => x.str_html.Contains("E" + key)));
+                }
+            }
+        }
+
+        [Fact]
         public void RunStoresTheApiErrorOnTheConfig()
         {
             using (var api = new FakeApi(r => null))
