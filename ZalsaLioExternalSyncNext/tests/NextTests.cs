@@ -55,6 +55,23 @@ namespace ZalsaLio.ExternalSync.Next.Tests
         }
 
         [Fact]
+        public void SalesmanImportTakesTheActiveOfTwoUsersSharingAnEmail()
+        {
+            int company = Rnd.Next(100000, int.MaxValue);
+            var log = new List<string>();
+            string user(int id, bool active) => "{\"id\":" + id + ",\"changed\":\"" + DateTime.Now.ToString("s") + "\",\"active\":" + (active ? "true" : "false")
+                + ",\"email\":\"n" + company + "@x\",\"employeeno\":\"E" + id + "\",\"name\":\"Nils\"}";
+            Assert.True(Run(407, company, new Dictionary<string, string> { ["POST /v1/token"] = "{\"access_token\":\"tok\",\"token_type\":\"bearer\"}",
+                ["GET /v1/user/"] = "{\"page\":1,\"pages\":1,\"items\":[" + user(company, false) + "," + user(company - 1, true) + "]}" }, log).Changes);
+
+            using (var db = Db())
+            {
+                var salesman = db.salesman.Single(x => x.int_company == company);
+                Assert.Equal(("E" + (company - 1), (int?)0), (salesman.str_employeenumber, salesman.int_status));
+            }
+        }
+
+        [Fact]
         public void WorkorderImportStoresChangedOrdersAndAdditionalOnesAsInvoicedByTheirOwnOrTheirProjectsStatus()
         {
             int company = Rnd.Next(100000, int.MaxValue);
