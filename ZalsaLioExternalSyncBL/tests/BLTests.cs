@@ -87,6 +87,29 @@ namespace ZalsaLio.ExternalSync.BL.Tests
         }
 
         [Fact]
+        public void ImportsUnderOtherClientCredentialsEachSendTheirOwnToken()
+        {
+            var sent = new List<string>();
+            using var api = new LocalServer(c =>
+            {
+                if (c.Request.Url.AbsolutePath.EndsWith("/token"))
+                {
+                    // Each client gets a token named after its client id.
+                    var id = LocalServer.Body(c).Split('&').First(x => x.StartsWith("client_id=")).Substring("client_id=".Length);
+                    LocalServer.Reply(c, 200, "{\"access_token\":\"t-" + id + "\",\"expires_in\":3600}");
+                    return;
+                }
+                lock (sent) sent.Add(c.Request.Headers["Authorization"]);
+                LocalServer.Reply(c, 200, "[]");
+            });
+            Environment.SetEnvironmentVariable("MELRORO_HOSTS", "apigateway.blinfo.se=" + api.Url);
+            foreach (var id in new[] { "a" + _company, "b" + _company })
+                Create(new ExternalSyncConfig { ResourceType = 265, Company = _company, Parameter1 = id, Parameter2 = "secret", Parameter3 = "pk", Sync = DateTime.Now.AddDays(-1) }).Run();
+
+            Assert.Equal(new[] { "Bearer t-a" + _company, "Bearer t-b" + _company }, sent.Distinct());
+        }
+
+        [Fact]
         public void MelroroArticleImportStoresTheArticlesWithTheCompanysRate()
         {
             Assert.True(RunOverHttp(283, "details|{\"vatInfo\":{\"vat1percentage\":\"25\"}}", "article|[{\"id\":\"BL{c}\",\"name\":\"Skruv\",\"vatCode\":\"1\"}]").Changes);
