@@ -60,6 +60,23 @@ namespace ZalsaLio.ExternalSync.Pythagoras.Tests
         }
 
         [Fact]
+        public void ImportTakesAnErrandWhoseIgnoredValueIsEmpty()
+        {
+            int company = Rnd.Next(100000, int.MaxValue), id = Rnd.Next(100000000, int.MaxValue);
+            var log = new List<string>();
+            var errand = "{\"id\":" + id + ",\"phaseName\":\"Pågående\",\"errandValueMap\":{\"Type\":{\"searchableValue\":\"A\"},\"Status\":null}}";
+            var result = Run(342, company, path =>
+                path.StartsWith("/errand/datainfo?") ? "[" + errand + "]"
+                : path == $"/errand/{id}/valuetype/77/value" ? "{\"id\":3,\"version\":4}"
+                : path == $"/errand/{id}/erranddocument" ? "[]"
+                : path.StartsWith("/v/v1/workorder/") ? "[]" : null, log, c => { c.Parameter7 = "Type=A"; c.Parameter8 = "Status=Closed"; c.Parameter9 = "77"; });
+
+            Assert.True(result.Changes);
+            using (var db = Db())
+                Assert.Equal(new[] { id.ToString() }, db.Workorder.Where(x => x.CompanyId == company).Select(x => x.ExternalReference).ToArray());
+        }
+
+        [Fact]
         public void ExportWritesMappedValuesAndCompletesTheErrandsOfFinishedOrders()
         {
             int company = Rnd.Next(100000, int.MaxValue), id = Rnd.Next(100000000, int.MaxValue), no = Rnd.Next(1000000, int.MaxValue);
