@@ -91,6 +91,37 @@ namespace ZalsaLio.ExternalSync.Postmark.Tests
         }
 
         [Fact]
+        public void SendRunKeepsTheSentStatusOfEarlierMailsWhenALaterAttachmentFails()
+        {
+            var u = Guid.NewGuid().ToString("N");
+            using (Serve((request, body) => (200, $"{{\"MessageID\":\"{Guid.NewGuid()}\",\"SubmittedAt\":\"2026-01-02T03:04:05\",\"ErrorCode\":0}}")))
+            {
+                var ok = AddEmail("ok" + u, null, null, ($"a{u}@x.test", 0, 0));
+                var broken = AddEmail("broken" + u, null, null, ($"b{u}@x.test", 0, 0));
+                using (var db = Entities.ConnectToSqlServer(Dsn))
+                {
+                    db.email_log_attachment.Add(new email_log_attachment { int_email_log_id = broken, bin_data = null, str_filename = "empty.bin", str_contenttype = "application/octet-stream" });
+                    db.SaveChanges();
+                }
+                try
+                {
+                    new SendEmailSync(Dsn).Run();
+
+                    Assert.Equal(2, Read(ok).Item2.Single().int_status);
+                }
+                finally
+                {
+                    // The broken mail stays Waiting; take it out of later runs.
+                    using (var db = Entities.ConnectToSqlServer(Dsn))
+                    {
+                        db.email_log_receiver.Where(x => x.int_email_log_id == broken).ToList().ForEach(x => x.int_status = 1);
+                        db.SaveChanges();
+                    }
+                }
+            }
+        }
+
+        [Fact]
         public void StatusReadMarksOpenedReceiversReadAndBouncedOnesFailed()
         {
             var u = Guid.NewGuid().ToString("N");
