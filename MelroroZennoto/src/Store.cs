@@ -36,7 +36,7 @@ namespace Melroro.Zennoto
                 _gpsPositions.Clear();
             }
 
-            return gpsPositions.Where(x => DateTime.UtcNow > x.timestamp.AddSeconds(TimeSpan.FromSeconds(-VALID_IN_SECONDS).Seconds) && x.speed > MINUMUM_SPEED).ToList();
+            return gpsPositions.Where(x => DateTime.UtcNow > x.timestamp.AddSeconds(TimeSpan.FromSeconds(-VALID_IN_SECONDS).Seconds) && DateTime.UtcNow < x.timestamp.AddSeconds(VALID_IN_SECONDS) && x.speed > MINUMUM_SPEED).ToList();
         }
     }
 }
