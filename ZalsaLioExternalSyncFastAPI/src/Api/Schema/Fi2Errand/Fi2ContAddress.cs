@@ -21,11 +21,22 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Errand
         public List<Fi2AddrAddrline> Fi2AddrAddrline { get; set; }
 
         /// <summary>
-        /// The zip code is parsed as int, so "01234" reads back and is written as 1234, text with a
-        /// space fails the read, and an unset value writes 0.
+        /// Read from the zipcode text with spaces removed, so an empty or non-numeric zipcode reads as 0;
+        /// the text itself is kept as written.
         /// </summary>
+        [XmlIgnore]
+        public int Fi2AddrZipcode
+        {
+            get
+            {
+                int zip;
+                int.TryParse((Fi2AddrZipcodeText ?? "").Replace(" ", ""), out zip);
+                return zip;
+            }
+            set { Fi2AddrZipcodeText = value.ToString(); }
+        }
         [XmlElement(ElementName = "fi2addr_zipcode")]
-        public int Fi2AddrZipcode { get; set; }
+        public string Fi2AddrZipcodeText { get; set; } = "0";
 
         [XmlElement(ElementName = "fi2addr_city")]
         public string Fi2AddrCity { get; set; }

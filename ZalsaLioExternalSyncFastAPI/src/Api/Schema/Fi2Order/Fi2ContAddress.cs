@@ -14,11 +14,22 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Order
         [XmlElement(ElementName = "fi2addr_addrline")]
         public List<Fi2AddrAddrline> Fi2AddrAddrline { get; set; }
         /// <summary>
-        /// Parsed as Int32, so a zip code like 01234 reads as 1234 and a missing element leaves 0.
-        /// Fi2PartAddress keeps the zip code as a string.
+        /// Read from the zipcode text with spaces removed, so an empty or non-numeric zipcode reads as 0;
+        /// the text itself is kept as written.
         /// </summary>
+        [XmlIgnore]
+        public int Fi2AddrZipcode
+        {
+            get
+            {
+                int zip;
+                int.TryParse((Fi2AddrZipcodeText ?? "").Replace(" ", ""), out zip);
+                return zip;
+            }
+            set { Fi2AddrZipcodeText = value.ToString(); }
+        }
         [XmlElement(ElementName = "fi2addr_zipcode")]
-        public int Fi2AddrZipcode { get; set; }
+        public string Fi2AddrZipcodeText { get; set; } = "0";
         [XmlElement(ElementName = "fi2addr_city")]
         public string Fi2AddrCity { get; set; }
         [XmlElement(ElementName = "fi2addr_country")]
