@@ -114,5 +114,26 @@ namespace ZalsaLio.ExternalSync.Edi.Tests
             }
             Directory.Delete(folder, true);
         }
+
+        [Fact]
+        public void ElkedjanPriceImportReadsAnArticleFileWithWindowsLineEndings()
+        {
+            var company = Rnd.Next(100000, int.MaxValue);
+            string no = Rnd.Next(10000000, 89999999).ToString(), supplier = "Elkedjan " + company, folder = Folder();
+            var row = (no + "Kabel 3x1.5".PadRight(30) + "K10 " + "M  " + "      " + "00020000" + new string(' ', 8) + "7310000000001").PadRight(81);
+            File.WriteAllText(Path.Combine(folder, "art.txt"), "header\r\n" + row + "\r\n");
+            File.WriteAllText(Path.Combine(folder, "disc.txt"), "K10          25 \r\n");
+            var config = new ExternalSyncConfig { ResourceType = 314, Company = company, Parameter1 = Path.Combine(folder, "art.txt"), Parameter2 = Path.Combine(folder, "disc.txt"),
+                Parameter3 = "EK", Parameter4 = supplier };
+
+            Assert.True(Strategy().Create(config).Run().Changes);
+
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
+            {
+                var supplierNo = db.object_value.Single(x => x.str_name == supplier).int_no;
+                Assert.Equal(new[] { ("EK" + no, (decimal?)200m, (decimal?)150m) }, db.article.Where(x => x.int_supplier == supplierNo).ToList().Select(x => (x.str_no, x.dec_price, x.dec_pricebuy)));
+            }
+            Directory.Delete(folder, true);
+        }
     }
 }
