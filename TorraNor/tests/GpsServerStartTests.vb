@@ -10,7 +10,7 @@ Public Class GpsServerStartTests
     ''' <summary>
     ''' The GPS server as the program starts it from its gps_* settings: a Queclink unit's message
     ''' sent to the set port becomes a gps row with its position and speed whatever the culture, the
-    ''' fix goes on to Zennoto, and the trip summariser turns an ended 18-minute ignition trip into
+    ''' fix, taken a moment ago, goes on to Zennoto, and the trip summariser turns an ended 18-minute ignition trip into
     ''' a gps_summary, shifted by the time-zone service's offset. A listener stands in for the
     ''' time-zone service and Zennoto (MELRORO_HOSTS, as the start command sets it).
     ''' </summary>
@@ -51,6 +51,8 @@ Public Class GpsServerStartTests
 
         Dim imei = "86" & New Random().Next(100000000, 999999999) & "1234", van, car As Integer
         Dim start = Date.UtcNow.AddHours(-2).Date.AddHours(Date.UtcNow.AddHours(-2).Hour)
+        Dim fixTime = Date.UtcNow
+        fixTime = fixTime.AddTicks(-(fixTime.Ticks Mod TimeSpan.TicksPerSecond))
         Using connection As New SqlConnection(sql)
             connection.Open()
             Run(connection, "delete from meta_setting where str_property in ('gps_port', 'gps_exportcoords')")
@@ -80,7 +82,7 @@ Public Class GpsServerStartTests
                 End Try
             Next
             Using device
-                Dim message = Encoding.ASCII.GetBytes("+RESP:GTNMR,300400," & imei & ",GV300,0,1,1,0,12.5,0,1,45.5,0,59.334591,18.063240,20240131120000,0240$")
+                Dim message = Encoding.ASCII.GetBytes("+RESP:GTNMR,300400," & imei & ",GV300,0,1,1,0,12.5,0,1,45.5,0,59.334591,18.063240," & fixTime.ToString("yyyyMMddHHmmss") & ",0240$")
                 device.GetStream().Write(message, 0, message.Length)
             End Using
             Dim summary As Object() = Nothing, fix As Object() = Nothing
@@ -90,7 +92,7 @@ Public Class GpsServerStartTests
                 summary = Row(sql, "select time_start, time_local_start, dec_distance, str_duration from gps_summary where int_resourcetype = 5 and int_resource = " & car)
                 If fix IsNot Nothing AndAlso summary IsNot Nothing AndAlso posted.Any(Function(x) x.Contains("""vehicleId"":""" & van & """")) Then Exit For
             Next
-            Assert.Equal({New Date(2024, 1, 31, 12, 0, 0), 59.33459D, 18.06324D, 45.5D, 128D}, fix.Select(Function(x, i) If(i = 0, x, CObj(CDec(x)))))
+            Assert.Equal({fixTime, 59.33459D, 18.06324D, 45.5D, 128D}, fix.Select(Function(x, i) If(i = 0, x, CObj(CDec(x)))))
             Assert.Contains(posted, Function(x) x.StartsWith("/datayard/api/data/save/") AndAlso x.Contains("""latitude"":59.334591") AndAlso x.Contains("""vehicleId"":""" & van & """"))
             Assert.Equal(start, CDate(summary(0)))
             Assert.Equal(start.AddHours(1), CDate(summary(1)))
