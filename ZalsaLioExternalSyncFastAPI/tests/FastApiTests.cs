@@ -60,6 +60,19 @@ namespace ZalsaLio.ExternalSync.FastAPI.Tests
         }
 
         [Fact]
+        public void CaseImportReadsANotifierWhosePostalCodesAreSpacedOrEmpty()
+        {
+            var log = new List<string>();
+            var notifier = "<fi2case_notifier><fi2actor_partner><fi2part_address><fi2addr_zipcode></fi2addr_zipcode></fi2part_address>"
+                + "<fi2part_contact><fi2cont_address><fi2addr_zipcode>123 45</fi2addr_zipcode></fi2cont_address></fi2part_contact></fi2actor_partner></fi2case_notifier>";
+            var result = Run(347, log, Fi2($"<fi2case id=\"C1\">{Parent("fi2case_parentobject", "fi2space", "S1")}{notifier}</fi2case>",
+                r => r.EndsWith("fi2space/S1") ? $"<fi2space id=\"S1\"{Ns}>{Parent("fi2space_parentobject", "fi2property", "P1")}</fi2space>"
+                    : r.EndsWith("fi2property/P1") ? $"<fi2property id=\"P1\"{Ns}/>" : "{}"));
+            Assert.True(result.Changes);
+            Assert.Matches("^POST /v1/workorder/commands/import key .*\"Fi2CaseNotifier\":\\[.*\"Fi2AddrZipcode\":0,.*\"Fi2AddrZipcode\":12345,", log[4]);
+        }
+
+        [Fact]
         public void ErrandImportSendsEachErrand()
         {
             var log = new List<string>();
