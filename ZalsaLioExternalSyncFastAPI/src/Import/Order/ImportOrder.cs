@@ -83,7 +83,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Import.Order
 
             var fi2Space = string.IsNullOrEmpty(spaceId) ? null : await _fastApiClient.GetFi2SpaceAsync(spaceId);
             
-            var spatiSystemId = fi2Space?.Fi2SpaceParentobject?.Fi2ParentIds?.Fi2Id;
+            var spatiSystemId = fi2Space?.Fi2SpaceParentobject?.Fi2Item == "fi2spatisystem" ? fi2Space.Fi2SpaceParentobject.Fi2ParentIds?.Fi2Id : null;
 
             var fi2SpatiSystem = string.IsNullOrEmpty(spatiSystemId) ? null : await _fastApiClient.GetFi2SpatiSystemAsync(spatiSystemId);
 
