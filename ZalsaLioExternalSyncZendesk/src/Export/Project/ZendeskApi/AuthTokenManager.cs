@@ -59,9 +59,9 @@ namespace ZalsaLio.ExternalSync.Zendesk.Export.Project.ZendeskApi
                 throw new ApplicationException("Zendesk: external_sync_token 'Zendesk' not found.");
             }
             
-            // A null expiry becomes DateTime.MinValue and always triggers a refresh. The
-            // comparison uses local time, so a token expiring at 10:00:00 is used until 09:58:00.
-            if (savedTokenResult.Expires.GetValueOrDefault().AddSeconds(-EXPIRE_MARGIN_IN_SECONDS) >= DateTime.Now)
+            // A null expiry always triggers a refresh. The comparison uses local time, so a
+            // token expiring at 10:00:00 is used until 09:58:00.
+            if (savedTokenResult.Expires.HasValue && savedTokenResult.Expires.Value.AddSeconds(-EXPIRE_MARGIN_IN_SECONDS) >= DateTime.Now)
             {
                 return savedTokenResult.Token.access_token;
             }
