@@ -219,5 +219,20 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.Tests
             Assert.Contains(_requests, r => r.StartsWith(Fill(request) + "Bearer fresh ") && r.Contains(Fill(sent)));
             Assert.NotNull(Sql("select time_completed from external_sync where id = @p0", id));
         }
+
+        [Fact]
+        public void InvoiceExportWithoutAPrivateCustomerVatSettingSendsTheDraft()
+        {
+            Guid customer = Guid.NewGuid(), article = Guid.NewGuid();
+            Sql("insert into imported_customer (int_company, str_no, guid_id) values (@c, 'K1', @p0)", customer);
+            Sql("insert into imported_article (int_company, str_no, guid_id) values (@c, 'A1', @p0)", article);
+            var preInvoice = Sql("insert into preinvoice (int_documentno) output inserted.id values (0)");
+            var id = Sql("insert into external_sync (int_company, int_objecttype, str_data, int_writebackid, time_created) output inserted.id values (@c, 2, @p0, @p1, @p2)",
+                "<str_no>K1</str_no><time_date>2026-03-01</time_date><row><str_type_of_row>A</str_type_of_row><str_imported_articleno>A1</str_imported_articleno><dec_quantity>2</dec_quantity><dec_price>50</dec_price></row>",
+                preInvoice.ToString(), DateTime.Now);
+            Run(281, c => "{\"Id\":\"" + Guid.NewGuid() + "\"}");
+            Assert.Contains(_requests, r => r.StartsWith("POST /v2/customerinvoicedrafts Bearer fresh ") && r.Contains("\"ArticleId\":\"" + article + "\""));
+            Assert.NotNull(Sql("select time_completed from external_sync where id = @p0", id));
+        }
     }
 }
