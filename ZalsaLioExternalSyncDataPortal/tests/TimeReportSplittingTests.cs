@@ -52,6 +52,48 @@ namespace ZalsaLio.ExternalSync.DataPortal.Tests
         }
 
         [Fact]
+        public void AReportOfAnUntrackedResourceIsSplitOverAllTargetsWhenGeofencingIsOn()
+        {
+            var strategy = ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>(); // the program's start, geography included
+            int unit = new Random().Next(100000, int.MaxValue);
+            Workorder source = Workorder.Create(1), a = Workorder.Create(1), b = Workorder.Create(1);
+            var report = new TimeReport { Status = 1, Split = 0 };
+            var line = new timereport_line { dec_quantity = 8, int_unit = unit, str_article_no = "h033u" };
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
+            {
+                var property = db.object_property.FirstOrDefault(x => x.str_name == "article_unit") ?? db.object_property.Add(new object_property { str_name = "article_unit" });
+                var split = db.TimeReportSplitting.Add(new EntityFramework.TimeReportSplitting { Name = "h033u", Active = 1, OverheadSplitSetting = 1, SkipGeofencing = 0 });
+                db.Workorder.AddRange(new[] { source, a, b });
+                db.SaveChanges();
+                db.object_value.Add(new object_value { int_property = property.id, int_no = unit, str_name = "tim", str_parameter = "type=hours&precision=0,25" });
+                db.TimeReportSplittingLink.AddRange(new[] { (source, 0, 0), (a, 1, 60), (b, 1, 40) }.Select(x =>
+                    new TimeReportSplittingLink { GroupId = split.Id, WorkorderId = x.Item1.Id, Type = x.Item2, PercentageShare = x.Item3 }));
+                db.GeoShapes.Add(new GeoShape { ResourceId = a.Id, Identifier = "h033u", Created = DateTime.Now, Modified = DateTime.Now });
+                report.WorkorderId = source.Id;
+                db.TimeReport.Add(report);
+                db.SaveChanges();
+                line.int_timereport = report.Id;
+                db.timereport_line.Add(line);
+                db.SaveChanges();
+                // the resource is not tracked: the line's tracking holds one position, in no zone
+                var track = db.tracking.Add(new tracking { int_resource = line.id, int_resourcetype = (int)ResourceType.TIMEREPORT });
+                db.SaveChanges();
+                db.gps.Add(new gps { int_resource = track.id, int_resourcetype = (int)ResourceType.TRACKING, time_timestamp = DateTime.Today.AddHours(12), dec_latitude = 59.05m, dec_longitude = 20m });
+                db.SaveChanges();
+            }
+
+            var result = strategy.Create(new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 298 }).Run();
+
+            Assert.True(result.Changes);
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
+            {
+                var copies = db.TimeReport.Where(x => x.SplitReference == report.Id).ToList();
+                Assert.Equal(new[] { $"{a.Id} 5.00", $"{b.Id} 3.25" }, copies.OrderBy(x => x.WorkorderId)
+                    .Select(x => $"{x.WorkorderId} {db.timereport_line.Single(l => l.int_timereport == x.Id).dec_quantity}"));
+            }
+        }
+
+        [Fact]
         public void ATrackedReportGoesToTheTargetWhoseZoneHoldsItsPositionsAndTheTimeOutsideToOverhead()
         {
             var strategy = ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>(); // the program's start, geography included
