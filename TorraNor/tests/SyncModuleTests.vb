@@ -34,6 +34,25 @@ Public Class SyncModuleTests
         Return String.Join(", ", lines)
     End Function
 
+    ''' <summary>A Briljant ASP web service that asks for Basic credentials, then answers every GetData with the table;
+    ''' each request's body goes to seen.</summary>
+    Private Shared Function BriljantServer(table As DataTable, Optional seen As Action(Of String) = Nothing) As LocalServer
+        Return New LocalServer(Sub(c)
+                                   If c.Request.Headers("Authorization") Is Nothing Then
+                                       c.Response.AddHeader("WWW-Authenticate", "Basic realm=""b""")
+                                       LocalServer.Reply(c, 401, "")
+                                       Return
+                                   End If
+                                   Dim body = LocalServer.Body(c)
+                                   If seen IsNot Nothing Then seen(body)
+                                   Dim result As New StringWriter()
+                                   Call New XmlSerializer(GetType(DataTable), New XmlRootAttribute("GetDataResult") With {.Namespace = "Briljant"}).Serialize(result, table)
+                                   c.Response.ContentType = "text/xml; charset=utf-8"
+                                   LocalServer.Reply(c, 200, "<s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/""><s:Body><GetDataResponse xmlns=""Briljant"">" &
+                                       XDocument.Parse(result.ToString()).Root.ToString() & "</GetDataResponse></s:Body></s:Envelope>")
+                               End Sub)
+    End Function
+
     ''' <summary>The handlers look their company up in a list of companies with queued rows that is kept for two
     ''' seconds; after the wait it holds the rows a test queued.</summary>
     Private Shared Sub Start(cfg As ExternalSyncConfig)
@@ -155,19 +174,7 @@ Public Class SyncModuleTests
         table.Rows.Add(2002, 300, 300, "")
         table.Rows.Add(2001, 400, 0, "20261210")
         Dim b As XNamespace = "Briljant"
-        Using server As New LocalServer(Sub(c)
-                                            If c.Request.Headers("Authorization") Is Nothing Then
-                                                c.Response.AddHeader("WWW-Authenticate", "Basic realm=""b""")
-                                                LocalServer.Reply(c, 401, "")
-                                                Return
-                                            End If
-                                            sql = XDocument.Parse(LocalServer.Body(c)).Descendants(b + "strSQL").Single().Value
-                                            Dim result As New StringWriter()
-                                            Call New XmlSerializer(GetType(DataTable), New XmlRootAttribute("GetDataResult") With {.Namespace = "Briljant"}).Serialize(result, table)
-                                            c.Response.ContentType = "text/xml; charset=utf-8"
-                                            LocalServer.Reply(c, 200, "<s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/""><s:Body><GetDataResponse xmlns=""Briljant"">" &
-                                                XDocument.Parse(result.ToString()).Root.ToString() & "</GetDataResponse></s:Body></s:Envelope>")
-                                        End Sub)
+        Using server = BriljantServer(table, Sub(body) sql = XDocument.Parse(body).Descendants(b + "strSQL").Single().Value)
             Start(New ExternalSyncConfig With {.ResourceType = 241, .Company = company, .Status = 1, .Parameter2 = server.Url & "b.asmx", .Parameter3 = "u", .Parameter4 = "p", .Parameter5 = "7"})
             MelroroBriljantASP.syncHandlerBriljantASP()
         End Using
@@ -186,20 +193,7 @@ Public Class SyncModuleTests
         Next
         table.Rows.Add("77", "Utan märkning", "st", Nothing)
         table.Rows.Add($"5{company:D10}123456", "Rör 22 mm", "st", "X")
-        Dim b As XNamespace = "Briljant"
-        Using server As New LocalServer(Sub(c)
-                                            If c.Request.Headers("Authorization") Is Nothing Then
-                                                c.Response.AddHeader("WWW-Authenticate", "Basic realm=""b""")
-                                                LocalServer.Reply(c, 401, "")
-                                                Return
-                                            End If
-                                            LocalServer.Body(c)
-                                            Dim result As New StringWriter()
-                                            Call New XmlSerializer(GetType(DataTable), New XmlRootAttribute("GetDataResult") With {.Namespace = "Briljant"}).Serialize(result, table)
-                                            c.Response.ContentType = "text/xml; charset=utf-8"
-                                            LocalServer.Reply(c, 200, "<s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/""><s:Body><GetDataResponse xmlns=""Briljant"">" &
-                                                XDocument.Parse(result.ToString()).Root.ToString() & "</GetDataResponse></s:Body></s:Envelope>")
-                                        End Sub)
+        Using server = BriljantServer(table)
             Start(New ExternalSyncConfig With {.ResourceType = 231, .Company = company, .Status = 1, .Parameter2 = "X", .Parameter3 = server.Url & "b.asmx", .Parameter4 = "u", .Parameter5 = "p", .Parameter6 = "7"})
             MelroroBriljantASP.syncHandlerBriljantASP()
             MelroroBriljantASP.syncHandlerBriljantASP()
@@ -218,19 +212,7 @@ Public Class SyncModuleTests
         Next
         table.Rows.Add(3002, 300, 0, "")
         table.Rows.Add(3001, 400, 0, "20261210")
-        Dim b As XNamespace = "Briljant"
-        Using server As New LocalServer(Sub(c)
-                                            If c.Request.Headers("Authorization") Is Nothing Then
-                                                c.Response.AddHeader("WWW-Authenticate", "Basic realm=""b""")
-                                                LocalServer.Reply(c, 401, "")
-                                                Return
-                                            End If
-                                            Dim result As New StringWriter()
-                                            Call New XmlSerializer(GetType(DataTable), New XmlRootAttribute("GetDataResult") With {.Namespace = "Briljant"}).Serialize(result, table)
-                                            c.Response.ContentType = "text/xml; charset=utf-8"
-                                            LocalServer.Reply(c, 200, "<s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/""><s:Body><GetDataResponse xmlns=""Briljant"">" &
-                                                XDocument.Parse(result.ToString()).Root.ToString() & "</GetDataResponse></s:Body></s:Envelope>")
-                                        End Sub)
+        Using server = BriljantServer(table)
             Start(New ExternalSyncConfig With {.ResourceType = 240, .Company = company, .Status = 1, .Parameter2 = server.Url & "b.asmx", .Parameter3 = "u", .Parameter4 = "p", .Parameter5 = "7"})
             MelroroBriljantASP.syncHandlerBriljantASP()
         End Using
