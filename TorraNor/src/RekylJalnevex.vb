@@ -149,6 +149,7 @@ Module RekylJalnevex
                     query = New SqlClient.SqlCommand(strSQL, conn2)
                     rs2 = query.ExecuteReader
 
+                    Try
                     While rs2.Read
                         id = rs2.Item("id")
                         int_attempts = rs2.Item("int_attempts")
@@ -182,9 +183,11 @@ Module RekylJalnevex
                         End Try
                     End While
 
+                    Finally
                     ' Reads go through conn2 and all writes through conn3, because an open data
                     ' reader holds its connection until it is closed.
                     rs2.Close()
+                    End Try
 
                     Return
                 End If
