@@ -940,14 +940,14 @@ Module RekylPriceImport
             If Not priceobj.Price = 0 Then
                 ' Lets search for possible discounts
                 Dim artdisc = discounts_.Find(Function(s) s.ArticleNumber = priceobj.ArticleNumber)
-                ' The group discount is applied after the article discount, so when both match,
-                ' the group discount wins. Find returns the first match in file order.
+                ' The article discount is applied after the group discount, so when both match,
+                ' the article discount wins. Find returns the first match in file order.
                 Dim artgsdisc = discounts_.Find(Function(s) s.DiscountGroup = priceobj.DiscountGroup)
-                If artdisc IsNot Nothing Then
-                    buyprice = artdisc.CalculateDiscount(priceobj)
-                End If
                 If artgsdisc IsNot Nothing Then
                     buyprice = artgsdisc.CalculateDiscount(priceobj)
+                End If
+                If artdisc IsNot Nothing Then
+                    buyprice = artdisc.CalculateDiscount(priceobj)
                 End If
             End If
 
@@ -1436,6 +1436,7 @@ Module RekylPriceImport
     ''' at the end of the row, because opening an already open SqlConnection throws.
     ''' </summary>
     Private Function GetArticleId(artnr As String, articleNumberPrefix As String, articleSupplierValue As Object, articleId As Integer, ByRef articleExists As Boolean) As Integer
+        articleExists = False
         Try
             Dim searchFromArticle As String = "select id from article where str_no = @str_no and int_supplier = @int_supplier"
             conn.Open()
@@ -1449,8 +1450,8 @@ Module RekylPriceImport
             articleExists = (articleId <> 0)
 
         Catch ex As Exception
-            ' On failure the error is logged, articleExists keeps the value the caller passed in,
-            ' and the articleId argument is returned unchanged.
+            ' On failure the error is logged, articleExists stays False, and the articleId
+            ' argument is returned unchanged.
             Log.Error(ex, "search article")
 
         End Try
