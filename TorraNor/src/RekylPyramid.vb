@@ -85,6 +85,8 @@ Module RekylPyramid
                                 response.Close()
                             End If
                             Log.Error(ex, "FTPdownload error - FtpWebResponse: " & ex.Message)
+                            stream.Close()
+                            Continue While
 
                         End Try
                         Try
@@ -94,6 +96,9 @@ Module RekylPyramid
                                 ftpStream.Close()
                             End If
                             Log.Error(ex, "FTPdownload error - ftpStream: " & ex.Message)
+                            response.Close()
+                            stream.Close()
+                            Continue While
 
                         End Try
 
@@ -115,6 +120,7 @@ Module RekylPyramid
                             End While
                         Catch ex As Exception
                             Log.Error(ex, "FTPdownload error - buffer reader: " & ex.Message)
+                            Continue While
 
                         Finally
                             ' Both streams are closed here so the temp file is no longer held open
@@ -225,8 +231,8 @@ Module RekylPyramid
                     Log.Information("FTP upload " & Fil & ": " & KORRLB)
                 End If
             Loop
-            ' 250 is the FTP reply for a completed file action. Exceptions are logged and the
-            ' rename is tried again; the loop ends only on a 250 reply.
+            ' 250 is the FTP reply for a completed file action. Exceptions and other replies are
+            ' logged and the sub ends, so this file and the ones after it stay for the next call.
             Do Until Left(KORRLB, 3) = "250"
                 Try
                     ' The file goes to build/ first and is renamed only after the 226 reply, so it
@@ -238,6 +244,7 @@ Module RekylPyramid
                 End Try
                 If Left(KORRLB, 3) <> "250" Then
                     Log.Information("FTP rename " & Fil & ": " & KORRLB)
+                    Exit Sub
                 End If
             Loop
             ' File.Move will not overwrite, so an older processed copy of the same name is removed
@@ -356,6 +363,7 @@ Module RekylPyramid
                         Dim namn = IO.Path.GetFileName(FilImporttyp)
                         If namn.StartsWith("impsupplier_") Then
                             Dim rs1 = New System.IO.StreamReader(FilImporttyp, Encoding.Default)
+                            Try
                             Do Until rs1.EndOfStream
                                 ' Each line needs at least eight "|"-separated fields, since
                                 ' arr(7) is read; a shorter line throws.
@@ -367,6 +375,7 @@ Module RekylPyramid
                                 Dim selectCommand = New SqlCommand("select id from imported_supplier where int_company = " & __global__externalSyncConfig.Company & " and str_number = @number", conn3)
                                 selectCommand.Parameters.AddWithValue("@number", Left(arr(0), 16))
                                 Dim rs2 = selectCommand.ExecuteReader
+                                Try
                                 If rs2.Read Then
                                     query = New SqlCommand("update imported_supplier set str_name = @name, str_organisation_number = @organisation_number, str_telephone = @telephone, str_telephone2 = @telephone2, str_bgiro = @bgiro, str_pgiro = @pgiro, time_modified = getdate() where int_company = " & __global__externalSyncConfig.Company & " and id = " & rs2("id"), conn4)
                                 Else
@@ -394,9 +403,13 @@ Module RekylPyramid
                                 query.Parameters.AddWithValue("@pgiro", Left(arr(6), 13))
 
                                 query.ExecuteNonQuery()
+                                Finally
                                 rs2.Close()
+                                End Try
                             Loop
+                            Finally
                             rs1.Close()
+                            End Try
                             ' File.Move will not overwrite, so an earlier processed file of the
                             ' same name is removed. Moving the file out of pyramid\ keeps it from
                             ' being imported twice.
