@@ -175,7 +175,7 @@ Partial Module MelroroVisma
 
                     ' Kept so an INSERT with an empty project number can be refused before
                     ' AdkAdd is called.
-                    Dim _internal_no As Object = nodeContent(rs2("str_data"), "str_project", Chr(0))
+                    Dim _internal_no As Object = nodeContent(rs2("str_data"), "str_project", "")
                     internal_exporterror &= setAdkField(pData, 10, 0, nodeContent(rs2("str_data"), "str_project", Chr(0)))
                     internal_exporterror &= setAdkField(pData, 10, 1, nodeContent(rs2("str_data"), "str_workingsite", Chr(0)))
                     internal_exporterror &= setAdkField(pData, 10, 7, nodeContent(rs2("str_data"), "str_assigner", Chr(0)))
@@ -510,6 +510,7 @@ Partial Module MelroroVisma
                             Case 1
                                 adkerror = AdkUpdate(pData)
                         End Select
+                        If adkerror.lRc Then handleAdkError(adkerror, CType(0, ADK_ERROR_TEXT_TYPE), "")
                     Else
                         If rs2("int_task") = 0 Then internal_exporterror &= setAdkField(pData, 8, 12, nodeContent(rs2("str_data"), "str_type_of_invoice", Chr(0)))
                         ' On UPDATE the stored invoice is first saved with field 41 = 1,
@@ -769,6 +770,7 @@ Partial Module MelroroVisma
                     AdkFind2(accrual_pData, True)
                     Dim accrual_verification_no As String = ""
                     accrual_verification_no = getAdkValue(accrual_pData, 0, False, False)
+                    AdkDeleteStruct(accrual_pData)
                     ' With no matching supplierinvoice row, invoicenumber stays 0. With
                     ' several rows, the last one read wins.
                     Dim sqlstr As String = "select int_documentno from supplierinvoice where id = @writebackid"
@@ -777,16 +779,18 @@ Partial Module MelroroVisma
                     Dim sqlsearchreader As SqlClient.SqlDataReader = sqlsearch.ExecuteReader
                     Dim invoicenumber As Double = 0
 
-                    While sqlsearchreader.Read
-                        invoicenumber = CDbl(sqlsearchreader("int_documentno"))
-                    End While
-
-                    sqlsearchreader.Close()
+                    Try
+                        While sqlsearchreader.Read
+                            invoicenumber = CDbl(sqlsearchreader("int_documentno"))
+                        End While
+                    Finally
+                        sqlsearchreader.Close()
+                    End Try
                     Dim rowSourceNumber As Object = Nothing
                     ' The row number lookup is best effort. Its errors are only logged, and
                     ' the accrual is still added.
+                    Dim pData_Supplierinvoice As Integer = AdkCreateData(8)
                     Try
-                        Dim pData_Supplierinvoice As Integer = AdkCreateData(8)
                         If adkerror.lRc Then handleAdkError(adkerror, CType(0, ADK_ERROR_TEXT_TYPE), "")
                         adkerror = AdkSetSortOrder(pData_Supplierinvoice, CType(14, ADK_SORT_ORDER))
 
@@ -818,14 +822,17 @@ Partial Module MelroroVisma
                         End If
                     Catch ex As Exception
                         Serilog.Log.Error(ex, String.Format("Error on fetching reference supplierinvoice for accrual {0}", ex.Message))
+                    Finally
+                        AdkDeleteStruct(pData_Supplierinvoice)
                     End Try
                     Try
                         Dim accrual_pData_ins As Integer = AdkCreateData(80)
 
                         ' Field 17 gets the document number read from supplierinvoice, and
-                        ' field 21 gets the int_rownumber value.
+                        ' field 21 gets the source row number looked up above, or the
+                        ' int_rownumber value when none was found.
                         rekyl_invoice_number = invoicenumber
-                        rowSourceNumber = internal_no
+                        If rowSourceNumber Is Nothing Then rowSourceNumber = internal_no
                         internal_exporterror &= setAdkField(accrual_pData_ins, 80, 6, accrual_start_date)
                         internal_exporterror &= setAdkField(accrual_pData_ins, 80, 2, accrual_counter_account)
                         internal_exporterror &= setAdkField(accrual_pData_ins, 80, 12, accrual_months)
@@ -955,8 +962,10 @@ Partial Module MelroroVisma
 
             End If
             ' Releases the main struct before the row is marked completed.
-            adkerror = AdkDeleteStruct(pData)
-            If adkerror.lRc Then handleAdkError(adkerror, CType(0, ADK_ERROR_TEXT_TYPE), "")
+            If rs2("int_objecttype") <> 6 Then
+                adkerror = AdkDeleteStruct(pData)
+                If adkerror.lRc Then handleAdkError(adkerror, CType(0, ADK_ERROR_TEXT_TYPE), "")
+            End If
             Serilog.Log.Information("Completed processing external_sync.id: " & id)
 
             ' time_completed is set only here, on the success path.
