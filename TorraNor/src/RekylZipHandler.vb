@@ -4,6 +4,8 @@ Imports Serilog
 
 Module RekylZipHandler
     Dim first = True
+    ' _in folders whose pass failed; they wait until no other folder is pending.
+    Dim failed As New List(Of String)
     Public Sub zipmainloop()
 
         Dim systembasepathweb As String = system_basepath_web
@@ -43,8 +45,8 @@ Module RekylZipHandler
 
 
                 ' A folder counts as pending only when neither its _out nor its _out_temp sibling
-                ' exists. If a failure leaves _out_temp behind, that _in folder is skipped on
-                ' every later pass.
+                ' exists. A failed pass removes its _out_temp, so that _in folder is tried again
+                ' once no other folder is pending.
                 While found_zip_in = False And directories.Count > 0
 
                     removeoutfilter = directories(found_workdone)
@@ -55,7 +57,7 @@ Module RekylZipHandler
 
                     tempdirectory = Left(removeoutfilter, Len(removeoutfilter) - Len("_in")) & "_out_temp"
 
-                    If (IO.Directory.Exists(outdirectory) Or IO.Directory.Exists(tempdirectory)) = False Then
+                    If (IO.Directory.Exists(outdirectory) Or IO.Directory.Exists(tempdirectory) Or failed.Contains(removeoutfilter)) = False Then
                         zipdir = tempdirectory
 
                         found_zip_in = True
@@ -68,6 +70,7 @@ Module RekylZipHandler
                         found_zip_in = True
                     End If
                 End While
+                If found_zip_job = False Then failed.Clear()
 
                 If found_zip_job = True Then
 
@@ -91,6 +94,14 @@ Module RekylZipHandler
                 Log.Error(ex, "Error zip handler: " & ex.Message)
                 Log.Information("in folder: " & removeoutfilter)
                 Log.Information("out folder: " & outdirectory)
+                If zipdir <> "" AndAlso IO.Directory.Exists(zipdir) Then
+                    failed.Add(removeoutfilter)
+                    Try
+                        IO.Directory.Delete(zipdir, True)
+                    Catch cleanupEx As Exception
+                        Log.Error(cleanupEx, "Could not remove temp folder: " & zipdir)
+                    End Try
+                End If
 
 
             End Try
