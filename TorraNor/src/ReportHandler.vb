@@ -151,7 +151,7 @@ Public Class ReportHandler
                 Serilog.Log.Information("Worker completed report id " & workerReportId)
 
                 ' if report is for a scheduled report
-                If Not IsDBNull(workerReportScheduleHistoryId) Then
+                If workerReportScheduleHistoryId <> 0 Then
                     ' Mail dispatch belongs to the last incomplete report of the schedule run.
                     Dim cmdGetCompletedScheduleStats As New SqlCommand("select count(id) as numincomplete from report where int_schedule_history = " & workerReportScheduleHistoryId & " and int_deleted = 0 and time_requested is not null and time_completed is null", statusConnection)
                     Dim readerScheduleStats As SqlDataReader = cmdGetCompletedScheduleStats.ExecuteReader
@@ -221,8 +221,8 @@ Public Class ReportHandler
                 If workerQueryConnection.State <> ConnectionState.Closed Then
                     workerQueryConnection.Close()
                 End If
+                If statusConnection.State = ConnectionState.Open Then statusConnection.Close()
             End Try
-            If statusConnection.State = ConnectionState.Open Then statusConnection.Close()
         Catch ex As Exception
             Serilog.Log.Error(ex, "reportWorker error outside: " & ex.ToString)
         Finally
@@ -285,11 +285,11 @@ Public Class ReportHandler
                 Dim oHttpRequest As System.Net.HttpWebRequest = System.Net.WebRequest.Create($"{system_base_full_url}report_mail.asp?hash={system_hash}&int_schedule_history={workerReportScheduleHistoryId}")
                 ' 300000 ms is five minutes per attempt.
                 oHttpRequest.Timeout = 300000
-                Dim oHttpResponse As System.Net.WebResponse = oHttpRequest.GetResponse()
-                Dim sr As IO.StreamReader = New IO.StreamReader(oHttpResponse.GetResponseStream())
-                sResponse = sr.ReadToEnd()
-                sr.Close()
-                oHttpResponse.Close()
+                Using oHttpResponse As System.Net.WebResponse = oHttpRequest.GetResponse()
+                    Using sr As IO.StreamReader = New IO.StreamReader(oHttpResponse.GetResponseStream())
+                        sResponse = sr.ReadToEnd()
+                    End Using
+                End Using
                 Log.Information($"Reply: {sResponse}")
                 Return ' success, do not sleep
             Catch ex As Exception
@@ -355,7 +355,7 @@ Public Class ReportHandler
             {"<nästa tisdag>", DateAdd("d", -((Weekday(Date.Today, vbSunday) + 3) Mod 7 + 1 - 7), Date.Today)},
             {"<nästa onsdag>", DateAdd("d", -((Weekday(Date.Today, vbSunday) + 2) Mod 7 + 1 - 7), Date.Today)},
             {"<nästa torsdag>", DateAdd("d", -((Weekday(Date.Today, vbSunday) + 1) Mod 7 + 1 - 7), Date.Today)},
-            {"<nästa fredag>", DateAdd("d", -(Weekday(Date.Today, vbSunday) Mod 7 + 1 - 14), Date.Today)},
+            {"<nästa fredag>", DateAdd("d", -(Weekday(Date.Today, vbSunday) Mod 7 + 1 - 7), Date.Today)},
             {"<nästa lördag>", DateAdd("d", -((Weekday(Date.Today, vbSunday) + 6) Mod 7 + 1 - 7), Date.Today)},
             {"<nästa söndag>", DateAdd("d", -((Weekday(Date.Today, vbSunday) + 5) Mod 7 + 1 - 7), Date.Today)},
             {"<måndag förrförra veckan>", DateAdd("d", ((0 - (Weekday(Date.Today, vbSunday) + 5)) Mod 7) - 14, Date.Today)},
@@ -413,7 +413,7 @@ Public Class ReportHandler
             {"<29:e denna månad>", DateAdd("d", 29 - Day(Date.Today), Date.Today)},
             {"<sista dagen denna månad>", DateAdd("d", -1, DateAdd("m", 1, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
             {"<första dagen nästa månad>", DateAdd("m", 1, DateAdd("d", 1 - Day(Date.Today), Date.Today))},
-            {"<sista dagen nästa månad>", DateAdd("d", 0 - Day(Date.Today), DateAdd("m", 2, Date.Today))},
+            {"<sista dagen nästa månad>", DateAdd("d", -1, DateAdd("m", 2, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
             {"<första dagen förra året>", Year(Date.Today) - 1 & "-" & "01-01"},
             {"<sista dagen förra året>", Year(Date.Today) - 1 & "-" & "12-31"},
             {"<första dagen detta år>", Year(Date.Today) & "-" & "01-01"},
@@ -436,22 +436,22 @@ Public Class ReportHandler
             {"<första dagen i månaden för 35 mån sedan>", DateAdd("m", -35, DateAdd("d", 1 - Day(Date.Today), Date.Today))},
             {"<första dagen i månaden för 36 mån sedan>", DateAdd("m", -36, DateAdd("d", 1 - Day(Date.Today), Date.Today))},
             {"<första dagen i månaden för 37 mån sedan>", DateAdd("m", -37, DateAdd("d", 1 - Day(Date.Today), Date.Today))},
-            {"<sista dagen i månaden för 4 mån sedan>", DateAdd("d", 0 - Day(Date.Today), DateAdd("m", -3, Date.Today))},
-            {"<sista dagen i månaden för 5 mån sedan>", DateAdd("d", 0 - Day(Date.Today), DateAdd("m", -4, Date.Today))},
-            {"<sista dagen i månaden för 6 mån sedan>", DateAdd("d", 0 - Day(Date.Today), DateAdd("m", -5, Date.Today))},
-            {"<sista dagen i månaden för 7 mån sedan>", DateAdd("d", 0 - Day(Date.Today), DateAdd("m", -6, Date.Today))},
-            {"<sista dagen i månaden för 8 mån sedan>", DateAdd("d", 0 - Day(Date.Today), DateAdd("m", -7, Date.Today))},
-            {"<sista dagen i månaden för 9 mån sedan>", DateAdd("d", 0 - Day(Date.Today), DateAdd("m", -8, Date.Today))},
-            {"<sista dagen i månaden för 10 mån sedan>", DateAdd("d", 0 - Day(Date.Today), DateAdd("m", -9, Date.Today))},
-            {"<sista dagen i månaden för 11 mån sedan>", DateAdd("d", 0 - Day(Date.Today), DateAdd("m", -10, Date.Today))},
-            {"<sista dagen i månaden för 12 mån sedan>", DateAdd("d", 0 - Day(Date.Today), DateAdd("m", -11, Date.Today))},
-            {"<sista dagen i månaden för 13 mån sedan>", DateAdd("d", 0 - Day(Date.Today), DateAdd("m", -12, Date.Today))},
-            {"<sista dagen i månaden för 23 mån sedan>", DateAdd("d", 0 - Day(Date.Today), DateAdd("m", -22, Date.Today))},
-            {"<sista dagen i månaden för 24 mån sedan>", DateAdd("d", 0 - Day(Date.Today), DateAdd("m", -23, Date.Today))},
-            {"<sista dagen i månaden för 25 mån sedan>", DateAdd("d", 0 - Day(Date.Today), DateAdd("m", -24, Date.Today))},
-            {"<sista dagen i månaden för 35 mån sedan>", DateAdd("d", 0 - Day(Date.Today), DateAdd("m", -34, Date.Today))},
-            {"<sista dagen i månaden för 36 mån sedan>", DateAdd("d", 0 - Day(Date.Today), DateAdd("m", -35, Date.Today))},
-            {"<sista dagen i månaden för 37 mån sedan>", DateAdd("d", 0 - Day(Date.Today), DateAdd("m", -36, Date.Today))},
+            {"<sista dagen i månaden för 4 mån sedan>", DateAdd("d", -1, DateAdd("m", -3, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
+            {"<sista dagen i månaden för 5 mån sedan>", DateAdd("d", -1, DateAdd("m", -4, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
+            {"<sista dagen i månaden för 6 mån sedan>", DateAdd("d", -1, DateAdd("m", -5, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
+            {"<sista dagen i månaden för 7 mån sedan>", DateAdd("d", -1, DateAdd("m", -6, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
+            {"<sista dagen i månaden för 8 mån sedan>", DateAdd("d", -1, DateAdd("m", -7, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
+            {"<sista dagen i månaden för 9 mån sedan>", DateAdd("d", -1, DateAdd("m", -8, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
+            {"<sista dagen i månaden för 10 mån sedan>", DateAdd("d", -1, DateAdd("m", -9, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
+            {"<sista dagen i månaden för 11 mån sedan>", DateAdd("d", -1, DateAdd("m", -10, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
+            {"<sista dagen i månaden för 12 mån sedan>", DateAdd("d", -1, DateAdd("m", -11, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
+            {"<sista dagen i månaden för 13 mån sedan>", DateAdd("d", -1, DateAdd("m", -12, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
+            {"<sista dagen i månaden för 23 mån sedan>", DateAdd("d", -1, DateAdd("m", -22, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
+            {"<sista dagen i månaden för 24 mån sedan>", DateAdd("d", -1, DateAdd("m", -23, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
+            {"<sista dagen i månaden för 25 mån sedan>", DateAdd("d", -1, DateAdd("m", -24, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
+            {"<sista dagen i månaden för 35 mån sedan>", DateAdd("d", -1, DateAdd("m", -34, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
+            {"<sista dagen i månaden för 36 mån sedan>", DateAdd("d", -1, DateAdd("m", -35, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
+            {"<sista dagen i månaden för 37 mån sedan>", DateAdd("d", -1, DateAdd("m", -36, DateAdd("d", 1 - Day(Date.Today), Date.Today)))},
             {"<första dagen i Q1>", Year(Date.Today) & "-01-01"},
             {"<första dagen i Q2>", Year(Date.Today) & "-04-01"},
             {"<första dagen i Q3>", Year(Date.Today) & "-07-01"},
@@ -513,7 +513,7 @@ Public Class ReportHandler
                 If (Not isHoliday) Then
                     ' Check if the date is present in the holiday table
                     ' Use a separate connection here since we don't want to disturb any ongoing productive transaction
-                    Dim conn As New SqlConnection(_dsn)
+                    Using conn As New SqlConnection(_dsn)
                     Dim reader As SqlDataReader
                     conn.Open()
                     ' with(nolock) reads without shared locks, so the lookup does not wait on open
@@ -522,6 +522,7 @@ Public Class ReportHandler
                     isHoliday = reader.Read
                     reader.Close()
                     conn.Close()
+                    End Using
                 End If
             End If
         Catch ex As Exception
