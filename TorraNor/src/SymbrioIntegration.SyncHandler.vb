@@ -132,8 +132,8 @@ Partial Public Module SymbrioIntegration
                 ' ANSI code page.
                 Dim manualFileLines As String() = File.ReadAllLines(manFilePath, Encoding.Default)
                 For Each _artLine As String In manualFileLines
-                    Dim sart As SymbrioArticle
-                    Dim iuType As Integer
+                    Dim sart As SymbrioArticle = Nothing
+                    Dim iuType As Integer = 0
                     Try
                         sart = New SymbrioArticle(_artLine)
                         Dim articleUnitType = sart.Field("SalesUnitMeasurement")
@@ -196,9 +196,9 @@ Partial Public Module SymbrioIntegration
 
                             If exRecord Is Nothing Then
                                 Dim newArticle As New article With {
-                                    .str_no = toSQLstr(sart.Field("ArticleNo")),
-                                    .str_name = toSQLstr(sart.Field("ArticleName")),
-                                    .str_description = toSQLstr(StripTags(sart.Field("TechnicalDescription"))),
+                                    .str_no = sart.Field("ArticleNo"),
+                                    .str_name = sart.Field("ArticleName"),
+                                    .str_description = StripTags(sart.Field("TechnicalDescription")),
                                     .int_unit = iuType,
                                     .int_supplier = supNum,
                                     .int_type = toSQLint(artDefaultMetaTypeID),
@@ -212,8 +212,8 @@ Partial Public Module SymbrioIntegration
                                 }
                                 ctx.article.Add(newArticle)
                             Else
-                                exRecord.str_name = toSQLstr(sart.Field("ArticleName"))
-                                exRecord.str_description = toSQLstr(StripTags(sart.Field("TechnicalDescription")))
+                                exRecord.str_name = sart.Field("ArticleName")
+                                exRecord.str_description = StripTags(sart.Field("TechnicalDescription"))
                                 exRecord.int_unit = iuType
                                 exRecord.int_type = toSQLint(artDefaultMetaTypeID)
                                 exRecord.int_category = toSQLint(artDefaultMetaCategoryID)
@@ -449,7 +449,7 @@ Partial Public Module SymbrioIntegration
                     ' Whatever was paired is archived under a free name in the config's
                     ' invoicedata folder, following the same numbering as above.
                     Log.Error(ex, $"Error on importing edi invoices from symbrio, files are moved to logfolder/invoicedata folder: {ex.Message}")
-                    If invoiceFileXML IsNot Nothing Then
+                    If invoiceFileXML IsNot Nothing AndAlso File.Exists(invoiceFileXML) Then
                         Dim invXmlPath As String = invoiceFileXML
                         Dim invXMLpathArchive As String = Path.Combine($"{LOG_FOLDER}/invoicedata/{__global__externalSyncConfig.Id}", Path.GetFileName(invoiceFileXML))
                         Dim ic = 0
@@ -459,7 +459,7 @@ Partial Public Module SymbrioIntegration
                         End While
                         IO.File.Move(invXmlPath, invXMLpathArchive)
                     End If
-                    If invoiceFilePDF IsNot Nothing Then
+                    If invoiceFilePDF IsNot Nothing AndAlso File.Exists(invoiceFilePDF) Then
                         Dim invPDFpath As String = invoiceFilePDF
                         Dim invPDFpathArchive As String = Path.Combine($"{LOG_FOLDER}/invoicedata/{__global__externalSyncConfig.Id}", Path.GetFileName(invoiceFilePDF))
                         Dim ip = 0
@@ -719,6 +719,7 @@ Partial Public Module SymbrioIntegration
                             _projectDB = projectQuery.ToList
                         Catch ex As Exception
                             Log.Error(ex, ex.Message)
+                            Continue For
                         End Try
                         ' Workorders with no project matching all three segments are skipped and
                         ' produce no files.
