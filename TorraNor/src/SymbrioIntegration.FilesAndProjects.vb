@@ -300,16 +300,24 @@ Partial Public Module SymbrioIntegration
   ''' carry no root attribute.
   ''' </summary>
   Public Function CreateSerializer(ns As String, type As Type, rootElementName As String) As XmlSerializer
-    Dim attributes As XmlAttributes = New XmlAttributes()
-    Dim root As XmlRootAttribute = New XmlRootAttribute()
-    root.ElementName = rootElementName
-    root.Namespace = ns
-    attributes.XmlRoot = root
-    Dim [overrides] As XmlAttributeOverrides = New XmlAttributeOverrides()
-    [overrides].Add(type, attributes)
-    Dim serializer As XmlSerializer = New XmlSerializer(type, [overrides])
-    Return serializer
+    Dim key As String = ns & "|" & type.AssemblyQualifiedName & "|" & rootElementName
+    SyncLock _serializerCache
+      Dim cached As XmlSerializer = Nothing
+      If _serializerCache.TryGetValue(key, cached) Then Return cached
+      Dim attributes As XmlAttributes = New XmlAttributes()
+      Dim root As XmlRootAttribute = New XmlRootAttribute()
+      root.ElementName = rootElementName
+      root.Namespace = ns
+      attributes.XmlRoot = root
+      Dim [overrides] As XmlAttributeOverrides = New XmlAttributeOverrides()
+      [overrides].Add(type, attributes)
+      Dim serializer As XmlSerializer = New XmlSerializer(type, [overrides])
+      _serializerCache(key) = serializer
+      Return serializer
+    End SyncLock
   End Function
+
+  Private ReadOnly _serializerCache As New Dictionary(Of String, XmlSerializer)
 
   Public Class SymbrioMainProjectIn
     Public Property Routing As SymbrioRouting
