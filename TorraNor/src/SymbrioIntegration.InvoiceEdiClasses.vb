@@ -193,15 +193,13 @@ Partial Public Module SymbrioIntegration
             Description = row.Descendants(
                 XName.Get("ArticleName", "http://www.symbrio.com/schemas/symbrioextinvoiceOut_ver20151")).Value
 
-            ' The dot is turned into a comma before CDbl, which parses with the current culture.
-            ' The result is right only where comma is the decimal separator. For example, "12.50"
-            ' becomes "12,50", which reads as 12.5. In a culture that uses dot as the decimal
-            ' separator, it reads as 1250.
-            Pricebuy = CDbl(Replace(CStr(toSQLdec(row.Descendants(
-                XName.Get("NetPrice", "http://www.symbrio.com/schemas/symbrioextinvoiceOut_ver20151")).Value)), ".", ","))
+            ' The toSQLdec result is converted with the invariant culture, so a dot is always the
+            ' decimal separator. For example, "12.50" reads as 12.5 in every culture.
+            Pricebuy = Convert.ToDouble(toSQLdec(row.Descendants(
+                XName.Get("NetPrice", "http://www.symbrio.com/schemas/symbrioextinvoiceOut_ver20151")).Value), System.Globalization.CultureInfo.InvariantCulture)
 
-            Qty = CDbl(Replace(CStr(toSQLdec(row.Descendants(
-                XName.Get("Quantity", "http://www.symbrio.com/schemas/symbrioextinvoiceOut_ver20151")).Value)), ".", ","))
+            Qty = Convert.ToDouble(toSQLdec(row.Descendants(
+                XName.Get("Quantity", "http://www.symbrio.com/schemas/symbrioextinvoiceOut_ver20151")).Value), System.Globalization.CultureInfo.InvariantCulture)
 
             ' Unit is Nothing when QuantityMeasurement is absent. Unlike the header fields, no ""
             ' default is applied here.
@@ -309,13 +307,13 @@ Partial Public Module SymbrioIntegration
                 XName.Get("Quantity", "http://www.symbrio.com/schemas/symbrioextinvoiceOut_ver20151")).Value, ".", ",")))
 
 
-            ' Double.Parse also uses the current culture, so the same comma rule applies. An empty
-            ' or absent value throws.
-            Pricebuy = Double.Parse(Replace(row.Descendants(
-                XName.Get("NetPrice", "http://www.symbrio.com/schemas/symbrioextinvoiceOut_ver20151")).Value, ".", ","))
+            ' Double.Parse reads the value with the invariant culture, so a dot is the decimal
+            ' separator. An empty or absent value throws.
+            Pricebuy = Double.Parse(row.Descendants(
+                XName.Get("NetPrice", "http://www.symbrio.com/schemas/symbrioextinvoiceOut_ver20151")).Value, System.Globalization.CultureInfo.InvariantCulture)
 
-            Qty = Double.Parse(Replace(row.Descendants(
-                XName.Get("Quantity", "http://www.symbrio.com/schemas/symbrioextinvoiceOut_ver20151")).Value, ".", ","))
+            Qty = Double.Parse(row.Descendants(
+                XName.Get("Quantity", "http://www.symbrio.com/schemas/symbrioextinvoiceOut_ver20151")).Value, System.Globalization.CultureInfo.InvariantCulture)
 
 
             Unit = row.Descendants(
