@@ -60,7 +60,7 @@ Partial Public Module SymbrioIntegration
                 bufList.Clear()
                 For Each prop In Properties
                     Dim val = prop.GetValue(row)
-                    Dim val2 = IIf(val Is Nothing, "", val.ToString().Replace(Separator.ToString(), Replacement))
+                    Dim val2 = If(val Is Nothing, "", val.ToString().Replace(Separator.ToString(), Replacement))
                     bufList.Add(val2)
                 Next
                 sb.AppendLine(String.Join(Separator.ToString(), bufList.ToArray()))
@@ -87,9 +87,10 @@ Partial Public Module SymbrioIntegration
                     End If
                     ' Rows must be separated by Environment.NewLine, and any blank line, including
                     ' a trailing one, is rejected below.
-                    lines = streamReader.ReadToEnd().Split({Environment.NewLine},
+                    Dim rest = streamReader.ReadToEnd()
+                    lines = If(rest.Length = 0, New String() {}, rest.Split({Environment.NewLine},
                                                      StringSplitOptions.None
-                                                     )
+                                                     ))
                 End Using
             Catch ex As Exception
                 Throw New InvalidCsvFormatException("The CSV File is Invalid. Se Inner Exception for more information", ex)
