@@ -25,7 +25,9 @@ Partial Public Module SymbrioIntegration
 
         ' Only the first line is read, and the supplier is taken from it using the system ANSI
         ' code page.
-        articleLine = New StreamReader(fileFullPath, Encoding.Default).ReadLine()
+        Using reader = New StreamReader(fileFullPath, Encoding.Default)
+            articleLine = reader.ReadLine()
+        End Using
 
         Dim symbrioArticle = New SymbrioArticle(articleLine)
 
