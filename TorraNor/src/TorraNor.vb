@@ -216,6 +216,7 @@ Public Class TorraNor
             Catch ex As Exception
                 Log.Error(ex, "ERROR - registerServiceIp: " & ex.Message.ToString())
             End Try
+            webclient.Dispose()
             ' Sleeping after the call makes the first registration immediate; a failed call is
             ' retried an hour later.
             Thread.Sleep(TimeSpan.FromMinutes(60))
