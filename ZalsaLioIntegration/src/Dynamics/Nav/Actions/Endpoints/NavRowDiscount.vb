@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports ZalsaLio.Integration.Infrastructure.Extensions
 Imports ZalsaLio.Data
 
@@ -31,13 +32,13 @@ Namespace Dynamics.Nav.Actions.Endpoints
         ''' <returns>New instance of imported_discount.</returns>
         Public Function MapToImportedDiscount(ByVal int_company As Integer, ByVal properties As Models.Content) As imported_discount
 
-            ' CDec reads Line_Discount_Percent with the current culture as it arrives, with no
-            ' dot-to-comma swap. Empty text throws InvalidCastException.
+            ' Line_Discount_Percent is read with the invariant culture as it arrives, with no
+            ' dot-to-comma swap. A missing field gives 0; empty text throws FormatException.
             Return New imported_discount() With {
                 .int_company = int_company,
                 .str_article_no = properties.Item("Code"),
                 .str_customer_no = properties.Item("Sales_Code"),
-                .dec_discount = CDec(properties.Item("Line_Discount_Percent"))
+                .dec_discount = Convert.ToDecimal(properties.Item("Line_Discount_Percent"), CultureInfo.InvariantCulture)
             }
 
         End Function
@@ -51,7 +52,7 @@ Namespace Dynamics.Nav.Actions.Endpoints
         Public Sub SetDataOnEntityInDb(ByVal properties As Models.Content, ByVal entityInDb As imported_discount)
 
             ' Only the discount changes. Article and customer numbers keep their stored values.
-            entityInDb.dec_discount = CDec(properties.Item("Line_Discount_Percent"))
+            entityInDb.dec_discount = Convert.ToDecimal(properties.Item("Line_Discount_Percent"), CultureInfo.InvariantCulture)
 
         End Sub
 
