@@ -123,10 +123,13 @@ Namespace Dynamics.Nav.Actions
                 ' Set before GetResponse, so the 5-minute limit (300000 ms) covers the wait for
                 ' NAV's reply.
                 request.Timeout = timeout
-                responseFromServer = request.GetResponse().GetResponseStream()
+                Using response As WebResponse = request.GetResponse()
+                    responseFromServer = response.GetResponseStream()
 
-                Dim reader As New StreamReader(responseFromServer)
-                Return reader.ReadToEnd()
+                    Using reader As New StreamReader(responseFromServer)
+                        Return reader.ReadToEnd()
+                    End Using
+                End Using
             Catch ex As ProtocolViolationException
                 Throw New Exception($"Error on webrequest {ex.Message} - {ex.InnerException?.Message} - {ex.StackTrace}", ex)
             Catch ex As WebException
@@ -213,7 +216,7 @@ Namespace Dynamics.Nav.Actions
                 ' Decimal.Parse and Double.Parse use the thread culture, so the decimal separator
                 ' in the sync data must match it.
                 qty = plusOrMinus * Decimal.Parse(myRow.dec_quantity)
-                TotalCost = (Double.Parse(myRow.dec_pricebuy) * Double.Parse(myRow.dec_quantity))
+                TotalCost = If(myRow.int_nocost = "1", 0, (Double.Parse(myRow.dec_pricebuy) * Double.Parse(myRow.dec_quantity)))
                 UnitPrice = myRow.dec_price
                 TotalPrice = (Double.Parse(myRow.dec_price) * Double.Parse(myRow.dec_quantity))
                 ' The article number is converted to Short. A non-numeric value or one above 32767
