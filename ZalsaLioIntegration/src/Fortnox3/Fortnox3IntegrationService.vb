@@ -82,9 +82,9 @@ Public Class Fortnox3IntegrationService
             End If
         Else
             ' Goes back 30 minutes from the last run, so changes near the previous run's end are
-            ' fetched again. Example: last run 12:00 gives 11:30. time_lastrun must have a value
-            ' here, or .Value throws.
-            lastModified = If(Not IsDBNull(syncConfig.time_sync), syncConfig.time_lastrun?.AddMinutes(-30), New DateTime(1970, 1, 1, 0, 0, 0, 0).ToLocalTime()).Value
+            ' fetched again. Example: last run 12:00 gives 11:30. Without a last run, everything
+            ' since 1970 is fetched.
+            lastModified = If(syncConfig.time_lastrun.HasValue, syncConfig.time_lastrun.Value.AddMinutes(-30), New DateTime(1970, 1, 1, 0, 0, 0, 0).ToLocalTime())
         End If
         Return lastModified
     End Function
@@ -124,9 +124,8 @@ Public Class Fortnox3IntegrationService
                 articles = articleConnector.Find()
             Catch ex As IO.IOException
                 HandleSynkException(syncConfig, ex.Message)
-                ' The page number is not advanced, so the same page is requested again while the
-                ' loop condition holds.
-                Continue Do ' innehåll ser så här ut <Fault></Fault>
+                ' Stops paging, but rows already buffered are still saved after the loop.
+                Exit Do ' innehåll ser så här ut <Fault></Fault>
             End Try
 
             If articleConnector.HasError Then
