@@ -26,7 +26,7 @@ Public Class Importer
             reqFTP.Method = WebRequestMethods.Ftp.DownloadFile
             reqFTP.Credentials = New NetworkCredential(username, password)
             ' Read the file from the server & write to destination
-            Dim response As FtpWebResponse = DirectCast(reqFTP.GetResponse, FtpWebResponse)
+            Using response As FtpWebResponse = DirectCast(reqFTP.GetResponse, FtpWebResponse)
             Dim responseStream As IO.Stream = response.GetResponseStream
             Dim fileReader As New IO.StreamReader(responseStream)
             If Not Directory.Exists(targetFolder) Then
@@ -34,7 +34,7 @@ Public Class Importer
             End If
             Dim target As String = IO.Path.Combine(Path.GetFullPath(targetFolder), Path.GetFileName(fileName))
             ' FileMode.Create overwrites a local file with the same name from an earlier import.
-            Dim fileStream As FileStream = New FileStream(target, FileMode.Create)
+            Using fileStream As FileStream = New FileStream(target, FileMode.Create)
 
             Dim bytesSize As Integer
             Dim byteBuffer() As Byte
@@ -50,6 +50,8 @@ Public Class Importer
 
             fileStream.Close()
             responseStream.Close()
+            End Using
+            End Using
         Catch exc As System.Exception
             Dim msg = $"Error in Ftp import: {exc.Message} - {exc.InnerException?.Message} - {exc.StackTrace}"
             log(msg)
@@ -70,8 +72,9 @@ Public Class Importer
         ' strips below.
         resList = DirectCast((request.GetResponse), FtpWebResponse)
 
+        Using resList
         Dim responseStream As Stream = resList.GetResponseStream
-        Dim sr As StreamReader = New StreamReader(responseStream)
+        Using sr As StreamReader = New StreamReader(responseStream)
 
         Dim fileToImport As String = sr.ReadLine
         Do While Not (fileToImport Is Nothing)
@@ -88,6 +91,8 @@ Public Class Importer
 
         sr.Close()
         resList.Close()
+        End Using
+        End Using
 
     End Sub
 
