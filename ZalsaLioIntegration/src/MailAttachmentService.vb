@@ -98,12 +98,14 @@ Public Class MailAttachmentService
     Private Class ZipExtrator
         Public Delegate Sub ForEachMatchingExtensionAction(filename As string, bytes As Byte())
         public Sub ForEachMatchingExtension(action As ForEachMatchingExtensionAction, bytes As Byte(), ParamArray extensions() as String)
-            Dim entries = Ionic.Zip.ZipFile.Read(new MemoryStream(bytes)).Entries.Where(Function(x) IsAllowedExtension(x.FileName, extensions))
+            Using zip = Ionic.Zip.ZipFile.Read(new MemoryStream(bytes))
+            Dim entries = zip.Entries.Where(Function(x) IsAllowedExtension(x.FileName, extensions))
             
             For Each entry in entries                
                 ' Entry names keep their folder path inside the archive, e.g. "docs/a.pdf".
                 action(entry.FileName, GetBytes(entry))
             Next
+            End Using
         End Sub
 
         Private Shared Function GetBytes(zipEntry As Ionic.Zip.ZipEntry) As Byte()
