@@ -43,10 +43,11 @@ Public Class ForwardMailService
                     forwardMessage.Attachments.Add(New System.Net.Mail.Attachment(GetAttachmentStream(attachment), attachment.FileName))
                 Next
 
-                ' BodyParts lists every leaf MimePart, including the text and HTML body parts and
-                ' the TNEF part itself, so those are attached too. MessagePart entries are not
-                ' MimePart and are skipped.
-                For Each attachment As MimePart In originalMimeMessage.BodyParts.OfType(Of MimePart)()
+                ' Only named parts are attached, inline ones too, as MailAttachmentService takes them; the
+                ' body parts have no name, and the TNEF part itself is skipped, as its contents were
+                ' unpacked above. MessagePart entries are not MimePart and are skipped.
+                For Each attachment As MimePart In originalMimeMessage.BodyParts.OfType(Of MimePart)() _
+                    .Where(Function(x) Not String.IsNullOrEmpty(x.FileName) AndAlso Not TypeOf x Is TnefPart)
                     forwardMessage.Attachments.Add(New System.Net.Mail.Attachment(GetAttachmentStream(attachment), attachment.FileName))
                 Next
 
