@@ -17,7 +17,7 @@ Public Class SmtpMailSender
 
     Public Sub Send(message As MailMessage)
 
-        Dim mySmtpClient As New SmtpClient(_smtpServer)
+        Using mySmtpClient As New SmtpClient(_smtpServer)
 
         ' Credentials are attached only when the username or password is non-blank. Nothing trims
         ' to "" and counts as blank, so the client then sends without credentials.
@@ -28,6 +28,7 @@ Public Class SmtpMailSender
         End If
 
         mySmtpClient.Send(message)
+        End Using
     End Sub
 End Class
 End Namespace
