@@ -293,11 +293,11 @@ Public Class SupplierinvoiceQrData : Inherits QrData
             From match As Match In Regex.Matches(qrString, """(\w+)"":") _
                 Select match.Groups(1).Value _
             ).ToArray()
-        ' Keys and values are paired by position. A value matches as an unsigned number, a quoted
-        ' string or a bare colon, so anything else, such as true or a signed number, yields an
+        ' Keys and values are paired by position. A value matches as a number with an optional
+        ' minus sign, a quoted string or a bare colon, so anything else, such as true, yields an
         ' empty string.
         Dim values = ( _
-            From match As Match In Regex.Matches(qrString, "(:\d+(\.\d+)?|:""[^""]*""|:)") _
+            From match As Match In Regex.Matches(qrString, "(:-?\d+(\.\d+)?|:""[^""]*""|:)") _
                 Select match.Groups(0).Value _
             ).ToArray()
         ' Counts differ when the text breaks the pairing. The message includes the extracted text.
