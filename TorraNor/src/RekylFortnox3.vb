@@ -498,9 +498,9 @@ Partial Module MelroroFortnox3
                         Try
                             While sqlReader.Read()
                                 Dim fileData = CType(sqlReader("bin_invoice"), Byte())
-                                Dim fs As FileStream = System.IO.File.Create(fileName)
-                                fs.Write(fileData, 0, fileData.Length)
-                                fs.Close()
+                                Using fs As FileStream = System.IO.File.Create(fileName)
+                                    fs.Write(fileData, 0, fileData.Length)
+                                End Using
                             End While
                         Finally
                             sqlReader.Close()
