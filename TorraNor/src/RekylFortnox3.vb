@@ -507,26 +507,28 @@ Partial Module MelroroFortnox3
                         End Try
 
                         'Post file
-                        Dim rootFolder As Folder = archiveConnector.Find(ArchiveConnector.RootFolder.Leverantörsfakturor)
-                        ' The file is uploaded to the supplier-invoice root folder first. Its
-                        ' returned Id is what links it to the invoice.
-                        archiveFile = archiveConnector.UploadFile(fileName, rootFolder.Id)
+                        Try
+                            Dim rootFolder As Folder = archiveConnector.Find(ArchiveConnector.RootFolder.Leverantörsfakturor)
+                            ' The file is uploaded to the supplier-invoice root folder first. Its
+                            ' returned Id is what links it to the invoice.
+                            archiveFile = archiveConnector.UploadFile(fileName, rootFolder.Id)
 
-                        If archiveConnector.HasError Then
-                            Dim exstring = "Error on upploading file/pdf data - externalSyncObjecttypeSupplierinvoice: " & archiveConnector.Error.Message.ToString()
-                            RekylCommon.HandleSynkException(externalSyncConfig, exstring)
-                            Throw New Exception(exstring)
-                        End If
+                            If archiveConnector.HasError Then
+                                Dim exstring = "Error on upploading file/pdf data - externalSyncObjecttypeSupplierinvoice: " & archiveConnector.Error.Message.ToString()
+                                RekylCommon.HandleSynkException(externalSyncConfig, exstring)
+                                Throw New Exception(exstring)
+                            End If
 
-                        'To hook up attachment you need the file_id from the uploaded file
-                        Dim fileConnection As New SupplierInvoiceFileConnection With {
-                            .FileId = archiveFile.Id,
-                            .SupplierInvoiceNumber = supplierinvoice.GivenNumber
-                        }
+                            'To hook up attachment you need the file_id from the uploaded file
+                            Dim fileConnection As New SupplierInvoiceFileConnection With {
+                                .FileId = archiveFile.Id,
+                                .SupplierInvoiceNumber = supplierinvoice.GivenNumber
+                            }
 
-                        connectionConnector.Create(fileConnection)
-
-                        System.IO.File.Delete(fileName)
+                            connectionConnector.Create(fileConnection)
+                        Finally
+                            System.IO.File.Delete(fileName)
+                        End Try
 
                         If connectionConnector.HasError Then
                             Dim exstring = "Error on connecting pdf with invoice - externalSyncObjecttypeSupplierinvoice: " & connectionConnector.Error.Message.ToString()
