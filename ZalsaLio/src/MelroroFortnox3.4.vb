@@ -484,41 +484,42 @@ Partial Module MelroroFortnox3
                     Try
                         While docReader.Read
                             Dim buffer() As Byte = DirectCast(docReader("bin_invoice"), Byte())
-                            Dim output_stream As FileStream = System.IO.File.Create(_filename)
-                            output_stream.Write(buffer, 0, buffer.Length)
-                            output_stream.Close()
+                            Using output_stream As FileStream = System.IO.File.Create(_filename)
+                                output_stream.Write(buffer, 0, buffer.Length)
+                            End Using
                         End While
                     Finally
                         docReader.Close()
                     End Try
 
-                    Dim folder = archiveConnector.Find(ArchiveConnector.RootFolder.SupplierInvoices)
+                    Try
+                        Dim folder = archiveConnector.Find(ArchiveConnector.RootFolder.SupplierInvoices)
 
-                    fileObject = archiveConnector.UploadFile(_filename, folder.Id)
+                        fileObject = archiveConnector.UploadFile(_filename, folder.Id)
 
-                    If archiveConnector.HasError Then
-                        Dim str_exception As String = "Error on upploading file/pdf data - externalSyncObjecttypeSupplierinvoice: " & archiveConnector.Error.Message.ToString()
-                        '** Report to db
-                        HandleSynkException(externalSyncConfig, str_exception)
-                        Throw New Exception(str_exception)
-                    Else
-                        Dim supplierInvoiceFileConnection = New SupplierInvoiceFileConnection() With {
-                                    .FileId = fileObject.Id,
-                                    .SupplierInvoiceNumber = resultInvoice.GivenNumber
-                                }
-
-                        Dim resultSupplierInvoiceFileConnection = fileConnectionConnector.Create(supplierInvoiceFileConnection)
-                        ' The temporary PDF is removed only on this path; when the archive upload
-                        ' fails it stays in TEMP_FOLDER.
-                        System.IO.File.Delete(_filename)
-
-                        If fileConnectionConnector.HasError Then
-                            Dim str_exception As String = "Error on connecting pdf with invoice - externalSyncObjecttypeSupplierinvoice: " & fileConnectionConnector.Error.Message.ToString()
+                        If archiveConnector.HasError Then
+                            Dim str_exception As String = "Error on upploading file/pdf data - externalSyncObjecttypeSupplierinvoice: " & archiveConnector.Error.Message.ToString()
                             '** Report to db
                             HandleSynkException(externalSyncConfig, str_exception)
                             Throw New Exception(str_exception)
+                        Else
+                            Dim supplierInvoiceFileConnection = New SupplierInvoiceFileConnection() With {
+                                        .FileId = fileObject.Id,
+                                        .SupplierInvoiceNumber = resultInvoice.GivenNumber
+                                    }
+
+                            Dim resultSupplierInvoiceFileConnection = fileConnectionConnector.Create(supplierInvoiceFileConnection)
+
+                            If fileConnectionConnector.HasError Then
+                                Dim str_exception As String = "Error on connecting pdf with invoice - externalSyncObjecttypeSupplierinvoice: " & fileConnectionConnector.Error.Message.ToString()
+                                '** Report to db
+                                HandleSynkException(externalSyncConfig, str_exception)
+                                Throw New Exception(str_exception)
+                            End If
                         End If
-                    End If
+                    Finally
+                        System.IO.File.Delete(_filename)
+                    End Try
                 Catch ex As Exception
                     Serilog.Log.Error(ex, $"Error on adding file/pdf data - {ex.Message} - {ex.InnerException?.Message} - externalSyncObjecttypeSupplierinvoice: {Join(debugData.ToArray(), vbNewLine)}")
                 End Try
