@@ -316,8 +316,11 @@ Partial Module MelroroFortnox3
             fs.Write(mergedDoc.Data, 0, mergedDoc.Data.Length)
             fs.Close()
             Dim str_response_error = ""
-            TryUploadSupplierInvoiceFile(mergedFilePath, writebackvalue, externalSyncConfig, str_response_error)
-            File.Delete(mergedFilePath)
+            Try
+                TryUploadSupplierInvoiceFile(mergedFilePath, writebackvalue, externalSyncConfig, str_response_error)
+            Finally
+                File.Delete(mergedFilePath)
+            End Try
 
             Dim entityToCreate = New ZalsaLio.ExternalSync.Fortnox.APILibrary.Entities.InvoiceFileConnection()
             ' FileId takes whatever value str_response_error holds after the upload call.
