@@ -324,8 +324,11 @@ Partial Module RekylFortnox3
             fs.Close()
 
             Dim fileID As String = ""
-            TryUploadSupplierInvoiceFile(tempSavePath, writebackvalue, externalSyncConfig, fileID)
-            File.Delete(tempSavePath)
+            Try
+                TryUploadSupplierInvoiceFile(tempSavePath, writebackvalue, externalSyncConfig, fileID)
+            Finally
+                File.Delete(tempSavePath)
+            End Try
 
             Dim invoiceFile As New InvoiceFileConnection
             invoiceFile.FileId = fileID
