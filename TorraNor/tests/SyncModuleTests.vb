@@ -220,4 +220,19 @@ Public Class SyncModuleTests
         ' A settled invoice without a payment date is stored without one and doesn't stop the next.
         Assert.Equal("3001 400.00 2026-12-10, 3002 300.00 ", Rows($"select int_documentno, dec_sum, time_payment_date from imported_invoice_payment where int_company = {company} order by int_documentno"))
     End Sub
+
+    ''' <summary>An Onninen article with a discount line of its own and one for its discount group gets its own.</summary>
+    <Fact>
+    Public Sub PriceImport_OnninenArticleDiscountWinsOverItsGroupDiscount()
+        Dim company = Rnd.Next(100000, Integer.MaxValue)
+        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), $"onninen{company}")).FullName
+        File.WriteAllLines(Path.Combine(folder, "price.csv"), {$"O{company};Kabel;m;100;G1;", $"Q{company};Kabel;m;100;G1;"})
+        File.WriteAllLines(Path.Combine(folder, "discount.csv"), {"Artikel;Grupp;Rabatt", ";G1;10", $"O{company};;30"})
+        Start(New ExternalSyncConfig With {.ResourceType = 172, .Company = company, .Status = 1, .Parameter1 = Path.Combine(folder, "price.csv"),
+              .Parameter2 = Path.Combine(folder, "discount.csv"), .Parameter4 = $"Onninen {company}"})
+        RekylPriceImport.syncHandlerPriceImport()
+        Directory.Delete(folder, True)
+
+        Assert.Equal($"O{company} 70.00, Q{company} 90.00", Rows($"select str_no, dec_pricebuy from article where str_no in ('O{company}', 'Q{company}') order by str_no"))
+    End Sub
 End Class
