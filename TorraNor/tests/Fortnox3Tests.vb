@@ -231,4 +231,27 @@ Public Class Fortnox3Tests
         End Try
         Assert.Contains("""DeliveredQuantity"":""-2.5""", sent.Single(Function(s) s.StartsWith("POST /3/invoices ")))
     End Sub
+
+    ''' <summary>A new supplier invoice's stored PDF goes to Fortnox through a temp file, which is removed also when
+    ''' the archive can't be reached.</summary>
+    <Fact>
+    Public Sub SupplierinvoiceExport_RemovesTheTempPdfWhenTheArchiveFails()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Using connection As New SqlConnection(dsn), cmd As New SqlCommand("insert into supplierinvoice (int_company) values (@c); " &
+                "insert into supplierinvoice_blob (int_supplierinvoice, bin_invoice) values ((select max(id) from supplierinvoice), 0x255044462D31); " &
+                "insert into external_sync (int_company, int_objecttype, int_task, time_created, [int_writebackid ], str_data) values (@c, 3, 0, getdate(), (select max(id) from supplierinvoice), " &
+                "'<int_status>1</int_status><str_invoice_number>F1</str_invoice_number><dec_total>1250</dec_total><dec_vat_amount>250</dec_vat_amount><str_invoice_date>2026-12-01</str_invoice_date><str_supplier_number>7</str_supplier_number>')", connection)
+            connection.Open()
+            cmd.Parameters.AddWithValue("@c", company)
+            cmd.ExecuteNonQuery()
+        End Using
+        IO.Directory.CreateDirectory(IO.Path.Combine(PROGRAM_FOLDER, "temp"))
+        Dim sent As New List(Of String)
+        Dim answers As New Dictionary(Of String, String) From {{"/3/supplierinvoices", $"{{""SupplierInvoice"":{{""GivenNumber"":""{company}""}}}}"}}
+        Dim config = New ExternalSyncConfig With {.ResourceType = 73, .Company = company, .Status = 1, .Parameter1 = "secret", .Parameter2 = "token"}
+        Assert.Equal($"{company}", RunSync(config, answers, sent, $"select int_documentno from supplierinvoice where int_company = {company}"))
+        Assert.Contains(sent, Function(s) s.StartsWith("GET /3/archive "))
+        Assert.False(IO.File.Exists(IO.Path.Combine(PROGRAM_FOLDER, "temp", $"supplierinvoice_{company}.pdf")))
+    End Sub
 End Class
