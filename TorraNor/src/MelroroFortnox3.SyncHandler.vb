@@ -110,6 +110,7 @@ Partial Module MelroroFortnox3
             conn2)
 
         rs2 = query.ExecuteReader()
+        Try
         Do While rs2.Read()
 
             id = rs2.Item("id")
@@ -158,7 +159,9 @@ Partial Module MelroroFortnox3
             End Try
         Loop
 
+        Finally
         rs2.Close()
+        End Try
     End Sub
 
 
