@@ -80,6 +80,7 @@ Partial Module MelroroVisma
         query = New SqlCommand("select * from external_sync with (nolock) where time_completed is null and int_company = @company and int_objecttype in (0,1,2,3,4,6) and ( (isnull(int_attempts, 0) = 0) or (isnull(int_attempts, 0) = 1 and datediff(second,time_executed, getdate()) > 600) or (isnull(int_attempts, 0) = 2 and datediff(second,time_executed, getdate()) > 7200) or (isnull(int_attempts, 0) = 3 and datediff(second,time_executed, getdate()) > 72000) ) and (isnull(int_attempts, 0) = 0 or isnull(int_noretry, 0) = 0) order by int_company, id", conn2)
         query.Parameters.AddWithValue("@company", __global__externalSyncConfig.Company)
         rs2 = query.ExecuteReader
+        Try
         Do While rs2.Read()
             id = rs2("id")
             int_attempts = rs2("int_attempts")
@@ -96,7 +97,9 @@ Partial Module MelroroVisma
                 Serilog.Log.Error(ex, ex.ToString)
             End Try
         Loop
+        Finally
         rs2.Close()
+        End Try
     End Sub
 
 
