@@ -888,6 +888,7 @@ Partial Module MelroroBL
                     query = New SqlClient.SqlCommand(sqlString, conn2)
                     rs2 = query.ExecuteReader()
 
+                    Try
                     Do While rs2.Read
                         Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
                         id = rs2("id")
@@ -917,7 +918,9 @@ Partial Module MelroroBL
                     Loop
 
                     Call closeblconnection(connbl)
+                    Finally
                     rs2.Close()
+                    End Try
 
                     Return
 
