@@ -284,6 +284,7 @@ Partial Module MelroroBriljant
             Dim sql As String = "select * from external_sync with (nolock) where time_completed is null and int_company = " & __global__externalSyncConfig.Company & " and int_objecttype in (" & Join(listObjecttype.ToArray, ",") & ") and ( (isnull(int_attempts, 0) = 0) or (isnull(int_attempts, 0) = 1 and datediff(second,time_executed, getdate()) > 600) or (isnull(int_attempts, 0) = 2 and datediff(second,time_executed, getdate()) > 7200) or (isnull(int_attempts, 0) = 3 and datediff(second,time_executed, getdate()) > 72000) ) and (isnull(int_attempts, 0) = 0 or isnull(int_noretry, 0) = 0) order by int_company, id"
             query = New SqlCommand(sql, conn2)
             rs2 = query.ExecuteReader
+            Try
             Do While rs2.Read()
                 id = rs2("id")
                 int_attempts = rs2("int_attempts")
@@ -306,7 +307,9 @@ Partial Module MelroroBriljant
                     Log.Error(ex, ex.ToString)
                 End Try
             Loop
+            Finally
             rs2.Close()
+            End Try
         End If
     End Sub
 End Module
