@@ -194,6 +194,7 @@ Partial Module NavIntegration
             " and (isnull(int_attempts, 0) = 0 or isnull(int_noretry, 0) = 0) order by int_company, id", conn2)
         query.Parameters.AddWithValue("@company", company)
         rs2 = query.ExecuteReader()
+        Try
         While rs2.Read()
             id = rs2("id")
             int_attempts = rs2("int_attempts")
@@ -210,7 +211,9 @@ Partial Module NavIntegration
                 Log.Error(ex, ex.ToString)
             End Try
         End While
+        Finally
         rs2.Close()
+        End Try
     End Sub
 
 End Module
