@@ -456,6 +456,7 @@ SkipTimeReport:
                 ' reader cannot run further commands.
                 MelroroCommon.rs2 = MelroroCommon.query.ExecuteReader()
 
+                Try
                 While MelroroCommon.rs2.Read()
 
                     ' Entries whose project has no int_custom3 also pass here. processEntryDeDu
@@ -502,7 +503,9 @@ SkipTimeReport:
 
                 End While
 
+                Finally
                 rs2.Close()
+                End Try
             End If
         End If
 
