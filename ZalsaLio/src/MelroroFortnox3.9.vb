@@ -106,6 +106,7 @@ Partial Module MelroroFortnox3
             query = New SqlClient.SqlCommand(sSQL, conn2)
 
             rs2 = query.ExecuteReader
+            Try
             Do While rs2.Read
                 id = rs2("id")
                 int_attempts = rs2("int_attempts")
@@ -147,7 +148,9 @@ Partial Module MelroroFortnox3
                 End Try
             Loop
 
+            Finally
             rs2.Close()
+            End Try
         End If
     End Sub
 
