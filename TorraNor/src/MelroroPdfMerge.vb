@@ -3,6 +3,8 @@ Imports System.IO
 Imports iTextSharp.text
 Imports iTextSharp.text.pdf
 Module MelroroPdfMerge
+    ' _in folders whose cycle failed; they wait until no other folder is pending.
+    Dim failed As New List(Of String)
     Public Sub pdfmergemainloop()
 
         Dim merge_base_path As String = MelroroCommon.system_basepath_web
@@ -42,7 +44,7 @@ Module MelroroPdfMerge
                     ' An _in folder is claimed only if neither its _out nor its _out_temp folder
                     ' exists. The _out_temp folder marks work in progress, so a folder is never
                     ' picked twice.
-                    If Directory.Exists(outfolder) = True Or Directory.Exists(tempfolder) = True Then
+                    If Directory.Exists(outfolder) = True Or Directory.Exists(tempfolder) = True Or failed.Contains(infolder) Then
 
                     Else
                         outfoldertemp = tempfolder
@@ -56,6 +58,7 @@ Module MelroroPdfMerge
                     End If
 
                 Loop
+                If foundoutfolder = False Then failed.Clear()
 
 
                 If foundoutfolder = True Then
@@ -129,11 +132,20 @@ Module MelroroPdfMerge
                 End If
 
             Catch ex As Exception
-                ' A failed cycle leaves its _out_temp or _out folder in place, so that _in folder
-                ' is not picked up again. The outer loop keeps running.
+                ' A cycle that fails before the move removes its _out_temp folder, so that _in
+                ' folder is tried again once no other folder is pending. The outer loop keeps
+                ' running.
                 Serilog.Log.Error(ex, "Error pdfmerge: " & ex.Message)
                 Serilog.Log.Information("in folder: " & infolder)
                 Serilog.Log.Information("out folder: " & outfolder)
+                If outfoldertemp <> "" AndAlso Directory.Exists(outfoldertemp) Then
+                    failed.Add(infolder)
+                    Try
+                        Directory.Delete(outfoldertemp, True)
+                    Catch cleanupEx As Exception
+                        Serilog.Log.Error(cleanupEx, "Could not remove temp folder: " & outfoldertemp)
+                    End Try
+                End If
             End Try
 
             ' Polls every two seconds.
