@@ -437,12 +437,14 @@ Module RekylPyramid
                         Dim namn = IO.Path.GetFileName(FilImporttyp)
                         If namn.StartsWith("impaccountrekyl_") Then
                             Dim rs1 = New System.IO.StreamReader(FilImporttyp, Encoding.Default)
+                            Try
                             Do Until rs1.EndOfStream
                                 Dim arr = rs1.ReadLine.Split("|")
 
                                 Dim selectCommand = New SqlCommand("select id from imported_account where int_company = " & __global__externalSyncConfig.Company & " and str_number = @number", conn3)
                                 selectCommand.Parameters.AddWithValue("@number", Left(arr(0), 6))
                                 Dim rs2 = selectCommand.ExecuteReader
+                                Try
                                 If rs2.Read Then
                                     ' A third field of "1" keeps the account, which is updated
                                     ' here or inserted below. Any other value deletes an existing
@@ -468,9 +470,13 @@ Module RekylPyramid
                                     query.Parameters.AddWithValue("@text", Left(arr(1), 59))
                                     query.ExecuteNonQuery()
                                 End If
+                                Finally
                                 rs2.Close()
+                                End Try
                             Loop
+                            Finally
                             rs1.Close()
+                            End Try
                             If System.IO.File.Exists(DOWNLOAD_FOLDER & "pyramid\processed\" & namn) Then
                                 System.IO.File.Delete(DOWNLOAD_FOLDER & "pyramid\processed\" & namn)
                             End If
@@ -550,12 +556,14 @@ Module RekylPyramid
                         Dim namn = IO.Path.GetFileName(FilImporttyp)
                         If namn.StartsWith("impobjectrekyl_") Then
                             Dim rs1 = New System.IO.StreamReader(FilImporttyp, Encoding.Default)
+                            Try
                             Do Until rs1.EndOfStream
                                 Dim arr = rs1.ReadLine.Split("|")
 
                                 Dim selectCommand = New SqlCommand("select id from imported_project where int_company = " & __global__externalSyncConfig.Company & " and str_code_of_project = @code", conn3)
                                 selectCommand.Parameters.AddWithValue("@code", Left(arr(0), 10))
                                 Dim rs2 = selectCommand.ExecuteReader
+                                Try
                                 If rs2.Read Then
                                     ' Same keep/delete rule as accounts, with a 10-character code
                                     ' and a 50-character name.
@@ -577,9 +585,13 @@ Module RekylPyramid
                                     query.Parameters.AddWithValue("@name", Left(arr(1), 50))
                                     query.ExecuteNonQuery()
                                 End If
+                                Finally
                                 rs2.Close()
+                                End Try
                             Loop
+                            Finally
                             rs1.Close()
+                            End Try
                             If System.IO.File.Exists(DOWNLOAD_FOLDER & "pyramid\processed\" & namn) Then
                                 System.IO.File.Delete(DOWNLOAD_FOLDER & "pyramid\processed\" & namn)
                             End If
@@ -602,6 +614,7 @@ Module RekylPyramid
                         Dim namn = IO.Path.GetFileName(FilImporttyp)
                         If namn.StartsWith("impfinalbookingrekyl_") Then
                             Dim rs1 = New System.IO.StreamReader(FilImporttyp, Encoding.Default)
+                            Try
                             Do Until rs1.EndOfStream
                                 Dim arr = rs1.ReadLine.Split("|")
 
@@ -619,7 +632,9 @@ Module RekylPyramid
                                 query.ExecuteNonQuery()
 
                             Loop
+                            Finally
                             rs1.Close()
+                            End Try
                             If System.IO.File.Exists(DOWNLOAD_FOLDER & "pyramid\processed\" & namn) Then
                                 System.IO.File.Delete(DOWNLOAD_FOLDER & "pyramid\processed\" & namn)
                             End If
