@@ -155,4 +155,15 @@ Public Class FileServerJobTests
         Assert.Equal(1, CInt(Run($"select int_status from external_sync_config where id = {id} and time_lastresync is not null")))
         Assert.Equal(2, CInt(Run($"select count(*) from crm where int_company = {Company}")))
     End Sub
+
+    <Fact>
+    Public Sub Pyramid_AFolderInWorkStaysThereAndTheFilesBesideItAreImported()
+        Dim folder = "pyr" & Company, work = Path.Combine(Remote, folder, "work")
+        Directory.CreateDirectory(Path.Combine(work, "archive")) : Directory.CreateDirectory(Path.Combine(Remote, folder, "proc"))
+        File.WriteAllText(Path.Combine(work, $"impaccountrekyl_{Company}.txt"), "3010|Sales|1" & vbCrLf)
+        Use(New ExternalSyncConfig With {.ResourceType = 21, .Parameter1 = Host, .Parameter2 = "melroro", .Parameter3 = "melroro", .Parameter6 = folder})
+        RekylPyramid.syncHandlerPyramid()
+        Assert.Equal("Sales", Run($"select str_text from imported_account where int_company = {Company} and str_number = '3010'"))
+        Assert.True(Directory.Exists(Path.Combine(work, "archive")))
+    End Sub
 End Class
