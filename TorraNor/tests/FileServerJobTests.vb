@@ -166,4 +166,19 @@ Public Class FileServerJobTests
         Assert.Equal("Sales", Run($"select str_text from imported_account where int_company = {Company} and str_number = '3010'"))
         Assert.True(Directory.Exists(Path.Combine(work, "archive")))
     End Sub
+
+    ''' <summary>A supplier file ending in a blank line fails, and the next import still has the shared connection.</summary>
+    <Fact>
+    Public Sub Pyramid_ASupplierFileWithABlankLineFailsAndTheNextImportRuns()
+        Dim folder = "pyr" & Company, work = Path.Combine(Remote, folder, "work"), supplier = $"impsupplier_{Company}.txt"
+        Directory.CreateDirectory(work) : Directory.CreateDirectory(Path.Combine(Remote, folder, "proc"))
+        File.WriteAllText(Path.Combine(work, supplier), "S1|Supplier One|x|08-1|x|08-2|123-4|567-8" & vbCrLf & vbCrLf)
+        File.WriteAllText(Path.Combine(work, $"impaccountrekyl_{Company}.txt"), "3010|Sales|1" & vbCrLf)
+        Use(New ExternalSyncConfig With {.ResourceType = 20, .Parameter1 = Host, .Parameter2 = "melroro", .Parameter3 = "melroro", .Parameter6 = folder})
+        Assert.Throws(Of IndexOutOfRangeException)(Sub() RekylPyramid.syncHandlerPyramid())
+        File.Delete(DOWNLOAD_FOLDER & "pyramid\" & supplier)
+        Use(New ExternalSyncConfig With {.ResourceType = 21, .Parameter1 = Host, .Parameter2 = "melroro", .Parameter3 = "melroro", .Parameter6 = folder})
+        RekylPyramid.syncHandlerPyramid()
+        Assert.Equal("Sales", Run($"select str_text from imported_account where int_company = {Company} and str_number = '3010'"))
+    End Sub
 End Class
