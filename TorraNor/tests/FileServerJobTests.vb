@@ -181,4 +181,19 @@ Public Class FileServerJobTests
         RekylPyramid.syncHandlerPyramid()
         Assert.Equal("Sales", Run($"select str_text from imported_account where int_company = {Company} and str_number = '3010'"))
     End Sub
+
+    ''' <summary>folder_in has no work/ folder, so the rename after the upload fails.</summary>
+    <Fact>
+    Public Sub Pyramid_AnUploadWhoseRenameFailsReturnsAndKeepsTheFile()
+        Dim folder = "pyrin" & Company, name = $"impinvoicepyr_{Company}.txt"
+        Directory.CreateDirectory(Path.Combine(Remote, folder, "build")) : Directory.CreateDirectory(UPLOAD_FOLDER & "pyramid\processed\")
+        File.WriteAllText(UPLOAD_FOLDER & "pyramid\" & name, "01")
+        Dim upload As New Thread(Sub() RekylPyramid.PyramidFTPUpload(0, Host, "melroro", "melroro", folder)) With {.IsBackground = True}
+        upload.Start()
+        Dim returned = upload.Join(20000)
+        upload.Abort()
+        Assert.True(File.Exists(UPLOAD_FOLDER & "pyramid\" & name))
+        File.Delete(UPLOAD_FOLDER & "pyramid\" & name)
+        Assert.True(returned)
+    End Sub
 End Class
