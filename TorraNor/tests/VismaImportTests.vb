@@ -27,4 +27,22 @@ Public Class VismaImportTests
         Assert.Equal(0, CInt(run($"select count(*) from imported_supplier where int_company = {company}")))
         conn3.Close()
     End Sub
+
+    <Fact>
+    Public Sub ExportVisma_RecordsTheErrorOfAnAccrualWhoseInvoiceHasNoNumberAndCompletesTheNext()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        conn2 = New SqlConnection(dsn) : conn2.Open()
+        conn3 = New SqlConnection(dsn) : conn3.Open()
+        Dim run = Function(text As String) New SqlCommand(text, conn3).ExecuteScalar()
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Dim ids = {"null", "7"}.Select(Function(no) CInt(run($"insert into supplierinvoice (int_company, int_documentno) values ({company}, {no}); " &
+            $"insert into external_sync (int_company, int_objecttype, int_task, int_writebackid, time_created, str_data) values ({company}, 6, 0, scope_identity(), getdate(), " &
+            "'<int_accrual_months>12</int_accrual_months><str_accrual_counter_account>1790</str_accrual_counter_account><int_rownumber>0</int_rownumber>'); select scope_identity()"))).ToArray()
+        Threading.Thread.Sleep(2100)
+        __global__externalSyncConfig = New ExternalSyncConfig With {.Company = company, .ResourceType = 8, .Status = 1, .Parameter2 = Path.Combine(Path.GetTempPath(), "visma-" & Guid.NewGuid().ToString())}
+        MelroroVisma.syncHandlerVisma()
+        Assert.Equal(1, CInt(run($"select count(*) from external_sync where id = {ids(0)} and time_completed is null and str_error is not null")))
+        Assert.Equal(1, CInt(run($"select count(*) from external_sync where id = {ids(1)} and time_completed is not null")))
+        conn3.Close()
+    End Sub
 End Class
