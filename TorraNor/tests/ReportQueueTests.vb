@@ -40,4 +40,25 @@ Public Class ReportQueueTests
             Assert.All(ids, Sub(id) Assert.True(File.Exists(folder & id & ".result")))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub CreateReport_WithoutScheduleNamesTheReportByItsDatePlaceholdersAndCallsNoMailPage()
+        Dim sql = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim requests As New List(Of String)
+        Using web As New LocalServer(Sub(c) requests.Add(c.Request.Url.PathAndQuery))
+            Dim common = GetType(ReportHandler).Assembly.GetType("TorraNor.MelroroCommon")
+            common.GetField("system_base_full_url").SetValue(Nothing, web.Url & "web/")
+            common.GetField("report_result_path").SetValue(Nothing, Path.GetTempPath())
+            Using connection As New SqlConnection(sql)
+                connection.Open()
+                Dim id = CInt(New SqlCommand("insert into report (str_name_origin, str_query, int_status, int_deleted, time_requested) output inserted.id values ('n', 'select 1 as one', 1, 0, getdate())", connection).ExecuteScalar())
+                Call New ReportHandler(sql, True, Sub()
+                                                  End Sub).CreateReport(New ReportJob With {.Id = id, .Query = "select 1 as one", .NameOrigin = "<nästa fredag> <sista dagen nästa månad> <sista dagen i månaden för 4 mån sedan>"})
+                Dim first = Date.Today.AddDays(1 - Date.Today.Day)
+                Dim expected = {Date.Today.AddDays((DayOfWeek.Friday - Date.Today.DayOfWeek + 7) Mod 7), first.AddMonths(2).AddDays(-1), first.AddMonths(-3).AddDays(-1)}
+                Assert.Equal(String.Join(" ", expected.Select(Function(d) CStr(d))), New SqlCommand($"select str_name from report where id = {id}", connection).ExecuteScalar())
+            End Using
+            Assert.Empty(requests)
+        End Using
+    End Sub
 End Class
