@@ -196,4 +196,20 @@ Public Class FileServerJobTests
         File.Delete(UPLOAD_FOLDER & "pyramid\" & name)
         Assert.True(returned)
     End Sub
+
+    ''' <summary>Symbrio 167 reads the tab-separated article files of Outgoing/Articles (60 fields a line) and leaves them on the server.</summary>
+    <Fact>
+    Public Sub Symbrio_ImportsAnArticleOnceAsGiven_AlsoWithAQuoteInItsNumberAndName()
+        Dim fields = Enumerable.Repeat("", 60).ToArray()
+        fields(1) = "S" & Company : fields(3) = "A'" & Company : fields(6) = "Pipe 1/2'" : fields(8) = "5" : fields(10) = "4" : fields(20) = "u" & Company
+        ' The unit stands numbered beforehand: the job numbers a new unit max(int_no) + 1, NULL on a database without units.
+        Run($"insert into object_value (int_property, int_no, str_name) select id, (select isnull(max(int_no), 0) + 1 from object_value where int_property = object_property.id), 'u{Company}' from object_property where str_name = 'article_unit'")
+        Directory.CreateDirectory(Path.Combine(Remote, "Outgoing", "Articles"))
+        File.WriteAllText(Path.Combine(Remote, "Outgoing", "Articles", Company & ".txt"), String.Join(vbTab, fields) & vbCrLf)
+        Use(New ExternalSyncConfig With {.ResourceType = 167, .Parameter1 = "ftp://" & Host, .Parameter2 = "melroro", .Parameter3 = "melroro"})
+        SymbrioIntegration.SyncHandlerSymbrio()
+        SymbrioIntegration.SyncHandlerSymbrio()
+        Assert.Equal("Pipe 1/2'", Run($"select str_name from article where str_no = 'A''{Company}'"))
+        Assert.Equal(1, CInt(Run($"select count(*) from article where str_no like 'A%{Company}'")))
+    End Sub
 End Class
