@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports ZalsaLio.Integration.Infrastructure.Extensions
 Imports ZalsaLio.Data
 
@@ -31,13 +32,13 @@ Namespace Dynamics.Nav.Actions.Endpoints
         ''' <returns>New instance of imported_discount.</returns>
         Public Function MapToImportedDiscount(ByVal int_company As Integer, ByVal properties As Models.Content) As imported_discount
 
-            ' CDec reads Unit_Price with the current culture as it arrives, with no dot-to-comma
-            ' swap. Empty or non-numeric text throws InvalidCastException.
+            ' Unit_Price is read with the invariant culture as it arrives, with no dot-to-comma
+            ' swap. A missing field gives 0; empty or non-numeric text throws FormatException.
             Return New imported_discount() With {
                 .int_company = int_company,
                 .str_article_no = properties.Item("Item_No"),
                 .str_customer_no = properties.Item("Sales_Code"),
-                .dec_price = CDec(properties.Item("Unit_Price"))
+                .dec_price = Convert.ToDecimal(properties.Item("Unit_Price"), CultureInfo.InvariantCulture)
             }
 
         End Function
@@ -51,7 +52,7 @@ Namespace Dynamics.Nav.Actions.Endpoints
         Public Sub SetDataOnEntityInDb(ByVal properties As Models.Content, ByVal entityInDb As imported_discount)
 
             ' Only the price changes. Article and customer numbers keep their stored values.
-            entityInDb.dec_price = CDec(properties.Item("Unit_Price"))
+            entityInDb.dec_price = Convert.ToDecimal(properties.Item("Unit_Price"), CultureInfo.InvariantCulture)
 
         End Sub
 
