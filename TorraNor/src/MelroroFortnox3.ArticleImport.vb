@@ -36,7 +36,7 @@ Partial Module MelroroFortnox3
                 fortnoxItems = articleConnector.Find()
             Catch ex As IOException
                 HandleSynkException(externalSyncConfig, ex.Message)
-                Continue Do
+                Return
             End Try
 
             ' A page-level service error ends the import, unlike per-article errors, which are
