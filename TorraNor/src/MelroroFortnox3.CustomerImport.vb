@@ -31,8 +31,7 @@ Partial Module MelroroFortnox3
                 customers = customer.Find
             Catch ioEx As IOException
                 Log.[Error](ioEx, ioEx.Message)
-                ' currentPage is not advanced, so the same page is requested again.
-                Continue Do
+                Exit Sub
             End Try
             If customer.HasError Then
                 Log.[Error]("ERROR externalSyncImportFortnox3Customer: " & customer.Error.Message)
