@@ -50,9 +50,7 @@ Partial Module RekylFortnox3
                 fortnoxArticles = articleService.Find()
             Catch ex As IO.IOException
                 Call HandleSynkException(externalSyncConfig, ex.Message)
-                ' The page number is not advanced here, so the next pass asks for the same page
-                ' again.
-                Continue Do
+                Exit Do
             End Try
             If articleService.HasError Then
                 Dim errorMessage As String = "ERROR externalSyncImportFortnox3Article: " & articleService.Error.Message
