@@ -194,4 +194,19 @@ Public Class IntegrationJobTests
         Assert.True(File.Exists(Path.Combine(done, "a.csv")))
         Assert.True(File.Exists(Path.Combine(from, "b.txt")))
     End Sub
+
+    ''' <summary>Type 303 reads both feeds in one run, on the program's sv-SE thread; OData writes decimals with a dot.</summary>
+    <Fact>
+    Public Sub NavPriceAndRowDiscount_ReadTheFeedsDecimalsUnderTheProgramsSwedishCulture()
+        Dim before = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("sv-SE", False)
+        Try
+            Dim entry = New Dynamics.Nav.Models.Feed(XDocument.Parse("<f xmlns:d='http://schemas.microsoft.com/ado/2007/08/dataservices' xmlns:m='http://schemas.microsoft.com/ado/2007/08/dataservices/metadata'><m:properties>" &
+                "<d:Item_No>A1</d:Item_No><d:Code>A1</d:Code><d:Sales_Code>K1</d:Sales_Code><d:Unit_Price>125.50</d:Unit_Price><d:Line_Discount_Percent>12.5</d:Line_Discount_Percent></m:properties></f>")).Entries.Single()
+            Assert.Equal(125.5D, New NavPrice().MapToImportedDiscount(1, entry).dec_price.Value)
+            Assert.Equal(12.5D, New NavRowDiscount().MapToImportedDiscount(1, entry).dec_discount.Value)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = before
+        End Try
+    End Sub
 End Class
