@@ -209,4 +209,10 @@ Public Class IntegrationJobTests
             Threading.Thread.CurrentThread.CurrentCulture = before
         End Try
     End Sub
+
+    <Fact>
+    Public Sub SupplierInvoiceQr_ACreditInvoiceKeepsItsNegativeAmountsWithoutTheSign()
+        Dim qr = New SupplierinvoiceService().QrParser(Of SupplierinvoiceQrData)("{""uqr"":1,""tp"":2,""iref"":""1001"",""due"":-1250.50,""vat"":-250.10}")
+        Assert.Equal({"K", "1001", "1250.50", "250.10"}, {qr.str_type_of_invoice, qr.str_invoice_number, qr.dec_total, qr.dec_vat_amount})
+    End Sub
 End Class
