@@ -215,4 +215,17 @@ Public Class IntegrationJobTests
         Dim qr = New SupplierinvoiceService().QrParser(Of SupplierinvoiceQrData)("{""uqr"":1,""tp"":2,""iref"":""1001"",""due"":-1250.50,""vat"":-250.10}")
         Assert.Equal({"K", "1001", "1250.50", "250.10"}, {qr.str_type_of_invoice, qr.str_invoice_number, qr.dec_total, qr.dec_vat_amount})
     End Sub
+    ''' <summary>Against the SMTP stand-in, as SmtpMailSender's test: the forward carries the mail's named parts, not its body.</summary>
+    <Fact>
+    Public Sub ForwardMail_AttachesTheNamedPartsOfTheMail()
+        Dim subject = "Faktura " & Guid.NewGuid().ToString()
+        Dim mail = "From: a@supplier.example" & vbCrLf & "Subject: " & subject & vbCrLf & "MIME-Version: 1.0" & vbCrLf & "Content-Type: multipart/mixed; boundary=""b""" & vbCrLf & vbCrLf &
+            "--b" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf & "Se bilaga." & vbCrLf &
+            "--b" & vbCrLf & "Content-Type: application/pdf" & vbCrLf & "Content-Disposition: attachment; filename=""a.pdf""" & vbCrLf & vbCrLf & "A" & vbCrLf &
+            "--b" & vbCrLf & "Content-Type: application/pdf" & vbCrLf & "Content-Disposition: inline; filename=""b.pdf""" & vbCrLf & vbCrLf & "B" & vbCrLf & "--b--" & vbCrLf
+        Dim sender As New SmtpMailSender(Environment.GetEnvironmentVariable("MELRORO_TEST_FILE_HOST"), "melroro", "melroro")
+        Call New ForwardMailService(sender, "system@example.com", Sub(ex, m) Throw ex).ForwardEmail("ekonomi@example.com", Encoding.ASCII.GetBytes(mail))
+        Dim sent = MimeKit.MimeMessage.Load(Directory.GetFiles(Path.Combine(Environment.GetEnvironmentVariable("MELRORO_TEST_MAIL"), "delivered")).Single(Function(f) File.ReadAllText(f).Contains(subject)))
+        Assert.Equal({"a.pdf", "b.pdf"}, sent.Attachments.OfType(Of MimeKit.MimePart).Select(Function(a) a.FileName))
+    End Sub
 End Class
