@@ -1529,7 +1529,7 @@ Module RekylPriceImport
         Try
             Dim insertIntoArticle As String = "insert into article (str_no, str_name, int_unit, dec_pricebuy, dec_price, str_badge, int_producttype, time_created, int_deleted, int_type, int_category, int_flags, int_supplier) values (@str_no, @str_name, @int_unit, @dec_pricebuy, @dec_price, @str_badge, @int_producttype, @time_created, @int_deleted, @int_type, @int_category, @int_flags, @int_supplier)"
             Dim commandInsertIntoArticle = New SqlCommand(insertIntoArticle, conn)
-            commandInsertIntoArticle.Parameters.AddWithValue("@str_no", toSQLstr(articleNumberPrefix & artnr))
+            commandInsertIntoArticle.Parameters.AddWithValue("@str_no", articleNumberPrefix & artnr)
             commandInsertIntoArticle.Parameters.AddWithValue("@str_name", benamning)
             commandInsertIntoArticle.Parameters.AddWithValue("@int_unit", toSQLint(unitcash(enhet)))
             commandInsertIntoArticle.Parameters.AddWithValue("@dec_pricebuy", toSQLdec(inpris))
