@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ImportedArticle;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaNet.Import.Articles
 {
@@ -20,7 +21,7 @@ namespace ZalsaLio.ExternalSync.VismaNet.Import.Articles
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only resource type 362 selects this factory.
-            return externalSyncConfig.ResourceType == 362;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaNetArticles;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ImportedAccount;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaNet.Import.ChartOfAccounts
 {
@@ -20,7 +21,7 @@ namespace ZalsaLio.ExternalSync.VismaNet.Import.ChartOfAccounts
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only resource type 363 selects this factory.
-            return externalSyncConfig.ResourceType == 363;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaNetChartOfAccount;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ImportedCurrency;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaNet.Import.Currencies
 {
@@ -21,7 +22,7 @@ namespace ZalsaLio.ExternalSync.VismaNet.Import.Currencies
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only resource type 364 selects this factory.
-            return externalSyncConfig.ResourceType == 364;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaNetCurrencies;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ImportedInvoicePayment;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaNet.Import.CustomerInvoicePayments
 {
@@ -20,7 +21,7 @@ namespace ZalsaLio.ExternalSync.VismaNet.Import.CustomerInvoicePayments
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only resource type 365 selects this factory.
-            return externalSyncConfig.ResourceType == 365;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaNetCustomerInvoicePayments;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

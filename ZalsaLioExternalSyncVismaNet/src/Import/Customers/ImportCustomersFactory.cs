@@ -4,6 +4,7 @@ using ZalsaLio.Core.Services.ImportedCustomer;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 public class ImportCustomersFactory : IExternalSyncFactory
 {
@@ -14,7 +15,7 @@ public class ImportCustomersFactory : IExternalSyncFactory
     /// <summary>
     /// Handles only configs with resource type 367.
     /// </summary>
-    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 367;
+    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaNetCustomers;
 
     /// <summary>
     /// Each Create builds a fresh config and client; the customer service is shared across syncs.

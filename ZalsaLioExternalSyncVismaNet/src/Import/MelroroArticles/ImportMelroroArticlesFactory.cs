@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.Article;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaNet.Import.MelroroArticles;
 
@@ -17,7 +18,7 @@ public class ImportMelroroArticlesFactory : IExternalSyncFactory
     /// <summary>
     /// Chosen when the resource type is 377.
     /// </summary>
-    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 377;
+    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaNetRekylArticles;
 
     /// <summary>
     /// A new config and API client are built for every sync run, sharing only the injected article

@@ -3,6 +3,7 @@ using ZalsaLio.Core.Services.ImportedPriceList;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaNet.Import.Prices;
 
@@ -20,7 +21,7 @@ public class ImportPricesFactory : IExternalSyncFactory
     /// <summary>
     /// Chosen when the resource type is 369.
     /// </summary>
-    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 369;
+    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaNetPrices;
 
     /// <summary>
     /// Both services go to ImportPrices, because that run creates missing price lists as well as

@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ImportedProfitCentre;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaNet.Import.ProfitCenters;
 
@@ -17,7 +18,7 @@ public class ImportProfitCentersFactory : IExternalSyncFactory
     /// <summary>
     /// Chosen when the resource type is 370.
     /// </summary>
-    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 370;
+    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaNetProfitCenters;
 
     /// <summary>
     /// Each call builds its own config and API client, so runs share only the injected service.

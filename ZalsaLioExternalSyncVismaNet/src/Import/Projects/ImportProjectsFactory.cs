@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ImportedProject;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 namespace ZalsaLio.ExternalSync.VismaNet.Import.Projects;
 
 public class ImportProjectsFactory : IExternalSyncFactory
@@ -18,7 +19,7 @@ public class ImportProjectsFactory : IExternalSyncFactory
     /// Each import job checks a different value, so changing one can route a config to the wrong
     /// job.
     /// </summary>
-    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 371;
+    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaNetProjects;
 
     /// <summary>
     /// Builds a fresh config and API client on every call. Only the injected service is shared

@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ImportedSupplierInvoicePayment;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 namespace ZalsaLio.ExternalSync.VismaNet.Import.SupplierInvoicePayments;
 
 public class ImportSupplierInvoicePaymentsFactory : IExternalSyncFactory
@@ -16,7 +17,7 @@ public class ImportSupplierInvoicePaymentsFactory : IExternalSyncFactory
     /// <summary>
     /// The sync runner picks this factory only for configs whose ResourceType equals this value.
     /// </summary>
-    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 372;
+    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaNetSupplierInvoicePayments;
 
     /// <summary>
     /// Creates a new config and client on each call, sharing only the injected payment service.

@@ -3,6 +3,7 @@ using ZalsaLio.Core.Services.ImportedSupplierInvoice;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 namespace ZalsaLio.ExternalSync.VismaNet.Import.SupplierInvoices;
 
 public class ImportSupplierInvoicesFactory : IExternalSyncFactory
@@ -19,7 +20,7 @@ public class ImportSupplierInvoicesFactory : IExternalSyncFactory
     /// <summary>
     /// The sync runner picks this factory only for configs whose ResourceType equals this value.
     /// </summary>
-    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 373;
+    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaNetSupplierInvoices;
 
     /// <summary>
     /// The project segment parser is shared across created jobs, while config and client are new

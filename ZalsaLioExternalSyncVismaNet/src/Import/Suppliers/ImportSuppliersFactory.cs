@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ImportedSupplier;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 namespace ZalsaLio.ExternalSync.VismaNet.Import.Suppliers;
 
 public class ImportSuppliersFactory : IExternalSyncFactory
@@ -16,7 +17,7 @@ public class ImportSuppliersFactory : IExternalSyncFactory
     /// <summary>
     /// The sync runner picks this factory only for configs whose ResourceType equals this value.
     /// </summary>
-    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 374;
+    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaNetSuppliers;
 
     /// <summary>
     /// Builds a new config and client per call and reuses the injected supplier service.

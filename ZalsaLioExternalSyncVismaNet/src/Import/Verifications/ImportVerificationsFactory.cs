@@ -3,6 +3,7 @@ using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.SharedKernel.ProjectSegments;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaNet.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaNet.Import.Verifications
 {
@@ -25,7 +26,7 @@ namespace ZalsaLio.ExternalSync.VismaNet.Import.Verifications
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only resource type 375 selects this factory.
-            return externalSyncConfig.ResourceType == 375;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaNetVerifications;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
