@@ -4,6 +4,7 @@ using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaEEkonomi.Sync.Repository;
 using ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi;
 using ZalsaLio.ExternalSync.VismaEEkonomi.VismaVlsApi;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Sync
 {
@@ -23,7 +24,7 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.Sync
         /// </summary>
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType == 443;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.VismaOnlineSalaryDataSync;
         }
 
         /// <summary>

@@ -3,6 +3,7 @@ using ZalsaLio.Core.Services.ImportedCurrency;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.Currencies
 {
@@ -40,7 +41,7 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.Currencies
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return 359 == externalSyncConfig.ResourceType;
+            return (int)ExternalSyncType.ImportVismaeEkonomiV2Currencies == externalSyncConfig.ResourceType;
         }
     }
 }

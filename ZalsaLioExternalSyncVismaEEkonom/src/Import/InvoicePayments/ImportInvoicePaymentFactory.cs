@@ -3,6 +3,7 @@ using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Services.ImportedInvoicePayment;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.InvoicePayments;
 
@@ -22,7 +23,7 @@ public class ImportInvoicePaymentFactory : IExternalSyncFactory
     /// </summary>
     public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
     {
-        return externalSyncConfig.ResourceType == 280;
+        return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaeEkonomiV2SInvoicePayment;
     }
 
     /// <summary>

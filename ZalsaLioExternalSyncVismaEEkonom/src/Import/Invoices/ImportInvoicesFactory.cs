@@ -5,6 +5,7 @@ using ZalsaLio.Core.Services.ImportedInvoice;
 using ZalsaLio.Core.SharedKernel.ProjectSegments;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.Invoices;
 
@@ -46,6 +47,6 @@ public class ImportInvoicesFactory : IExternalSyncFactory
     /// </summary>
     public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
     {
-        return externalSyncConfig.ResourceType == 275;
+        return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaeEkonomiV2Invoice;
     }
 }

@@ -1,6 +1,7 @@
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Services.ImportedPriceList;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.PriceLists;
 
@@ -28,6 +29,6 @@ public class ImportPriceListsFactory : IExternalSyncFactory
     /// </summary>
     public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
     {
-        return externalSyncConfig.ResourceType == 277;
+        return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaeEkonomiV2Pricelist;
     }
 }

@@ -3,6 +3,7 @@ using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Services.ImportedPriceList;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.PriceListsPro;
 
@@ -35,6 +36,6 @@ public class ImportPriceListsFactory : IExternalSyncFactory
     {
         // Picked only for configs whose ResourceType is 409. A new repository is built per job
         // from that config's credentials.
-        return externalSyncConfig.ResourceType == 409;
+        return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaEEkonomiProPriceList;
     }
 }

@@ -3,6 +3,7 @@ using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.Core.Infrastructure.ExternalSyncToken;
 using ZalsaLio.Core.Services.ImportedPrice;
 using ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.Prices;
 
@@ -31,5 +32,5 @@ public class ImportPricesFactory : IExternalSyncFactory
     /// <summary>
     /// Selected only for resource type 276.
     /// </summary>
-    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 276;
+    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaeEkonomiV2Price;
 }

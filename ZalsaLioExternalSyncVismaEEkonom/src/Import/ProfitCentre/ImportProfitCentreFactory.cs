@@ -3,6 +3,7 @@ using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.Core.Infrastructure.ExternalSyncToken;
 using ZalsaLio.Core.Services.ImportedProfitCentre;
 using ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.ProfitCentre;
 
@@ -32,5 +33,5 @@ public class ImportProfitCentreFactory : IExternalSyncFactory
     /// <summary>
     /// Selected only for resource type 272.
     /// </summary>
-    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 272;
+    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaeEkonomiV2ProfitCentres;
 }

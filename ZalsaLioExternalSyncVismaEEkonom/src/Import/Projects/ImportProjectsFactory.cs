@@ -3,6 +3,7 @@ using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.Core.Infrastructure.ExternalSyncToken;
 using ZalsaLio.Core.Services.ImportedProject;
 using ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.Projects;
 
@@ -32,5 +33,5 @@ public class ImportProjectsFactory : IExternalSyncFactory
 	/// <summary>
 	/// Each factory matches exactly one resource type. This one matches 271.
 	/// </summary>
-	public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 271;
+	public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaeEkonomiV2Projects;
 }

@@ -5,6 +5,7 @@ using ZalsaLio.Core.SharedKernel.ProjectSegments;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi;
 using Microsoft.Extensions.Logging;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.SupplierInvoices
 {
@@ -40,6 +41,6 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.SupplierInvoices
 		/// <summary>
 		/// Only configs with ResourceType 274 are handled here.
 		/// </summary>
-		public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 274;
+		public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportVismaeEkonomiV2Supplierinvoice;
 	}
 }
