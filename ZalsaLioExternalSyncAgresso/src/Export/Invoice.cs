@@ -74,7 +74,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Export
                         entities.ExternalSyncs.FirstOrDefault(x => x.id == externalSync.id).str_error = "Kundnummer saknas";
                         entities.SaveChanges();
 
-                        if (externalSync.WriteBackId != null && externalSync.int_objecttype == 2 && preInvoiceId > 0)
+                        if (externalSync.WriteBackId != null && externalSync.int_objecttype == (int)Core.Types.Enums.ExternalSyncObjectType.Invoice && preInvoiceId > 0)
                         {
                             preInv.str_exporterror = "Kundnummer saknas";
                             entities.SaveChanges();
@@ -372,7 +372,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Export
                     entities.ExternalSyncs.FirstOrDefault(x => x.id == externalSync.id).str_error = ex.Message;
                     entities.SaveChanges();
 
-                    if (externalSync.WriteBackId != null && externalSync.int_objecttype == 2)
+                    if (externalSync.WriteBackId != null && externalSync.int_objecttype == (int)Core.Types.Enums.ExternalSyncObjectType.Invoice)
                     {
                         var preinvoiceId = externalSync.WriteBackId.ToInt();
 
