@@ -34,7 +34,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                     // Status 2 asks for a full sync. The company's imported customers are removed
                     // and the stored sync time is cleared, so this run starts from
                     // DateTime.MinValue.
-                    if (syncConfig.int_status == 2)
+                    if (syncConfig.int_status == (int)StatusSync.FORCE)
                     {
                         // full sync. delete and start from beginning
                         agressoData.imported_customer.RemoveRange(agressoData.imported_customer.Where(x => x.int_company == syncConfig.int_company));

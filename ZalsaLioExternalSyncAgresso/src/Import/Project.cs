@@ -30,7 +30,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                 {
                     // A full sync removes the company's imported projects and clears the stored
                     // and in-memory sync time, so the fetch starts from MinValue.
-                    if (syncConfig.int_status == 2)
+                    if (syncConfig.int_status == (int)StatusSync.FORCE)
                     {
                         // full sync. delete and start from beginning
                         agressoData.imported_project.RemoveRange(agressoData.imported_project.Where(x => x.int_company == syncConfig.int_company));

@@ -42,7 +42,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                 Log.Information("Start supplier invoice import from Agresso");
 
                 // Startar om datum för import om föregående import gick bra
-                if (_syncConfig.int_status == 2)
+                if (_syncConfig.int_status == (int)StatusSync.FORCE)
                     _syncConfig.time_sync = null;
 
                 // The configs are read once per run, and every line lookup uses this list.
