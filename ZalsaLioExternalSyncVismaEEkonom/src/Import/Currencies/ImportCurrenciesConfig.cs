@@ -1,5 +1,6 @@
 using System;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.Currencies
 {
@@ -24,7 +25,7 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.Currencies
         /// <summary>
         /// Status 2 means full resync; FetchFrom is then null instead of the last Sync time.
         /// </summary>
-        public bool Resync => _config.Status == 2;
+        public bool Resync => _config.Status == (int)ExternalSyncStatus.Resync;
         public DateTime? FetchFrom => Resync ? null : _config.Sync;
     }
 }

@@ -1,6 +1,7 @@
 using System;
 using ZalsaLio.Core.Types;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.Customers
 {
@@ -25,7 +26,7 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.Customers
         /// <summary>
         /// Status 2 means full resync; FetchFrom is then null instead of the last Sync time.
         /// </summary>
-        public bool Resync => _config.Status == 2;
+        public bool Resync => _config.Status == (int)ExternalSyncStatus.Resync;
         public DateTime? FetchFrom => Resync ? null : _config.Sync;
     }
 }

@@ -1,5 +1,6 @@
 using System;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.Invoices;
 
@@ -27,7 +28,7 @@ public class ImportInvoicesConfig
     /// <summary>
     /// Status 2 turns on resync, and FetchFrom is then null instead of the last Sync time.
     /// </summary>
-    public bool Resync => _config.Status == 2;
+    public bool Resync => _config.Status == (int)ExternalSyncStatus.Resync;
     public DateTime? FetchFrom => Resync ? null : _config.Sync;
 
     public ImportInvoicesConfig(ExternalSyncConfig config)

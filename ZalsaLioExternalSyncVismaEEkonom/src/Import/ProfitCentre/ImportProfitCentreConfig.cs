@@ -1,5 +1,6 @@
 using System;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.ProfitCentre;
 
@@ -20,7 +21,7 @@ public class ImportProfitCentreConfig
     public string ClientSecret => _config.Parameter3;
     public string IdentityBaseUrl => _config.Parameter4;
     //Resync (2) overrides timestamp
-    public bool Resync => _config.Status == 2;
+    public bool Resync => _config.Status == (int)ExternalSyncStatus.Resync;
     public DateTime? FetchFrom => Resync ? null : _config.Sync;
 
     public ImportProfitCentreConfig(ExternalSyncConfig config)

@@ -1,5 +1,6 @@
 using System;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.SupplierInvoices
 {
@@ -19,7 +20,7 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.Import.SupplierInvoices
 		/// <summary>
 		/// Status 2 marks a full resync.
 		/// </summary>
-		public bool Resync => _config.Status == 2;
+		public bool Resync => _config.Status == (int)ExternalSyncStatus.Resync;
 		
 		public DateTime? FetchFrom => Resync ? null : _config.Sync;
 
