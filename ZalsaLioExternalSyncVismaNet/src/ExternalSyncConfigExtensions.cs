@@ -1,6 +1,7 @@
 namespace ZalsaLio.ExternalSync.VismaNet
 {
     using ZalsaLio.Core.Types.__ExternalSync;
+    using ZalsaLio.Core.Types.Enums;
 
     using System;
     using System.Collections.Generic;
@@ -17,7 +18,7 @@ namespace ZalsaLio.ExternalSync.VismaNet
         /// <summary>
         /// Status 2 marks a resync; a null status counts as a normal sync.
         /// </summary>
-        public static bool IsResync(this ExternalSyncConfig config) => config.Status.HasValue && config.Status == 2;
+        public static bool IsResync(this ExternalSyncConfig config) => config.Status.HasValue && config.Status == (int)ExternalSyncStatus.Resync;
 
         /// <summary>
         /// Order matters: a resync always restarts at importStartDate, and a stored sync time
