@@ -154,7 +154,7 @@ public static class ExternalSyncExtension
         var manualAmount = quantity * unitPrice;
 
         // Create invoice line
-        var peItem = new CustomerInvoiceLine
+        var invoiceLine = new CustomerInvoiceLine
         {
             inventoryNumber = new Value<string>(line.Element("str_imported_articleno")?.Value),
             description = new Value<string>(line.Element("str_name")?.Value),
@@ -175,10 +175,10 @@ public static class ExternalSyncExtension
         // Set the start date on the invoice line if it exists and can be parsed
         if (DateTime.TryParse(line.Element("time_date")?.Value, out var startDate))
         {
-            peItem.startDate = new Value<DateTime>(startDate);
+            invoiceLine.startDate = new Value<DateTime>(startDate);
         }
 
-        return peItem;
+        return invoiceLine;
     }
 
     // Determines whether a row is an empty text row (text row type without any text) and should be ignored
