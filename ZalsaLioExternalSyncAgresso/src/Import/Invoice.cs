@@ -212,12 +212,12 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
         {
             try
             {
-                var inital = new Invoice(dsn, syncConfig);
-                inital.Resync();
-                var invoices = inital.GetData();
-                var importedInvoices = inital.ImportedInvoiceAdapter(invoices);
+                var invoiceImport = new Invoice(dsn, syncConfig);
+                invoiceImport.Resync();
+                var invoices = invoiceImport.GetData();
+                var importedInvoices = invoiceImport.ImportedInvoiceAdapter(invoices);
 
-                inital.ImportInvoices(importedInvoices);
+                invoiceImport.ImportInvoices(importedInvoices);
 
                 // time_sync moves only when something was imported, so an empty run starts from
                 // the same point next time.
