@@ -13,10 +13,10 @@ namespace ZalsaLio.ExternalSync.Agresso
             {
                 date = DateTime.Now;
             }
-            string formatter = date.Value.ToString(format);
+            string dateStr = date.Value.ToString(format);
             // Each run of '#' becomes seq padded to the total number of '#' in the format. A
             // format ending in "###" with seq 7 ends in "007", and seq 1234 is not cut short.
-            return Regex.Replace(formatter, "[#]{1,}", seq.ToString("D" + format.Count(c => c == '#').ToString()));
+            return Regex.Replace(dateStr, "[#]{1,}", seq.ToString("D" + format.Count(c => c == '#').ToString()));
         }
 
         public static string DateAndSequenceFormat(string format, DirectoryInfo directoryInfo, DateTime? date = null)
@@ -42,10 +42,10 @@ namespace ZalsaLio.ExternalSync.Agresso
             }
             // Takes the next number from the stored counter for this formatted date and saves it
             // before returning.
-            FileSequenser seq = new FileSequenser();
-            int incr = seq.NextSequenceNumber(format, date.Value);
-            seq.SaveState();
-            return DateAndSequenceFormat(format, incr, date);
+            FileSequenser sequenser = new FileSequenser();
+            int seq = sequenser.NextSequenceNumber(format, date.Value);
+            sequenser.SaveState();
+            return DateAndSequenceFormat(format, seq, date);
         }
     }
 }
