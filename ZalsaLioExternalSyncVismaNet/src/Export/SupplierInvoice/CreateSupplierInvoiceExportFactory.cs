@@ -127,14 +127,14 @@ namespace ZalsaLio.ExternalSync.VismaNet.Export.SupplierInvoice
         public static SupplierInvoiceStatus? StatusAfterError(int? status, int? documentNo)
         {
             // Status 2 without a document number.
-            if (status == 2 && (documentNo ?? 0) == 0)
+            if (status == (int)SupplierInvoiceStatus.Saved && (documentNo ?? 0) == 0)
             {
                 // Examples: (2, null) and (2, 0) give New; (2, 5) gives null; (3, anything) gives
                 // Error.
                 return SupplierInvoiceStatus.New;
             }
 
-            if (status == 3)
+            if (status == (int)SupplierInvoiceStatus.Finalized)
             {
                 return SupplierInvoiceStatus.Error;
             }
