@@ -52,7 +52,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Export
                     var configUser = e.salesman.FirstOrDefault(x => x.id == managerId)?.str_username ?? lineUserIdDefault;
 
                     // Int_status is text, so statuses are compared as their numeric strings.
-                    var arr = new[] { Convert.ToString((int)WorkorderStatus.Invoiced), Convert.ToString((int)WorkorderStatus.AdministrativeHandling) };
+                    var closedStatuses = new[] { Convert.ToString((int)WorkorderStatus.Invoiced), Convert.ToString((int)WorkorderStatus.AdministrativeHandling) };
 
                     //Exports
                     var lines = new List<List<string>> { new List<string>
@@ -85,7 +85,7 @@ namespace ZalsaLio.ExternalSync.Agresso.Export
                         DateTime.Parse(workorder.Time_modified).ToString(dateTimeFormat),
                         string.IsNullOrEmpty(workorder.Time_created) ? lineDateFrom : DateTime.Parse(workorder.Time_created).AddMonths(-1).ToString(dateRangeFormat),
                         workorder.Int_status == Convert.ToString((int)WorkorderStatus.Invoiced) ? DateTime.Now.ToString(dateRangeFormat) : lineDateTo,
-                        arr.Contains(workorder.Int_status) ? "C" : workorderStatus,
+                        closedStatuses.Contains(workorder.Int_status) ? "C" : workorderStatus,
                         configUser,
                         workorder.Int_custom5,
                         workorder.Int_custom2,
