@@ -17,7 +17,7 @@ namespace ZalsaLio.ExternalSync.BL.Export {
 		/// factories.
 		/// </summary>
 		public bool AppliesTo (ExternalSyncConfig externalSyncConfig) {
-			return externalSyncConfig.ResourceType == 282;
+			return externalSyncConfig.ResourceType == (int)ExternalSyncType.ExportBLApi;
 		}
 
 		public IExternalSync Create (ExternalSyncConfig syncConfig)

@@ -2,6 +2,7 @@ using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Services.ImportedAccount;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BL.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BL.Import.Accounts
 {
@@ -17,7 +18,7 @@ namespace ZalsaLio.ExternalSync.BL.Import.Accounts
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only configs with resource type 260 are handled by this factory.
-            return externalSyncConfig.ResourceType == 260;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportBjornLundenAccounts;
         }
 
         /// <summary>

@@ -2,6 +2,7 @@ using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Services.ImportedArticle;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BL.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BL.Import.Articles
 {
@@ -17,7 +18,7 @@ namespace ZalsaLio.ExternalSync.BL.Import.Articles
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only configs with resource type 255 are handled by this factory.
-            return externalSyncConfig.ResourceType == 255;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportBjornLundenArticles;
         }
 
         /// <summary>

@@ -2,6 +2,7 @@ using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Services.ImportedCurrency;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BL.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BL.Import.Currencies
 {
@@ -17,7 +18,7 @@ namespace ZalsaLio.ExternalSync.BL.Import.Currencies
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only configs with resource type 360 are handled by this factory.
-            return externalSyncConfig.ResourceType == 360;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportBjornLundenCurrencies;
         }
 
         /// <summary>

@@ -3,6 +3,7 @@ using ZalsaLio.Core.Services.ExternalSync;
 using ZalsaLio.Core.Services.PreInvoice;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BL.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BL.Import.ReadBackIds
 {
@@ -20,7 +21,7 @@ namespace ZalsaLio.ExternalSync.BL.Import.ReadBackIds
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only configs with resource type 286 are handled by this factory.
-            return externalSyncConfig.ResourceType == 286;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportBjornLundenReadBackId;
         }
 
         /// <summary>

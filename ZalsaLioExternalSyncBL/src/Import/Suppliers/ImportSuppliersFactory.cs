@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ImportedSupplier;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BL.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BL.Import.Suppliers;
 
@@ -17,7 +18,7 @@ public class ImportSuppliersFactory : IExternalSyncFactory
     public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
     {
         // This claims only configs whose ResourceType is 259. Vouchers use 261.
-        return externalSyncConfig.ResourceType == 259;
+        return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportBjornLundenSuppliers;
     }
 
     /// <summary>

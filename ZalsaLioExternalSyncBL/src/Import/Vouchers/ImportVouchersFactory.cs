@@ -3,6 +3,7 @@ using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.SharedKernel.ProjectSegments;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BL.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BL.Import.Vouchers;
 
@@ -22,7 +23,7 @@ public class ImportVouchersFactory : IExternalSyncFactory
     /// </summary>
     public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
     {
-        return externalSyncConfig.ResourceType == 261;
+        return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportBjornLundenVouchers;
     }
 
     /// <summary>
