@@ -1,5 +1,6 @@
 using ZalsaLio.Core.Types.__ExternalSync;
 using System;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BL.Import.CostBearers
 {
@@ -16,7 +17,7 @@ namespace ZalsaLio.ExternalSync.BL.Import.CostBearers
         /// A missing company becomes int.MinValue rather than null.
         /// </summary>
         public int CompanyId => _config.Company.GetValueOrDefault(int.MinValue);
-        public bool Resync => _config.Status == 2;
+        public bool Resync => _config.Status == (int)ExternalSyncStatus.ManualSync;
         /// <summary>
         /// Null on resync; otherwise the stored Sync value.
         /// </summary>

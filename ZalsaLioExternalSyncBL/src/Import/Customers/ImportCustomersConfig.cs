@@ -1,4 +1,5 @@
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BL.Import.Customers
 {
@@ -15,7 +16,7 @@ namespace ZalsaLio.ExternalSync.BL.Import.Customers
         /// A missing company becomes int.MinValue rather than null.
         /// </summary>
         public int CompanyId => _config.Company.GetValueOrDefault(int.MinValue);
-        public bool Resync => _config.Status == 2;
+        public bool Resync => _config.Status == (int)ExternalSyncStatus.ManualSync;
         /// <summary>
         /// Null on resync; otherwise the stored Sync value.
         /// </summary>

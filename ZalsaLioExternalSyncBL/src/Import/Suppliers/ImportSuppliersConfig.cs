@@ -1,5 +1,6 @@
 using ZalsaLio.Core.Types.__ExternalSync;
 using System;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BL.Import.Suppliers;
 
@@ -13,7 +14,7 @@ public class ImportSuppliersConfig : AuthenticationConfiguration
     }
     public int CompanyId => _config.Company ?? int.MinValue;
         
-    public bool Resync => _config.Status == 2;
+    public bool Resync => _config.Status == (int)ExternalSyncStatus.ManualSync;
     /// <summary>
     /// This is null during a resync and otherwise the config's last Sync value.
     /// </summary>

@@ -3,6 +3,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Text.RegularExpressions;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BL.Import.Vouchers;
 
@@ -20,7 +21,7 @@ public class ImportVouchersConfig : AuthenticationConfiguration
     /// <summary>
     /// Status 2 sets Resync, and FetchFrom is then derived with that flag.
     /// </summary>
-    public bool Resync => _config.Status == 2;
+    public bool Resync => _config.Status == (int)ExternalSyncStatus.ManualSync;
     public DateTime? FetchFrom => GetDate.GetFetchFrom(Resync, _config);
     public IEnumerable<string> ExcludedAccounts => GetExcludedAccounts(_config.Parameter4);
 
