@@ -16,5 +16,5 @@ public class ExportsFactory : BaseExternalSyncFactory
     )
         : base(externalSyncService, logger, exports) { }
 
-    protected override int ExternalSyncType => 350;
+    protected override int ExternalSyncType => (int)ExternalSyncTypes.BusinessCentral2;
 }

@@ -2,6 +2,7 @@ using ZalsaLio.Core.Infrastructure.Salesman;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Export.Managers;
 
@@ -18,7 +19,7 @@ public class ExportManagersFactory: IExternalSyncFactory
         _service = service;
     }
 
-    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 354;
+    public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ExportBusinessCentralManagers;
 
     public IExternalSync Create(ExternalSyncConfig syncConfig)
     {

@@ -3,6 +3,7 @@ using ZalsaLio.Core.Services.ImportedAccount;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.ChartOfAccounts;
 
@@ -19,7 +20,7 @@ public class ImportChartOfAccountsFactory : IExternalSyncFactory
     }
 
     public bool AppliesTo(ExternalSyncConfig externalSyncConfig) =>
-        externalSyncConfig.ResourceType == 328;
+        externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportBusinessCentralChartOfAccounts;
 
     /// <summary>
     /// Config and client are new per sync, while the account service is shared.

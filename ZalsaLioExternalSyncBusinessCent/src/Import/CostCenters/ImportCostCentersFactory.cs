@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ImportedProfitCentre;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.CostCenters;
 
@@ -18,7 +19,7 @@ public class ImportCostCentersFactory : IExternalSyncFactory
     }
 
     public bool AppliesTo(ExternalSyncConfig externalSyncConfig) =>
-        externalSyncConfig.ResourceType == 329;
+        externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportBusinessCentralCostCenter;
 
     /// <summary>
     /// Each sync gets a new config and API client. The profit-centre service is shared across all

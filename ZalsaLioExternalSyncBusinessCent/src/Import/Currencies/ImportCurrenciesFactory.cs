@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ImportedCurrency;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.Currencies
 {
@@ -20,7 +21,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.Currencies
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType is 330;
+            return externalSyncConfig.ResourceType is (int)ExternalSyncType.ImportBusinessCentralCurrencies;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

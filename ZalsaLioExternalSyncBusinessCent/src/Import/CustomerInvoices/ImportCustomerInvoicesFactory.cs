@@ -5,6 +5,7 @@ using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.SharedKernel.ProjectSegments;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.CustomerInvoices
 {
@@ -29,7 +30,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.CustomerInvoices
         }
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType == 336;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportBusinessCentralCustomerInvoices;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ImportedCustomer;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.Customers
 {
@@ -20,7 +21,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.Customers
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType is 332;
+            return externalSyncConfig.ResourceType is (int)ExternalSyncType.ImportBusinessCentralCustomers;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

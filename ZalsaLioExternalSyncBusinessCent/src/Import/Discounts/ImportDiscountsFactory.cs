@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ImportedDiscount;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.Discounts;
 
@@ -22,7 +23,7 @@ public class ImportDiscountsFactory : IExternalSyncFactory
         var resourceType = externalSyncConfig.ResourceType;
 
         // A null resource type never matches.
-        return resourceType.HasValue && resourceType.GetValueOrDefault() == 345;
+        return resourceType.HasValue && resourceType.GetValueOrDefault() == (int)ExternalSyncType.ImportBusinessCentralDiscounts;
     }
 
     public IExternalSync Create(ExternalSyncConfig syncConfig)

@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ImportedInvoicePayment;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.InvoicePayments
 {
@@ -19,7 +20,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.InvoicePayments
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType is 331;
+            return externalSyncConfig.ResourceType is (int)ExternalSyncType.ImportBusinessCentralCustomerPayments;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

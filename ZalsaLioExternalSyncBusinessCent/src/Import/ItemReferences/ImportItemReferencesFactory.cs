@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ImportedArticleAlias;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.ItemReferences;
 
@@ -18,7 +19,7 @@ public class ImportItemReferencesFactory : IExternalSyncFactory
     }
 
     public bool AppliesTo(ExternalSyncConfig externalSyncConfig) =>
-        externalSyncConfig.ResourceType == 334;
+        externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportBusinessCentralItemReferences;
 
     /// <summary>
     /// Each sync gets a fresh config and API client. The alias service is shared by every sync this

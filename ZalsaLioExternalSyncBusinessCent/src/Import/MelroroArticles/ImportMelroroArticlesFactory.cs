@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.Article;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.MelroroArticles;
 
@@ -20,7 +21,7 @@ public class ImportMelroroArticlesFactory : IExternalSyncFactory
     /// </summary>
     public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
     {
-        return externalSyncConfig.ResourceType == 351;
+        return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportBusinessCentralRekylArticle;
     }
 
     public IExternalSync Create(ExternalSyncConfig syncConfig)

@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ImportedPrice;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.Prices;
 
@@ -22,7 +23,7 @@ public class ImportPricesFactory : IExternalSyncFactory
         var resourceType = externalSyncConfig.ResourceType;
 
         // A null resource type never matches.
-        return resourceType.HasValue && resourceType.GetValueOrDefault() == 344;
+        return resourceType.HasValue && resourceType.GetValueOrDefault() == (int)ExternalSyncType.ImportBusinessCentralPrices;
     }
 
     public IExternalSync Create(ExternalSyncConfig syncConfig)

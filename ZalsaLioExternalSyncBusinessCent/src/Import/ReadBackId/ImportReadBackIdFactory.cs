@@ -5,6 +5,7 @@ using ZalsaLio.Core.Services.Attachment;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.ReadBackId;
 
@@ -32,7 +33,7 @@ public class ImportReadBackIdFactory : IExternalSyncFactory
 
     public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
     {
-        return externalSyncConfig.ResourceType == 355;
+        return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportBusinessCentralReadBackId;
     }
 
     /// <summary>

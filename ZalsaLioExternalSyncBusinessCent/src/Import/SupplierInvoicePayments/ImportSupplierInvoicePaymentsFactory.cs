@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.ImportedSupplierInvoicePayment;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.SupplierInvoicePayments
 {
@@ -20,7 +21,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.SupplierInvoicePayments
         }
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType == 338;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportBusinessCentralSupplierInvoicePayments;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

@@ -4,6 +4,7 @@ using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.SharedKernel.ProjectSegments;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.SupplierInvoices
 {
@@ -24,7 +25,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.SupplierInvoices
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType is 335;
+            return externalSyncConfig.ResourceType is (int)ExternalSyncType.ImportBusinessCentralSupplierInvoices;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
