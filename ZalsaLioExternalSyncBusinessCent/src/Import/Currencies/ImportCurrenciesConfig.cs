@@ -1,5 +1,6 @@
 using ZalsaLio.ExternalSync.BusinessCentral.Authentication;
 using System;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.Currencies
 {
@@ -20,7 +21,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.Currencies
         /// If true, remove all data on company and replace with currencies from api.
         /// This will clean up deleted currencies.
         /// </summary>
-        public bool Resync => _config.Status == 2;
+        public bool Resync => _config.Status == (int)ExternalSyncStatus.Resync;
         /// <summary>
         /// Converted to UTC in Run before it bounds the modified-since filter.
         /// </summary>

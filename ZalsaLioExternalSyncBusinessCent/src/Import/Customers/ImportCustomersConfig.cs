@@ -1,6 +1,7 @@
 using System;
 using Newtonsoft.Json;
 using ZalsaLio.ExternalSync.BusinessCentral.Authentication;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.Customers
 {
@@ -21,7 +22,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.Customers
         /// If true, remove all data on company and replace with customers from api.
         /// This will clean up deleted customers.
         /// </summary>
-        public bool Resync => _config.Status == 2;
+        public bool Resync => _config.Status == (int)ExternalSyncStatus.Resync;
         /// <summary>
         /// Converted to UTC in Run before it goes into the filter.
         /// </summary>

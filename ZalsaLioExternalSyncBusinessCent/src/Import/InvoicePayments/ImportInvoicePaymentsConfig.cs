@@ -1,5 +1,6 @@
 using ZalsaLio.ExternalSync.BusinessCentral.Authentication;
 using System;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.InvoicePayments
 {
@@ -21,7 +22,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.InvoicePayments
         /// If true, remove all data on company and replace with payments from api.
         /// This will clean up deleted payments.
         /// </summary>
-        public bool Resync => _config.Status == 2;
+        public bool Resync => _config.Status == (int)ExternalSyncStatus.Resync;
         /// <summary>
         /// Converted to UTC in Run before it bounds the modified-since filter.
         /// </summary>

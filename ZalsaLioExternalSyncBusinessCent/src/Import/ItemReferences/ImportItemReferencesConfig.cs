@@ -1,6 +1,7 @@
 using System;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.Authentication;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.ItemReferences;
 
@@ -23,7 +24,7 @@ public class ImportItemReferencesConfig : AuthenticationConfiguration
     public int CompanyId =>
         _config.Company ?? throw new NullReferenceException("Company is null");
 
-    public bool Resync => _config.Status == 2;
+    public bool Resync => _config.Status == (int)ExternalSyncStatus.Resync;
 
     public DateTime FetchFrom => DateTimeHandler.SetFetchFrom(_config);
 

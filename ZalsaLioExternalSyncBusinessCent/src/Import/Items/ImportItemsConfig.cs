@@ -1,6 +1,7 @@
 using System;
 using Newtonsoft.Json;
 using ZalsaLio.ExternalSync.BusinessCentral.Authentication;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.Items
 {
@@ -22,7 +23,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.Items
         /// If true, remove all data on company and replace with articles from api.
         /// This will clean up deleted articles.
         /// </summary>
-        public bool Resync => _config.Status == 2;
+        public bool Resync => _config.Status == (int)ExternalSyncStatus.Resync;
 
         /// <summary>
         /// Lower bound of the modified-since filter; Run converts it to UTC before building the

@@ -1,6 +1,7 @@
 using System;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.Authentication;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.PriceLists;
 
@@ -25,7 +26,7 @@ public class ImportPriceListsConfig : AuthenticationConfiguration
     /// <summary>
     /// Status 2 requests a full delete and reload.
     /// </summary>
-    public bool Resync => _config.Status == 2;
+    public bool Resync => _config.Status == (int)ExternalSyncStatus.Resync;
 
     public DateTime FetchFrom => DateTimeHandler.SetFetchFrom(_config);
 

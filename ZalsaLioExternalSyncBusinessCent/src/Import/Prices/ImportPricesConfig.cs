@@ -4,6 +4,7 @@ using System.Linq;
 using System.Text.RegularExpressions;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.Authentication;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.Prices;
 
@@ -28,7 +29,7 @@ public class ImportPricesConfig : AuthenticationConfiguration
     /// <summary>
     /// Status 2 requests a full delete and reload.
     /// </summary>
-    public bool Resync => _config.Status == 2;
+    public bool Resync => _config.Status == (int)ExternalSyncStatus.Resync;
 
     public DateTime FetchFrom => DateTimeHandler.SetFetchFrom(_config);
 

@@ -1,6 +1,7 @@
 using System;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BusinessCentral.Authentication;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BusinessCentral.Import.SupplierInvoices
 {
@@ -18,7 +19,7 @@ namespace ZalsaLio.ExternalSync.BusinessCentral.Import.SupplierInvoices
         /// construction. Status 2 marks a resync, and FetchFrom is recomputed on each read.
         /// </summary>
         public int CompanyId => _config.Company ?? throw new NullReferenceException("Company is null");
-        public bool Resync => _config.Status == 2;
+        public bool Resync => _config.Status == (int)ExternalSyncStatus.Resync;
         public DateTime FetchFrom => DateTimeHandler.SetFetchFrom(_config);
 
         public string Url => _config.Parameter1 ?? throw new NullReferenceException("Parameter1 is null");
