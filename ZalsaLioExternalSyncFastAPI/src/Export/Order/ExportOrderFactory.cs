@@ -3,6 +3,7 @@ using ZalsaLio.Core.Services.Workorder;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.FastAPI.Api;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.FastAPI.Export.Order;
 
@@ -20,7 +21,7 @@ public class ExportOrderFactory : IExternalSyncFactory
     public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
     {
         // Only configs with this resource type produce this export sync.
-        return externalSyncConfig.ResourceType == 356;
+        return externalSyncConfig.ResourceType == (int)ExternalSyncType.ExportFastApiOrder;
     }
 
     public IExternalSync Create(ExternalSyncConfig syncConfig)

@@ -4,6 +4,7 @@ using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.FastAPI.Api;
 using ZalsaLio.ExternalSync.FastAPI.ValbeTra;
 using ZalsaLio.ExternalSync.FastAPI.ValbeTra.Authentication;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.FastAPI.Import.Case
 {
@@ -22,7 +23,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Import.Case
         {
             // 347 must stay distinct from 348 and 349, checked by the order and errand factories,
             // so one factory applies per config.
-            return externalSyncConfig.ResourceType == 347;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportFastApiCase;
         }
 
         /// <summary>

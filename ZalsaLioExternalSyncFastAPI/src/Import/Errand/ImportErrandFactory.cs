@@ -4,6 +4,7 @@ using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.FastAPI.Api;
 using ZalsaLio.ExternalSync.FastAPI.ValbeTra;
 using ZalsaLio.ExternalSync.FastAPI.ValbeTra.Authentication;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.FastAPI.Import.Errand
 {
@@ -25,7 +26,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Import.Errand
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Must not overlap 347 or 348 used by the case and order factories.
-            return externalSyncConfig.ResourceType == 349;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportFastApiErrand;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

@@ -4,6 +4,7 @@ using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.FastAPI.Api;
 using ZalsaLio.ExternalSync.FastAPI.ValbeTra;
 using ZalsaLio.ExternalSync.FastAPI.ValbeTra.Authentication;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.FastAPI.Import.Order
 {
@@ -22,7 +23,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Import.Order
         {
             // The order, errand and case factories check 348, 349 and 347; the values must stay
             // distinct so only one applies per config.
-            return externalSyncConfig.ResourceType == 348;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportFastApiOrder;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
