@@ -4,6 +4,7 @@ using ZalsaLio.Core.Services.ImportedPrice;
 using ZalsaLio.Core.Services.ImportedPriceList;
 using System.IO.Abstractions;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Edi.Suppliers.Ahlsell.ArticlePrice;
 
@@ -32,7 +33,7 @@ public class AhlsellArticlePriceImportFactory : IExternalSyncFactory
     public bool AppliesTo(ExternalSyncConfig? externalSyncConfig)
     {
         // The config must not be null.
-        return externalSyncConfig.ResourceType == 139;
+        return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportPriceAhlsell;
     }
 
     public IExternalSync Create(ExternalSyncConfig syncConfig)

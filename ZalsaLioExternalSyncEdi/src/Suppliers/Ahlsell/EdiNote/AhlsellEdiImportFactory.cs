@@ -5,6 +5,7 @@ using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.ExternalSync.Edi.Shared;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.Edi.Shared.EdiNote;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Edi.Suppliers.Ahlsell.EdiNote;
 
@@ -32,7 +33,7 @@ public class AhlsellEdiImportFactory : IExternalSyncFactory
     public bool AppliesTo(ExternalSyncConfig? externalSyncConfig)
     {
         // Only configs with ResourceType 149 match. The config must not be null.
-        return externalSyncConfig.ResourceType == 149;
+        return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportEdiAhlsell;
     }
 
     public IExternalSync Create(ExternalSyncConfig syncConfig)

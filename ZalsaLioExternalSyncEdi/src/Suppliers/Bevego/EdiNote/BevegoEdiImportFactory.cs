@@ -5,6 +5,7 @@ using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.Edi.Shared;
 using ZalsaLio.ExternalSync.Edi.Shared.EdiNote;
 using System.IO.Abstractions;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Edi.Suppliers.Bevego.EdiNote
 {
@@ -37,7 +38,7 @@ namespace ZalsaLio.ExternalSync.Edi.Suppliers.Bevego.EdiNote
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only configs with resource type 245 are routed to Bevego.
-            return externalSyncConfig.ResourceType == 245;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportEdiBevego;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

@@ -6,6 +6,7 @@ using ZalsaLio.ExternalSync.Edi.Shared;
 using ZalsaLio.ExternalSync.Edi.Shared.EdiNote;
 using ZalsaLio.ExternalSync.Edi.Suppliers.Carpings.EdiNote;
 using System.IO.Abstractions;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Edi.Suppliers.Carpings.EdiNote
 {
@@ -38,7 +39,7 @@ namespace ZalsaLio.ExternalSync.Edi.Suppliers.Carpings.EdiNote
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only configs with resource type 341 are routed to Carpings.
-            return externalSyncConfig.ResourceType == 341;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportEdiCarpings;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

@@ -6,6 +6,7 @@ using ZalsaLio.ExternalSync.Edi.Shared;
 using ZalsaLio.ExternalSync.Edi.Shared.EdiNote;
 using ZalsaLio.ExternalSync.Edi.Suppliers.Copiax.EdiNote;
 using System.IO.Abstractions;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Edi.Suppliers.Copiax.EdiNote
 {
@@ -38,7 +39,7 @@ namespace ZalsaLio.ExternalSync.Edi.Suppliers.Copiax.EdiNote
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only configs with resource type 198 are routed to Copiax.
-            return externalSyncConfig.ResourceType == 198;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportEdiCopiax;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

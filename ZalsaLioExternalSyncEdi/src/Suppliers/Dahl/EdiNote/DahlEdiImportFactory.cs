@@ -5,6 +5,7 @@ using ZalsaLio.ExternalSync.Edi.Shared.EdiNote;
 using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Edi.Suppliers.Dahl.EdiNote
 {
@@ -33,7 +34,7 @@ namespace ZalsaLio.ExternalSync.Edi.Suppliers.Dahl.EdiNote
         }
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
-            => externalSyncConfig.ResourceType == 148;
+            => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportEdiDahl;
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
         {

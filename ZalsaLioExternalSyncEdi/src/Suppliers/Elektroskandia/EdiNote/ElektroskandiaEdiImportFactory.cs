@@ -5,6 +5,7 @@ using ZalsaLio.ExternalSync.Edi.Shared.EdiNote;
 using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Edi.Suppliers.Elektroskandia.EdiNote
 {
@@ -33,7 +34,7 @@ namespace ZalsaLio.ExternalSync.Edi.Suppliers.Elektroskandia.EdiNote
         }
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
-            => externalSyncConfig.ResourceType == 157;
+            => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportEdiElektroskandia;
 
         /// <summary>
         /// A new config and parser are built on every call. The parser and the import share the

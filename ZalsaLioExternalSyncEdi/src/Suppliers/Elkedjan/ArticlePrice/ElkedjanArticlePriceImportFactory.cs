@@ -5,6 +5,7 @@ using ZalsaLio.Core.Services.ImportedPrice;
 using ZalsaLio.Core.Services.ImportedPriceList;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Edi.Suppliers.Elkedjan.ArticlePrice
 {
@@ -27,7 +28,7 @@ namespace ZalsaLio.ExternalSync.Edi.Suppliers.Elkedjan.ArticlePrice
         }
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
-            => externalSyncConfig.ResourceType == 314;
+            => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportPriceElkedjan;
 
         /// <summary>
         /// A new config and parser are built on every call. The parser takes its article and

@@ -3,6 +3,7 @@ using ZalsaLio.Core.Services.Edi;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using System.IO.Abstractions;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Edi.Suppliers.Elkedjan.EdiNote
 {
@@ -33,7 +34,7 @@ namespace ZalsaLio.ExternalSync.Edi.Suppliers.Elkedjan.EdiNote
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType == 305; // Elkedjan
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportEdiElkjedjan; // Elkedjan
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

@@ -3,6 +3,7 @@ using ZalsaLio.Core.Services.Edi;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using System.IO.Abstractions;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Edi.Suppliers.LindAb.EdiNote
 {
@@ -34,7 +35,7 @@ namespace ZalsaLio.ExternalSync.Edi.Suppliers.LindAb.EdiNote
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType == 169; // Lind AB
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportEdiLindab; // Lind AB
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
