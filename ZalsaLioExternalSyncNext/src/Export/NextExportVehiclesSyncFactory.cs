@@ -7,6 +7,7 @@ using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.Next.ApiClient;
 using ZalsaLio.ExternalSync.Next.Imports;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Next.Export
 {
@@ -26,7 +27,7 @@ namespace ZalsaLio.ExternalSync.Next.Export
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // This factory handles only configs whose ResourceType is 433.
-            return externalSyncConfig.ResourceType == 433;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ExportNextVehicles;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

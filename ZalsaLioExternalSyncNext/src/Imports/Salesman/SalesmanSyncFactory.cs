@@ -5,6 +5,7 @@ using ZalsaLio.Core.Services.SalesmanImport;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.Next.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Next.Imports.Salesman
 {
@@ -31,7 +32,7 @@ namespace ZalsaLio.ExternalSync.Next.Imports.Salesman
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only this exact ResourceType value selects this factory.
-            return externalSyncConfig.ResourceType == 407;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportNextSalesman;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

@@ -3,6 +3,7 @@ using ZalsaLio.Core.Services.WorkorderImport;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.Next.ApiClient;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Next.Imports.Workorder
 {
@@ -22,7 +23,7 @@ namespace ZalsaLio.ExternalSync.Next.Imports.Workorder
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType == 386;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportNextWorkorder;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
