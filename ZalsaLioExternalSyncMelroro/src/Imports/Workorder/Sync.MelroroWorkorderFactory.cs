@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.WorkorderImport;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.Melroro.ValbeTra;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Melroro.Imports.Workorder
 {
@@ -22,7 +23,7 @@ namespace ZalsaLio.ExternalSync.Melroro.Imports.Workorder
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only resource type 289 is handled here; the comment sync uses 291.
-            return externalSyncConfig.ResourceType == 289;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportRekylWorkorder;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

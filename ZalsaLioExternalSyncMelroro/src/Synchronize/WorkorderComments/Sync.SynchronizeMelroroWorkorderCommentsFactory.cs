@@ -2,6 +2,7 @@ using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Services.Workorder;
 using ZalsaLio.ExternalSync.Melroro.ValbeTra;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Melroro.Synchronize.WorkorderComments
 {
@@ -22,7 +23,7 @@ namespace ZalsaLio.ExternalSync.Melroro.Synchronize.WorkorderComments
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only resource type 291 is handled here; the work-order import uses 289.
-            return externalSyncConfig.ResourceType == 291;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.SyncronizeRekylWorkorderComments;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

@@ -3,6 +3,7 @@ using ZalsaLio.Core.Services.Workorder;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.Melroro.ValbeTra;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Melroro.Synchronize.WorkorderFiles
 {
@@ -23,7 +24,7 @@ namespace ZalsaLio.ExternalSync.Melroro.Synchronize.WorkorderFiles
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType == 293;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportRekylWorkorderFiles;
         }
 
         /// <summary>
