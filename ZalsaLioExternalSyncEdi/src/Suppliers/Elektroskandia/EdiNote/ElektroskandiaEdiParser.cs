@@ -26,10 +26,10 @@ namespace ZalsaLio.ExternalSync.Edi.Suppliers.Elektroskandia.EdiNote
                 .Replace("\n", string.Empty)
                 .Replace("\r", string.Empty);
 
-            if (!TryParseInputToXml(trimmedInput, out var ddoc)) return false;
+            if (!TryParseInputToXml(trimmedInput, out var xmlDoc)) return false;
 
-            var header = ddoc.GetElementsByTagName("Header")[0];
-            var lines = ddoc.GetElementsByTagName("OrderRows").Cast<XmlNode>();
+            var header = xmlDoc.GetElementsByTagName("Header")[0];
+            var lines = xmlDoc.GetElementsByTagName("OrderRows").Cast<XmlNode>();
 
             if (header == null || lines.ToList().Count<XmlNode>() < 1)
                 return false;
@@ -62,30 +62,30 @@ namespace ZalsaLio.ExternalSync.Edi.Suppliers.Elektroskandia.EdiNote
         {
             // A missing or unparsable Price gives 0, which the warning below reports. Discount is
             // never set on these lines.
-            var pris = line["Price"]?.InnerText is string priceText
+            var price = line["Price"]?.InnerText is string priceText
                ? EdiStringToDecimal.ParseCultureIndependentDecimal(priceText, decimal.Zero)
                : decimal.Zero;
 
-            var temp = new EdiLine
+            var ediLine = new EdiLine
             {
                 ArticleNo = line["SellerArticleNumber"]?.InnerText,
                 Name = line["SellerArticleDescription"]?.InnerText,
-                PriceBuy = Math.Abs(pris),
+                PriceBuy = Math.Abs(price),
                 Quantity = line["DeliveryPlan"]?["Quantity"]?.InnerText is string quantityText
                 ? EdiStringToDecimal.ParseCultureIndependentDecimal(quantityText, decimal.Zero)
                 : decimal.Zero,
                 Unit = line["UnitCode"]?.InnerText
             };
 
-            var artNo = temp.ArticleNo;
-            var quantity = temp.Quantity;
+            var artNo = ediLine.ArticleNo;
+            var quantity = ediLine.Quantity;
 
-            if (pris == decimal.Zero || quantity == decimal.Zero)
+            if (price == decimal.Zero || quantity == decimal.Zero)
             {
-                _logger.LogWarning("Parsed value for Elektroskandia is 0 indicating the value was not able to parse to decimal, ArticleNo {artNo} Quantity {quantity} PriceBuy {priceBuy}", artNo, quantity, pris);
+                _logger.LogWarning("Parsed value for Elektroskandia is 0 indicating the value was not able to parse to decimal, ArticleNo {artNo} Quantity {quantity} PriceBuy {priceBuy}", artNo, quantity, price);
             }
 
-            return temp;
+            return ediLine;
         }
 
         private bool TryParseInputToXml(string xml, out XmlDocument doc)

@@ -29,10 +29,10 @@ namespace ZalsaLio.ExternalSync.Edi.Suppliers.Elkedjan.EdiNote
                 .Replace("\n", string.Empty)
                 .Replace("\r", string.Empty);
 
-            if (!TryParseInputToXml(trimmedInput, out var ddoc)) return false;
+            if (!TryParseInputToXml(trimmedInput, out var xmlDoc)) return false;
 
-            var header = ddoc.GetElementsByTagName("Header")[0];
-            var lines = ddoc.GetElementsByTagName("OrderRows").Cast<XmlNode>();
+            var header = xmlDoc.GetElementsByTagName("Header")[0];
+            var lines = xmlDoc.GetElementsByTagName("OrderRows").Cast<XmlNode>();
 
             if (header == null || lines.ToList().Count < 1)
                 return false;
@@ -58,41 +58,41 @@ namespace ZalsaLio.ExternalSync.Edi.Suppliers.Elkedjan.EdiNote
 
         private EdiLine CreateEdiLines(XmlNode line)
         {
-            // Discount1 is a percentage. With Price 200 and Discount1 25, tot is 200 * (25 / 100)
-            // = 50 and pris is 150.
-            var main = 100;
+            // Discount1 is a percentage. With Price 200 and Discount1 25, discountAmount is
+            // 200 * (25 / 100) = 50 and price is 150.
+            var percentBase = 100;
 
-            var tot = 
+            var discountAmount = 
                 line["Price"]?.InnerText.ToDecimal()
-                * (line["Discount1"]?.InnerText?.ToDecimal() / main);
+                * (line["Discount1"]?.InnerText?.ToDecimal() / percentBase);
 
-            // If Price or Discount1 is missing, the nullable arithmetic gives null and pris falls
+            // If Price or Discount1 is missing, the nullable arithmetic gives null and price falls
             // back to 0.
-            var pris =
+            var price =
                 (line["Price"]?.InnerText.ToDecimal()
-                - tot) ?? decimal.Zero;
+                - discountAmount) ?? decimal.Zero;
 
             // A negative net price is stored as a positive PriceBuy.
-            var temp = new EdiLine
+            var ediLine = new EdiLine
             {
                 ArticleNo = line["SellerArticleNumber"]?.InnerText,
                 Discount = line["Discount1"]?.InnerText?.ToDecimal(),
                 Name = line["SellerArticleDescription"]?.InnerText,
-                PriceBuy = Math.Abs(pris),
+                PriceBuy = Math.Abs(price),
                 Quantity = line["DeliveryPlan"]?["Quantity"]?.InnerText.ToDecimal() ?? 0,
                 Unit = line["UnitCode"]?.InnerText
             };
 
-            var artNo = temp.ArticleNo;
-            var quantity = temp.Quantity;
+            var artNo = ediLine.ArticleNo;
+            var quantity = ediLine.Quantity;
 
             // A zero price or quantity is only logged. The line is still returned and imported.
-            if (pris == decimal.Zero || quantity == decimal.Zero)
+            if (price == decimal.Zero || quantity == decimal.Zero)
             {
-                _logger.LogWarning("Parsed value for Elkedjan is 0 indicating the value was not able to parse to decimal, ArticleNo {artNo} Quantity {quantity} PriceBuy {priceBuy}", artNo, quantity, pris);
+                _logger.LogWarning("Parsed value for Elkedjan is 0 indicating the value was not able to parse to decimal, ArticleNo {artNo} Quantity {quantity} PriceBuy {priceBuy}", artNo, quantity, price);
             }
 
-            return temp;
+            return ediLine;
         }
 
         /// <summary>
