@@ -61,8 +61,8 @@ public class BevegoEdiParser : IEdiParser
 
         // A missing PRI+AAA or QTY+21 value falls back to 0.
         var price = line.Find("PRI+AAA")?.Segment(1)?.Value(0)?.ParseCultureIndependentDecimal(DEFAULT_VALUE) ?? DEFAULT_VALUE;
-        var aquired = line.Find("QTY+21");
-        var quantity = aquired?.Segment(1)?.Value(0)?.ParseCultureIndependentDecimal(DEFAULT_VALUE) ?? DEFAULT_VALUE;
+        var quantitySegment = line.Find("QTY+21");
+        var quantity = quantitySegment?.Segment(1)?.Value(0)?.ParseCultureIndependentDecimal(DEFAULT_VALUE) ?? DEFAULT_VALUE;
 
         // PriceBuy keeps only the magnitude, so -12.50 is stored as 12.50. The warning below still
         // tests the raw price.
@@ -72,7 +72,7 @@ public class BevegoEdiParser : IEdiParser
             Name = line.Find("IMD+F")?.Segment(3)?.Value(0),
             PriceBuy = Math.Abs(price),
             Quantity = quantity,
-            Unit = aquired?.Segment(2)?.Value(0) ?? string.Empty
+            Unit = quantitySegment?.Segment(2)?.Value(0) ?? string.Empty
         };
 
         var articleNumber = ediLine.ArticleNo;
