@@ -20,6 +20,6 @@ namespace ZalsaLio.ExternalSync.BL.Import.Accounts
         /// <summary>
         /// Null on resync; otherwise the stored Sync value.
         /// </summary>
-        public System.DateTime? FetchFrom => !Resync ? _config.Sync : ((System.DateTime?) null);
+        public System.DateTime? FetchFrom => !Resync ? _config.Sync : null;
     }
 }

@@ -21,6 +21,6 @@ namespace ZalsaLio.ExternalSync.BL.Import.CostBearers
         /// <summary>
         /// Null on resync; otherwise the stored Sync value.
         /// </summary>
-        public DateTime? FetchFrom => !Resync ? _config.Sync : ((DateTime?) null);
+        public DateTime? FetchFrom => !Resync ? _config.Sync : null;
     }
 }
