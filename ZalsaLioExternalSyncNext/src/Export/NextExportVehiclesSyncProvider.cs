@@ -325,8 +325,7 @@ namespace ZalsaLio.ExternalSync.Next.Export
                     if(ex.Data != null && ex.Data.Count > 0)
                     {
                         var options = new JsonSerializerOptions { WriteIndented = true };
-                        var str = JsonSerializer.Serialize(ex.Data, options);
-                        _sb.AppendLine($"{str}");
+                        _sb.AppendLine(JsonSerializer.Serialize(ex.Data, options));
                     }
                 }
             }
