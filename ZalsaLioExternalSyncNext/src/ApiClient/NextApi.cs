@@ -469,7 +469,7 @@ namespace ZalsaLio.ExternalSync.Next.ApiClient
             return GetPaginatedNextData<NextProjectStatus>("/status/project/", filters);
         }
 
-        #region helper MEthods
+        #region helper methods
         (string key, string value) FetchFromFilter(DateTime fetchFrom)
             => ("changed__ge", $"\"{fetchFrom:yyyy-MM-dd HH:mm:ss}\"");
         (string key, string value) IdInFilter(IEnumerable<int> ids)
