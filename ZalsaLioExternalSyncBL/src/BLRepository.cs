@@ -93,14 +93,12 @@ namespace ZalsaLio.ExternalSync.BL
         /// </summary>
         public PutProjectResponseItem UpdateProject(PutProjectRequestItem project)
         {
-            var response = ClientSession.ProjectStore.Put(project);
-            return response.Result;
+            return ClientSession.ProjectStore.Put(project).Result;
         }
 
         public PostProjectResponseItem PostProject(PostProjectRequestItem project)
         {
-            var response = ClientSession.ProjectStore.Post(project);
-            return response.Result;
+            return ClientSession.ProjectStore.Post(project).Result;
         }
 
         /// <summary>
@@ -109,44 +107,37 @@ namespace ZalsaLio.ExternalSync.BL
         /// </summary>
         public PostDocumentResponseItem PostDocument(byte[] document, string name, string fileName)
         {
-            var result = ClientSession.DocumentStore.Post(document,name,fileName);
-            return result.GetAwaiter().GetResult();
+            return ClientSession.DocumentStore.Post(document,name,fileName).GetAwaiter().GetResult();
         }
 
         public PutCustomerResponseItem UpdateCustomer(PutCustomerRequestItem customer)
         {
-            var response = ClientSession.CustomerStore.Put(customer);
-            return response.Result;
+            return ClientSession.CustomerStore.Put(customer).Result;
         }
 
         public PostCustomerResponseItem PostCustomer(PostCustomerRequestItem customer)
         {
-            var response = ClientSession.CustomerStore.Post(customer);
-            return response.Result;
+            return ClientSession.CustomerStore.Post(customer).Result;
         }
 
         public PostSupplierResponseItem PostSupplier(PostSupplierRequestItem supplier)
         {
-            var response = ClientSession.SupplierStore.Post(supplier);
-            return response.Result;
+            return ClientSession.SupplierStore.Post(supplier).Result;
         }
 
         public PostOrderResponseItem PostOrder(PostOrderRequestItem order)
         {
-            var response = ClientSession.OrderStore.PostAsync(order);
-            return response.Result;
+            return ClientSession.OrderStore.PostAsync(order).Result;
         }
         
         public PostJournalResponseItem PostJournal(PostJournalRequestItem journal)
         {
-            var response = ClientSession.JournalStore.PostAsync(journal);
-            return response.Result;
+            return ClientSession.JournalStore.PostAsync(journal).Result;
         }
 
         public PostSupplierInvoiceResponseItem PostSupplierInvoice(PostSupplierInvoiceRequestItem supplierInvoice)
         {
-            var response = ClientSession.SupplierInvoiceStore.Post(supplierInvoice);
-            return response.Result;
+            return ClientSession.SupplierInvoiceStore.Post(supplierInvoice).Result;
         }
     }
 }
