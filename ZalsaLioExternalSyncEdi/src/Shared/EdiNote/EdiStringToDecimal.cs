@@ -38,8 +38,7 @@ namespace ZalsaLio.ExternalSync.Edi.Shared.EdiNote
             if (Regex.Match(dec, @"^-?\d+$").Success)
             {
                 // No separators at all, e.g. "-42" -> -42.
-                var ci = CultureInfo.InvariantCulture;
-                if (decimal.TryParse(dec, NumberStyles.AllowLeadingSign, ci, out decimal decimalValue))
+                if (decimal.TryParse(dec, NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, out decimal decimalValue))
                 {
                     return decimalValue;
                 }
