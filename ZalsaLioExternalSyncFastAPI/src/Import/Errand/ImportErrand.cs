@@ -15,20 +15,20 @@ namespace ZalsaLio.ExternalSync.FastAPI.Import.Errand
     {
         private readonly IFastApiClient _fastApiClient;
         private readonly IValbeTraClient _valbeTraClient;
-        private readonly ImportErrandConfig _importCaseConfig;
+        private readonly ImportErrandConfig _importErrandConfig;
         
-        public ImportErrand(IFastApiClient fastApiClient, IValbeTraClient valbeTraClient, ImportErrandConfig importCaseConfig)
+        public ImportErrand(IFastApiClient fastApiClient, IValbeTraClient valbeTraClient, ImportErrandConfig importErrandConfig)
         {
             _fastApiClient = fastApiClient;
             _valbeTraClient = valbeTraClient;
-            _importCaseConfig = importCaseConfig;
+            _importErrandConfig = importErrandConfig;
         }
 
         #pragma warning disable 618
         public override IExternalSyncResult Run()
         {
             var errands = _fastApiClient
-                .GetErrandsAsync(_importCaseConfig.FetchFrom)
+                .GetErrandsAsync(_importErrandConfig.FetchFrom)
                 .GetAwaiter()
                 .GetResult()
                 .ToList();
@@ -50,9 +50,9 @@ namespace ZalsaLio.ExternalSync.FastAPI.Import.Errand
                 _valbeTraClient.Workorder.Commands.ImportAsync(new ImportWorkorderCommand
                 {
                     Data = new ImportErrandData(errand, property),
-                    CompanyId = _importCaseConfig.CompanyId,
-                    DefaultProject = _importCaseConfig.DefaultProject,
-                    ExternalSystem = _importCaseConfig.SystemName,
+                    CompanyId = _importErrandConfig.CompanyId,
+                    DefaultProject = _importErrandConfig.DefaultProject,
+                    ExternalSystem = _importErrandConfig.SystemName,
                     UpdateIfExists = false,
                     ExistingProjectRequired = true
                 }).GetAwaiter().GetResult();

@@ -17,13 +17,13 @@ namespace ZalsaLio.ExternalSync.FastAPI.Import.Order
     {
         private readonly IFastApiClient _fastApiClient;
         private readonly IValbeTraClient _valbeTraClient;
-        private readonly ImportOrderConfig _importCaseConfig;
+        private readonly ImportOrderConfig _importOrderConfig;
         
-        public ImportOrder(IFastApiClient fastApiClient, IValbeTraClient valbeTraClient, ImportOrderConfig importCaseConfig)
+        public ImportOrder(IFastApiClient fastApiClient, IValbeTraClient valbeTraClient, ImportOrderConfig importOrderConfig)
         {
             _fastApiClient = fastApiClient;
             _valbeTraClient = valbeTraClient;
-            _importCaseConfig = importCaseConfig;
+            _importOrderConfig = importOrderConfig;
         }
         
         #pragma warning disable 618
@@ -34,7 +34,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Import.Order
         public override IExternalSyncResult Run()
         {
             var orders = _fastApiClient
-                .GetOrdersAsync(_importCaseConfig.FetchFrom)
+                .GetOrdersAsync(_importOrderConfig.FetchFrom)
                 .GetAwaiter()
                 .GetResult()
                 .ToList();
@@ -61,11 +61,11 @@ namespace ZalsaLio.ExternalSync.FastAPI.Import.Order
         {
             // Orders lacking a contractor name are imported even with a filter set; only a
             // non-empty, case-sensitively different name is skipped.
-            if (!string.IsNullOrEmpty(_importCaseConfig.OrderContractorActorFullNameFilter))
+            if (!string.IsNullOrEmpty(_importOrderConfig.OrderContractorActorFullNameFilter))
             {
                 var orderCompanyActorFullName = order.Fi2OrderContractor?.Fi2ActorPartner?.Fi2PartFullname ?? string.Empty;
 
-                if (!string.IsNullOrEmpty(orderCompanyActorFullName) && orderCompanyActorFullName != _importCaseConfig.OrderContractorActorFullNameFilter)
+                if (!string.IsNullOrEmpty(orderCompanyActorFullName) && orderCompanyActorFullName != _importOrderConfig.OrderContractorActorFullNameFilter)
                 {
                     return false;
                 }
@@ -92,10 +92,10 @@ namespace ZalsaLio.ExternalSync.FastAPI.Import.Order
             var importResult = await _valbeTraClient.Workorder.Commands.ImportAsync(new ImportWorkorderCommand
             {
                 Data = new ImportOrderData(order, property, fi2Case, fi2Space, fi2SpatiSystem),
-                CompanyId = _importCaseConfig.CompanyId,
-                DefaultProject = _importCaseConfig.DefaultProject,
-                ExternalSystem = _importCaseConfig.SystemName,
-                UpdateIfExists = _importCaseConfig.UpdateIfExists,
+                CompanyId = _importOrderConfig.CompanyId,
+                DefaultProject = _importOrderConfig.DefaultProject,
+                ExternalSystem = _importOrderConfig.SystemName,
+                UpdateIfExists = _importOrderConfig.UpdateIfExists,
                 ExistingProjectRequired = true
             });
 
@@ -105,7 +105,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Import.Order
                 return false;
             }
 
-            if (_importCaseConfig.WriteBackWorkorderId)
+            if (_importOrderConfig.WriteBackWorkorderId)
             {
                 order.SetComment(importResult.Data.Id.ToString());
                 await _fastApiClient.Update(order);

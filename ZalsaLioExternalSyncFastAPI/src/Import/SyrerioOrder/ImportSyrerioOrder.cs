@@ -19,14 +19,14 @@ namespace ZalsaLio.ExternalSync.FastAPI.Import.SyrerioOrder
         private readonly IFastApiClient _fastApiClient;
         private readonly IValbeTraClient _valbeTraClient;
         private readonly ISyrerioDbAccessApiClient _syrerioDbAccessApiClient;
-        private readonly ImportSyrerioOrderConfig _importSyrerioCaseConfig;
+        private readonly ImportSyrerioOrderConfig _importSyrerioOrderConfig;
         
-        public ImportSyrerioOrder(IFastApiClient fastApiClient, IValbeTraClient valbeTraClient, ISyrerioDbAccessApiClient syrerioDbAccessApiClient, ImportSyrerioOrderConfig importSyrerioCaseConfig)
+        public ImportSyrerioOrder(IFastApiClient fastApiClient, IValbeTraClient valbeTraClient, ISyrerioDbAccessApiClient syrerioDbAccessApiClient, ImportSyrerioOrderConfig importSyrerioOrderConfig)
         {
             _fastApiClient = fastApiClient;
             _valbeTraClient = valbeTraClient;
             _syrerioDbAccessApiClient = syrerioDbAccessApiClient;
-            _importSyrerioCaseConfig = importSyrerioCaseConfig;
+            _importSyrerioOrderConfig = importSyrerioOrderConfig;
         }
         
         #pragma warning disable 618
@@ -37,7 +37,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Import.SyrerioOrder
         public override IExternalSyncResult Run()
         {
             var orders = _fastApiClient
-                .GetOrdersAsync(_importSyrerioCaseConfig.FetchFrom)
+                .GetOrdersAsync(_importSyrerioOrderConfig.FetchFrom)
                 .GetAwaiter()
                 .GetResult()
                 .ToList();
@@ -64,12 +64,12 @@ namespace ZalsaLio.ExternalSync.FastAPI.Import.SyrerioOrder
         {
             // A set filter skips only orders whose contractor name is non-empty and differs
             // case-sensitively: filter "Nord" skips "nord" but keeps orders without a contractor.
-            if (!string.IsNullOrEmpty(_importSyrerioCaseConfig.OrderContractorActorFullNameFilter))
+            if (!string.IsNullOrEmpty(_importSyrerioOrderConfig.OrderContractorActorFullNameFilter))
             {
                 var orderCompanyActorFullName = order.Fi2OrderContractor?.Fi2ActorPartner?.Fi2PartFullname ?? string.Empty;
 
                 if (!string.IsNullOrEmpty(orderCompanyActorFullName) &&
-                    orderCompanyActorFullName != _importSyrerioCaseConfig.OrderContractorActorFullNameFilter)
+                    orderCompanyActorFullName != _importSyrerioOrderConfig.OrderContractorActorFullNameFilter)
                 {
                     return false;
                 }
@@ -99,10 +99,10 @@ namespace ZalsaLio.ExternalSync.FastAPI.Import.SyrerioOrder
             var importResult = await _valbeTraClient.Workorder.Commands.ImportAsync(new ImportWorkorderCommand
             {
                 Data = new ImportSyrerioOrderData(order, property, fi2Case, fi2Space, fi2SpatiSystem, errorReport),
-                CompanyId = _importSyrerioCaseConfig.CompanyId,
-                DefaultProject = _importSyrerioCaseConfig.DefaultProject,
-                ExternalSystem = _importSyrerioCaseConfig.SystemName,
-                UpdateIfExists = _importSyrerioCaseConfig.UpdateIfExists,
+                CompanyId = _importSyrerioOrderConfig.CompanyId,
+                DefaultProject = _importSyrerioOrderConfig.DefaultProject,
+                ExternalSystem = _importSyrerioOrderConfig.SystemName,
+                UpdateIfExists = _importSyrerioOrderConfig.UpdateIfExists,
                 ExistingProjectRequired = true
             });
 
@@ -112,7 +112,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Import.SyrerioOrder
                 return false;
             }
 
-            if (_importSyrerioCaseConfig.WriteBackWorkorderId)
+            if (_importSyrerioOrderConfig.WriteBackWorkorderId)
             {
                 order.SetComment(importResult.Data.Id.ToString());
                 await _fastApiClient.Update(order);
