@@ -13,7 +13,7 @@ using ZalsaLio.Infrastructure.ExternalSync;
 
 namespace ZalsaLio.Core.SharedKernel.Tests
 {
-    /// <summary>The service over 028's repository, against the database README's test command starts.</summary>
+    /// <summary>The service over ZalsaLioInfrastructure's repository, against the database README's test command starts.</summary>
     public class ExternalSyncServiceTests
     {
         readonly ExternalSyncService _service = new(new ExternalSyncRepository(new SystemOptions { DatabaseConnectionString = Db.Dsn }));

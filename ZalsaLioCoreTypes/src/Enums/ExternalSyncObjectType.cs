@@ -22,10 +22,10 @@ namespace ZalsaLio.Core.Types.Enums
         StandardCost = SupplierInvoice,
         SUPPLIER = Supplier,
         SupplierCreate = Supplier,
-        // 056 compares these two with ExternalSyncConfig.ResourceType: ExternalSyncType numbers.
+        // ZalsaLioExternalSyncVismaEEkonom compares these two with ExternalSyncConfig.ResourceType: ExternalSyncType numbers.
         Account = 278, // ImportVismaeEkonomiV2Accounts
         Export = 281, // ExportVismaeEkonomiV2
-        // Nothing names a number for these; 11 and 12 are kept by 028 and so left alone.
+        // Nothing names a number for these; 11 and 12 are kept by ZalsaLioInfrastructure and so left alone.
         TimeReport_VehicleImportedVoucher = 25,
         ArticleWrite = 26,
         CustomerWrite = 27,

@@ -5,7 +5,7 @@ namespace ZalsaLio.Core.Types.Enums
         Inactive = 0,
         Active = 1,
         Resync = 2,
-        ManualSync = Resync, // 016 reads it as a resync
-        ReportedToNext = Resync, // 068 restarts from Created on it
+        ManualSync = Resync, // ZalsaLioExternalSyncBL reads it as a resync
+        ReportedToNext = Resync, // ZalsaLioExternalSyncEstatelogs restarts from Created on it
     }
 }

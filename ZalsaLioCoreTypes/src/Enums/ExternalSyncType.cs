@@ -480,7 +480,7 @@ public enum ExternalSyncType
 	ExportMelroroTimereports = ExportRekylTimeReports,
 	UpdateServiceRequestStatus = UpdateEstatelogsServiceRequests,
 
-	// 024 HttpInvokeSync names these; nothing gives their numbers, so they take 447 onwards.
+	// ZalsaLioInvokeSync's HttpInvokeSync names these; nothing gives their numbers, so they take 447 onwards.
 	VatanSoftItem = 447,
 	VatanSoftWarehouseEntry = 448,
 	VatanSoftCurrentAccount = 449,

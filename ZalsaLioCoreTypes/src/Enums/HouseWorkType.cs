@@ -33,7 +33,7 @@ public enum HouseWorkType
 	STORAGESELFPRODUCEDELECTRICTY = 22,
 	CHARGINGSTATIONELECTRICVEHICLE = 23,
 
-	// Visma eEkonomi names (056).
+	// Visma eEkonomi names (ZalsaLioExternalSyncVismaEEkonom).
 	RutBabySitt = BabySitting,
 	RotConstructionWork = Construction,
 	RotElectricalWork = Electrical,

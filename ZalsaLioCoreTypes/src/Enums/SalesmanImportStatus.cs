@@ -10,8 +10,8 @@ public enum SalesmanImportStatus
 	Skipped = 2,
 	Created = Added,
 	Inserted = Added,
-	Success = Added, // 012 grants access groups on it, as 009 does for Inserted
+	Success = Added, // ZalsaLioExternalSyncNext grants access groups on it, as ZalsaLioExternalSyncHantverksdat does for Inserted
 	Updated = Modified,
-	Failure = Skipped, // 028 returns it for a skipped user
+	Failure = Skipped, // ZalsaLioInfrastructure returns it for a skipped user
 	Failed = Skipped,
 }

@@ -16,7 +16,7 @@ public enum SupplierInvoiceStatus
 	Verifiering = 8,
 	Verified = 9,
 	OCR = 10,
-	// Other names callers use. 062 SetStatus stamps time_statusN for each; the VB code keeps
+	// Other names callers use. ZalsaLioEntityFramework's SetStatus stamps time_statusN for each; the VB code keeps
 	// int_status N with time_statusN, so each takes the number of its column.
 	ManareViewOcrSent = Locked,
 	None = Locked,
@@ -27,7 +27,7 @@ public enum SupplierInvoiceStatus
 	Completed = ArrivalRegistered,
 	Saved = ArrivalRegistered,
 	WaitingForWO = DefinitiveBooked,
-	Finalized = DefinitiveBooked, // 002 treats the text "3" as finalized
+	Finalized = DefinitiveBooked, // ZalsaLioExternalSyncVismaNet treats the text "3" as finalized
 	InProgress = Canceled,
 	Cancelled = Canceled,
 	Approved = Waiting,

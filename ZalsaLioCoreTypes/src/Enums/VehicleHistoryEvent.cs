@@ -16,5 +16,5 @@ public enum VehicleHistoryEvent
 	Created = RegisteredInRekyl,
 	ApprovedForTraffic = Approved,
 	InspectionHasFailed = Failed,
-	InspectionHasRedTag = UsageForbidden // 017 logs a usage ban for it
+	InspectionHasRedTag = UsageForbidden // ZalsaLioServices logs a usage ban for it
 }

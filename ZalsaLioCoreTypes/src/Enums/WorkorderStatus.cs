@@ -15,15 +15,15 @@ public enum WorkorderStatus
 	New = 6,
 	Undefined = 99,
 	// Other names callers use. Values 7 and up are new: no caller, SQL or column names one.
-	Planned = Ongoing, // 062 stamps time_status0, the column 049 reads as the first Ongoing time
-	Created = Ongoing, // 006 exports 0 and 1 (as in progress) besides 2 and 5; 009 takes it as not yet invoiced
+	Planned = Ongoing, // ZalsaLioEntityFramework stamps time_status0, the column ZalsaLioExternalSyncMelroro reads as the first Ongoing time
+	Created = Ongoing, // ZalsaLioExternalSyncIAuditor exports 0 and 1 (as in progress) besides 2 and 5; ZalsaLioExternalSyncHantverksdat takes it as not yet invoiced
 	NonStarted = Planned,
 	AwaitingPlanning = Planned,
 	ChangePending = Planned,
 	InProgress = Ongoing,
 	Paused = OnHold,
-	Started = OnHold, // 062 stamps time_status1 for it
-	GoingOn = OnHold, // 049 sends the pause command for it
+	Started = OnHold, // ZalsaLioEntityFramework stamps time_status1 for it
+	GoingOn = OnHold, // ZalsaLioExternalSyncMelroro sends the pause command for it
 	Finished = Completed,
 	HasBeenCompleted = Completed,
 	ConfirmedCompleted = Completed,

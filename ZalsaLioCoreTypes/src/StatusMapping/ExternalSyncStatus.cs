@@ -1,7 +1,7 @@
 namespace ZalsaLio.Core.Types.StatusMapping
 {
 	/// <summary>
-	/// The work order statuses 004 (TelvaVio) reports back: 2 to 5, the ones its API maps
+	/// The work order statuses ZalsaLioExternalSyncTelvaVio reports back: 2 to 5, the ones its API maps
 	/// (WorkorderStatus Completed, Billing, Invoiced, Canceled).
 	/// </summary>
 	public enum ExternalSyncStatus

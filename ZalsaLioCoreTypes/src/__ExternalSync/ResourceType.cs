@@ -1,8 +1,9 @@
 namespace ZalsaLio.Core.Types.__ExternalSync
 {
 	/// <summary>
-	/// Sync job numbers (int_resourcetype) under the names the VB Fortnox handler (022, as
-	/// __ExternalSync.ResourceType) and the factories in 002, 056 and 058 use. Each number is the one
+	/// Sync job numbers (int_resourcetype) under the names the VB Fortnox handler (TorraNor, as
+	/// __ExternalSync.ResourceType) and the factories in ZalsaLioExternalSyncVismaNet,
+	/// ZalsaLioExternalSyncVismaEEkonom and ZalsaLioExternalSyncSupplierFrau use. Each number is the one
 	/// Enums.ExternalSyncType gives the same job.
 	/// </summary>
 	public enum ResourceType
@@ -24,7 +25,7 @@ namespace ZalsaLio.Core.Types.__ExternalSync
 		Fortnox3ProjectsImport = 80,
 		Fortnox3InvoicePaymentImport = 153,
 		Fortnox3SupplierinvoicePaymentImport = 154,
-		JotDocumentOCR_PDF = 175, // ImportInvoiceFile (022 InvoiceFileIntegration)
+		JotDocumentOCR_PDF = 175, // ImportInvoiceFile (TorraNor's InvoiceFileIntegration)
 		Fortnox3AllVoucherImport = 312,
 		ImportSupplierInvoicePaymentVismaEEkonomi = 279, // ImportVismaeEkonomiV2SupplierInvoicePayment
 		ImportArticleVismaEEkonomi = 284, // ImportVismaeEkonomiV2RekylArticle
