@@ -61,7 +61,7 @@ namespace ZalsaLio.Core.Types.__ExternalSync
 		/// Resync has no storage of its own. It is true only while Status equals 2, so changing
 		/// Status changes it.
 		/// </summary>
-		public bool Resync => Status == 2;
+		public bool Resync => Status == (int)Enums.ExternalSyncStatus.Resync;
 
 		public int? Api { get; set; }
 	}
