@@ -37,7 +37,7 @@ namespace ZalsaLio.EntityFramework
         /// </summary>
         private scheme(Workorder workorder)
         {
-            int_resourcetype = 7;
+            int_resourcetype = (int)Core.Types.Enums.ResourceType.Workorder;
             int_resource = workorder.Id;
             int_deleted = 0;
             // DateTime.Now is read twice, so time_created and time_modified can differ by a few

@@ -28,7 +28,7 @@ namespace ZalsaLio.EntityFramework {
 		/// </summary>
 		private comment(Workorder workorder) {
 			int_reference = workorder.Id;
-			int_type = 8;
+			int_type = (int)Core.Types.Enums.CommentType.Workorder;
 			time_date = DateTime.Now;
 		}
 
