@@ -475,9 +475,9 @@ namespace ZalsaLio.EntityFramework
         /// the two must be kept in step by hand if the initial status changes. Created, Modified
         /// and Status6 each read DateTime.Now separately, so they can differ by a few ticks.
         /// </summary>
-        private Workorder(int? companyIdId)
+        private Workorder(int? companyId)
         {
-            CompanyId = companyIdId;
+            CompanyId = companyId;
             Created = DateTime.Now;
             Status = WorkorderStatus.Registered;
             Modified = DateTime.Now;
