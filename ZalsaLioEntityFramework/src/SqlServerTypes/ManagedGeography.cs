@@ -65,12 +65,12 @@ namespace ZalsaLio.EntityFramework.SqlServerTypes
             void Figure(byte kind, Coordinate[] c) { figures.Add(new KeyValuePair<byte, int>(kind, points.Count)); points.AddRange(c); }
             void Add(Geometry x, int parent)
             {
-                var me = shapes.Count;
+                var shapeIndex = shapes.Count;
                 shapes.Add(Tuple.Create(parent, x.IsEmpty ? -1 : figures.Count, (byte)(x is Point ? 1 : x is LineString ? 2 : x is Polygon ? 3 : x is MultiPoint ? 4 : x is MultiLineString ? 5 : x is MultiPolygon ? 6 : 7)));
                 if (x.IsEmpty) return;
                 if (x is Point || x is LineString) Figure(1, x.Coordinates);
                 else if (x is Polygon p) { Figure(2, p.Shell.Coordinates); foreach (var h in p.Holes) Figure(0, h.Coordinates); }
-                else for (var i = 0; i < x.NumGeometries; i++) Add(x.GetGeometryN(i), me);
+                else for (var i = 0; i < x.NumGeometries; i++) Add(x.GetGeometryN(i), shapeIndex);
             }
             Add(g, -1);
             var ms = new MemoryStream();
