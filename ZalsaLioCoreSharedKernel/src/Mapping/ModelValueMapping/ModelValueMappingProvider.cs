@@ -35,11 +35,11 @@ namespace ZalsaLio.Core.SharedKernel.Mapping.ModelValueMapping
 
             // Only the first default mapping with this property name is used. A null
             // DefaultMappings list counts as no default.
-            var defaultMappming = _mappingProviderModel.DefaultMappings?.FirstOrDefault(x => x.PropertyName == property);
-            if (defaultMappming == null)
+            var defaultMapping = _mappingProviderModel.DefaultMappings?.FirstOrDefault(x => x.PropertyName == property);
+            if (defaultMapping == null)
                 return _modelValueMappingFieldStategy.Create<TFieldType>(typeof(TValue), defaultValue);
 
-            var defaultObject = defaultMappming.DefaultMapping(_mappingProviderModel.Model);
+            var defaultObject = defaultMapping.DefaultMapping(_mappingProviderModel.Model);
             if (defaultObject == null)
                 return _modelValueMappingFieldStategy.Create<TFieldType>(typeof(TValue), defaultValue);
 
@@ -57,11 +57,11 @@ namespace ZalsaLio.Core.SharedKernel.Mapping.ModelValueMapping
             if (TryGetMappedPropertyValueNo(_mappingProviderModel.ExternalSystem, _mappingProviderModel.JsonModel, _mappingProviderModel.Mappings, property, out var result))
                 return _modelValueMappingFieldStategy.Create<int?>(typeof(int?), result);
 
-            var defaultMappming = _mappingProviderModel.DefaultMappings?.FirstOrDefault(x => x.PropertyName == property);
-            if (defaultMappming == null)
+            var defaultMapping = _mappingProviderModel.DefaultMappings?.FirstOrDefault(x => x.PropertyName == property);
+            if (defaultMapping == null)
                 return new UnmappedModelValueMappingField<int?>();
 
-            var defaultObject = defaultMappming.DefaultMapping(_mappingProviderModel.Model);
+            var defaultObject = defaultMapping.DefaultMapping(_mappingProviderModel.Model);
             if (defaultObject == null)
                 return new UnmappedModelValueMappingField<int?>();
 
@@ -73,11 +73,11 @@ namespace ZalsaLio.Core.SharedKernel.Mapping.ModelValueMapping
             if (TryGetMappedModelValue(_mappingProviderModel.ExternalSystem, _mappingProviderModel.JsonModel, _mappingProviderModel.Mappings, property, out var result))
                 return _modelValueMappingFieldStategy.Create<TFieldType>(typeof(string), result);
 
-            var defaultMappming = _mappingProviderModel.DefaultMappings?.FirstOrDefault(x => x.PropertyName == property);
-            if (defaultMappming == null)
+            var defaultMapping = _mappingProviderModel.DefaultMappings?.FirstOrDefault(x => x.PropertyName == property);
+            if (defaultMapping == null)
                 return new UnmappedModelValueMappingField<TFieldType>();
 
-            var defaultObject = defaultMappming.DefaultMapping(_mappingProviderModel.Model);
+            var defaultObject = defaultMapping.DefaultMapping(_mappingProviderModel.Model);
             return defaultObject == null
                 ? (IModelValueMappingField<TFieldType>)new UnmappedModelValueMappingField<TFieldType>()
                 : _modelValueMappingFieldStategy.Create<TFieldType>(defaultObject.GetType(), defaultObject);
@@ -130,10 +130,10 @@ namespace ZalsaLio.Core.SharedKernel.Mapping.ModelValueMapping
             {
                 foreach (var group in mapping.MappingGroups)
                 {
-                    var condtionMatchingMappings = group.Mappings.Where(x => x.Integration.Equals(syncName, StringComparison.OrdinalIgnoreCase))
+                    var conditionMatchingMappings = group.Mappings.Where(x => x.Integration.Equals(syncName, StringComparison.OrdinalIgnoreCase))
                             .ToList();
 
-                    if (condtionMatchingMappings
+                    if (conditionMatchingMappings
                         .FirstOrDefault(x => !string.IsNullOrEmpty(x.Property) &&
                         (x.Value?.Equals(model.SelectToken($"$.{x.Property}")?.ToString(), StringComparison.OrdinalIgnoreCase) ?? false)) != null)
                     {
@@ -184,7 +184,7 @@ namespace ZalsaLio.Core.SharedKernel.Mapping.ModelValueMapping
 
                         return x.Conditions == null ||
                         !x.Conditions.Any() ||
-                        x.Conditions.All(condtion => model.SelectToken($"$.{condtion.Property}")?.ToString() == condtion.Value);
+                        x.Conditions.All(condition => model.SelectToken($"$.{condition.Property}")?.ToString() == condition.Value);
                     });
 
                     if (propertyValueMapping != null)
@@ -254,7 +254,7 @@ namespace ZalsaLio.Core.SharedKernel.Mapping.ModelValueMapping
 
                         return x.Conditions == null ||
                         !x.Conditions.Any() ||
-                        x.Conditions.All(condtion => model.SelectToken($"$.{condtion.Property}")?.ToString() == condtion.Value);
+                        x.Conditions.All(condition => model.SelectToken($"$.{condition.Property}")?.ToString() == condition.Value);
                     });
 
                     if (propertyValueMapping != null)
@@ -297,7 +297,7 @@ namespace ZalsaLio.Core.SharedKernel.Mapping.ModelValueMapping
 
                         return x.Conditions == null ||
                         !x.Conditions.Any() ||
-                        x.Conditions.All(condtion => model.SelectToken($"$.{condtion.Property}")?.ToString() == condtion.Value);
+                        x.Conditions.All(condition => model.SelectToken($"$.{condition.Property}")?.ToString() == condition.Value);
                     });
 
                     if (propertyValueMapping != null)
@@ -339,7 +339,7 @@ namespace ZalsaLio.Core.SharedKernel.Mapping.ModelValueMapping
 
                         return x.Conditions == null ||
                         !x.Conditions.Any() ||
-                        x.Conditions.All(condtion => model.SelectToken($"$.{condtion.Property}")?.ToString() == condtion.Value);
+                        x.Conditions.All(condition => model.SelectToken($"$.{condition.Property}")?.ToString() == condition.Value);
                     }) ?? group.Mappings.FirstOrDefault(x => x.Integration.Equals(syncName, StringComparison.OrdinalIgnoreCase) && x.Default);
 
                     if (propertyValueMapping != null)
