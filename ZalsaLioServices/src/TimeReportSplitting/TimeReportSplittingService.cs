@@ -40,11 +40,11 @@ namespace ZalsaLio.Services.TimeReportSplitting
 
         public IEnumerable<ITargetWorkorderModelResult> GetAllTargetWorkordersForSplitId(int timeReportSplitId)
         {
-            var getAllTargetWorkOrdersForSplitId = _timeReportSplittingRepository.GetAllTargetWorkordersForSplitId(timeReportSplitId);
+            var targetWorkorders = _timeReportSplittingRepository.GetAllTargetWorkordersForSplitId(timeReportSplitId);
 
             // Materialized with ToList so the result can be enumerated repeatedly without creating
             // new wrappers.
-            return getAllTargetWorkOrdersForSplitId.Select(x => new TargetWorkorderModelResult(x)).ToList();
+            return targetWorkorders.Select(x => new TargetWorkorderModelResult(x)).ToList();
         }
 
         public IEnumerable<ITargetWorkorderModelResult> GetTargetWorkorders(ISourceWorkorderModel sourceWorkorder)
@@ -262,11 +262,11 @@ namespace ZalsaLio.Services.TimeReportSplitting
         /// </summary>
         public double GetArticleUnitPrecision(int timeReportLineId)
         {
-            var paramaterString = _timeReportSplittingRepository.GetArticleUnitParameter(timeReportLineId);
+            var parameterString = _timeReportSplittingRepository.GetArticleUnitParameter(timeReportLineId);
             // Captures the value after precision= up to '&', '#' or the end. The \b keeps keys
             // such as 'unitprecision' from matching, and the loop keeps the last occurrence, so
             // 'precision=1&precision=0.5' yields 0.5.
-            var match = Regex.Match(paramaterString, @"\bprecision=([^&#]+)");
+            var match = Regex.Match(parameterString, @"\bprecision=([^&#]+)");
             var precision = String.Empty;
             while (match.Success) {
               precision = match.Groups[1].Value;
@@ -279,7 +279,7 @@ namespace ZalsaLio.Services.TimeReportSplitting
             {
                 double fallbackValue = 0.1;
                 _logger.LogInformation($"Failed to parse unit precision for time report line '{timeReportLineId}'," +
-                                       $" using fallback value: '{fallbackValue}'. Parameter string was: '{paramaterString}'.");
+                                       $" using fallback value: '{fallbackValue}'. Parameter string was: '{parameterString}'.");
                 return fallbackValue;
             }
 
