@@ -405,8 +405,8 @@ Partial Public Class rekylgpsserver
                                           "from holiday with(nolock) " & _
                                           "where time_holidaydate = '" & Left(localstarttime, 10) & "' " & _
                                           ") then 7 else " & Weekday(CDate(localstarttime), FirstDayOfWeek.Monday) & " end" & ") " & _
-                                          "and time_start <= '" & Mid(localstarttime, codecIdFMXXXX12) & "' " & _
-                                          "and time_end >= '" & Mid(localstarttime, codecIdFMXXXX12) & "' " & _
+                                          "and time_start <= '" & Mid(localstarttime, 12) & "' " & _
+                                          "and time_end >= '" & Mid(localstarttime, 12) & "' " & _
                                           "order by gps_schedule.id desc" & _
                                           "), 0" & _
                                           ") end as int_category", cnscalc)).ExecuteReader()
