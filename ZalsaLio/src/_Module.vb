@@ -22,9 +22,9 @@ Partial Public Class rekylgpsserver
                 Serilog.Log.Information("GPS [" & Threading.Thread.CurrentThread.ManagedThreadId & "] connected: " & clientEndPoint.Address.ToString & ": " & clientEndPoint.Port.ToString)
 
                 'unit identified IMEI in class instance
-                Dim messageID As Integer
+                Dim imeiLength As Integer
                 Dim message As String
-                Dim proto As Object = readProtocolType(clientSocket, messageID, message)
+                Dim proto As Object = readProtocolType(clientSocket, imeiLength, message)
 
                 If proto = 1 Then
                     'Quectel
@@ -38,7 +38,7 @@ Partial Public Class rekylgpsserver
                 ElseIf proto = 0 Then
                     'Teltonika
                     'get IMEI from message need get total first
-                    IMEI = readIMEI(clientSocket, messageID)
+                    IMEI = readIMEI(clientSocket, imeiLength)
                     Serilog.Log.Information("GPS [" & Threading.Thread.CurrentThread.ManagedThreadId & "] IMEI " & IMEI)
 
                     'validate IMEI
