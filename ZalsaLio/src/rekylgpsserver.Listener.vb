@@ -159,28 +159,28 @@ Partial Public Class rekylgpsserver
             Throw
         End Try
 
-        Dim date_reader As SqlDataReader = Nothing
+        Dim unit_reader As SqlDataReader = Nothing
         Try
         conn.Open()
 
-        Dim date_query As SqlCommand = New SqlCommand("select top 1 gpsunit.id as int_gpsunit, vehicle.id as int_vehicle, isnull(int_vehicleflags, 0) as int_vehicleflags from gpsunit with(nolock) left join vehicle with(nolock) on vehicle.int_gpsunit = gpsunit.id and vehicle.int_deleted = 0 where str_imei = @imei and gpsunit.int_deleted = 0 order by vehicle.time_gpsinstalled desc", conn)
-        date_query.Parameters.AddWithValue("@imei", If(CStr(IMEI), ""))
-        date_reader = date_query.ExecuteReader()
-        If date_reader.Read() Then
-            Serilog.Log.Information("GPS [" & Thread.CurrentThread.ManagedThreadId & "] IMEI " & IMEI & " gpsunit: " & date_reader.Item("int_gpsunit"))
-            int_gpsunit = CInt(date_reader.Item("int_gpsunit"))
-            If IsDBNull(date_reader.Item("int_vehicle")) Then
+        Dim unit_query As SqlCommand = New SqlCommand("select top 1 gpsunit.id as int_gpsunit, vehicle.id as int_vehicle, isnull(int_vehicleflags, 0) as int_vehicleflags from gpsunit with(nolock) left join vehicle with(nolock) on vehicle.int_gpsunit = gpsunit.id and vehicle.int_deleted = 0 where str_imei = @imei and gpsunit.int_deleted = 0 order by vehicle.time_gpsinstalled desc", conn)
+        unit_query.Parameters.AddWithValue("@imei", If(CStr(IMEI), ""))
+        unit_reader = unit_query.ExecuteReader()
+        If unit_reader.Read() Then
+            Serilog.Log.Information("GPS [" & Thread.CurrentThread.ManagedThreadId & "] IMEI " & IMEI & " gpsunit: " & unit_reader.Item("int_gpsunit"))
+            int_gpsunit = CInt(unit_reader.Item("int_gpsunit"))
+            If IsDBNull(unit_reader.Item("int_vehicle")) Then
                 rVal = 1
             Else
                 rVal = 2
-                Serilog.Log.Information("GPS [" & Thread.CurrentThread.ManagedThreadId & "] IMEI " & IMEI & " vehicle: " & date_reader.Item("int_vehicle"))
-                int_vehicle = CInt(date_reader.Item("int_vehicle"))
-                int_vehicleflags = CInt(date_reader.Item("int_vehicleflags"))
+                Serilog.Log.Information("GPS [" & Thread.CurrentThread.ManagedThreadId & "] IMEI " & IMEI & " vehicle: " & unit_reader.Item("int_vehicle"))
+                int_vehicle = CInt(unit_reader.Item("int_vehicle"))
+                int_vehicleflags = CInt(unit_reader.Item("int_vehicleflags"))
             End If
         End If
         Finally
-        If date_reader IsNot Nothing Then date_reader.Close()
-        date_reader = Nothing
+        If unit_reader IsNot Nothing Then unit_reader.Close()
+        unit_reader = Nothing
 
         conn.Close()
         End Try
