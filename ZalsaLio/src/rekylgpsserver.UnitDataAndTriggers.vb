@@ -154,14 +154,14 @@ Partial Public Class rekylgpsserver
             clientSocket = inClientSocket
             clientSocket.ReceiveTimeout = 30000
             System.Threading.ThreadPool.SetMaxThreads(10000, 10000)
-            Dim workerThreadMaxCount As Integer
-            Dim completionPortThreadMaxCount As Integer
+            Dim availableWorkerThreads As Integer
+            Dim availableCompletionPortThreads As Integer
             System.Threading.ThreadPool.QueueUserWorkItem(AddressOf handleGPS)
             ' GetAvailableThreads returns idle threads, not the maximum, so this logs once fewer
             ' than 700 worker threads are free.
-            Threading.ThreadPool.GetAvailableThreads(workerThreadMaxCount, completionPortThreadMaxCount)
-            If workerThreadMaxCount < 700 Then
-                Log.Information("workerThreads/completionPortThreads: {workerThreads}/{completionPortThreads}", workerThreadMaxCount, completionPortThreadMaxCount)
+            Threading.ThreadPool.GetAvailableThreads(availableWorkerThreads, availableCompletionPortThreads)
+            If availableWorkerThreads < 700 Then
+                Log.Information("workerThreads/completionPortThreads: {workerThreads}/{completionPortThreads}", availableWorkerThreads, availableCompletionPortThreads)
             End If
         End Sub
 
