@@ -155,7 +155,7 @@ Partial Public Class rekylgpsserver
         Try
             conn = New SqlConnection(DSN)
         Catch ex As Exception
-            Serilog.Log.Information("GPS [" & Thread.CurrentThread.ManagedThreadId & "] IMEI " & IMEI & ": ERROR on database connection " & ex.Message.ToString)
+            Serilog.Log.Information("GPS [" & Thread.CurrentThread.ManagedThreadId & "] IMEI " & IMEI & ": ERROR on database connection " & ex.Message)
             Throw
         End Try
 
