@@ -65,7 +65,7 @@ namespace ZalsaLio.Infrastructure.Resources
                                 results.Add(new WorkorderResource
                                 {
                                     ResourceId = workorderResource.ResourceId,
-                                    GeoShapeIdentifier = value.ToString()
+                                    GeoShapeIdentifier = value
                                 });
                             }
                         }
@@ -84,7 +84,7 @@ namespace ZalsaLio.Infrastructure.Resources
                                 results.Add(new ProjectResource
                                 {
                                     ResourceId = projectResource.ResourceId,
-                                    GeoShapeIdentifier = value.ToString()
+                                    GeoShapeIdentifier = value
                                 });
                             }
                         }
@@ -104,7 +104,7 @@ namespace ZalsaLio.Infrastructure.Resources
                                 results.Add(new VehicleResource
                                 {
                                     ResourceId = vehicleResource.ResourceId,
-                                    GeoShapeIdentifier = value.ToString()
+                                    GeoShapeIdentifier = value
                                 });
                             }
                         }
