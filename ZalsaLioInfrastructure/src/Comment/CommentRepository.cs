@@ -3,6 +3,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using ZalsaLio.Core.SharedKernel.Configuration;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.EntityFramework;
 
 namespace ZalsaLio.Infrastructure.Comment
@@ -77,8 +78,8 @@ namespace ZalsaLio.Infrastructure.Comment
                         join author in context.salesman on comment.int_salesman equals (int?)author.id into authors
                         from author in authors.DefaultIfEmpty()
                         where commentsNotNotified.Contains(comment.id)
-                              && workorderScheme.int_resourcetype == 7 && workorderScheme.time_start == null && workorderScheme.time_end == null && workorderScheme.int_deleted != 1
-                              && resourceScheme.int_resourcetype == 0 && resourceScheme.int_deleted != 1
+                              && workorderScheme.int_resourcetype == (int)ResourceType.Workorder && workorderScheme.time_start == null && workorderScheme.time_end == null && workorderScheme.int_deleted != 1
+                              && resourceScheme.int_resourcetype == (int)ResourceType.Salesman && resourceScheme.int_deleted != 1
                         select new CommentToNotifyDTOResult
                         {
                             Id = comment.id, Comment = comment.str_comment, WorkorderId = workorder.Id, WorkingSite = workorder.WorkingSite,

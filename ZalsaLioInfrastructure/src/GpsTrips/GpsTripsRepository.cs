@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using ZalsaLio.Core.Infrastructure.GpsTrips;
 using ZalsaLio.Core.SharedKernel.Configuration;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.EntityFramework;
 
 namespace ZalsaLio.Infrastructure.GpsTrips
@@ -30,7 +31,7 @@ namespace ZalsaLio.Infrastructure.GpsTrips
                         from driver in drivers.DefaultIfEmpty()
                         join workorder in dbContext.Workorder on trip.int_workorder equals (int?)workorder.Id into workorders
                         from workorder in workorders.DefaultIfEmpty()
-                        where trip.int_resourcetype == 5 && vehicle.int_company == companyId && trip.time_modified >= fetchFrom
+                        where trip.int_resourcetype == (int)ResourceType.Vehicle && vehicle.int_company == companyId && trip.time_modified >= fetchFrom
                         orderby trip.time_start
                         select new GpsTripModel
                         {
