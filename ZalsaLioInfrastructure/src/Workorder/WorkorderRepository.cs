@@ -617,7 +617,7 @@ namespace ZalsaLio.Infrastructure.Workorder
                         join workorder in db.Workorder on comment.int_reference equals (int?)workorder.Id
                         join salesman in db.salesman on comment.int_salesman equals (int?)salesman.id into salesmen
                         from salesman in salesmen.DefaultIfEmpty()
-                        where comment.int_type == 8 && comment.int_system != 1 && !comment.bit_deleted &&
+                        where comment.int_type == (int)CommentType.Workorder && comment.int_system != 1 && !comment.bit_deleted &&
                               workorder.CompanyId == dto.CompanyId && workorder.ExternalSystem == dto.ExternalSystem &&
                               (dto.FetchFrom == null || comment.time_date > dto.FetchFrom)
                         orderby comment.time_date
@@ -642,7 +642,7 @@ namespace ZalsaLio.Infrastructure.Workorder
                         join workorder in db.Workorder on comment.int_reference equals (int?)workorder.Id
                         join salesman in db.salesman on comment.int_salesman equals (int?)salesman.id into salesmen
                         from salesman in salesmen.DefaultIfEmpty()
-                        where comment.int_reference == id && comment.int_type == 8 && comment.int_system == 1 && !comment.bit_deleted
+                        where comment.int_reference == id && comment.int_type == (int)CommentType.Workorder && comment.int_system == 1 && !comment.bit_deleted
                         orderby comment.time_date descending, comment.id descending
                         select new ExternalWorkorderCommentUpdatesDtoResult
                         {
