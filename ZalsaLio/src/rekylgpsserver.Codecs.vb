@@ -353,13 +353,13 @@ Partial Public Class rekylgpsserver
                         End If
 
                         Dim str_tempRFID As String = ""
-                        Dim str_tempRFID2 As String = ""
+                        Dim str_reversedRFID As String = ""
                         ' Eight bytes per value. The second hex string holds the bytes in reverse
                         ' order of arrival.
                         For loop_count3 As Integer = 0 To 7
                             Dim int_tempbyte As Integer = readByteInteger(socket)
                             str_tempRFID &= Right("0" & Hex(int_tempbyte), 2)
-                            str_tempRFID2 = Right("0" & Hex(int_tempbyte), 2) & str_tempRFID2
+                            str_reversedRFID = Right("0" & Hex(int_tempbyte), 2) & str_reversedRFID
                             ulong_tempRFID += int_tempbyte * 2 ^ (7 - loop_count3)
                         Next
 
@@ -368,36 +368,36 @@ Partial Public Class rekylgpsserver
                             Case 78, 207
                                 ' An all-zero value means no tag is present, so no lookup or
                                 ' notice happens.
-                                If str_tempRFID2 <> "0000000000000000" Then
+                                If str_reversedRFID <> "0000000000000000" Then
                                     ' Drops the first two hex digits and converts the next twelve
                                     ' to decimal, padded to 14 digits. Bytes 01 2C 00 00 00 00 00
                                     ' 00 reverse to 0000000000002C01, whose digits 3 to 14 give 44
                                     ' and the tag 00000000000044.
-                                    str_gps_tag = Right("00000000000000" & CStr(Convert.ToInt64(Mid(str_tempRFID2, 3, 12), 16)), 14)
+                                    str_gps_tag = Right("00000000000000" & CStr(Convert.ToInt64(Mid(str_reversedRFID, 3, 12), 16)), 14)
                                     sqlconnection.Open()
                                     Try
                                     ' A salesman matches on either the reversed hex string or the
                                     ' last nine digits of the decimal form.
-                                    Dim sqlcommand11 As New SqlCommand("select top 1 id from salesman with(nolock) where str_badge = @badge or right(str_badge, " & 9 & ") = @badgedec", sqlconnection)
-                                    sqlcommand11.Parameters.AddWithValue("@badge", str_tempRFID2)
-                                    sqlcommand11.Parameters.AddWithValue("@badgedec", Right(str_gps_tag, 9))
-                                    Dim sqlreader11 As SqlDataReader = sqlcommand11.ExecuteReader()
-                                    If sqlreader11.Read Then
-                                        int_gps_salesman = sqlreader11("id")
-                                        sqlreader11.Close()
+                                    Dim sqlcommand_tag As New SqlCommand("select top 1 id from salesman with(nolock) where str_badge = @badge or right(str_badge, " & 9 & ") = @badgedec", sqlconnection)
+                                    sqlcommand_tag.Parameters.AddWithValue("@badge", str_reversedRFID)
+                                    sqlcommand_tag.Parameters.AddWithValue("@badgedec", Right(str_gps_tag, 9))
+                                    Dim sqlreader_tag As SqlDataReader = sqlcommand_tag.ExecuteReader()
+                                    If sqlreader_tag.Read Then
+                                        int_gps_salesman = sqlreader_tag("id")
+                                        sqlreader_tag.Close()
                                     Else
-                                        sqlreader11.Close()
+                                        sqlreader_tag.Close()
                                         ' The fix time is moved from UTC to server local time by
                                         ' the current hour offset. No notice is added if one with
                                         ' the same text exists for this vehicle within 60 minutes,
                                         ' so a repeatedly read unknown tag gives at most one
                                         ' notice per hour.
-                                        sqlcommand11 = New SqlCommand("insert into notification (int_type, int_resource, time_date, str_text) select " & 2 & ", " & int_vehicle & ", dateadd(hh, datediff(hh, getutcdate(), getdate()), " & str_gps_timestamp & "), @text where not exists (select top 1 id from notification with(nolock) where int_type = " & 2 & " and int_resource = " & int_vehicle & " and datediff(n, time_date, dateadd(hh, datediff(hh, getutcdate(), getdate()), " & str_gps_timestamp & ")) < 60 and str_text = @text)", sqlconnection)
-                                        sqlcommand11.Parameters.AddWithValue("@text", str_tempRFID2 & " (" & str_gps_tag & ")")
-                                        sqlcommand11.ExecuteNonQuery()
-                                        Log.Warning("GPS [" & Thread.CurrentThread.ManagedThreadId & "] IMEI " & IMEI & " OneWire tag " & str_tempRFID2 & " (" & str_gps_tag & ") unknown.")
+                                        sqlcommand_tag = New SqlCommand("insert into notification (int_type, int_resource, time_date, str_text) select " & 2 & ", " & int_vehicle & ", dateadd(hh, datediff(hh, getutcdate(), getdate()), " & str_gps_timestamp & "), @text where not exists (select top 1 id from notification with(nolock) where int_type = " & 2 & " and int_resource = " & int_vehicle & " and datediff(n, time_date, dateadd(hh, datediff(hh, getutcdate(), getdate()), " & str_gps_timestamp & ")) < 60 and str_text = @text)", sqlconnection)
+                                        sqlcommand_tag.Parameters.AddWithValue("@text", str_reversedRFID & " (" & str_gps_tag & ")")
+                                        sqlcommand_tag.ExecuteNonQuery()
+                                        Log.Warning("GPS [" & Thread.CurrentThread.ManagedThreadId & "] IMEI " & IMEI & " OneWire tag " & str_reversedRFID & " (" & str_gps_tag & ") unknown.")
                                     End If
-                                    sqlreader11 = Nothing
+                                    sqlreader_tag = Nothing
                                     Finally
                                         sqlconnection.Close()
                                     End Try
@@ -437,12 +437,12 @@ Partial Public Class rekylgpsserver
                         Dim int_length As Integer = readTwoByteInteger(socket)
 
                         Dim str_tempHex As String = ""
-                        Dim str_tempHex2 As String = ""
+                        Dim str_reversedHex As String = ""
                         Dim str_tempText As String = ""
                         For loop_count3 As Integer = 0 To int_length - 1
                             Dim int_tempbyte As Integer = readByteInteger(socket)
                             str_tempHex &= Right("0" & Hex(int_tempbyte), 2)
-                            str_tempHex2 = Right("0" & Hex(int_tempbyte), 2) & str_tempHex2
+                            str_reversedHex = Right("0" & Hex(int_tempbyte), 2) & str_reversedHex
                             str_tempText &= Chr(int_tempbyte)
                         Next
 
