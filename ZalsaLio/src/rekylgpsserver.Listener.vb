@@ -222,9 +222,9 @@ Partial Public Class rekylgpsserver
         Dim qfrom As New MailAddress("Melroro <noreply@gps-server.example>")
         Dim qto As New MailAddress(adminEmail)
 
-        Dim msg1 As MailMessage = New MailMessage(qfrom, qto)
-        msg1.Subject = "Okänd GPS-enhet, IMEI: " & IMEI
-        msg1.Body = "En okänd GPS-enhet har anslutit." & vbNewLine & vbNewLine & _
+        Dim noticeMail As MailMessage = New MailMessage(qfrom, qto)
+        noticeMail.Subject = "Okänd GPS-enhet, IMEI: " & IMEI
+        noticeMail.Body = "En okänd GPS-enhet har anslutit." & vbNewLine & vbNewLine & _
                     "IMEI-nummer: " & IMEI & vbNewLine & _
                     "System-ID: " & systemid & vbNewLine & _
                     "Port: " & GPS_PORT
@@ -236,10 +236,10 @@ Partial Public Class rekylgpsserver
         End If
 
         Try
-            mailClient.Send(msg1)
+            mailClient.Send(noticeMail)
         Finally
             mailClient.Dispose()
-            msg1.Dispose()
+            noticeMail.Dispose()
         End Try
 
         rejectedgpslist.Item(IMEI) = DateTime.Now
