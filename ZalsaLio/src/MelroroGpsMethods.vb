@@ -342,18 +342,18 @@ Module MelroroGpsMethods
         chargeTotalCommand.Parameters.AddWithValue("@MonthEnd", firstOfMonth.AddMonths(1))
         chargeTotalCommand.Parameters.AddWithValue("@Resource", resourceId)
 
-        Dim reader2 As SqlDataReader = chargeTotalCommand.ExecuteReader()
+        Dim totalsReader As SqlDataReader = chargeTotalCommand.ExecuteReader()
         ' An aggregate without GROUP BY always returns exactly one row, so this return is not
         ' reached in practice.
-        If Not reader2.Read() Then Return 0
+        If Not totalsReader.Read() Then Return 0
 
-        Dim accumulatedChargeToday As Double = CDbl(reader2("DayTotal"))
-        Dim accumulatedChargeThisMonth As Double = CDbl(reader2("MonthTotal"))
-        Dim monthlyPassageCount As Integer = CInt(reader2("MonthlyPassageCount"))
+        Dim accumulatedChargeToday As Double = CDbl(totalsReader("DayTotal"))
+        Dim accumulatedChargeThisMonth As Double = CDbl(totalsReader("MonthTotal"))
+        Dim monthlyPassageCount As Integer = CInt(totalsReader("MonthlyPassageCount"))
         Log.Debug("Passage: " & passageId & " Total fee for the day: " & accumulatedChargeToday)
         Log.Debug("Passage: " & passageId & " Total fee for the month: " & accumulatedChargeThisMonth)
         Log.Debug("Passage: " & passageId & " Total passages for the month: " & monthlyPassageCount)
-        reader2.Close()
+        totalsReader.Close()
 
         Dim query As String = "
             SELECT vehicle.dec_autopass_discount
