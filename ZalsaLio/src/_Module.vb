@@ -43,7 +43,7 @@ Partial Public Class rekylgpsserver
 
                     'validate IMEI
                     IMEIstatus = getIMEIstatus(IMEI, int_gpsunit, int_vehicle, int_vehicleflags)
-                    Dim swt(0) As Byte
+                    Dim reply(0) As Byte
 
 
                     If IMEIstatus > 0 Then
@@ -54,9 +54,9 @@ Partial Public Class rekylgpsserver
 
                         End If
 
-                        swt(0) = 1
+                        reply(0) = 1
                         'accept unit
-                        clientSocket.Send(swt)
+                        clientSocket.Send(reply)
 
 
                         'handle unit
@@ -65,9 +65,9 @@ Partial Public Class rekylgpsserver
                         Loop
 
                     Else
-                        swt(0) = 0
+                        reply(0) = 0
                         'reject unit
-                        clientSocket.Send(swt)
+                        clientSocket.Send(reply)
 
                         Serilog.Log.Information("GPS [" & Threading.Thread.CurrentThread.ManagedThreadId & "] rejected, invalid IMEI: " & IMEI)
 
