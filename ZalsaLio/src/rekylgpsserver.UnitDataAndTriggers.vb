@@ -222,8 +222,8 @@ Partial Public Class rekylgpsserver
                     ' resource row.
                     Dim url = insertvalues(insertvalues(nodeContent(action, "url"), data, "$$"), reader, "%%")
                     Log.Information("URL: " & url)
-                    Using tempResponse As HttpWebResponse = HttpRequest(url, 60000)
-                        Dim StreamReceive As Stream = tempResponse.GetResponseStream
+                    Using response As HttpWebResponse = HttpRequest(url, 60000)
+                        Dim StreamReceive As Stream = response.GetResponseStream
                         Dim streamReaderUTF = New StreamReader(StreamReceive, System.Text.Encoding.UTF8)
                         Log.Information("response: " & streamReaderUTF.ReadToEnd)
                     End Using
