@@ -128,8 +128,8 @@ Partial Module NavIntegration
                                 ' Nothing, and that is what StoreUpdateId receives.
                                 customerNo = ParseCustomerTransactionResult(XDocument.Parse(responsedata), "PostCustomerResponse")
                             Catch exc3 As Exception
-                                Dim _msg6 = String.Format("Error parsing response, {0} - {1} - {2}", exc3.Message, exc3.InnerException?.Message, exc3.StackTrace)
-                                Serilog.Log.Error(exc3, _msg6)
+                                Dim errmsg = String.Format("Error parsing response, {0} - {1} - {2}", exc3.Message, exc3.InnerException?.Message, exc3.StackTrace)
+                                Serilog.Log.Error(exc3, errmsg)
                                 Throw
                             End Try
 
@@ -249,8 +249,8 @@ Partial Module NavIntegration
                                         ' is written back to the project.
                                         ParseTransactionResult(XDocument.Parse(responsedata), "PostProjectResponse", 0)
                                     Catch exc3 As Exception
-                                        Dim _msg6 = String.Format("Error parsing response, {0} - {1} - {2}", exc3.Message, exc3.InnerException?.Message, exc3.StackTrace)
-                                        Serilog.Log.Error(exc3, _msg6)
+                                        Dim errmsg = String.Format("Error parsing response, {0} - {1} - {2}", exc3.Message, exc3.InnerException?.Message, exc3.StackTrace)
+                                        Serilog.Log.Error(exc3, errmsg)
                                         Throw
                                     End Try
 
@@ -311,8 +311,8 @@ Partial Module NavIntegration
                                         Try
                                             ParseTransactionResult(XDocument.Parse(responsedata), "ProjectJournalLineAnswer", 0)
                                         Catch exc3 As Exception
-                                            Dim _msg6 = String.Format("Error, {0}", exc3.Message)
-                                            Serilog.Log.Error(exc3, _msg6)
+                                            Dim errmsg = String.Format("Error, {0}", exc3.Message)
+                                            Serilog.Log.Error(exc3, errmsg)
                                             Throw
                                         End Try
                                     End If
@@ -365,8 +365,8 @@ Partial Module NavIntegration
                                             Try
                                                 ParseTransactionResult(XDocument.Parse(responsedata), "ProjectJournalLineAnswer", 0)
                                             Catch exc3 As Exception
-                                                Dim _msg6 = String.Format("Error, {0}", exc3.Message)
-                                                Serilog.Log.Error(exc3, _msg6)
+                                                Dim errmsg = String.Format("Error, {0}", exc3.Message)
+                                                Serilog.Log.Error(exc3, errmsg)
                                                 Throw
                                             End Try
                                         End If
@@ -404,8 +404,8 @@ Partial Module NavIntegration
                                             Try
                                                 ParseTransactionResult(XDocument.Parse(responsedata), "ProjectJournalLineAnswer", 0)
                                             Catch exc3 As Exception
-                                                Dim _msg6 = String.Format("Error, {0}", exc3.Message)
-                                                Serilog.Log.Error(exc3, _msg6)
+                                                Dim errmsg = String.Format("Error, {0}", exc3.Message)
+                                                Serilog.Log.Error(exc3, errmsg)
                                                 Throw
                                             End Try
                                         End If
@@ -435,8 +435,8 @@ Partial Module NavIntegration
                                 selfAttest2 = Int32.Parse(syncDbXml.Descendants(XName.Get("int_status_previous", "")).Value)
                             End If
                         Catch ex As Exception
-                            Dim _msg6 = String.Format("Error on setting selfattest 2 {0} - {1} - {2}", ex.Message, ex.InnerException?.Message, ex.StackTrace)
-                            Serilog.Log.Error(ex, _msg6)
+                            Dim errmsg = String.Format("Error on setting selfattest 2 {0} - {1} - {2}", ex.Message, ex.InnerException?.Message, ex.StackTrace)
+                            Serilog.Log.Error(ex, errmsg)
                         End Try
 
                         ' This requires an int_status element. If it is missing, the
@@ -484,8 +484,8 @@ Partial Module NavIntegration
                                         Try
                                             ParseTransactionResult(XDocument.Parse(responsedata), "ProjectJournalLineAnswer", 0)
                                         Catch exc3 As Exception
-                                            Dim _msg6 = String.Format("Error, {0}", exc3.Message)
-                                            Serilog.Log.Error(exc3, _msg6)
+                                            Dim errmsg = String.Format("Error, {0}", exc3.Message)
+                                            Serilog.Log.Error(exc3, errmsg)
                                             Throw
                                         End Try
                                     Else
@@ -523,8 +523,8 @@ Partial Module NavIntegration
                                         Try
                                             ParseTransactionResult(XDocument.Parse(responsedata), "ProjectJournalLineAnswer", 0)
                                         Catch exc3 As Exception
-                                            Dim _msg6 = String.Format("Error, {0}", exc3.Message)
-                                            Serilog.Log.Error(exc3, _msg6)
+                                            Dim errmsg = String.Format("Error, {0}", exc3.Message)
+                                            Serilog.Log.Error(exc3, errmsg)
                                             Throw
                                         End Try
                                     Else
@@ -582,8 +582,8 @@ Partial Module NavIntegration
                                         sourceorderno = ParseTransactionResult(XDocument.Parse(responsedata), "PostSalesInvoiceResponse", 0)
 
                                     Catch exc3 As Exception
-                                        Dim _msg6 = String.Format("Error parsing response, {0} - {1} - {2}", exc3.Message, exc3.InnerException?.Message, exc3.StackTrace)
-                                        Serilog.Log.Error(exc3, _msg6)
+                                        Dim errmsg = String.Format("Error parsing response, {0} - {1} - {2}", exc3.Message, exc3.InnerException?.Message, exc3.StackTrace)
+                                        Serilog.Log.Error(exc3, errmsg)
                                         Throw
                                     End Try
 
@@ -642,8 +642,8 @@ Partial Module NavIntegration
                                             sourceorderno = ParseTransactionResult(XDocument.Parse(responsedata), "PostPurchaseInvoiceResponse", MelroroCommon.toSQLint(rs2("str_updateid")))
 
                                         Catch exc3 As Exception
-                                            Dim _msg6 = String.Format("Error parsing response, {0} - {1} - {2}", exc3.Message, exc3.InnerException?.Message, exc3.StackTrace)
-                                            Serilog.Log.Error(exc3, _msg6)
+                                            Dim errmsg = String.Format("Error parsing response, {0} - {1} - {2}", exc3.Message, exc3.InnerException?.Message, exc3.StackTrace)
+                                            Serilog.Log.Error(exc3, errmsg)
                                             Throw
                                         End Try
 
@@ -651,9 +651,9 @@ Partial Module NavIntegration
                                     serializer.Serialize(sw, xml2, ns)
                                 End Using
                             Catch exc As Exception
-                                Dim _msg6 = String.Format("Error createing files for supplierinvoice {0}", exc.Message)
-                                Serilog.Log.Error(exc, _msg6)
-                                Throw New Exception(_msg6, exc)
+                                Dim errmsg = String.Format("Error createing files for supplierinvoice {0}", exc.Message)
+                                Serilog.Log.Error(exc, errmsg)
+                                Throw New Exception(errmsg, exc)
                             End Try
                         End If
                     Catch exp As Exception
@@ -701,8 +701,8 @@ Partial Module NavIntegration
                                         sourceorderno = ParseTransactionResult(XDocument.Parse(responsedata), "ProjectJournalLineAnswer", 0)
 
                                     Catch exc3 As Exception
-                                        Dim _msg6 = String.Format("Error parsing response, {0} - {1} - {2}", exc3.Message, exc3.InnerException?.Message, exc3.StackTrace)
-                                        Serilog.Log.Error(exc3, _msg6)
+                                        Dim errmsg = String.Format("Error parsing response, {0} - {1} - {2}", exc3.Message, exc3.InnerException?.Message, exc3.StackTrace)
+                                        Serilog.Log.Error(exc3, errmsg)
                                         Throw
                                     End Try
                                 End If
