@@ -278,7 +278,7 @@ Module MelroroGpsMethods
         ' The day window runs from midnight of the passage day up to the next midnight; the month
         ' window from the 1st up to the 1st of the next month, with AddMonths rolling December
         ' into January.
-        Dim currentTimestamp As Date = timestamp.Date
+        Dim passageDay As Date = timestamp.Date
         Dim firstOfMonth As Date = New Date(timestamp.Year, timestamp.Month, 1)
 
         ' Step 2: Check for earlier passage within threshold window 
@@ -336,8 +336,8 @@ Module MelroroGpsMethods
         chargeTotalCommand.Parameters.AddWithValue("@CheckpointGroup", checkpointGroup)
         chargeTotalCommand.Parameters.AddWithValue("@ExternalSystem", externalSystem)
         chargeTotalCommand.Parameters.AddWithValue("@Now", timestamp)
-        chargeTotalCommand.Parameters.AddWithValue("@DayStart", currentTimestamp)
-        chargeTotalCommand.Parameters.AddWithValue("@DayEnd", currentTimestamp.AddDays(1))
+        chargeTotalCommand.Parameters.AddWithValue("@DayStart", passageDay)
+        chargeTotalCommand.Parameters.AddWithValue("@DayEnd", passageDay.AddDays(1))
         chargeTotalCommand.Parameters.AddWithValue("@MonthStart", firstOfMonth)
         chargeTotalCommand.Parameters.AddWithValue("@MonthEnd", firstOfMonth.AddMonths(1))
         chargeTotalCommand.Parameters.AddWithValue("@Resource", resourceId)
