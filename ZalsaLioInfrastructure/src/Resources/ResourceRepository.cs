@@ -47,13 +47,13 @@ namespace ZalsaLio.Infrastructure.Resources
                 var matched = false;
                 // The field's prefix decides which result type is built. Fields with no known
                 // prefix are passed over.
-                foreach (var x in resourceDto.MappingFields)
+                foreach (var mappingField in resourceDto.MappingFields)
                 {
-                    if (x.StartsWith("workorder_"))
+                    if (mappingField.StartsWith("workorder_"))
                     {
                         // Rows are read while the loop adds to the list, so the query runs inside
                         // the open context.
-                        var workorderResources = context.Database.SqlQuery<ResourceDto>(dynamicSql, new SqlParameter("customText", x), new SqlParameter("melroroIdentifier", resourceDto.IdentityValue));
+                        var workorderResources = context.Database.SqlQuery<ResourceDto>(dynamicSql, new SqlParameter("customText", mappingField), new SqlParameter("melroroIdentifier", resourceDto.IdentityValue));
                         foreach (var workorderResource in workorderResources)
                         {
                             // The query excludes null and empty strings, so Split always has
@@ -73,9 +73,9 @@ namespace ZalsaLio.Infrastructure.Resources
                         matched = true;
                         continue;
                     }
-                    if (x.StartsWith("project_"))
+                    if (mappingField.StartsWith("project_"))
                     {
-                        var workorderResources = context.Database.SqlQuery<ResourceDto>(dynamicSql, new SqlParameter("customText", x), new SqlParameter("melroroIdentifier", resourceDto.IdentityValue));
+                        var workorderResources = context.Database.SqlQuery<ResourceDto>(dynamicSql, new SqlParameter("customText", mappingField), new SqlParameter("melroroIdentifier", resourceDto.IdentityValue));
                         foreach (var projectResource in workorderResources)
                         {
                             var values = projectResource.GeoShapeIdentifiersString.Split(',').Select(s => s.Trim());
@@ -93,9 +93,9 @@ namespace ZalsaLio.Infrastructure.Resources
                         continue;
                     }
 
-                    if (x.StartsWith("vehicle_"))
+                    if (mappingField.StartsWith("vehicle_"))
                     {
-                        var workorderResources = context.Database.SqlQuery<ResourceDto>(dynamicSql, new SqlParameter("customText", x), new SqlParameter("melroroIdentifier", resourceDto.IdentityValue));
+                        var workorderResources = context.Database.SqlQuery<ResourceDto>(dynamicSql, new SqlParameter("customText", mappingField), new SqlParameter("melroroIdentifier", resourceDto.IdentityValue));
                         foreach (var vehicleResource in workorderResources)
                         {
                             var values = vehicleResource.GeoShapeIdentifiersString.Split(',').Select(s => s.Trim());
