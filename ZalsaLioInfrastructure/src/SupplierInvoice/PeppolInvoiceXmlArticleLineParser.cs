@@ -61,7 +61,7 @@ namespace ZalsaLio.Infrastructure.SupplierInvoice
             // Only direct children are read as lines. Nested sub-lines are not collected.
             var invLineElements = invoiceElement.Elements(CAC + invLineElement).ToList();
 
-            foreach (var invLineElement_ in invLineElements)
+            foreach (var lineElement in invLineElements)
             {
                 // LineNo is 1-based in document order. It must read Count before the Add below.
                 var supplierInvoiceArticleLine = new SupplierInvoice_ArticleLine()
@@ -74,18 +74,18 @@ namespace ZalsaLio.Infrastructure.SupplierInvoice
                 list.Add(supplierInvoiceArticleLine);
 
                 // Missing elements give null. Blank values become null through Truncate.
-                supplierInvoiceArticleLine.Identifier = invLineElement_.Element(CBC + "ID")?.Value.Truncate(255);
-                supplierInvoiceArticleLine.Note = invLineElement_.Element(CBC + "Note")?.Value.Truncate(255);
-                supplierInvoiceArticleLine.AccountingCost = invLineElement_.Element(CBC + "AccountingCost")?.Value.Truncate(255);
-                supplierInvoiceArticleLine.OrderLineReference = invLineElement_.Element(CAC + "OrderLineReference")?.Element(CBC + "LineID")?.Value.Truncate(255);
+                supplierInvoiceArticleLine.Identifier = lineElement.Element(CBC + "ID")?.Value.Truncate(255);
+                supplierInvoiceArticleLine.Note = lineElement.Element(CBC + "Note")?.Value.Truncate(255);
+                supplierInvoiceArticleLine.AccountingCost = lineElement.Element(CBC + "AccountingCost")?.Value.Truncate(255);
+                supplierInvoiceArticleLine.OrderLineReference = lineElement.Element(CAC + "OrderLineReference")?.Element(CBC + "LineID")?.Value.Truncate(255);
                 // On a credit note a LineExtensionAmount of 100 is stored as -100. Quantity and
                 // price keep the sign written in the XML.
-                supplierInvoiceArticleLine.AmountWithoutVat = Utils.ParseDecimal(invLineElement_.Element(CBC + "LineExtensionAmount")?.Value) * quantityMultiplier;
-                supplierInvoiceArticleLine.Quantity = Utils.ParseDecimal(invLineElement_.Element(CBC + quantityElement)?.Value);
+                supplierInvoiceArticleLine.AmountWithoutVat = Utils.ParseDecimal(lineElement.Element(CBC + "LineExtensionAmount")?.Value) * quantityMultiplier;
+                supplierInvoiceArticleLine.Quantity = Utils.ParseDecimal(lineElement.Element(CBC + quantityElement)?.Value);
                 // unitCode is trimmed and cut to 50 characters.
-                supplierInvoiceArticleLine.UnitCode = invLineElement_.Element(CBC + quantityElement)?.Attribute("unitCode")?.Value?.Trim().Truncate(50);
+                supplierInvoiceArticleLine.UnitCode = lineElement.Element(CBC + quantityElement)?.Attribute("unitCode")?.Value?.Trim().Truncate(50);
 
-                var itemElement = invLineElement_.Element(CAC + "Item");
+                var itemElement = lineElement.Element(CAC + "Item");
                 supplierInvoiceArticleLine.ItemName = itemElement.Element(CBC + "Name")?.Value.Truncate(255);
                 supplierInvoiceArticleLine.ItemDescription = itemElement.Element(CBC + "Description")?.Value.Truncate(255);
                 supplierInvoiceArticleLine.BuyersItemIdentification = itemElement.Element(CAC + "BuyersItemIdentification")?.Element(CBC + "ID")?.Value.Truncate(255);
@@ -93,7 +93,7 @@ namespace ZalsaLio.Infrastructure.SupplierInvoice
                 supplierInvoiceArticleLine.StandardItemIdentification = itemElement.Element(CAC + "StandardItemIdentification")?.Element(CBC + "ID")?.Value.Truncate(255);
                 supplierInvoiceArticleLine.VatPercentage = Utils.ParseDecimal(itemElement.Element(CAC+ "ClassifiedTaxCategory")?.Element(CBC+"Percent")?.Value);
 
-                var priceElement = invLineElement_.Element(CAC + "Price");
+                var priceElement = lineElement.Element(CAC + "Price");
                 supplierInvoiceArticleLine.ItemPrice = Utils.ParseDecimal(priceElement?.Element(CBC+"PriceAmount")?.Value);
                 // A missing or unparsable BaseQuantity counts as 1.
                 supplierInvoiceArticleLine.ItemBaseQuantity = Utils.ParseDecimal(priceElement?.Element(CBC + "BaseQuantity")?.Value) ?? 1m;
