@@ -50,7 +50,7 @@ Partial Public Class rekylgpsserver
                 Dim str_gps_gsmsignal As String = "null"
                 Dim str_gps_voltage As String = "null"
                 Dim str_gps_speed As String = "null"
-                Dim int_ioel_tagid As Integer = 0
+                Dim int_gps_flags As Integer = 0
                 Dim int_ioel_tagvalue As Integer = 0
                 Dim int_gps_salesman As Integer = 0
                 Dim str_gps_temperature As String = "null"
@@ -219,13 +219,13 @@ Partial Public Class rekylgpsserver
                             Select Case int_tagid
 
                                 Case 1, 239
-                                    int_ioel_tagid += 2
+                                    int_gps_flags += 2
 
                                 Case 2
-                                    int_ioel_tagid += 4
+                                    int_gps_flags += 4
 
                                 Case 3
-                                    int_ioel_tagid += 8
+                                    int_gps_flags += 8
 
                             End Select
 
@@ -460,7 +460,7 @@ Partial Public Class rekylgpsserver
 
                 ' One row per record, written after all sections of that record have been
                 ' consumed.
-                Call insertNewCoordinate(sqlconnection, IMEI, int_gpsunit, int_vehicle, str_gps_timestamp, str_gps_lattitude, str_gps_longtitude, str_gps_course, str_gps_speed, int_ioel_tagid, str_gps_visibility, str_gps_gsmsignal, str_gps_voltage, str_gps_temperature, str_gps_tag, int_ioel_tagvalue, int_gps_salesman, str_gps_eventpriority, int_vehicleflags)
+                Call insertNewCoordinate(sqlconnection, IMEI, int_gpsunit, int_vehicle, str_gps_timestamp, str_gps_lattitude, str_gps_longtitude, str_gps_course, str_gps_speed, int_gps_flags, str_gps_visibility, str_gps_gsmsignal, str_gps_voltage, str_gps_temperature, str_gps_tag, int_ioel_tagvalue, int_gps_salesman, str_gps_eventpriority, int_vehicleflags)
 
             Next
 
