@@ -26,7 +26,7 @@ namespace ZalsaLio.Infrastructure.Comment
         {
             using (Entities context = Entities.ConnectToSqlServer(_systemOptions.DatabaseConnectionString))
             {
-	            int commentType = 8;
+	            int commentType = (int)CommentType.Workorder;
 	            var commentsQuery = context.comment
 					.Where(comments => comments.bit_deleted == false && comments.int_type == commentType
 	                                                                      && comments.int_system != 1
