@@ -28,11 +28,11 @@ namespace ZalsaLio.Infrastructure.Comment
             {
 	            int commentType = (int)CommentType.Workorder;
 	            var commentsQuery = context.comment
-					.Where(comments => comments.bit_deleted == false && comments.int_type == commentType
-	                                                                      && comments.int_system != 1
-	                                                                      && (comments.int_notified_email == null || comments.int_notified_email != 1)
-	                                                                      && comments.time_date > date)
-					.Select(comments => comments.id);
+					.Where(comment => comment.bit_deleted == false && comment.int_type == commentType
+	                                                                      && comment.int_system != 1
+	                                                                      && (comment.int_notified_email == null || comment.int_notified_email != 1)
+	                                                                      && comment.time_date > date)
+					.Select(comment => comment.id);
 
 				// The ids are materialized here because the context is disposed when the method
 				// returns.
