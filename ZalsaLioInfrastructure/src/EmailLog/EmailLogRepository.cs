@@ -3,6 +3,7 @@ using ZalsaLio.EntityFramework;
 using System.Data.Entity;
 using ZalsaLio.Core.SharedKernel.Configuration;
 using ZalsaLio.Core.Types.__EmailLog;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.Infrastructure.EmailLog
 {
@@ -54,10 +55,10 @@ namespace ZalsaLio.Infrastructure.EmailLog
                 {
                     var rc = new email_log_receiver {   
                         int_email_log_id = emaillog.id,
-                        int_status = 0,
+                        int_status = (int)EmailLogStatus.Waiting,
                         str_receiver = receiver,
                         time_modified = System.DateTime.Now,
-                        int_receiver_type = 0
+                        int_receiver_type = (int)EmailLogReceiverType.To
                     };
                     db.Entry(rc).State = EntityState.Added;
                     db.SaveChanges();
