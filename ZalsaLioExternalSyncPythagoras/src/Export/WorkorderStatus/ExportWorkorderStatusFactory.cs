@@ -1,6 +1,7 @@
 using ZalsaLio.Core.Services.Workorder;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.Pythagoras.Api;
 
 namespace ZalsaLio.ExternalSync.Pythagoras.Export.WorkorderStatus
@@ -20,7 +21,7 @@ namespace ZalsaLio.ExternalSync.Pythagoras.Export.WorkorderStatus
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType == 346; // Workorder
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ExportPythagorasWorkorder;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

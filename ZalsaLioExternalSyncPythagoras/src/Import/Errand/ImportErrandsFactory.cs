@@ -6,6 +6,7 @@ using ZalsaLio.Core.Services.WorkorderImport;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.ExternalSync.Pythagoras.Api;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Pythagoras.Import.Errand
 {
@@ -28,7 +29,7 @@ namespace ZalsaLio.ExternalSync.Pythagoras.Import.Errand
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType == 342; // Errand
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportPythagorasErrands;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
