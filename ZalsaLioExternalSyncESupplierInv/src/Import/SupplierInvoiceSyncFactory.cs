@@ -49,7 +49,7 @@ namespace ZalsaLio.ExternalSync.ESupplierInvoice.Import
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only configs with ResourceType 288 are handled by this factory.
-            return externalSyncConfig.ResourceType == 288;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ESupplierInvoice;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
