@@ -3,6 +3,7 @@ using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.Services.WorkorderImport;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.Estatelogs.EstatelogsApi;
 
 namespace ZalsaLio.ExternalSync.Estatelogs.Imports.ServiceRequest
@@ -26,7 +27,7 @@ namespace ZalsaLio.ExternalSync.Estatelogs.Imports.ServiceRequest
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType == 254;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportEstatelogsServiceRequests;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
