@@ -3,6 +3,7 @@ using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.SharedKernel.Configuration;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.RegenerateAllObjectItemLogs
 {
@@ -31,7 +32,7 @@ namespace ZalsaLio.ExternalSync.RegenerateAllObjectItemLogs
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Claims only configs whose ResourceType is 435.
-            return externalSyncConfig.ResourceType == 435;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.RegenerateAllObjectItemLogs;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
