@@ -3,6 +3,7 @@ using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.Infrastructure.CustomerImport;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.Ifs.ApiClients;
 using ZalsaLio.ExternalSync.Ifs.ApiClients.Auth;
 using ZalsaLio.ExternalSync.Ifs.ApiClients.Main;
@@ -28,7 +29,7 @@ namespace ZalsaLio.ExternalSync.Ifs.Import
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType == 500;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.IfsImportCustomer;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
