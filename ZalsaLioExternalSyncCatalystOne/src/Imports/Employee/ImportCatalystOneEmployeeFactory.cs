@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.Access;
 using ZalsaLio.Core.Services.SalesmanImport;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.CatalystOne.CatalystOneApi;
 
 namespace ZalsaLio.ExternalSync.CatalystOne.Imports.Employee
@@ -25,7 +26,7 @@ namespace ZalsaLio.ExternalSync.CatalystOne.Imports.Employee
         /// <summary>
         /// This factory handles only configs whose resource type is 304.
         /// </summary>
-        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 304;
+        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportCatalystOneEmployee;
 
         /// <summary>
         /// Every call creates a new config and API repository, so each run reads its own parameters
