@@ -2,6 +2,7 @@ namespace ZalsaLio.ExternalSync.FTP.Export
 {
     using Core.SharedKernel.ExternalSync;
     using Core.Types.__ExternalSync;
+    using Core.Types.Enums;
     using Microsoft.Extensions.Logging;
 
     public class ExportFtpSyncFactory : IExternalSyncFactory
@@ -15,7 +16,7 @@ namespace ZalsaLio.ExternalSync.FTP.Export
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType == 416;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ExportFtpSftp;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

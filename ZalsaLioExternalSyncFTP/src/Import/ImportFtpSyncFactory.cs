@@ -2,6 +2,7 @@ namespace ZalsaLio.ExternalSync.FTP.Import
 {
     using Core.SharedKernel.ExternalSync;
     using Core.Types.__ExternalSync;
+    using Core.Types.Enums;
     using Microsoft.Extensions.Logging;
 
     public class ImportFtpSyncFactory : IExternalSyncFactory
@@ -15,7 +16,7 @@ namespace ZalsaLio.ExternalSync.FTP.Import
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType == 414;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportFtpSftp;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
