@@ -3,6 +3,7 @@ using ZalsaLio.Core.Services.Project;
 using ZalsaLio.Core.SharedKernel.Configuration;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.Briterix.BriterixApi;
 using ZalsaLio.ExternalSync.Briterix.BriterixApi.Models;
 
@@ -29,7 +30,7 @@ namespace ZalsaLio.ExternalSync.Briterix.Exports.Project
         /// <summary>
         /// Chosen for sync configs whose ResourceType is 295.
         /// </summary>
-        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 295;
+        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ExportProjectsBriterix;
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
         {

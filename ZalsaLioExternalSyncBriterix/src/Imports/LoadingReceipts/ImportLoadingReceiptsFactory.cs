@@ -2,6 +2,7 @@ using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.Services.WorkorderImport;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.Briterix.BriterixApi;
 using ZalsaLio.ExternalSync.Briterix.BriterixApi.Models;
 
@@ -22,7 +23,7 @@ namespace ZalsaLio.ExternalSync.Briterix.Imports.LoadingReceipts
             _logger = logger;
         }
 
-        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 253;
+        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportBriterixLoadingReceipts;
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
         {
