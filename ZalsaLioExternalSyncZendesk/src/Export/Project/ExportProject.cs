@@ -121,7 +121,7 @@ namespace ZalsaLio.ExternalSync.Zendesk.Export.Project
         /// Only configs with this resource type get this exporter.
         /// </summary>
         public bool AppliesTo(Core.Types.__ExternalSync.ExternalSyncConfig externalSyncConfig)
-            => externalSyncConfig.ResourceType == 299;
+            => externalSyncConfig.ResourceType == (int)Core.Types.Enums.ExternalSyncType.ExportZendeskProject;
         public IExternalSync Create(Core.Types.__ExternalSync.ExternalSyncConfig syncConfig)
         {
             var exportProjectSyncConfig = new ExportProjectSyncConfig(syncConfig);
