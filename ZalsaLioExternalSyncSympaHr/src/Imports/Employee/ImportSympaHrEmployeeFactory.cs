@@ -1,4 +1,5 @@
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.Core.Services.Salesman;
 using ZalsaLio.Core.Services.SalesmanImport;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
@@ -23,7 +24,7 @@ namespace ZalsaLio.ExternalSync.SympaHr.Imports.Employee
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // This factory handles only configs with resource type 251.
-            return externalSyncConfig.ResourceType == 251;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportSympaHrSalesman;
         }
 
         public IExternalSync Create(ExternalSyncConfig externalSyncConfig)
