@@ -2,6 +2,7 @@ using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.Infrastructure.CustomerImport;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.BusinessCentral.ApiClient;
 using System.Net.Http;
 
@@ -26,7 +27,7 @@ namespace ZalsaLio.ExternalSync.PrilaTra.Imports
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType == 439;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.PrilaTraImportCustomer;
         }
 
         /// <summary>
