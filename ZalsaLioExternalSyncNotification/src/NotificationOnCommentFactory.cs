@@ -4,6 +4,7 @@ using ZalsaLio.Core.Services.Comment;
 using ZalsaLio.Core.Services.EmailLog;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.NotificationOnComment
 {
@@ -29,7 +30,7 @@ namespace ZalsaLio.ExternalSync.NotificationOnComment
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only configs with ResourceType 421 are handled by this factory.
-            return externalSyncConfig.ResourceType == 421;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.NotificationOnComment;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
