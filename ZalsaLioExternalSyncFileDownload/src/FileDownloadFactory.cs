@@ -1,5 +1,6 @@
 using System;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 
 namespace ZalsaLio.ExternalSync.FileDownload
@@ -8,7 +9,7 @@ namespace ZalsaLio.ExternalSync.FileDownload
     {
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType == 353;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.FileDownload;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
