@@ -4,6 +4,7 @@ using ZalsaLio.Core.Services.WorkorderImport;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.Momentum.Import
 {
@@ -29,7 +30,7 @@ namespace ZalsaLio.ExternalSync.Momentum.Import
         /// </summary>
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return 326 == externalSyncConfig.ResourceType.GetValueOrDefault();
+            return (int)ExternalSyncType.ImportMomentumWorkorder == externalSyncConfig.ResourceType.GetValueOrDefault();
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
