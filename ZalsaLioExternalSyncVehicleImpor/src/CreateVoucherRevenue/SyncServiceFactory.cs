@@ -12,5 +12,5 @@ public class SyncServiceFactory : BaseExternalSyncFactory
     /// <summary>
     /// VoucherRevenueExportHandler declares the same sync type, 357. Change both together.
     /// </summary>
-    protected override int ExternalSyncType => 357;
+    protected override int ExternalSyncType => (int)ZalsaLio.Core.Types.Enums.ExternalSyncType.CreateVoucherRevenueImportedVoucher;
 }

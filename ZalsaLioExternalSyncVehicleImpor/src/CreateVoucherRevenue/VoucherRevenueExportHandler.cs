@@ -12,7 +12,7 @@ using ZalsaLio.ExternalSync.VehicleImportedVoucher.ValbeTra;
 public class VoucherRevenueExportHandler : BaseExport
 {
     private readonly IHttpClientFactory _httpClientFactory;
-    protected override int ExternalSyncType => 357;
+    protected override int ExternalSyncType => (int)ZalsaLio.Core.Types.Enums.ExternalSyncType.CreateVoucherRevenueImportedVoucher;
 
     public VoucherRevenueExportHandler(IHttpClientFactory httpClientFactory)
     {
