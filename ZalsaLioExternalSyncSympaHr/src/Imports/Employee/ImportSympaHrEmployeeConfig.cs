@@ -1,4 +1,5 @@
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.Core.Types.Extensions.String.ToLong;
 using System;
 using System.Collections.Generic;
@@ -28,7 +29,7 @@ namespace ZalsaLio.ExternalSync.SympaHr.Imports.Employee
 		/// Status 2 makes LastSympaIdSynced null, so the run starts from 0 and takes every positive
 		/// ID.
 		/// </summary>
-		public bool Resync => _syncConfig.Status == 2;
+		public bool Resync => _syncConfig.Status == (int)ExternalSyncStatus.Resync;
 
 		public int? LastSympaIdSynced => GetSyncKey();
 
