@@ -1,4 +1,5 @@
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.PrilaTra.Api.Authentication;
 
 namespace ZalsaLio.ExternalSync.PrilaTra.Imports
@@ -19,7 +20,7 @@ namespace ZalsaLio.ExternalSync.PrilaTra.Imports
         /// <summary>
         /// True only when Status is exactly 2; any other value reads false.
         /// </summary>
-        public bool Resync => _config.Status == 2;
+        public bool Resync => _config.Status == (int)ExternalSyncStatus.Resync;
         public string Url => _config.Parameter1 ?? throw new System.NullReferenceException("Parameter1 is null");
     }
 }
