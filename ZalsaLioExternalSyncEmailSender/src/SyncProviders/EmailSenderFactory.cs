@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.EntityFramework;
 using ZalsaLio.ExternalSync.EmailSender.Interfaces;
 
@@ -132,10 +133,10 @@ public class EmailSender : ISyncProvider
                 var receiver = new ZalsaLio.EntityFramework.email_log_receiver
                 {
                     int_email_log_id = log.id,
-                    int_status = 0,
+                    int_status = (int)EmailLogStatus.Waiting,
                     str_receiver = to,
                     time_modified = DateTime.Now,
-                    int_receiver_type = 0,
+                    int_receiver_type = (int)EmailLogReceiverType.To,
                 };
                 
                 db.Entry(receiver).State = System.Data.Entity.EntityState.Added;
@@ -148,10 +149,10 @@ public class EmailSender : ISyncProvider
                 var receiver = new ZalsaLio.EntityFramework.email_log_receiver
                 {
                     int_email_log_id = log.id,
-                    int_status = 0,
+                    int_status = (int)EmailLogStatus.Waiting,
                     str_receiver = cc,
                     time_modified = DateTime.Now,
-                    int_receiver_type = 1,
+                    int_receiver_type = (int)EmailLogReceiverType.Cc,
                 };
                 
                 db.Entry(receiver).State = System.Data.Entity.EntityState.Added;
