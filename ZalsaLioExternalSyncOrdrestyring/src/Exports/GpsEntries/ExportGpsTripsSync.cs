@@ -80,7 +80,7 @@ public class ExportGpsTripsSync : BaseExternalSync
         _ordrestyringApi.UpdateGpsTrips(exportedTrips.Where(x => ParseExternalId(x.Value.WorkorderExternalReference) != null).Select(x => new OsTrip
         {
             OsId = x.Key.OsId,
-            CaseId = x.Value.WorkorderExternalReference.ToString(),
+            CaseId = x.Value.WorkorderExternalReference,
         }));
 
         return CompletedWithChanges(null);
