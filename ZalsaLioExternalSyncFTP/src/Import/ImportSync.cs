@@ -304,9 +304,9 @@ namespace ZalsaLio.ExternalSync.FTP.Import
                                 sftp.Disconnect();
                                 reportLines.Add(line2);
                             }
-                            catch (Exception ignoredException)
+                            catch (Exception e)
                             {
-                                _logger.LogError($@"Error removing duplicate file: {ignoredException.Message}");
+                                _logger.LogError($@"Error removing duplicate file: {e.Message}");
                                 throw;
                             }
                         }
@@ -319,9 +319,9 @@ namespace ZalsaLio.ExternalSync.FTP.Import
                             sftp.RenameFile(fileName, filePostProcessFullName);
                             sftp.Disconnect();
                         }
-                        catch (Exception ignoredException)
+                        catch (Exception e)
                         {
-                            _logger.LogError($@"Error moving file: {ignoredException.Message}");
+                            _logger.LogError($@"Error moving file: {e.Message}");
                             throw;
                         }
 
