@@ -182,7 +182,7 @@ namespace ZalsaLio.ExternalSync.FTP.Import
 
             if (isDuplicate)
             {
-                var line2 = $@"Remove the duplicate file {filePostProcessFullName} and replace it with the same processed file {fileName}";
+                var removeDuplicateLine = $@"Remove the duplicate file {filePostProcessFullName} and replace it with the same processed file {fileName}";
                 try
                 {
                     var request = (FtpWebRequest)WebRequest.Create(_config.Host.TrimEnd('/') + "/" + filePostProcessFullName);
@@ -198,10 +198,10 @@ namespace ZalsaLio.ExternalSync.FTP.Import
                     throw;
                 }
 
-                reportLines.Add(line2);
+                reportLines.Add(removeDuplicateLine);
             }
 
-            var line3 = "Move the file " + fileName + " to post process folder " + _config.FilePostProcessPath;
+            var moveLine = "Move the file " + fileName + " to post process folder " + _config.FilePostProcessPath;
             try
             {
                 var request = (FtpWebRequest)WebRequest.Create(fileName);
@@ -218,7 +218,7 @@ namespace ZalsaLio.ExternalSync.FTP.Import
                 throw;
             }
 
-            reportLines.Add(line3);
+            reportLines.Add(moveLine);
             _logger.LogInformation(string.Join(";", reportLines.ToArray()));
         }
 
@@ -295,14 +295,14 @@ namespace ZalsaLio.ExternalSync.FTP.Import
 
                         if (isDuplicate)
                         {
-                            var line2 = $@"Remove the duplicate file {filePostProcessFullName} and replace it with the same processed file {fileName}";
+                            var removeDuplicateLine = $@"Remove the duplicate file {filePostProcessFullName} and replace it with the same processed file {fileName}";
                             try
                             {
                                 using var sftp = new SftpClient(host, _config.Username, _config.Password);
                                 sftp.Connect();
                                 sftp.DeleteFile(filePostProcessFullName);
                                 sftp.Disconnect();
-                                reportLines.Add(line2);
+                                reportLines.Add(removeDuplicateLine);
                             }
                             catch (Exception e)
                             {
@@ -311,7 +311,7 @@ namespace ZalsaLio.ExternalSync.FTP.Import
                             }
                         }
 
-                        var line3 = "Move the file " + fileName + " to post-process folder " + _config.FilePostProcessPath;
+                        var moveLine = "Move the file " + fileName + " to post-process folder " + _config.FilePostProcessPath;
                         try
                         {
                             using var sftp = new SftpClient(host, _config.Username, _config.Password);
@@ -325,7 +325,7 @@ namespace ZalsaLio.ExternalSync.FTP.Import
                             throw;
                         }
 
-                        reportLines.Add(line3);
+                        reportLines.Add(moveLine);
                         _logger.LogInformation(string.Join(";", reportLines));
                         break;
 
