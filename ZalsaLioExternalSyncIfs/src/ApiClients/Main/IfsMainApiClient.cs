@@ -73,10 +73,10 @@ namespace ZalsaLio.ExternalSync.Ifs.ApiClients.Main
             var timestamp = FormatTimestamp(modifiedSince);
 
             // The report name sits in the URL path, so it is escaped.
-            var arguments = Get("QuickReports.svc/QuickReport_" + Uri.EscapeDataString(quickReportId.Trim()) + "()")
+            var quickReportRequest = Get("QuickReports.svc/QuickReport_" + Uri.EscapeDataString(quickReportId.Trim()) + "()")
                 .QueryParam("$filter", LastModifiedTimeColumn + " ge " + timestamp);
 
-            var timestamps = await GetPages<IfsCustomerTimestampModel>(arguments, cancellationToken).ConfigureAwait(false);
+            var timestamps = await GetPages<IfsCustomerTimestampModel>(quickReportRequest, cancellationToken).ConfigureAwait(false);
 
             // Blank ids are dropped, and ids are trimmed and deduplicated, so a customer listed
             // several times is fetched once.
