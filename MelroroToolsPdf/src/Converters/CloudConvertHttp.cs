@@ -37,7 +37,7 @@ namespace Melroro.Tools.Pdf.Converters
             catch (WebException ex)
             {
                 var response = ex.Response as HttpWebResponse;
-                if (response?.StatusCode == (HttpStatusCode)402)
+                if (response?.StatusCode == HttpStatusCode.PaymentRequired)
                     throw new CloudConvertMinutesUsedUpException(ex.Message, ex);
                 var reply = "";
                 using (var stream = response?.GetResponseStream())
