@@ -117,8 +117,8 @@ namespace ZalsaLio.BackgroundWorkers.GpsSummaryGeoshapeRuleInvoke
             // Both limits are 2 minutes (120000 ms), the same as ClientCreationInterval, so pooled
             // connections to this host are recycled on the same schedule as the client.
             ServicePoint servicePoint = ServicePointManager.FindServicePoint(_systemUri);
-            servicePoint.ConnectionLeaseTimeout = (int)TimeSpan.FromMinutes(2).TotalMilliseconds;
-            servicePoint.MaxIdleTime = (int)TimeSpan.FromMinutes(2).TotalMilliseconds;
+            servicePoint.ConnectionLeaseTimeout = (int)ClientCreationInterval.TotalMilliseconds;
+            servicePoint.MaxIdleTime = (int)ClientCreationInterval.TotalMilliseconds;
 
             return ValbeTraClient.Create(
                 _httpClientFactory,
