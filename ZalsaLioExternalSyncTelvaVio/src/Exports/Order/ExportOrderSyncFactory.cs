@@ -3,6 +3,7 @@ using ZalsaLio.Core.Services.Workorder;
 using ZalsaLio.Core.SharedKernel.Configuration;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.TelvaVio.TelvaVioApi;
 
 namespace ZalsaLio.ExternalSync.TelvaVio.Exports.Order
@@ -26,7 +27,7 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Exports.Order
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only entries with resource type 301 use this factory; rearrangement entries use 322.
-            return externalSyncConfig.ResourceType == 301;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ExportTelvaVioOrderStatus;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)

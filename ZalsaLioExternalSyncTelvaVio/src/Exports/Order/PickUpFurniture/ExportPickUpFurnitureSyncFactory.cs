@@ -2,6 +2,7 @@ using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.Services.Workorder;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.TelvaVio.TelvaVioApi;
 
 namespace ZalsaLio.ExternalSync.TelvaVio.Exports.Order.PickUpFurniture
@@ -21,7 +22,7 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Exports.Order.PickUpFurniture
         /// This factory only handles configs whose ResourceType is 321; other configs are left to
         /// other factories.
         /// </summary>
-        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 321;
+        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ExportTelvaVioUpdatestatusPickupFurniture;
         
         /// <summary>
         /// Each sync gets its own API client, built from the config's Url and Token.

@@ -3,6 +3,7 @@ using ZalsaLio.Core.Services.Workorder;
 using ZalsaLio.Core.SharedKernel.Configuration;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.TelvaVio.TelvaVioApi;
 
 namespace ZalsaLio.ExternalSync.TelvaVio.Exports.Order.Rearrangement
@@ -28,7 +29,7 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Exports.Order.Rearrangement
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
             // Only entries with resource type 322 use this factory; order exports use 301.
-            return externalSyncConfig.ResourceType == 322;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ExportTelvaVioUpdatestatusRearrangement;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
