@@ -2,6 +2,7 @@ using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.Services.TimeReportSplitting;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.DataPortal.TimeReportSplitting
 {
@@ -29,7 +30,7 @@ namespace ZalsaLio.ExternalSync.DataPortal.TimeReportSplitting
         /// Chosen only for configs whose resource type is 298. No other config field is looked at.
         /// </summary>
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
-            => externalSyncConfig.ResourceType == 298;
+            => externalSyncConfig.ResourceType == (int)ExternalSyncType.TimeReportSplitting;
 
         /// <summary>
         /// Never returns null despite the nullable signature. Each call builds a fresh sync from

@@ -2,6 +2,7 @@ using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.Services.Geofencing;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.DataPortal.Imports.Dataportal
 {
@@ -23,7 +24,7 @@ namespace ZalsaLio.ExternalSync.DataPortal.Imports.Dataportal
         /// <summary>
         /// Chosen only for configs whose resource type is 296.
         /// </summary>
-        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 296;
+        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportDataportal;
 
 
         /// <summary>

@@ -2,6 +2,7 @@ using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.Services.Geofencing;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.DataPortal.FileManagers;
 using ZalsaLio.ExternalSync.DataPortal.Imports.Interfaces;
 
@@ -28,7 +29,7 @@ namespace ZalsaLio.ExternalSync.DataPortal.Imports.GoogleMaps
             _logger = logger;
         }
 
-        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 297;
+        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportGoogleMaps;
 
         public IExternalSync? Create(ExternalSyncConfig externalSyncConfig)
         {
