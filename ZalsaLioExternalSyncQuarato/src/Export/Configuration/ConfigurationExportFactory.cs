@@ -2,6 +2,7 @@ using System.Net.Http;
 
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.Quarato.ValbeTra;
 
 using Serilog;
@@ -21,7 +22,7 @@ namespace ZalsaLio.ExternalSync.Quarato.Export.Configuration
             _logger = logger;
         }
 
-        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 324;
+        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.CabinetConfigurationExport;
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
         {

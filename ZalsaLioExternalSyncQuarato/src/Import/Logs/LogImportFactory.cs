@@ -2,6 +2,7 @@ using System.Net.Http;
 
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 using ZalsaLio.ExternalSync.Quarato.ValbeTra;
 
@@ -22,7 +23,7 @@ namespace ZalsaLio.ExternalSync.Quarato.Import.Logs
             _logger = logger;
         }
 
-        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 325;
+        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.CabinetImportLogs;
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
         {
