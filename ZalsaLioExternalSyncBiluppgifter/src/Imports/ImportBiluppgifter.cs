@@ -5,6 +5,7 @@ using Microsoft.Extensions.Logging;
 using ZalsaLio.Core.Services.ImportedVehicle;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.Biluppgifter.BiluppgifterApi;
 
 namespace ZalsaLio.ExternalSync.Biluppgifter.Imports;
@@ -30,7 +31,7 @@ public class ImportBiluppgifterFactory : IExternalSyncFactory
 
     public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
     {
-        return externalSyncConfig.ResourceType == 294;
+        return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportBiluppgifter;
     }
 
     public IExternalSync Create(ExternalSyncConfig syncConfig)
