@@ -3,6 +3,7 @@ using ZalsaLio.Core.Services.ImportedInvoice;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.SharedKernel.ProjectSegments;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.BriljantAsp.Interfaces;
 
 namespace ZalsaLio.ExternalSync.BriljantAsp.Imports.Invoice;
@@ -29,7 +30,7 @@ public class ImportBriljantAspInvoiceFactory : IExternalSyncFactory
     public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
     {
         // Only the resource type is checked here; other config fields play no part in the match.
-        return externalSyncConfig.ResourceType == 226;
+        return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportBriljantASPInvoice;
     }
 
     public IExternalSync Create(ExternalSyncConfig syncConfig)
