@@ -23,7 +23,7 @@ namespace ZalsaLio.ExternalSync.Hantverksdata.Imports.InvoicedWorkorders
         {
             // Applies only when the resource type is exactly 358; every other config is left to
             // other factories.
-            return externalSyncConfig.ResourceType == 358;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportHantverksdataInvoicedWorkorders;
         }
 
         public IExternalSync Create(ExternalSyncConfig syncConfig)
