@@ -2,6 +2,7 @@ using ZalsaLio.Core.Services.Workorder;
 using ZalsaLio.Core.SharedKernel.Configuration;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.IAuditor.IAuditorWebApi;
 
 namespace ZalsaLio.ExternalSync.IAuditor.Exports
@@ -27,7 +28,7 @@ namespace ZalsaLio.ExternalSync.IAuditor.Exports
         /// <summary>
         /// Only configs with ResourceType 309 are handled by this factory.
         /// </summary>
-        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == 309;
+        public bool AppliesTo(ExternalSyncConfig externalSyncConfig) => externalSyncConfig.ResourceType == (int)ExternalSyncType.ExportIAuditorOrderStatusUpdate;
 
         /// <summary>
         /// URL and token come from the stored config on every call. The work order service and

@@ -4,6 +4,7 @@ using ZalsaLio.Core.Services.Workorder;
 using ZalsaLio.Core.Services.WorkorderImport;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.IAuditor.IAuditorWebApi;
 
 namespace ZalsaLio.ExternalSync.IAuditor.Imports
@@ -28,7 +29,7 @@ namespace ZalsaLio.ExternalSync.IAuditor.Imports
 
         public bool AppliesTo(ExternalSyncConfig externalSyncConfig)
         {
-            return externalSyncConfig.ResourceType == 308;
+            return externalSyncConfig.ResourceType == (int)ExternalSyncType.ImportIAuditorOrder;
         }
 
         /// <summary>
