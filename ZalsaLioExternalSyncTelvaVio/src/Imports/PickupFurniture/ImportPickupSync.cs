@@ -33,7 +33,7 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Imports.PickupFurniture
 				return NoChanges();
 			}
 
-			bool allwaysSucess = false;
+			bool anySaved = false;
 			foreach (var imported in pickUpOrderList)
 			{
 				// A failed import is logged and skipped. Nothing is exported for that item, and
@@ -46,7 +46,7 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Imports.PickupFurniture
 				}
 
 				// Set once any item saves, so the run reports changes even if other items failed.
-				allwaysSucess = true;
+				anySaved = true;
 
 				_logger.LogTrace(imported.Item.FId + " is saved to db");
 				_logger.LogInformation($"Exporting {result.Result.Id} on telvavio {imported.Item.FId}");
@@ -55,7 +55,7 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Imports.PickupFurniture
 				_telvaVioApi.ExportPickUpFurnitureMelroroId(result.Result.Id, imported.Item.FId);
 			}
 
-			if (!allwaysSucess)
+			if (!anySaved)
 			{
 				return NoChanges();
 			}

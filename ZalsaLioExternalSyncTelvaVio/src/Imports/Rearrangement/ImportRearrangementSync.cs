@@ -37,7 +37,7 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Imports.Rearrangement
 				return NoChanges();
 			}
 
-			bool allwaysSucess = false;
+			bool anySaved = false;
 			foreach (var imported in rearrangementList)
 			{
 				// A failed import is only logged and skipped. Nothing is exported back for that
@@ -51,7 +51,7 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Imports.Rearrangement
 
 				// Set once any item saves, so the run reports changes if at least one import
 				// succeeded, even when others failed.
-				allwaysSucess = true;
+				anySaved = true;
 
 				_logger.LogInformation(imported.Item.FId + " is saved to db");
 				_logger.LogInformation($"Exporting rekylref {result.Result.Id} on telvavio {imported.Item.FId}");
@@ -60,7 +60,7 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Imports.Rearrangement
 				_telvaVioApi.ExportRearrangementMelroroId(result.Result.Id, imported.Item.FId);
 			}
 
-			if (!allwaysSucess)
+			if (!anySaved)
 			{
 				return NoChanges();
 			}
