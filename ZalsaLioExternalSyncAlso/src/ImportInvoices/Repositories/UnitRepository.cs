@@ -36,13 +36,13 @@ namespace ZalsaLio.ExternalSync.Also.ImportInvoices.Repositories
         {
             var articleUnitPropertyId = db.object_property.FirstOrDefault(x => x.str_name == "article_unit")?.id ?? 0;
 
-            var bc = db.object_value.FirstOrDefault(x => x.int_property == articleUnitPropertyId && x.str_name == unit);
-            if (bc == null)
+            var unitValue = db.object_value.FirstOrDefault(x => x.int_property == articleUnitPropertyId && x.str_name == unit);
+            if (unitValue == null)
             {
                 return null;
             }
 
-            return MapUnit(bc);
+            return MapUnit(unitValue);
         }
 
         public UnitModel Add(string unit)
@@ -70,9 +70,9 @@ namespace ZalsaLio.ExternalSync.Also.ImportInvoices.Repositories
         {
             var articleUnitPropertyId = db.object_property.FirstOrDefault(x => x.str_name == "article_unit")?.id ?? 0;
 
-            var bc = db.object_value.Where(x => x.int_property == articleUnitPropertyId).ToList();
+            var unitValues = db.object_value.Where(x => x.int_property == articleUnitPropertyId).ToList();
 
-            return bc.Select(x => MapUnit(x)).ToList();
+            return unitValues.Select(x => MapUnit(x)).ToList();
         }
     }
 }
