@@ -10,13 +10,13 @@ namespace ZalsaLio.ExternalSync.Biluppgifter.BiluppgifterApi.ResponseClasses
         {
             // ParseValue consumes the whole value and leaves the reader on its last token, which
             // is what the next check reads.
-            var jsonREader = JsonDocument.ParseValue(ref reader);
+            var document = JsonDocument.ParseValue(ref reader);
 
             // An array in place of an object, such as [], ends on EndArray and gives null instead
             // of an OwnerData.
             if (reader.TokenType == JsonTokenType.EndArray) return null;
 
-            return JsonSerializer.Deserialize<OwnerData>(jsonREader.RootElement.GetRawText(), options);
+            return JsonSerializer.Deserialize<OwnerData>(document.RootElement.GetRawText(), options);
         }
 
         public override void Write(Utf8JsonWriter writer, OwnerData value, JsonSerializerOptions options)
