@@ -15,7 +15,6 @@ namespace ZalsaLio.ExternalSync.Zenvatra.Import.ImportEdiWithKlarPris.Handlers
     {
         public static bool TrySetSupplierNo(EdiNoteDto edinote, Dictionary<string, Dictionary<string, int?>> existingSuppliers, IEnumerable<CustomerWholeSaler> klarprisSuppliers, out CustomerWholeSaler wholeSaler)
         {
-            var valid = false;
             var name = edinote.SupplierName;
 
             // Picks the first wholesaler whose name is a case-sensitive prefix of the supplier
@@ -24,12 +23,11 @@ namespace ZalsaLio.ExternalSync.Zenvatra.Import.ImportEdiWithKlarPris.Handlers
 
             if (wholeSaler == null)
             {
-                return valid;
+                return false;
             }
 
             // On success this also writes edinote.SupplierNumber.
-            valid = edinote.IsValidSupplier(existingSuppliers, wholeSaler.Id);
-            return valid;
+            return edinote.IsValidSupplier(existingSuppliers, wholeSaler.Id);
         }
 
         /// <summary>
