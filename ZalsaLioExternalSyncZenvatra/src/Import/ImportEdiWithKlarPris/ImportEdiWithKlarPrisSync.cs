@@ -7,6 +7,7 @@ using ZalsaLio.Core.Services.Article;
 using ZalsaLio.Core.Services.Edi;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.ExternalSync.Zenvatra.ApiClient;
 using ZalsaLio.ExternalSync.Zenvatra.ApiClient.Import;
 using ZalsaLio.Core.SharedKernel.File;
@@ -43,7 +44,7 @@ namespace ZalsaLio.ExternalSync.Zenvatra.Import.ImportEdiWithKlarPris
         /// Only configs with resource type 387 use this sync.
         /// </summary>
         public bool AppliesTo(Core.Types.__ExternalSync.ExternalSyncConfig externalSyncConfig) =>
-            externalSyncConfig.ResourceType is 387;
+            externalSyncConfig.ResourceType is (int)ExternalSyncType.ImportZenvatraEdiWithKlarPris;
 
         public IExternalSync Create(Core.Types.__ExternalSync.ExternalSyncConfig syncConfig)
         {
