@@ -129,7 +129,7 @@ namespace ZalsaLio.ExternalSync.Zenvatra.Import.ImportEdiWithKlarPris
                 return NoChanges();
             }
 
-            var endpoint = new Endpoint(_syncConfig.KlarPrisUrl, "GetCustomerWholesalers",
+            var endpoint = new Endpoint(_syncConfig.KlarPrisUrl, Paths.GETWHOLESALERS,
                 _syncConfig.KlarPrisApiKey, _syncConfig.KlarPrisToken);
 
             // The async call is waited on synchronously. GetResult rethrows the original exception
