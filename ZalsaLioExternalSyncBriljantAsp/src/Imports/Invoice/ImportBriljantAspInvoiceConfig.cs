@@ -1,4 +1,5 @@
 using ZalsaLio.Core.Types.__ExternalSync;
+using ZalsaLio.Core.Types.Enums;
 
 namespace ZalsaLio.ExternalSync.BriljantAsp.Imports.Invoice;
 
@@ -19,7 +20,7 @@ public class ImportBriljantAspInvoiceConfig
     public int ClientId => int.TryParse(_syncConfig.Parameter6, out var i) ? i : 0;
     public int? CompanyId => _syncConfig.Company;
     public int? SyncKey => GetSyncKey();
-    public bool Resync => _syncConfig.Status == 2;
+    public bool Resync => _syncConfig.Status == (int)ExternalSyncStatus.Resync;
 
     public ImportBriljantAspInvoiceConfig(ExternalSyncConfig syncConfig)
     {
