@@ -12,6 +12,7 @@ using ZalsaLio.EntityFramework.Mapping;
 using ZalsaLio.ValbeTra.IntegrationHelper;
 using Newtonsoft.Json;
 using ZalsaLio.ExternalSync.Upsales.Enums;
+using ZalsaLio.Core.Types.Enums;
 using System.Data.Entity;
 
 namespace ZalsaLio.ExternalSync.Upsales.Import
@@ -73,7 +74,7 @@ namespace ZalsaLio.ExternalSync.Upsales.Import
             {
                 // Status 2 deletes this company's imported customers and clears time_sync, so the
                 // run below fetches every account again.
-                if (syncConfig.int_status == 2)
+                if (syncConfig.int_status == (int)ExternalSyncStatus.Resync)
                 {
                     db.imported_customer.RemoveRange(db.imported_customer.Where(x => x.int_company == syncConfig.int_company));
                     db.ExternalSyncConfigs.FirstOrDefault(x => x.id == syncConfig.id).time_sync = null;
