@@ -711,10 +711,10 @@ public class TimeReportSplitter : ITimeReportSplitter
     /// </summary>
     private static decimal CalculateMinimumChargeableQuantity(decimal actualQuantity, double precision)
     {
-        decimal query = Convert.ToDecimal(precision);
+        decimal decimalPrecision = Convert.ToDecimal(precision);
         // Find how much is left over
-        decimal remainder = actualQuantity % query;
+        decimal remainder = actualQuantity % decimalPrecision;
         // Math.Round uses banker's rounding at two decimals.
-        return Math.Round(remainder == decimal.Zero ? actualQuantity : actualQuantity + query - remainder, 2);
+        return Math.Round(remainder == decimal.Zero ? actualQuantity : actualQuantity + decimalPrecision - remainder, 2);
     }
 }
