@@ -138,20 +138,20 @@ namespace ZalsaLio.ExternalSync.Upsales.Import
                     param.Add("modDate", "gte:" + dtmFetchFrom.ToShortDateString());
                 }
                 //Fetch
-                var upsalesAPI = UpsalesAPI.GetJson<Models.Response.Account.AccountList>("accounts/", param);
+                var response = UpsalesAPI.GetJson<Models.Response.Account.AccountList>("accounts/", param);
 
                 //Add models
-                AccountList.AddRange(upsalesAPI.data);
+                AccountList.AddRange(response.data);
 
                 // Stops on an empty page or when offset plus limit exceeds total. For example,
                 // with total 250 and limit 100 it fetches offsets 0, 100 and 200, then stops.
-                if (upsalesAPI.data.Count == 0 ||
-                    upsalesAPI.metadata.total < (upsalesAPI.metadata.limit + upsalesAPI.metadata.offset))
+                if (response.data.Count == 0 ||
+                    response.metadata.total < (response.metadata.limit + response.metadata.offset))
                 {
                     break;
                 }
 
-                offset += upsalesAPI.metadata.limit;
+                offset += response.metadata.limit;
             }
 
             if (AccountList.Any())
