@@ -138,7 +138,7 @@ internal class Workorder : IWorkorderEndpoints
     {
         var url = $@"/v1/workorder/{id}/files/{path}";
 
-        var test = new MultipartFormDataContent();
+        var content = new MultipartFormDataContent();
 
         if (base64Files != null)
         {
@@ -147,13 +147,13 @@ internal class Workorder : IWorkorderEndpoints
                 // Convert.FromBase64String throws FormatException on invalid input, so one bad
                 // entry stops the upload before anything is sent.
                 var stream = new MemoryStream(Convert.FromBase64String(file.Item2));
-                test.Add(new StreamContent(stream), "files", file.Item1);
+                content.Add(new StreamContent(stream), "files", file.Item1);
             }
         }
 
         // Substring(1) drops the leading slash, so the client gets "v1/workorder/5/files/gps" for
         // id 5 and path "gps".
-        return await _valbeTraClient.PostFile<AddFileResponse[]>(url.Substring(1), test);
+        return await _valbeTraClient.PostFile<AddFileResponse[]>(url.Substring(1), content);
     }
 
     /// <summary>
@@ -163,18 +163,18 @@ internal class Workorder : IWorkorderEndpoints
     {
         var url = $@"/v1/workorder/{id}/files/{path}";
 
-        var test = new MultipartFormDataContent();
+        var content = new MultipartFormDataContent();
 
         if (base64Files != null)
         {
             foreach (var file in base64Files)
             {
                 var stream = new MemoryStream(Convert.FromBase64String(file.Item2));
-                test.Add(new StreamContent(stream), "files", file.Item1);
+                content.Add(new StreamContent(stream), "files", file.Item1);
             }
         }
 
         // Same body as FilesUpload but sent as PUT, which only adds files not already present.
-        return await _valbeTraClient.PutFile<AddFileResponse[]>(url.Substring(1), test);
+        return await _valbeTraClient.PutFile<AddFileResponse[]>(url.Substring(1), content);
     }
 }
