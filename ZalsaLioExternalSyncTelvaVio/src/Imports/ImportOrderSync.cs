@@ -34,7 +34,7 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Imports
             _logger.LogInformation("Started Telvavio Import webshop order");
 
             // A null order list is treated as empty.
-            var orderList = _telvaVioApi.FetchOrderList()?.ToList() ?? new List<ImportedOrderDto>().ToList();
+            var orderList = _telvaVioApi.FetchOrderList()?.ToList() ?? new List<ImportedOrderDto>();
             _logger.LogTrace(" TelvaVio Import Updates Number of updated workorders:" + orderList.Count());
 
             // With no orders, no article lists are fetched and nothing is exported.
@@ -48,7 +48,7 @@ namespace ZalsaLio.ExternalSync.TelvaVio.Imports
             {
                 // A null article list becomes empty, so the order is still imported without rows.
                 var articleList = _telvaVioApi.FetchArticleList(imported.Item.F_id)?.ToList() ??
-                                  new List<ImportedArticleDto>().ToList();
+                                  new List<ImportedArticleDto>();
 
                 _logger.LogTrace(" TelvaVio Import Updates Number of updated article rows:" + articleList.Count());
                 var result = _workorderImportService.Import(new TelvavioWorkOrderDynamicMappingModel(imported, articleList, _config));
