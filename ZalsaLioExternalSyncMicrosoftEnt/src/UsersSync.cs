@@ -47,21 +47,21 @@ namespace ZalsaLio.ExternalSync.MicrosoftEntra
                 var log = new MessageLogger("MicrosoftEntra.UsersSync");
                 var anyChanges = false;
 
-                using (var r = log.Section("SyncUsers"))
+                using (var section = log.Section("SyncUsers"))
                 {
-                    anyChanges |= SyncUsers(r).GetAwaiter().GetResult();
+                    anyChanges |= SyncUsers(section).GetAwaiter().GetResult();
                 }
 
-                using (var r = log.Section("SyncManagers"))
+                using (var section = log.Section("SyncManagers"))
                 {
                     // SyncManagers has no per-row catch, so a failing repository call here stops
                     // the run before groups are synced.
-                    anyChanges |= SyncManagers(r, default).GetAwaiter().GetResult();
+                    anyChanges |= SyncManagers(section, default).GetAwaiter().GetResult();
                 }
 
-                using (var r = log.Section("SyncGroups"))
+                using (var section = log.Section("SyncGroups"))
                 {
-                    anyChanges |= SyncGroups(r, default).GetAwaiter().GetResult();
+                    anyChanges |= SyncGroups(section, default).GetAwaiter().GetResult();
                 }
 
                 var message = log.Format();
