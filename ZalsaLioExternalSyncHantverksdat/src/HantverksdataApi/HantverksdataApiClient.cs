@@ -62,11 +62,11 @@ namespace ZalsaLio.ExternalSync.Hantverksdata.HantverksdataApi
 
                 return JsonSerializer.Deserialize<List<ImportedWorkorderDto>>(context);
             }
-            catch (RequestException code)
+            catch (RequestException exception)
             {
                 // The status is known only when the inner exception is a WebException with an HTTP
                 // response; other failures skip the retry.
-                var response = (code.InnerException as WebException)?.Response as HttpWebResponse;
+                var response = (exception.InnerException as WebException)?.Response as HttpWebResponse;
                 if (response != null && response.StatusCode == HttpStatusCode.Unauthorized && !force)
                 {
                     return GetWorkOrders(fetchFrom, true);
@@ -74,7 +74,7 @@ namespace ZalsaLio.ExternalSync.Hantverksdata.HantverksdataApi
 
                 // Rethrown as a plain Exception with the same message and the original as
                 // InnerException.
-                throw new global::System.Exception(code.Message, code);
+                throw new global::System.Exception(exception.Message, exception);
             }
             catch (global::System.Exception exception)
             {
