@@ -54,13 +54,13 @@ namespace ZalsaLio.ExternalSync.Hantverksdata.HantverksdataApi
             {
                 // The body is read as a string and parsed here; fetchFrom is formatted as a
                 // sortable date and time, independent of the current culture.
-                var context = GetData<string>(
+                var json = GetData<string>(
                     new GetRequestByNameValueCollection("api/v1/Orders/basicOrderInfo", _authorization, new NameValueCollection()
                     {
                         { "updatedAfterDateTime", fetchFrom.ToString("s", CultureInfo.InvariantCulture) }
                     }));
 
-                return JsonSerializer.Deserialize<List<ImportedWorkorderDto>>(context);
+                return JsonSerializer.Deserialize<List<ImportedWorkorderDto>>(json);
             }
             catch (RequestException exception)
             {
