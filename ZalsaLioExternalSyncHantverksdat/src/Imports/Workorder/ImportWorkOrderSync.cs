@@ -79,8 +79,7 @@ namespace ZalsaLio.ExternalSync.Hantverksdata.Imports.Workorder
             // fetch.
             var workorders = _hantverksdataApi.GetWorkOrders(fetchFrom).ToList();
 
-            var nWorkorders = workorders.Count;
-            _logger.LogTrace("Hantverksdata Import Updates Number of fetched workorders {numberOfWorkorders}", nWorkorders);
+            _logger.LogTrace("Hantverksdata Import Updates Number of fetched workorders {numberOfWorkorders}", workorders.Count);
             // An empty fetch returns before any mapping model is built.
             if (!workorders.Any())
             {
