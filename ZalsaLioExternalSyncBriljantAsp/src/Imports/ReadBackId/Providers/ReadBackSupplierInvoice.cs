@@ -55,9 +55,9 @@ public class ReadBackSupplierInvoice : IBriljantAspReadbackProvider
 
         // The column is aliased as r, and the row projection below reads it by that name.
         var sql = $"select fnr as r from rlf where ref4 = '{readBack.ExternalSyncId}'";
-        var test = briljantAspRepository.GetDataTable("dr", sql);
+        var response = briljantAspRepository.GetDataTable("dr", sql);
         // Cast<int> unboxes each cell, so a DBNull or non-int value throws InvalidCastException.
-        var documentNumbers = test.Rows.Cast<DataRow>().Select(rs => rs["r"]).Cast<int>().ToList();
+        var documentNumbers = response.Rows.Cast<DataRow>().Select(rs => rs["r"]).Cast<int>().ToList();
 
         foreach (var documentNumber in documentNumbers)
             if (int.TryParse(readBack.WriteBackId, out var id))
