@@ -19,7 +19,7 @@ namespace ZalsaLio.ExternalSync.BriljantAsp
             {
                 // MaxReceivedMessageSize is int.MaxValue so large result tables are not rejected
                 // by the WCF default limit. SendTimeout allows ten minutes for slow queries.
-                var clientHttps = new BasicHttpsBinding(BasicHttpsSecurityMode.Transport)
+                var bindingHttps = new BasicHttpsBinding(BasicHttpsSecurityMode.Transport)
                 {
                     Security = {
                         Transport = { ClientCredentialType = HttpClientCredentialType.Basic }
@@ -28,7 +28,7 @@ namespace ZalsaLio.ExternalSync.BriljantAsp
                     SendTimeout = TimeSpan.FromMinutes(10)
                 };
 
-                var serviceClientHttps = new BriljantASPSoapClient(clientHttps, new EndpointAddress(endpoint));
+                var serviceClientHttps = new BriljantASPSoapClient(bindingHttps, new EndpointAddress(endpoint));
 
                 serviceClientHttps.ClientCredentials.UserName.UserName = username;
                 serviceClientHttps.ClientCredentials.UserName.Password = password;
@@ -38,7 +38,7 @@ namespace ZalsaLio.ExternalSync.BriljantAsp
 
             // Any other endpoint uses TransportCredentialOnly, which carries the Basic credentials
             // over plain HTTP.
-            var client = new BasicHttpBinding(BasicHttpSecurityMode.TransportCredentialOnly)
+            var binding = new BasicHttpBinding(BasicHttpSecurityMode.TransportCredentialOnly)
             {
                 Security = {
                     Transport = { ClientCredentialType = HttpClientCredentialType.Basic }
@@ -47,7 +47,7 @@ namespace ZalsaLio.ExternalSync.BriljantAsp
                 SendTimeout = TimeSpan.FromMinutes(10)
             };
 
-            var serviceClient = new BriljantASPSoapClient(client, new EndpointAddress(endpoint));
+            var serviceClient = new BriljantASPSoapClient(binding, new EndpointAddress(endpoint));
 
             serviceClient.ClientCredentials.UserName.UserName = username;
             serviceClient.ClientCredentials.UserName.Password = password;
