@@ -169,13 +169,13 @@ public class TimeReportSplitter : ITimeReportSplitter
     {
         _logger.LogInformation($"Processing lines on time report: {_sourceTimeReport.TimeReportId}.");
         var processedMatchingData = new List<IProcessedTimeReportLineModelResult>();
-        var targetWorkorderId = _targetWorkorders[0].GroupId;
+        var timeReportSplittingId = _targetWorkorders[0].GroupId;
         var lines = _splittingService.GetTimeReportLines(_sourceTimeReport.TimeReportId);
         foreach (var line in lines)
         {
             _logger.LogInformation($"Processing time report line: {line.Id}");
             var trackingCoordinates =
-                _splittingService.GetCoordinatesFromTimeReportLine(line.Id, targetWorkorderId).ToList();
+                _splittingService.GetCoordinatesFromTimeReportLine(line.Id, timeReportSplittingId).ToList();
             _logger.LogInformation($"Processing tracking id: {trackingCoordinates.FirstOrDefault()?.TrackingId}");
             // A single coordinate without a ResourceId marks an untracked line. Such a line gets
             // only an empty overhead entry, so it is still counted and distributed without tracking.
