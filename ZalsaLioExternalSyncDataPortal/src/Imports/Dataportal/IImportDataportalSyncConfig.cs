@@ -4,7 +4,7 @@ namespace ZalsaLio.ExternalSync.DataPortal.Imports.Dataportal
 {
     public interface IImportDataportalSyncConfig : ZalsaLio.Core.SharedKernel.ExternalSync.IExternalSyncConfig
     {
-        string IdentityColumn1 { get; }
+        string IdentityColumn { get; }
         string IdentityColumnName { get; }
         string IdentityValue { get; }
         string Url { get; }

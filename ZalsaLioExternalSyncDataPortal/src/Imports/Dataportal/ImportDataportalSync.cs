@@ -61,7 +61,7 @@ namespace ZalsaLio.ExternalSync.DataPortal.Imports.Dataportal
 
             var jsonString = _fileManager.Read(Path.Combine(tempPath, jsonFileName));
             _fileManager.Delete(Path.Combine(tempPath, zipFileName));
-            var shapes = _geoShapeParser.ParseGeoShapes(jsonString, _configuration.IdentityColumn1);
+            var shapes = _geoShapeParser.ParseGeoShapes(jsonString, _configuration.IdentityColumn);
 
             // The JSON is removed before the empty check, so a failed import leaves no file
             // behind.

@@ -21,7 +21,7 @@ namespace ZalsaLio.ExternalSync.DataPortal.Imports.Dataportal
         /// Parameter5 throws.
         /// </summary>
         public IEnumerable<string> MappingFields => _config.Parameter5.Split(',').ToList().Select(x => x.Trim());
-        public string IdentityColumn1 => _config.Parameter4;
+        public string IdentityColumn => _config.Parameter4;
         public string IdentityColumnName => _config.Parameter9;
         public string IdentityValue => _config.Parameter10;
 

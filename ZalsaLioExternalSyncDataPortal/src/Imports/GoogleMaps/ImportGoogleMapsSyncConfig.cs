@@ -17,8 +17,6 @@ namespace ZalsaLio.ExternalSync.DataPortal.Imports.GoogleMaps
         public string FileNameWithoutExtension => _config.Parameter1;
         public string FileExtension => _config.Parameter2;
         public string IdentityColumn => _config.Parameter4;
-        // The resources the zones go to, as the Dataportal import names them.
-        public string IdentityColumn1 => IdentityColumn;
         public IEnumerable<string> MappingFields => _config.Parameter5.Split(',').Select(x => x.Trim());
         public string IdentityColumnName => _config.Parameter9;
         public string IdentityValue => _config.Parameter10;
