@@ -502,7 +502,7 @@ namespace ZalsaLio.ExternalSync.Upsales.Import {
                             var sync = new ZalsaLio.EntityFramework.ExternalSync {
                                 int_company = syncConfig.int_company,
                                 str_data = stringBuilder.ToString(),
-                                int_objecttype = 1,
+                                int_objecttype = (int)ExternalSyncObjectType.Project,
                                 int_task = 0,
                                 time_created = DateTime.Now,
                                 int_salesman = db.salesman.FirstOrDefault(x => x.str_username == "system")?.id ??
