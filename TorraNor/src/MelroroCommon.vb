@@ -73,7 +73,7 @@ Module MelroroCommon
     Public report_query_timeout As Integer = 300
     Public report_query_timeout_chat As Integer = 60
     Public report_result_path As String = ""
-    ' The GPS server (020's rekylgpsserver): its port (0 leaves it off), its Zennoto export and its
+    ' The GPS server (ZalsaLio's rekylgpsserver): its port (0 leaves it off), its Zennoto export and its
     ' trip rules; the heading default rejects no trip.
     Public gps_port As Integer
     Public gps_exportcoords As Boolean
@@ -97,7 +97,7 @@ Module MelroroCommon
     Public TEMP_FOLDER As String = PROGRAM_FOLDER & "temp\"
 
     ''' <summary>
-    ''' Reads melroro.ini as 021's EncryptedIniFileProvider does: the whole file is decrypted, line 1
+    ''' Reads melroro.ini as ZalsaLioContainer's EncryptedIniFileProvider does: the whole file is decrypted, line 1
     ''' is the connection string and line 2 the group.
     ''' </summary>
     Public Sub ReadMelroroIniFile()
@@ -123,7 +123,7 @@ Module MelroroCommon
 
     ''' <summary>
     ''' Fills the system settings from meta_setting (property names as the fields), and system_hash
-    ''' from the "system" user as 028's SystemConfigurationRepository does.
+    ''' from the "system" user as ZalsaLioInfrastructure's SystemConfigurationRepository does.
     ''' </summary>
     Public Sub ReadSystemConfiguration(ByVal connection As SqlConnection)
         Dim settings As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
@@ -138,7 +138,7 @@ Module MelroroCommon
         system_base_full_url = s("system_base_full_url", "")
         system_basepath_web = s("system_basepath_web", "")
         system_first_year = s("system_first_year", "")
-        ' The same fallbacks as 021's SystemConfigurationProvider.
+        ' The same fallbacks as ZalsaLioContainer's SystemConfigurationProvider.
         api_central = s("api_central", "https://central.example/")
         api_admin = s("api_admin", "https://admin2.example/")
         default_article_category = Val(s("default_article_category", "0"))
@@ -170,7 +170,7 @@ Module MelroroCommon
     End Sub
 
     ''' <summary>
-    ''' Starts 020's GPS server with the gps_* settings: its accept loop and its trip summariser, each
+    ''' Starts ZalsaLio's GPS server with the gps_* settings: its accept loop and its trip summariser, each
     ''' on a thread of its own in the given culture. The caller stops it with StopServer.
     ''' </summary>
     Public Function StartGpsServer(ByVal culture As CultureInfo) As ZalsaLio.rekylgpsserver
@@ -209,7 +209,7 @@ Module MelroroCommon
     End Sub
 
     ''' <summary>
-    ''' Logs the error and stores it on the config's external_sync_config row (as 028's SetError).
+    ''' Logs the error and stores it on the config's external_sync_config row (as ZalsaLioInfrastructure's SetError).
     ''' The config is a sync config or an external_sync_config entity: both have an Id.
     ''' </summary>
     Public Sub HandleSynkException(ByVal config As Object, ByVal message As String)
@@ -231,7 +231,7 @@ Module MelroroCommon
         Return "update external_sync set int_attempts = isnull(int_attempts, 0) + 1, time_executed = getdate() where id = " & toSQLint(syncId)
     End Function
 
-    ''' <summary>The SQL-literal helpers are 020's (the GPS server uses them too).</summary>
+    ''' <summary>The SQL-literal helpers are ZalsaLio's (the GPS server uses them too).</summary>
     Public Function toSQLstr(ByVal value As Object) As String
         Return Global.ZalsaLio.MelroroCommon.toSQLstr(value)
     End Function
@@ -245,7 +245,7 @@ Module MelroroCommon
     End Function
 
     ''' <summary>
-    ''' 020's rekylgpsserver holds these helpers (the GPS server uses them too); the modules call them
+    ''' ZalsaLio's rekylgpsserver holds these helpers (the GPS server uses them too); the modules call them
     ''' unqualified through this module. insertvalues takes "%%field%%" by default.
     ''' </summary>
     Public Function nodeContent(ByVal content, ByVal nodepath, Optional ByVal returnvalueontagnotfound = Chr(0))
@@ -261,7 +261,7 @@ Module MelroroCommon
     End Function
 
     ''' <summary>
-    ''' Segment 0, 1 or 2 of a project number, read by the project_format settings as 044's
+    ''' Segment 0, 1 or 2 of a project number, read by the project_format settings as ZalsaLioCoreSharedKernel's
     ''' ProjectSegmentsParser does (a segment of length 0 is not in the text and gives 0).
     ''' </summary>
     Public Function getProjectSegments(ByVal project As Object, ByVal segment As Integer) As Integer
@@ -287,7 +287,7 @@ Module MelroroCommon
     End Function
 
     ''' <summary>
-    ''' A project number from its segments, as 062's ProjectString.Generate: "" when segment 0 is
+    ''' A project number from its segments, as ZalsaLioEntityFramework's ProjectString.Generate: "" when segment 0 is
     ''' 0, else dashed, or without dashes with segments 0 and 1 padded to their lengths.
     ''' </summary>
     Public Function getProjectString(ByVal project0 As Object, ByVal project1 As Object, ByVal project2 As Object) As String
@@ -313,7 +313,7 @@ Module MelroroCommon
         Return SupplierInvoiceLocalCurrencySettings.Off
     End Function
 
-    ''' <summary>Converts a supplier invoice to local currency with the rate (as 028's SetLocalSum).</summary>
+    ''' <summary>Converts a supplier invoice to local currency with the rate (as ZalsaLioInfrastructure's SetLocalSum).</summary>
     Public Sub setSupplierinvoiceLocalSum(ByVal connection As SqlConnection, ByVal supplierinvoiceId As Integer, ByVal rate As Decimal)
         Using cmd As New SqlCommand("exec dbo.setSupplierinvoiceLocalSum @int_supplierinvoice, @dec_rate", connection)
             cmd.Parameters.Add("@int_supplierinvoice", SqlDbType.Int).Value = supplierinvoiceId

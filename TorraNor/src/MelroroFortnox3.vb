@@ -37,7 +37,7 @@ Partial Module MelroroFortnox3
 	Friend Const FortnoxProjectLeaderMaxLength As Integer = 50
 
 	''' <summary>
-	''' supplierinvoice.int_status as the export writes it back (020's literals 1, 2, 3 and 6).
+	''' supplierinvoice.int_status as the export writes it back (ZalsaLio's copy writes the literals 1, 2, 3 and 6).
 	''' </summary>
 	Friend Enum External_invoice_status
 		Not_Exported = 1

@@ -133,7 +133,7 @@ Public Class TorraNor
                 }
                 ct_cleaner.Start()
                 Log.Information("Started cleanermainloop")
-                ' The GPS server (020) when a port is set.
+                ' The GPS server (ZalsaLio's rekylgpsserver) when a port is set.
                 If gps_port > 0 Then gpsServer = StartGpsServer(myCulture)
 
                 ' Run Background workers 

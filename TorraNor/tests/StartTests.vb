@@ -10,7 +10,7 @@ Imports ZalsaLio.Core.Types.Encryption
 Public Class StartTests
     <Fact>
     Public Sub ReadMelroroIniFile_ReadsTheConnectionStringAndGroupTheStartCommandWrote()
-        ' As stubs/IniWriter writes it: both lines encrypted whole with 061's IniFileEncryption.
+        ' As stubs/IniWriter writes it: both lines encrypted whole with ZalsaLioCoreTypes' IniFileEncryption.
         File.WriteAllText(PROGRAM_FOLDER & "melroro.ini", New IniFileEncryption().Encrypt("Data Source=127.0.0.1,14331;Initial Catalog=melroro;User ID=sa;Password=x" & Environment.NewLine & "3"), Encoding.Default)
         ReadMelroroIniFile()
         Assert.Equal("Data Source=127.0.0.1,14331;Initial Catalog=melroro;User ID=sa;Password=x", dsn)
