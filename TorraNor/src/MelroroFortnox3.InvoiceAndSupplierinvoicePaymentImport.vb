@@ -9,20 +9,20 @@ Partial Module MelroroFortnox3
 	
 	''' <summary>
 	''' Pages through invoices from Fortnox and writes one imported_invoice row per project on each
-	''' sent invoice. Each sent invoice's PDF copy is also stored. Live configurations update an
-	''' existing row before inserting one; test configurations always insert.
+	''' sent invoice. Each sent invoice's PDF copy is also stored. Normal runs update an
+	''' existing row before inserting one; a resync always inserts.
 	''' </summary>
 	Private Sub InvokeFortnox3InvoiceImport(externalSyncConfig As ExternalSyncConfig)
 
         SetConnectionCredentials(externalSyncConfig)
-        dim isTest As Boolean = __global__externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync
-        dim dtimeSync as date = initSync(isTest, "imported_invoice")
+        dim resync As Boolean = __global__externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync
+        dim dtimeSync as date = initSync(resync, "imported_invoice")
 
         Dim connector As New InvoiceConnector
 
-        ' Live configurations only fetch invoices modified since the time derived from the last
-        ' sync. Test configurations fetch all of them.
-        If Not isTest Then
+        ' Normal runs only fetch invoices modified since the time derived from the last
+        ' sync. A resync fetches all of them.
+        If Not resync Then
             connector.LastModified = ModiefiedTolerance(dtimeSync)
         End If
 
@@ -166,9 +166,9 @@ Partial Module MelroroFortnox3
                                 Dim updatedRows As Integer = 0
                                 Dim sql As String = ""
 
-                                ' Test configurations skip the update, so updatedRows stays 0 and
+                                ' A resync skips the update, so updatedRows stays 0 and
                                 ' a new row is always inserted.
-                                If Not isTest Then
+                                If Not resync Then
                                     sql = "update imported_invoice set " _
                                             & "time_invoicedate = @time_invoicedate, " _
                                             & "str_due_date = @str_due_date, " _
@@ -211,7 +211,7 @@ Partial Module MelroroFortnox3
                                 End If
 
 
-                                ' If the update matched no row, or it was skipped in test mode,
+                                ' If the update matched no row, or it was skipped in a resync,
                                 ' the invoice is inserted instead.
                                 If updatedRows = 0 Then
                                     sql = "INSERT INTO imported_invoice (int_documentno, int_company, " _
@@ -335,19 +335,19 @@ Partial Module MelroroFortnox3
 	
 	''' <summary>
 	''' Pages through supplier invoice payments and writes one imported_supplierinvoice_payment row
-	''' per payment. Live configurations update before inserting; test configurations always insert.
+	''' per payment. Normal runs update before inserting; a resync always inserts.
 	''' </summary>
 	Private Sub InvokeFortnox3SupplierinvoicePaymentImport(externalSyncConfig As ExternalSyncConfig)
 
         SetConnectionCredentials(externalSyncConfig)
-        dim isTest As Boolean = __global__externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync
-        dim dtimeSync as date = initSync(isTest, "imported_supplierinvoice_payment")
+        dim resync As Boolean = __global__externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync
+        dim dtimeSync as date = initSync(resync, "imported_supplierinvoice_payment")
 
 
         Dim connector As New SupplierInvoicePaymentConnector
-        ' Live configurations only fetch payments modified since the time derived from the last
+        ' Normal runs only fetch payments modified since the time derived from the last
         ' sync.
-        If Not isTest Then
+        If Not resync Then
             connector.LastModified = ModiefiedTolerance(dtimeSync)
         End If
 
@@ -392,7 +392,7 @@ Partial Module MelroroFortnox3
                 Dim updatedRows As Integer = 0
 
                 Dim sql As String = ""
-                If Not isTest Then
+                If Not resync Then
 
                     ' The row key is invoice number, company and payment number.
                     sql = "update imported_supplierinvoice_payment set dec_sum = @dec_sum, time_payment_date = @time_payment_date where int_documentno = @int_documentno and int_company = @int_company and int_rownum = @int_rownum"
@@ -409,7 +409,7 @@ Partial Module MelroroFortnox3
                 End If
 
 
-                ' If no existing row matched, or test mode skipped the update, the payment is
+                ' If no existing row matched, or a resync skipped the update, the payment is
                 ' inserted.
                 If updatedRows = 0 Then
 

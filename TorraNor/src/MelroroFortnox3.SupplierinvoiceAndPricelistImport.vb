@@ -10,14 +10,14 @@ Partial Module MelroroFortnox3
         SetConnectionCredentials(externalSyncConfig)
 
         Dim localTime As Date
-        ' Status 2 counts as a test run. A test run reads every invoice regardless of modification
+        ' Status 2 is a resync. A resync reads every invoice regardless of modification
         ' time and never updates, so each project sum is inserted.
-        Dim testRunning As Boolean = RekylCommon.__global__externalSyncConfig.Status = 2
-        localTime = initSync(testRunning, "imported_supplierinvoice")
+        Dim resync As Boolean = RekylCommon.__global__externalSyncConfig.Status = 2
+        localTime = initSync(resync, "imported_supplierinvoice")
 
         Dim fortnoxSupplierInvoiceConnector As New ZalsaLio.ExternalSync.Fortnox.APILibrary.Connectors.SupplierInvoiceConnector()
-        If Not testRunning Then
-            ' Only normal runs filter by modification time. Test runs leave LastModified unset.
+        If Not resync Then
+            ' Only normal runs filter by modification time. A resync leaves LastModified unset.
             fortnoxSupplierInvoiceConnector.LastModified = ModiefiedTolerance(localTime) 'Only changes made after this time
         End If
         fortnoxSupplierInvoiceConnector.RequestXml = True
@@ -169,7 +169,7 @@ Partial Module MelroroFortnox3
                             ' FortnoxProjectSum(500, 1000, rate).
                             accrualsPerProject.TryGetValue(item.Key, accrual)
                             Dim amount = ZalsaLio.Core.Types.__SupplierInvoice.ImportedSupplierInvoiceLocalCurrency.FortnoxProjectSum(accrual, item.Value - accrual, localCurrencyRate)
-                            If Not testRunning Then
+                            If Not resync Then
                                 query = New SqlClient.SqlCommand("update imported_supplierinvoice set time_supplierinvoicedate = @invoicedate, " &
                                                            "str_suppliername = @suppliername, " &
                                                            "str_supplierinvoicetype = @invoicetype, " &
@@ -253,12 +253,12 @@ nextSupplierinvoiceItem:
         SetConnectionCredentials(externalSyncConfig)
 
         Dim localTime As Date
-        ' Status 2 counts as a test run. A test run reads every price list and only inserts.
-        Dim testRunning As Boolean = RekylCommon.__global__externalSyncConfig.Status = 2
-        localTime = initSync(testRunning, "imported_pricelist")
+        ' Status 2 is a resync. A resync reads every price list and only inserts.
+        Dim resync As Boolean = RekylCommon.__global__externalSyncConfig.Status = 2
+        localTime = initSync(resync, "imported_pricelist")
 
         Dim fortnoxPriceListConnector As New ZalsaLio.ExternalSync.Fortnox.APILibrary.Connectors.PriceListConnector()
-        If Not testRunning Then
+        If Not resync Then
             fortnoxPriceListConnector.LastModified = ModiefiedTolerance(localTime) 'Only changes made after this time
         End If
         fortnoxPriceListConnector.RequestXml = True
@@ -293,7 +293,7 @@ nextSupplierinvoiceItem:
                 'to avoid unique index error in i_pricelist_import
                 'If it is - update it
                 Dim sql As String = ""
-                If Not testRunning Then
+                If Not resync Then
                     ' Rows are matched on the truncated code and company. Only the name is
                     ' updated.
                     sql = "update imported_pricelist set str_name = @name where str_no = @no and int_company = @company"
@@ -305,7 +305,7 @@ nextSupplierinvoiceItem:
                 End If
 
 
-                ' Reached on every test run, because no update was attempted.
+                ' Reached on every resync, because no update was attempted.
                 If updatedRows = 0 Then
                     'If updatedRows = 0 then we assume it´s a new post that needs to be inserted into table
                     sql = "INSERT INTO imported_pricelist (str_no, str_name, int_company) " &
