@@ -14,7 +14,7 @@ Partial Module MelroroFortnox3
         SetConnectionCredentials(externalSyncConfig)
 
         ' Status 2 imports every article without a modification filter and skips the update step.
-        Dim dbaseonly_temp As Boolean = externalSyncConfig.Status = 2
+        Dim dbaseonly_temp As Boolean = externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync
         Dim lastModified As Date = initSync(externalSyncConfig, dbaseonly_temp, "imported_article")
 
         Dim articleConnector As New ArticleConnector With {.RequestXml = True, .ResponseXml = True}

@@ -11,7 +11,7 @@ Partial Module MelroroFortnox3
         SetConnectionCredentials(externalSyncConfig)
         ' Status 2 means a full reset. No modified-since filter is set, the update step is skipped
         ' and every customer is inserted.
-        Dim databaseReset As Boolean = (RekylCommon.externalSyncConfig.Status = 2)
+        Dim databaseReset As Boolean = (RekylCommon.externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync)
         Dim initImportTime = initSync(databaseReset, "imported_customer")
         Dim customer As New CustomerConnector
         If Not databaseReset Then

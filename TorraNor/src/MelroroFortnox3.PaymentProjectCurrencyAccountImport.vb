@@ -25,7 +25,7 @@ Partial Module MelroroFortnox3
 
 		' Status 2 means full sync. In that mode the update step is skipped and every fetched
 		' record goes straight to an insert.
-		isFullSync = (__global__externalSyncConfig.Status = 2)
+		isFullSync = (__global__externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync)
 		lastSync = initSync(isFullSync, "imported_invoice_payment")
 		FortnoxDbConnector = New InvoicePaymentConnector()
 
@@ -189,7 +189,7 @@ Partial Module MelroroFortnox3
 
 		SetConnectionCredentials(externalSyncConfig)
 
-		isFullSync = (__global__externalSyncConfig.Status = 2)
+		isFullSync = (__global__externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync)
 		lastSync = initSync(isFullSync, "imported_project")
 		FortnoxDbConnector = New ProjectConnector()
 
@@ -327,7 +327,7 @@ Partial Module MelroroFortnox3
 
 		SetConnectionCredentials(externalSyncConfig)
 
-		isFullSync = (__global__externalSyncConfig.Status = 2)
+		isFullSync = (__global__externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync)
 		lastSync = initSync(isFullSync, "imported_currency")
 		FortnoxDbConnector = New CurrencyConnector()
 
@@ -405,7 +405,7 @@ Partial Module MelroroFortnox3
 
 		SetConnectionCredentials(externalSyncConfig)
 
-		isFullSync = (__global__externalSyncConfig.Status = 2)
+		isFullSync = (__global__externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync)
 		lastSync = initSync(isFullSync, "imported_account")
 		FortnoxDbConnector = New AccountConnector()
 

@@ -15,7 +15,7 @@ Partial Module MelroroFortnox3
         Dim resync As Boolean
         ' With Status 2 the run skips the modified-since filter and the update step, so every
         ' fetched price goes to the insert.
-        resync = __global__externalSyncConfig.Status = 2
+        resync = __global__externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync
         syncStartTime = initSync(resync, "imported_price")
 
         Dim Connector As New ExternalSync.Fortnox.APILibrary.Connectors.PriceConnector

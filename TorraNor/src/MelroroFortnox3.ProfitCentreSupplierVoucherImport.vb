@@ -26,7 +26,7 @@ Partial Module MelroroFortnox3
         Dim lastModified As DateTime
         ' Status 2 means only missing rows are inserted and no LastModified filter is set, so
         ' every record is requested.
-        Dim onlyCheckIfNotPresent As Boolean = __global__externalSyncConfig.Status = 2
+        Dim onlyCheckIfNotPresent As Boolean = __global__externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync
 
         lastModified =
             initSync(onlyCheckIfNotPresent,
@@ -145,7 +145,7 @@ Partial Module MelroroFortnox3
         Dim syncStatus As Integer? = __global__externalSyncConfig.Status
 
         Dim lastModified As DateTime
-        Dim onlyCheckIfNotPresent As Boolean = syncStatus = 2
+        Dim onlyCheckIfNotPresent As Boolean = syncStatus = ZalsaLio.Core.Types.Enums.SyncStatus.Resync
 
         lastModified =
             initSync(onlyCheckIfNotPresent,
@@ -309,7 +309,7 @@ Partial Module MelroroFortnox3
     ''' </summary>
     Private Sub InvokeFortnox3VoucherImport(externalSyncConfig As ExternalSyncConfig)
         SetConnectionCredentials(externalSyncConfig)
-        Dim resync As Boolean = __global__externalSyncConfig.Status = 2
+        Dim resync As Boolean = __global__externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync
         ' Parameter3 holds a comma-separated list; each element is one account whose rows are skipped.
         Dim ignoreAccountsArray = Split(__global__externalSyncConfig.Parameter3, ",")
         Dim tableName As String = "imported_voucher"
@@ -336,7 +336,7 @@ Partial Module MelroroFortnox3
 
     Private Sub InvokeFortnox3AllVoucherImport(externalSyncConfig As ExternalSyncConfig)
         SetConnectionCredentials(externalSyncConfig)
-        Dim resync As Boolean = __global__externalSyncConfig.Status = 2
+        Dim resync As Boolean = __global__externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync
         ' The single value "includeAll" replaces the configured accounts, and rows go to
         ' imported_voucher_all instead of imported_voucher.
         Dim ignoreAccountsArray = Split("includeAll", ",")

@@ -12,7 +12,7 @@ Partial Module MelroroFortnox3
         Dim localTime As Date
         ' Status 2 is a resync. A resync reads every invoice regardless of modification
         ' time and never updates, so each project sum is inserted.
-        Dim resync As Boolean = RekylCommon.__global__externalSyncConfig.Status = 2
+        Dim resync As Boolean = RekylCommon.__global__externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync
         localTime = initSync(resync, "imported_supplierinvoice")
 
         Dim fortnoxSupplierInvoiceConnector As New ZalsaLio.ExternalSync.Fortnox.APILibrary.Connectors.SupplierInvoiceConnector()
@@ -254,7 +254,7 @@ nextSupplierinvoiceItem:
 
         Dim localTime As Date
         ' Status 2 is a resync. A resync reads every price list and only inserts.
-        Dim resync As Boolean = RekylCommon.__global__externalSyncConfig.Status = 2
+        Dim resync As Boolean = RekylCommon.__global__externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync
         localTime = initSync(resync, "imported_pricelist")
 
         Dim fortnoxPriceListConnector As New ZalsaLio.ExternalSync.Fortnox.APILibrary.Connectors.PriceListConnector()

@@ -497,7 +497,7 @@ Partial Public Module SymbrioIntegration
             Dim sid = __global__externalSyncConfig.LastRun
             ' When Status is 2 the stored sync time is ignored, and the export starts from
             ' Date.MinValue and covers every project.
-            If __global__externalSyncConfig.Status <> 2 Then
+            If __global__externalSyncConfig.Status <> ZalsaLio.Core.Types.Enums.SyncStatus.Resync Then
                 If Not IsDBNull(__global__externalSyncConfig.Sync) Then
                     lastUpdateTime = Date.Parse(__global__externalSyncConfig.Sync)
                 End If
@@ -687,7 +687,7 @@ Partial Public Module SymbrioIntegration
 
             lastUpdateTime = Date.MinValue
             Dim sid = __global__externalSyncConfig.LastRun
-            If __global__externalSyncConfig.Status <> 2 Then
+            If __global__externalSyncConfig.Status <> ZalsaLio.Core.Types.Enums.SyncStatus.Resync Then
                 If Not IsDBNull(__global__externalSyncConfig.Sync) Then
                     lastUpdateTime = Date.Parse(__global__externalSyncConfig.Sync)
                 End If
