@@ -1270,10 +1270,10 @@ Module MelroroBriljantASP
                             "str_invoice_name = '" & Left(toSQLstr(row.Item("ref1")), 100) & "', " &
                             "str_invoice_address1 = '" & Left(toSQLstr(row.Item("kadr1")), 50) & "', " &
                             "str_invoice_address2 = '" & Left(toSQLstr(row.Item("kadr2")), 50) & "', " &
-                            "str_invoice_postcode = '" & Left(toSQLstr(CStr(zipCode)), 20) & "', " &
-                            "str_invoice_city = '" & Left(toSQLstr(CStr(city)), 50) & "', " &
+                            "str_invoice_postcode = '" & Left(toSQLstr(zipCode), 20) & "', " &
+                            "str_invoice_city = '" & Left(toSQLstr(city), 50) & "', " &
                             "str_invoice_phone = '" & Left(toSQLstr(row.Item("tel")), 50) & "', " &
-                            "str_pricelist = '" & Left(toSQLstr(CStr(priceListNumber)), 50) & "', " &
+                            "str_pricelist = '" & Left(toSQLstr(priceListNumber), 50) & "', " &
                             "str_invoice_mobile = '" & Left(toSQLstr(row.Item("mobil")), 50) & "', " &
                             "str_invoice_fax = '" & Left(toSQLstr(row.Item("fax")), 50) & "', " &
                             "str_invoice_email = '" & Left(toSQLstr(row.Item("email")), 80) & "', " &
@@ -1288,7 +1288,7 @@ Module MelroroBriljantASP
                 If k = 0 Then
                     query2 = "insert into imported_customer (int_company, str_no, str_corporateno, str_assigner, str_invoice_name, str_invoice_address1, str_invoice_address2, str_invoice_postcode, str_invoice_city, str_invoice_phone, str_pricelist, str_invoice_mobile, str_invoice_fax, str_invoice_email, int_buildservice, str_discount_agreement, str_paycond " &
                              ") values (" & externalSyncConfig.Company &
-                             ", '" & Left(toSQLstr(orgnumber), 50) & "', '" & Left(toSQLstr(row.Item("orgnr")), 15) & "', '" & Left(toSQLstr(row.Item("knamn")), 50) & "', '" & Left(toSQLstr(row.Item("ref1")), 100) & "', '" & Left(toSQLstr(row.Item("kadr1")), 50) & "', '" & Left(toSQLstr(row.Item("kadr2")), 50) & "', '" & Left(toSQLstr(CStr(zipCode)), 20) & "', '" & Left(toSQLstr(CStr(city)), 50) & "', '" & Left(toSQLstr(row.Item("tel")), 50) & "', '" & Left(toSQLstr(CStr(priceListNumber)), 50) & "', '" & Left(toSQLstr(row.Item("mobil")), 50) & "', '" & Left(toSQLstr(row.Item("fax")), 50) & "', '" & Left(toSQLstr(row.Item("email")), 80) & "', '0', '', '" & Left(toSQLstr(row.Item("bvkod")), 50) & "'" &
+                             ", '" & Left(toSQLstr(orgnumber), 50) & "', '" & Left(toSQLstr(row.Item("orgnr")), 15) & "', '" & Left(toSQLstr(row.Item("knamn")), 50) & "', '" & Left(toSQLstr(row.Item("ref1")), 100) & "', '" & Left(toSQLstr(row.Item("kadr1")), 50) & "', '" & Left(toSQLstr(row.Item("kadr2")), 50) & "', '" & Left(toSQLstr(zipCode), 20) & "', '" & Left(toSQLstr(city), 50) & "', '" & Left(toSQLstr(row.Item("tel")), 50) & "', '" & Left(toSQLstr(priceListNumber), 50) & "', '" & Left(toSQLstr(row.Item("mobil")), 50) & "', '" & Left(toSQLstr(row.Item("fax")), 50) & "', '" & Left(toSQLstr(row.Item("email")), 80) & "', '0', '', '" & Left(toSQLstr(row.Item("bvkod")), 50) & "'" &
                              ")"
                     k = New SqlClient.SqlCommand(query2, conn2).ExecuteNonQuery()
                 End If

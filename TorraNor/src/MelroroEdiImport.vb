@@ -302,7 +302,7 @@ Public Module MelroroEdiImport
                         If Not IsNothing(workorder) Then
                             ' The project segments are copied from the workorder whatever its
                             ' status; only WorkorderId depends on the status list.
-                            If validWorkorderStatus.Contains(CType(workorder.int_status.Value, Integer)) Then WorkorderId = workorder.id
+                            If validWorkorderStatus.Contains(workorder.int_status.Value) Then WorkorderId = workorder.id
                             Project0 = workorder.int_project0
                             Project1 = workorder.int_project1
                             Project2 = workorder.int_project2
