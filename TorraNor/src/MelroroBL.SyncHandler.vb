@@ -735,7 +735,7 @@ Partial Module MelroroBL
                     Call closeblconnection(connbl)
 
                 Catch ex As Exception
-                    Serilog.Log.Error(ex, "ERROR externalSyncImportBLSupplierinvoicePayment: " & ex.Message.ToString)
+                    Serilog.Log.Error(ex, "ERROR externalSyncImportBLSupplierinvoicePayment: " & ex.Message)
                 End Try
 
             Case 32 ' Voucher

@@ -153,7 +153,7 @@ Partial Module MelroroBriljant
 
 		CloseBriljantConnection(connBriljant)
 	Catch ex As Exception
-		Log.[Error](ex, "ERROR externalSyncImportBriljantCustomer: " & ex.Message.ToString())
+		Log.[Error](ex, "ERROR externalSyncImportBriljantCustomer: " & ex.Message)
 		CloseBriljantConnection(connBriljant)
 	End Try
 	End Sub
@@ -225,7 +225,7 @@ Partial Module MelroroBriljant
 		CloseBriljantConnection(connBriljant)
 
 	Catch ex As Exception
-		Log.[Error](ex, "ERROR externalSyncImportBriljantArticle: " & ex.Message.ToString())
+		Log.[Error](ex, "ERROR externalSyncImportBriljantArticle: " & ex.Message)
 		CloseBriljantConnection(connBriljant)
 	End Try
 	End Sub

@@ -218,7 +218,7 @@ Partial Module MelroroBriljant
 
         Catch ex As Exception
 
-            Serilog.Log.Error(ex, "ERROR externalSyncImportBriljantInvoice: " & ex.Message.ToString)
+            Serilog.Log.Error(ex, "ERROR externalSyncImportBriljantInvoice: " & ex.Message)
 
         Finally
 

@@ -155,7 +155,7 @@ Partial Module MelroroBriljant
 
             Catch ex As Exception
 
-                Log.Error(ex, "ERROR externalSyncImportBriljantReadbackId: " + ex.Message.ToString())
+                Log.Error(ex, "ERROR externalSyncImportBriljantReadbackId: " + ex.Message)
                 ' Connections are closed here so the next row's Open does not fail on a connection
                 ' this row left open.
                 If con.State = ConnectionState.Open Then

@@ -86,7 +86,7 @@ Partial Module MelroroBriljant
             lr.Close()
             CloseBriljantConnection(connBriljant)
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantSuppliers: " & ex.Message.ToString)
+            Log.Error(ex, "ERROR externalSyncImportBriljantSuppliers: " & ex.Message)
             If lr IsNot Nothing AndAlso Not lr.IsClosed Then lr.Close()
             If connBriljant IsNot Nothing AndAlso connBriljant.State <> ConnectionState.Closed Then CloseBriljantConnection(connBriljant)
         End Try
@@ -261,7 +261,7 @@ Partial Module MelroroBriljant
             lr.Close()
             CloseBriljantConnection(connBriljant)
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantMelroroArticle: " & ex.Message.ToString)
+            Log.Error(ex, "ERROR externalSyncImportBriljantMelroroArticle: " & ex.Message)
             If rs2 IsNot Nothing AndAlso Not rs2.IsClosed Then rs2.Close()
             If lr IsNot Nothing AndAlso Not lr.IsClosed Then lr.Close()
             If connBriljant IsNot Nothing AndAlso connBriljant.State <> ConnectionState.Closed Then CloseBriljantConnection(connBriljant)

@@ -168,7 +168,7 @@ Partial Module MelroroBriljant
 
         Catch ex As Exception
             Call CloseBriljantConnection(connBriljant)
-            Log.Error(ex, "ERROR externalSyncImportBriljantSupplierinvoice: " & ex.Message.ToString())
+            Log.Error(ex, "ERROR externalSyncImportBriljantSupplierinvoice: " & ex.Message)
         End Try
 
     End Sub
@@ -238,7 +238,7 @@ Partial Module MelroroBriljant
             Call CloseBriljantConnection(connBriljant)
 
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantPricelist: " & ex.Message.ToString())
+            Log.Error(ex, "ERROR externalSyncImportBriljantPricelist: " & ex.Message)
         End Try
     End Sub
 
@@ -330,7 +330,7 @@ order by article.anr, article.plnr"
             Call CloseBriljantConnection(connBriljant)
 
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantPrice: " & ex.Message.ToString())
+            Log.Error(ex, "ERROR externalSyncImportBriljantPrice: " & ex.Message)
         End Try
     End Sub
 
@@ -439,7 +439,7 @@ order by article.anr, article.plnr"
             Call CloseBriljantConnection(connBriljant)
 
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantInvoicePayment: " & ex.Message.ToString())
+            Log.Error(ex, "ERROR externalSyncImportBriljantInvoicePayment: " & ex.Message)
         End Try
 
     End Sub

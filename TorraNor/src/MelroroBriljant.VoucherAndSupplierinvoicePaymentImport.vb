@@ -159,7 +159,7 @@ Partial Module MelroroBriljant
         Catch ex As Exception
             ' Errors are logged and not rethrown, so the caller cannot tell a partial import
             ' from a full one.
-            Log.Error(ex, "ERROR externalSyncImportBriljantVoucher: " & ex.Message.ToString())
+            Log.Error(ex, "ERROR externalSyncImportBriljantVoucher: " & ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -223,7 +223,7 @@ Partial Module MelroroBriljant
             drSupp.Close()
             CloseBriljantConnection(connBriljant)
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantSupplierinvoicePayment: " & ex.Message.ToString())
+            Log.Error(ex, "ERROR externalSyncImportBriljantSupplierinvoicePayment: " & ex.Message)
         End Try
     End Sub
 End Module

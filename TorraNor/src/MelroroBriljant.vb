@@ -242,7 +242,7 @@ Partial Module MelroroBriljant
             reader.Close()
             CloseBriljantConnection(connBriljant)
         Catch e As Exception
-            Log.Error(e, "ERROR externalSyncImportBriljantProjects: " & e.Message.ToString)
+            Log.Error(e, "ERROR externalSyncImportBriljantProjects: " & e.Message)
         Finally
             If reader IsNot Nothing AndAlso Not reader.IsClosed Then reader.Close()
             If connBriljant IsNot Nothing Then CloseBriljantConnection(connBriljant)
@@ -380,7 +380,7 @@ Partial Module MelroroBriljant
             CloseBriljantConnection(connBriljant)
 
         Catch e As Exception
-            Log.Error(e, "ERROR externalSyncImportBriljantAccounts: " & e.Message.ToString)
+            Log.Error(e, "ERROR externalSyncImportBriljantAccounts: " & e.Message)
         End Try
     End Sub
 
@@ -445,7 +445,7 @@ Partial Module MelroroBriljant
             CloseBriljantConnection(connBriljant)
 
         Catch e As Exception
-            Log.Error(e, "ERROR externalSyncImportBriljantProfitCentres: " & e.Message.ToString)
+            Log.Error(e, "ERROR externalSyncImportBriljantProfitCentres: " & e.Message)
         End Try
     End Sub
 

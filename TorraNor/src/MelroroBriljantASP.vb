@@ -167,7 +167,7 @@ Module MelroroBriljantASP
             Next row
 
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantProjects: " & ex.Message.ToString)
+            Log.Error(ex, "ERROR externalSyncImportBriljantProjects: " & ex.Message)
         End Try
     End Sub
 
@@ -248,7 +248,7 @@ Module MelroroBriljantASP
             Next row
 
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantAccounts: " & ex.Message.ToString)
+            Log.Error(ex, "ERROR externalSyncImportBriljantAccounts: " & ex.Message)
         End Try
     End Sub
 
@@ -299,7 +299,7 @@ Module MelroroBriljantASP
             Next row
 
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantProfitCentres: " & ex.Message.ToString)
+            Log.Error(ex, "ERROR externalSyncImportBriljantProfitCentres: " & ex.Message)
         End Try
     End Sub
 
@@ -351,7 +351,7 @@ Module MelroroBriljantASP
             Next row
 
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantSuppliers: " & ex.Message.ToString)
+            Log.Error(ex, "ERROR externalSyncImportBriljantSuppliers: " & ex.Message)
         End Try
     End Sub
 
@@ -505,7 +505,7 @@ Module MelroroBriljantASP
             Next row
 
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantMelroroArticle: " & ex.Message.ToString)
+            Log.Error(ex, "ERROR externalSyncImportBriljantMelroroArticle: " & ex.Message)
         End Try
     End Sub
 
@@ -629,7 +629,7 @@ Module MelroroBriljantASP
                 End If
             Next info
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantVoucher: " & ex.Message.ToString)
+            Log.Error(ex, "ERROR externalSyncImportBriljantVoucher: " & ex.Message)
         End Try
     End Sub
 
@@ -695,7 +695,7 @@ Module MelroroBriljantASP
             Next
 
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantSupplierinvoicePayment: " & ex.Message.ToString)
+            Log.Error(ex, "ERROR externalSyncImportBriljantSupplierinvoicePayment: " & ex.Message)
         End Try
 
     End Sub
@@ -783,7 +783,7 @@ Module MelroroBriljantASP
             Next row
 
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantSupplierinvoice: " & ex.Message.ToString)
+            Log.Error(ex, "ERROR externalSyncImportBriljantSupplierinvoice: " & ex.Message)
         End Try
     End Sub
 
@@ -840,7 +840,7 @@ Module MelroroBriljantASP
             Next row
 
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantPricelist: " & ex.Message.ToString)
+            Log.Error(ex, "ERROR externalSyncImportBriljantPricelist: " & ex.Message)
         End Try
     End Sub
 
@@ -871,7 +871,7 @@ Module MelroroBriljantASP
             End If
 
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantPrice: " & ex.Message.ToString)
+            Log.Error(ex, "ERROR externalSyncImportBriljantPrice: " & ex.Message)
         End Try
     End Sub
 
@@ -1083,7 +1083,7 @@ Module MelroroBriljantASP
             Next
 
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantInvoicePayment: " & ex.Message.ToString)
+            Log.Error(ex, "ERROR externalSyncImportBriljantInvoicePayment: " & ex.Message)
         End Try
 
     End Sub
@@ -1212,7 +1212,7 @@ Module MelroroBriljantASP
             Next
 
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantInvoice: " & ex.Message.ToString)
+            Log.Error(ex, "ERROR externalSyncImportBriljantInvoice: " & ex.Message)
         End Try
     End Sub
 
@@ -1303,7 +1303,7 @@ Module MelroroBriljantASP
 
             Next
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantCustomer: " & ex.Message.ToString)
+            Log.Error(ex, "ERROR externalSyncImportBriljantCustomer: " & ex.Message)
         End Try
     End Sub
 
@@ -1356,7 +1356,7 @@ Module MelroroBriljantASP
                 cmdTime.ExecuteNonQuery()
             Next
         Catch ex As Exception
-            Log.Error(ex, "ERROR externalSyncImportBriljantArticle: " & ex.Message.ToString)
+            Log.Error(ex, "ERROR externalSyncImportBriljantArticle: " & ex.Message)
         End Try
     End Sub
 
@@ -1437,7 +1437,7 @@ Module MelroroBriljantASP
                     uConn.Close()
                 End If
             Catch ex As Exception
-                Log.Error(ex, "ERROR externalSyncImportBriljantReadbackId: " & ex.Message.ToString)
+                Log.Error(ex, "ERROR externalSyncImportBriljantReadbackId: " & ex.Message)
                 If conn2.State = ConnectionState.Open Then conn2.Close()
                 If eConn.State = ConnectionState.Open Then eConn.Close()
                 If pConn.State = ConnectionState.Open Then pConn.Close()

@@ -214,7 +214,7 @@ Public Class TorraNor
             Try
                 Dim s = webclient.DownloadString(url)
             Catch ex As Exception
-                Log.Error(ex, "ERROR - registerServiceIp: " & ex.Message.ToString())
+                Log.Error(ex, "ERROR - registerServiceIp: " & ex.Message)
             End Try
             webclient.Dispose()
             ' Sleeping after the call makes the first registration immediate; a failed call is
@@ -262,7 +262,7 @@ Public Class TorraNor
                 ' again.
                 Throw
             Catch ex As Exception
-                Log.Error(ex, "ERROR - Remote Command: " & ex.Message.ToString())
+                Log.Error(ex, "ERROR - Remote Command: " & ex.Message)
             End Try
             ' Polls every two minutes, after errors too.
             Thread.Sleep(TimeSpan.FromMinutes(2))
