@@ -26,7 +26,7 @@ Partial Module MelroroBriljant
                 ' this company's rows are removed.
                 Dim cmdRemove As SqlCommand =
                     New SqlCommand("delete from imported_invoice where isnull(int_nodelete, 0) = 0 and int_company = " & __global__externalSyncConfig.Company, conn2)
-                Dim gg As Integer = cmdRemove.ExecuteNonQuery
+                cmdRemove.ExecuteNonQuery
             End If
             '-----------------------------------------------------------------------------------
 

@@ -17,7 +17,6 @@ Partial Module MelroroBriljant
     Private Sub ImportBriljantReadbackId()
 
         Dim query As String
-        Dim temp As String
 
         ' The outer reader keeps conn busy until the loop ends, so every update runs on a
         ' connection of its own.
@@ -75,8 +74,7 @@ Partial Module MelroroBriljant
                         ' one read is kept. With no match newTransaction stays False.
                         While reader2.Read
                             Dim variable As Object = reader2("r")
-                            temp = "update preinvoice set int_documentno = @documentno where id = @id"
-                            query = temp
+                            query = "update preinvoice set int_documentno = @documentno where id = @id"
                             MelroroCommon.query = New SqlCommand(query, con)
                             MelroroCommon.query.Parameters.AddWithValue("@documentno", variable)
                             MelroroCommon.query.Parameters.AddWithValue("@id", reader("int_writebackid"))
@@ -120,8 +118,7 @@ Partial Module MelroroBriljant
                             Dim variable As Object = reader2("r")
                             ' Status 3 is written together with the document number for every
                             ' match.
-                            temp = "update supplierinvoice set int_status = " & 3 & ", int_documentno = @documentno where id = @id"
-                            query = temp
+                            query = "update supplierinvoice set int_status = " & 3 & ", int_documentno = @documentno where id = @id"
                             MelroroCommon.query = New SqlCommand(query, con)
                             MelroroCommon.query.Parameters.AddWithValue("@documentno", variable)
                             MelroroCommon.query.Parameters.AddWithValue("@id", reader("int_writebackid"))
@@ -145,8 +142,7 @@ Partial Module MelroroBriljant
 
                 If newTransaction = True Then
                     con4.Open()
-                    temp = "update external_sync set int_readback = 0 where id = " & reader("id")
-                    query = temp
+                    query = "update external_sync set int_readback = 0 where id = " & reader("id")
                     MelroroCommon.query = New SqlCommand(query, con4)
                     MelroroCommon.query.ExecuteNonQuery()
 

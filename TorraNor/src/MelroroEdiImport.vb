@@ -226,8 +226,7 @@ Public Module MelroroEdiImport
 
                     ' Returns int_no rather than the row id, the same number
                     ' ResolveArticleSupplierNumber gives back later.
-                    Dim sss = New SqlCommand("select int_no from object_value where id = " & id, connection).ExecuteScalar
-                    Return sss
+                    Return New SqlCommand("select int_no from object_value where id = " & id, connection).ExecuteScalar
                 End With
             End Using
         End Function

@@ -75,7 +75,7 @@ Partial Module MelroroFortnox3
             HandleSynkException(externalSyncConfig, externalSyncObjecttypePreInvoice)
             Throw New CustomFortnoxExportInvoiceException(externalSyncObjecttypePreInvoice, "Failed to attach files to invoice", mailDescription, invoiceDocumentNumber)
         Else
-            Dim mv = connector.UploadFile(filePath, fortnoxArchiveFolder.Id)
+            connector.UploadFile(filePath, fortnoxArchiveFolder.Id)
         End If
 
         If connector.HasError Then
