@@ -53,7 +53,7 @@ Partial Module MelroroFortnox3
         Dim myNumber As Integer
         Dim writeoffid As Integer
         Dim NoOfWriteOffs As Integer
-        Dim a As Integer
+        Dim writeoffRowOffset As Integer
         Dim WriteOffCount As Integer
 
         Do
@@ -142,8 +142,8 @@ Partial Module MelroroFortnox3
 						' count that is never reset during this run. Payment 7 with two write-offs
 						' gives 107 and 108, and a later payment 9 then starts at 9 + 102 = 111.
 						For Each writeoff As InvoiceWriteOff In FortnoxDbItemData.WriteOffs
-							a = 100 + WriteOffCount
-							writeoffid = myNumber + a
+							writeoffRowOffset = 100 + WriteOffCount
+							writeoffid = myNumber + writeoffRowOffset
 							amount = If(writeoff.Amount = "", Nothing, CDbl(Replace(writeoff.Amount, ".", ",")))
 							' The insert command is reused for each write-off. Its parameters are
 							' cleared first so that AddWithValue does not add the same names a

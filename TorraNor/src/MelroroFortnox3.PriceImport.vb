@@ -29,14 +29,14 @@ Partial Module MelroroFortnox3
         Connector.RequestXml = True
         Connector.ResponseXml = True
 
-        Dim x As Integer = 1
+        Dim page As Integer = 1
         Dim pagelimit As Integer = 500
         Dim totalResources As Integer
         Dim nr = 0
         Dim updatedRows As Integer
 
         Do
-            DirectCast(Connector, ExternalSync.Fortnox.APILibrary.EntityConnector(Of Entities.Price, Entities.Prices, Sort.By.Price)).Page = x
+            DirectCast(Connector, ExternalSync.Fortnox.APILibrary.EntityConnector(Of Entities.Price, Entities.Prices, Sort.By.Price)).Page = page
             DirectCast(Connector, ExternalSync.Fortnox.APILibrary.EntityConnector(Of Entities.Price, Entities.Prices, Sort.By.Price)).Limit = pagelimit
             ' A fixed ascending sort on article number keeps page contents stable between
             ' requests.
@@ -122,8 +122,8 @@ Partial Module MelroroFortnox3
             Next
             ' TotalPages comes from the latest response; with zero pages the loop still ends after
             ' the first pass.
-            x += 1
-        Loop While x <= toSQLint(prices.TotalPages)
+            page += 1
+        Loop While page <= toSQLint(prices.TotalPages)
         Call RekylSyncHandler.UpdateSyncTime(externalSyncConfig)
 
 

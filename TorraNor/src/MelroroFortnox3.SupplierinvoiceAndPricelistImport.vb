@@ -27,7 +27,7 @@ Partial Module MelroroFortnox3
         Dim rekylAccrualSetting As String
         rekylAccrualSetting = GetRekylCompanySettingsForAccrualAccounting(externalSyncConfig.Company)
 
-        Dim silc = RekylCommon.getSupplierinvoiceLocalCurrencySettings(RekylCommon.dsn, "Fortnox supplier invoice import")
+        Dim localCurrencySettings = RekylCommon.getSupplierinvoiceLocalCurrencySettings(RekylCommon.dsn, "Fortnox supplier invoice import")
 
         Dim page As Integer = 0 'Number of pages found
         Dim handledItems As Integer = 0 'Number of handled items
@@ -69,13 +69,13 @@ Partial Module MelroroFortnox3
                         Dim localCurrencyRate As Decimal? = Nothing
                         ' The rate is looked up only for currencies the local-currency settings
                         ' convert. Otherwise it stays Nothing.
-                        If silc.Converts(resultsDetail.Currency) Then
+                        If localCurrencySettings.Converts(resultsDetail.Currency) Then
                             localCurrencyRate = ZalsaLio.ExternalSync.Fortnox.SyncExtension.Export.SupplierInvoiceLocalCurrency.LocalCurrencyRate(resultsDetail)
                         End If
 
                         'The fromtocurr of the local currency setting for a project covers the foreign currency of the invoice
                         'The export will be carried out with the multiple/division account only if accounting in foreign currency are not allowed.
-                        Dim exportException As Boolean = Not silc.Enabled AndAlso silc.IsForeign(resultsDetail.Currency)
+                        Dim exportException As Boolean = Not localCurrencySettings.Enabled AndAlso localCurrencySettings.IsForeign(resultsDetail.Currency)
 
                         Dim sumPerProject As New Dictionary(Of String, Decimal)
                         Dim accrualsPerProject As New Dictionary(Of String, Decimal)
@@ -132,7 +132,7 @@ Partial Module MelroroFortnox3
                                         ' currency for which no rate was found.
                                         If amount <> 0 AndAlso
                                            Not localCurrencyRate.HasValue AndAlso
-                                           silc.Converts(resultsDetail.Currency) Then
+                                           localCurrencySettings.Converts(resultsDetail.Currency) Then
                                             incompletelyConvertedAmount = True
                                         End If
                                     End If

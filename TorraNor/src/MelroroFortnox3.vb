@@ -178,9 +178,9 @@ Partial Module MelroroFortnox3
 					If externalSyncConfig.Parameter14 <> "2" Then
 						Try
 
-							Dim nyttigt As List(Of String) = HandleAttachmentToInvoice(documentno, externalSyncConfig)
-							If (nyttigt.Count) Then
-								str_debugdata += $"{vbNewLine} Uploaded supplierinvoice files: {vbNewLine} {String.Join(vbNewLine, nyttigt.ToArray)}"
+							Dim uploadedFiles As List(Of String) = HandleAttachmentToInvoice(documentno, externalSyncConfig)
+							If (uploadedFiles.Count) Then
+								str_debugdata += $"{vbNewLine} Uploaded supplierinvoice files: {vbNewLine} {String.Join(vbNewLine, uploadedFiles.ToArray)}"
 							End If
 						Catch e As CustomFortnoxExportInvoiceException
 							Log.Error(e, "Failed processing attach files to preinvoice on external_sync.id: " & id)

@@ -185,14 +185,14 @@ where       I.id = @id", sqlConnection)
     Private Sub createAttachment(vismaDocumentNumber As Integer, attachmentsFolder As String,
                              fileName As String, bytes As Byte(), ByRef debugdata As String)
 
-        Dim h As Integer
+        Dim attachmentData As Integer
         If sync_debug Then Log.Information("Create attachment")
         ' Empty content is rejected before any ADK data handle is created.
         If bytes Is Nothing OrElse bytes.Length = 0 Then
             ' man-attachment saknar filinnehåll i databasen
             Throw New InvalidDataException("filinnehåll saknas")
         End If
-        h = Api.AdkCreateData(88)
+        attachmentData = Api.AdkCreateData(88)
         debugdata = debugdata + vbCrLf
         ' A name that sanitizes to empty gets a fallback, e.g. "..." trims to "" and becomes
         ' Faktura_1234 for document 1234.
@@ -205,11 +205,11 @@ where       I.id = @id", sqlConnection)
         ' this file.
         System.IO.File.WriteAllBytes(file, bytes)
 
-        debugdata = debugdata & setAdkField(h, 88, 0, vismaDocumentNumber)
-        debugdata = debugdata & setAdkField(h, 88, 1, "F")
-        debugdata = debugdata & setAdkField(h, 88, 3, file)
+        debugdata = debugdata & setAdkField(attachmentData, 88, 0, vismaDocumentNumber)
+        debugdata = debugdata & setAdkField(attachmentData, 88, 1, "F")
+        debugdata = debugdata & setAdkField(attachmentData, 88, 3, file)
         If sync_debug Then Log.Information("Running AdkAdd on attachment")
-        adkError = Api.AdkAdd(h)
+        adkError = Api.AdkAdd(attachmentData)
         If (adkError.lRc <> 0) Then
             handleAdkError(adkError, Api.ADK_ERROR_TEXT_TYPE.elRc, "")
 

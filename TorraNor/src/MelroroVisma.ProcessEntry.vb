@@ -354,7 +354,7 @@ Partial Module MelroroVisma
 
                     ' This is the document number Visma gave the invoice. It names the
                     ' attachment subfolder and appears in the warnings.
-                    Dim invoicestring As Integer = getDoubleAsInteger(pData, 0)
+                    Dim vismaInvoiceNumber As Integer = getDoubleAsInteger(pData, 0)
                     'Starts attachment upload here
                     If __global__externalSyncConfig.Parameter10 = "1" Then
                         Dim attachmentsDir As String = __global__externalSyncConfig.Parameter9
@@ -369,7 +369,7 @@ Partial Module MelroroVisma
                         If attachmentsDir = vbNullString Or attachmentsDir = "" Then
                             Serilog.Log.Error("Visma Attachments Folder (Parameter9) is not defined in external_sync_config")
                             If totalAttachmentsOccurrences > 0 Then
-                                prepaymentWarning = $"Fakturan exporterades till Visma (nr {invoicestring}) men {totalAttachmentsOccurrences} av {totalAttachmentsOccurrences} bilagor kunde inte bifogas: bilagemapp (Parameter9) saknas i integrationsinställningarna"
+                                prepaymentWarning = $"Fakturan exporterades till Visma (nr {vismaInvoiceNumber}) men {totalAttachmentsOccurrences} av {totalAttachmentsOccurrences} bilagor kunde inte bifogas: bilagemapp (Parameter9) saknas i integrationsinställningarna"
                             End If
                         Else
                             If totalAttachmentsOccurrences = 0 Then
@@ -382,7 +382,7 @@ Partial Module MelroroVisma
                                         IO.Directory.CreateDirectory(attachmentsDir)
                                     End If
 
-                                    Dim invoiceAttachmentsDir As String = IO.Path.Combine(attachmentsDir, invoicestring.ToString())
+                                    Dim invoiceAttachmentsDir As String = IO.Path.Combine(attachmentsDir, vismaInvoiceNumber.ToString())
                                     If Not IO.Directory.Exists(invoiceAttachmentsDir) Then
                                         IO.Directory.CreateDirectory(invoiceAttachmentsDir)
                                     End If
@@ -406,11 +406,11 @@ Partial Module MelroroVisma
 
 
                                                 Dim buffer As Byte() = getSupplierInvoiceAttachment(connection, supplierInvoiceIncludedId, supplierInvoiceAttachmentFileName)
-                                                createAttachment(invoicestring, invoiceAttachmentsDir, supplierInvoiceAttachmentFileName, buffer, internal_exporterror)
+                                                createAttachment(vismaInvoiceNumber, invoiceAttachmentsDir, supplierInvoiceAttachmentFileName, buffer, internal_exporterror)
                                                 createdAttachmentsCount += 1
 
                                             Catch attachmentEx As Exception When Not TypeOf attachmentEx Is ZalsaLio.Core.SharedKernel.Exceptions.CriticalApplicationException
-                                                Serilog.Log.Error(attachmentEx, "Error while creating supplier invoice attachment {AttachmentId} ({FileName}) for Visma invoice {VismaDocumentNumber}", supplierInvoiceIncludedId, supplierInvoiceAttachmentFileName, invoicestring)
+                                                Serilog.Log.Error(attachmentEx, "Error while creating supplier invoice attachment {AttachmentId} ({FileName}) for Visma invoice {VismaDocumentNumber}", supplierInvoiceIncludedId, supplierInvoiceAttachmentFileName, vismaInvoiceNumber)
                                                 attachmentWarnings.Add($"leverantörsfaktura {supplierInvoiceIncludedId} ({attachmentEx.Message})")
                                             End Try
                                         Next
@@ -422,10 +422,10 @@ Partial Module MelroroVisma
                                             Try
                                                 manualAttachmentId = nodeContent(rs2("str_data"), "int_attachment[" & manualAttachmentIdIndex & "]", Chr(0))
                                                 Dim fileBuffer As Byte() = getManualAttachment(connection, manualAttachmentId, manualAttachmentFileName)
-                                                createAttachment(invoicestring, invoiceAttachmentsDir, manualAttachmentFileName, fileBuffer, internal_exporterror)
+                                                createAttachment(vismaInvoiceNumber, invoiceAttachmentsDir, manualAttachmentFileName, fileBuffer, internal_exporterror)
                                                 createdAttachmentsCount += 1
                                             Catch attachmentEx As Exception When Not TypeOf attachmentEx Is ZalsaLio.Core.SharedKernel.Exceptions.CriticalApplicationException
-                                                Serilog.Log.Error(attachmentEx, "Error while creating manual attachment {AttachmentId} ({FileName}) for Visma invoice {VismaDocumentNumber}", manualAttachmentId, manualAttachmentFileName, invoicestring)
+                                                Serilog.Log.Error(attachmentEx, "Error while creating manual attachment {AttachmentId} ({FileName}) for Visma invoice {VismaDocumentNumber}", manualAttachmentId, manualAttachmentFileName, vismaInvoiceNumber)
                                                 attachmentWarnings.Add($"bilaga {manualAttachmentId} ({attachmentEx.Message})")
                                             End Try
                                         Next
@@ -434,7 +434,7 @@ Partial Module MelroroVisma
                                     ' Folder, connection and critical failures end all
                                     ' attachment work, but they are only logged and added to
                                     ' the warnings.
-                                    Serilog.Log.Error(attachmentsEx, $"Error while creating attachments for Visma invoice {invoicestring}")
+                                    Serilog.Log.Error(attachmentsEx, $"Error while creating attachments for Visma invoice {vismaInvoiceNumber}")
                                     attachmentWarnings.Add(attachmentsEx.Message)
                                 End Try
 
@@ -443,7 +443,7 @@ Partial Module MelroroVisma
                                 ' data and later stored on the preinvoice, cut to 255
                                 ' characters.
                                 If createdAttachmentsCount < totalAttachmentsOccurrences Then
-                                    prepaymentWarning = $"Fakturan exporterades till Visma (nr {invoicestring}) men {totalAttachmentsOccurrences - createdAttachmentsCount} av {totalAttachmentsOccurrences} bilagor kunde inte bifogas: {String.Join("; ", attachmentWarnings)}"
+                                    prepaymentWarning = $"Fakturan exporterades till Visma (nr {vismaInvoiceNumber}) men {totalAttachmentsOccurrences - createdAttachmentsCount} av {totalAttachmentsOccurrences} bilagor kunde inte bifogas: {String.Join("; ", attachmentWarnings)}"
                                     Serilog.Log.Warning(prepaymentWarning)
                                     internal_exporterror &= vbCrLf & prepaymentWarning & vbCrLf
                                 End If

@@ -357,19 +357,19 @@ Partial Public Module SymbrioIntegration
                         Dim projectNoFirstSeg As Integer = 0
                         Dim projectNoSecondSeg As Integer = 0
                         Try
-                            Dim wn = ""
+                            Dim workorderNumber = ""
 
                             ' The reference is split on every non-digit, and the first piece
                             ' accepted by isWorkorder is used. For example, "AO-4711" gives "",
                             ' "", "", "4711".
-                            wn = Regex.Split(wo, "[^\d]").FirstOrDefault(Function(s) isWorkorder(s))
+                            workorderNumber = Regex.Split(wo, "[^\d]").FirstOrDefault(Function(s) isWorkorder(s))
 
-                            If Not IsNothing(wn) Then
+                            If Not IsNothing(workorderNumber) Then
                                 Using ctx As RekylContext = New RekylContext(dsn)
                                     ' Workorders with status 4 or 5 are not matched. If none
                                     ' matches, the next line throws. The catch logs it and the
                                     ' invoice is imported without a workorder or project link.
-                                    Dim workorderView = ctx.workorderview.FirstOrDefault(Function(w) w.id = wn And (w.int_status <> 4 And w.int_status <> 5))
+                                    Dim workorderView = ctx.workorderview.FirstOrDefault(Function(w) w.id = workorderNumber And (w.int_status <> 4 And w.int_status <> 5))
                                     workorderId = workorderView.id
                                     projectNoZeroSeg = workorderView.int_project0
                                     projectNoFirstSeg = workorderView.int_project1
