@@ -5,6 +5,7 @@ Imports ZalsaLio.Data.Models
 Imports ZalsaLio.Integration.Dynamics.Nav.Actions
 Imports ZalsaLio.Integration.Dynamics.Nav.Actions.Endpoints
 Imports ZalsaLio.Integration.Dynamics.Nav.Models
+Imports ExternalSyncType = ZalsaLio.Core.Types.Enums.ExternalSyncType
 
 Partial Module NavIntegration
 
@@ -19,7 +20,7 @@ Partial Module NavIntegration
     Public Sub SyncHandlerNav(httpClientHandler As HttpMessageHandler)
         Dim cfg = __global__externalSyncConfig
         Dim company As Integer = CInt(cfg.Company)
-        If cfg.ResourceType = 189 Then
+        If cfg.ResourceType = ExternalSyncType.ExportDynamicsNav Then
             ExportNav(company)
             Return
         End If
@@ -32,18 +33,18 @@ Partial Module NavIntegration
         Dim posted = Function(table As String) GetFilterStringPostingDate(resync, since(table))
         Try
             Select Case cfg.ResourceType
-                Case 177 'Customers
+                Case ExternalSyncType.ImportDynamicsNavCustomer 'Customers
                     ImportNav(Of imported_customer)(importer, New NavCustomerList(), changed("imported_customer"),
                         Function(db) db.imported_customer.Where(Function(x) x.int_company = company),
                         Function(x, e) x.str_no = e("No"),
                         Function(e) MapToImportedCustomer(company, e), AddressOf SetDataOnCustomerInDb)
-                Case 178 'Articles
+                Case ExternalSyncType.ImportDynamicsNavArticle 'Articles
                     Dim items = New NavItemList()
                     ImportNav(Of imported_article)(importer, items, changed("imported_article"),
                         Function(db) db.imported_article.Where(Function(x) x.int_company = company),
                         Function(x, e) x.str_no = e("No"),
                         Function(e) items.MapToImportedEntity(company, e), Sub(e, x) items.SetDataOnEntityInDb(e, x))
-                Case 183 'Articles of the program, items and resources, linked to the imported numbers
+                Case ExternalSyncType.ImportDynamicsNavRekylArticle 'Articles of the program, items and resources, linked to the imported numbers
                     Dim filter = changed("article")
                     For Each endpoint As Object In {New NavItemList(), New NavResource(), New NavResourceGroupList()}
                         ImportNav(Of article)(importer, endpoint, filter,
@@ -52,7 +53,7 @@ Partial Module NavIntegration
                             Function(e) endpoint.MapToImportedEntity(e), Sub(e, x) endpoint.SetDataOnEntityInDb(e, x),
                             Sub(db, x) UpdateImportedArticleLink(db, x, company))
                     Next
-                Case 179 'Invoices and credit memos
+                Case ExternalSyncType.ImportDynamicsNavInvoice 'Invoices and credit memos
                     Dim filter = posted("imported_invoice")
                     For Each endpoint As Object In {New NavSalesInvoiceHeader(), New NavSalesCreditMemoHeader()}
                         Dim type = If(TypeOf endpoint Is NavSalesInvoiceHeader, "F", "K")
@@ -62,7 +63,7 @@ Partial Module NavIntegration
                             Function(e) endpoint.MapToImportedInvoice(company, e, 0, 0, 0, "", CDec(Val(e("Amount")))),
                             Sub(e, x) endpoint.SetDataOnInvoiceInDb(e, x, 0, 0, 0, "", CDec(Val(e("Amount")))))
                     Next
-                Case 180 'Supplier invoices and credit memos
+                Case ExternalSyncType.ImportDynamicsNavSupplierinvoice 'Supplier invoices and credit memos
                     Dim filter = posted("imported_supplierinvoice")
                     For Each endpoint As Object In {New NavPurchaseInvoiceHeader(), New NavPurchaseCreditMemoHeader()}
                         Dim type = If(TypeOf endpoint Is NavPurchaseInvoiceHeader, "F", "K")
@@ -71,56 +72,56 @@ Partial Module NavIntegration
                             Function(x, e) x.int_documentno.Equals(CInt(e("No"))) AndAlso x.str_supplierinvoicetype = type,
                             Function(e) endpoint.MapToSupplierinvoice(company, e), Sub(e, x) endpoint.SetDataOnEntityInDb(e, x))
                     Next
-                Case 181 'Vouchers
+                Case ExternalSyncType.ImportDynamicsNavVoucher 'Vouchers
                     Dim entries = New NavGeneralLedgerEntries()
                     ImportNav(Of imported_voucher)(importer, entries, posted("imported_voucher"),
                         Function(db) db.imported_voucher.Where(Function(x) x.int_company = company),
                         Function(x, e) x.int_row.Equals(CInt(e("Entry_No"))),
                         Function(e) entries.MapToImportedVoucher(company, e, 0, 0, 0, ""), Nothing)
-                Case 182 'Projects
+                Case ExternalSyncType.ImportDynamicsNavProjects 'Projects
                     Dim projects = New NavJobProjectList()
                     ImportNav(Of imported_project)(importer, projects, changed("imported_project"),
                         Function(db) db.imported_project.Where(Function(x) x.int_company = company),
                         Function(x, e) x.str_code_of_project = e("No"),
                         Function(e) projects.MapToImportedProject(company, e), Sub(e, x) projects.SetDataOnEntryInDb(e, x))
-                Case 185 'Suppliers
+                Case ExternalSyncType.ImportDynamicsNavSuppliers 'Suppliers
                     Dim vendors = New NavVendorList()
                     ImportNav(Of imported_supplier)(importer, vendors, changed("imported_supplier"),
                         Function(db) db.imported_supplier.Where(Function(x) x.int_company = company),
                         Function(x, e) x.str_number = e("No"),
                         Function(e) vendors.MapToImportedSupplier(company, e), Sub(e, x) vendors.SetDataOnSupplierInDb(e, x))
-                Case 187 'Accounts
+                Case ExternalSyncType.ImportDynamicsNavAccounts 'Accounts
                     Dim accounts = New NavGlAccount()
                     ImportNav(Of imported_account)(importer, accounts, changed("imported_account"),
                         Function(db) db.imported_account.Where(Function(x) x.int_company = company),
                         Function(x, e) x.str_number = e("No"),
                         Function(e) accounts.MapToImportedAccount(company, e), Sub(e, x) accounts.SetDataOnAccountInDb(e, x))
-                Case 191 'Prices; expired ones are removed afterwards
+                Case ExternalSyncType.ImportDynamicsNavPrice 'Prices; expired ones are removed afterwards
                     Dim prices = New NavItemPricetemplateLines()
                     ImportNav(Of imported_price)(importer, prices, changed("imported_price"),
                         Function(db) db.imported_price.Where(Function(x) x.int_company = company),
                         Function(x, e) x.str_pricelist = e("Template") AndAlso x.str_no = e("Item_No"),
                         Function(e) prices.MapToImportedPrice(company, e), Sub(e, x) prices.SetDataOnEntityInDb(e, x))
                     PurgeExpiredPrices(company)
-                Case 192 'Price lists
+                Case ExternalSyncType.ImportDynamicsNavPricelist 'Price lists
                     Dim lists = New NavPriceList()
                     ImportNav(Of imported_pricelist)(importer, lists, changed("imported_pricelist"),
                         Function(db) db.imported_pricelist.Where(Function(x) x.int_company = company),
                         Function(x, e) x.str_no = e("Code"),
                         Function(e) lists.MapToImportedPricelist(company, e), Sub(e, x) lists.SetDataOnEntityInDb(e, x))
-                Case 196 'Supplier invoice payments
+                Case ExternalSyncType.ImportDynamicsNavSupplierinvoicePayment 'Supplier invoice payments
                     Dim payments = New NavDetailedVendorLedgerEntries()
                     ImportNav(Of imported_supplierinvoice_payment)(importer, payments, posted("imported_supplierinvoice_payment"),
                         Function(db) db.imported_supplierinvoice_payment.Where(Function(x) x.int_company = company),
                         Function(x, e) x.int_rownum.Equals(CInt(e("Entry_No"))),
                         Function(e) payments.MapToSupplierinvoicePayment(company, e), Sub(e, x) payments.SetDataOnEntryinDb(e, x))
-                Case 302 'Article aliases
+                Case ExternalSyncType.ImportDynamicsNavArticleAlias 'Article aliases
                     Dim aliases = New NavArticleAlias()
                     ImportNav(Of imported_article_alias)(importer, aliases, changed("imported_article_alias"),
                         Function(db) db.imported_article_alias.Where(Function(x) x.int_company = company),
                         Function(x, e) x.str_customer_no = e("Cross_Reference_Type_No") AndAlso x.str_article_no = e("Item_No"),
                         Function(e) aliases.MapToImportedArticleAlias(company, e), Sub(e, x) aliases.SetDataOnEntityInDb(e, x))
-                Case 303 'Customer prices and line discounts, one row per article and customer
+                Case ExternalSyncType.ImportDynamicsNavDiscount 'Customer prices and line discounts, one row per article and customer
                     Dim filter = changed("imported_discount")
                     For Each endpoint As Object In {New NavPrice(), New NavRowDiscount()}
                         Dim articleField = If(TypeOf endpoint Is NavPrice, "Item_No", "Code")
