@@ -19,6 +19,7 @@ Imports ZalsaLio.Core.Types.__ExternalSync
 Imports System.Net.Http
 Imports System.Xml.Serialization
 Imports Serilog
+Imports ExternalSyncType = ZalsaLio.Core.Types.Enums.ExternalSyncType
 
 ''' <summary>
 ''' Forwards queued work orders (object type 7) and time reports (object type 8) from external_sync
@@ -427,7 +428,7 @@ SkipTimeReport:
     ''' <param name="syncConfig">DeDu config</param>
     Public Sub SyncHandlerDeDu(ByVal syncConfig As ExternalSyncConfig)
 
-        If syncConfig.ResourceType = 170 Then
+        If syncConfig.ResourceType = ExternalSyncType.ExportDeDu Then
 
             If MelroroSyncHandler.externalSyncToProcessExists(syncConfig.Company) Then
                 Dim projectId As String = syncConfig.Parameter4

@@ -5,6 +5,7 @@ Imports System.Text.RegularExpressions
 Imports System.Net
 Imports Serilog
 Imports WorkorderStatus = ZalsaLio.Core.Types.Enums.WorkorderStatus
+Imports ExternalSyncType = ZalsaLio.Core.Types.Enums.ExternalSyncType
 
 
 Module MelroroImportExportGeneral
@@ -20,7 +21,7 @@ Module MelroroImportExportGeneral
     End Sub
 
     Public Sub syncHandlerImportExportGeneral()
-        If externalSyncConfig.ResourceType = 193 Then
+        If externalSyncConfig.ResourceType = ExternalSyncType.ImportGeneralFile Then
             ' Import general file
 
             Dim folder As String = externalSyncConfig.Parameter1
@@ -231,7 +232,7 @@ Module MelroroImportExportGeneral
             End Try
 
 
-        ElseIf externalSyncConfig.ResourceType = 194 Then
+        ElseIf externalSyncConfig.ResourceType = ExternalSyncType.ExportGeneralFileWorkorder Then
             ' Export general file
 
             Try

@@ -3,6 +3,7 @@ Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Text
 Imports Serilog
+Imports ExternalSyncType = ZalsaLio.Core.Types.Enums.ExternalSyncType
 
 Module MelroroOcabskador
 
@@ -446,7 +447,7 @@ Module MelroroOcabskador
         Dim sync_ocabskador_xmlstructure = __global__externalSyncConfig.Parameter8
         Dim sync_ocabskador_projects = __global__externalSyncConfig.Parameter9
 
-        If __global__externalSyncConfig.ResourceType = 10 Then
+        If __global__externalSyncConfig.ResourceType = ExternalSyncType.ExportOcabskadorProjects Then
             ' "processed" must exist before FTPOcabskadorUpload moves sent XML files into it.
             If Not System.IO.Directory.Exists(UPLOAD_FOLDER & "ocabskador-" & __global__externalSyncConfig.Id & "\") Then
                 System.IO.Directory.CreateDirectory(UPLOAD_FOLDER & "ocabskador-" & __global__externalSyncConfig.Id & "\")
@@ -555,7 +556,7 @@ Module MelroroOcabskador
                 query.ExecuteNonQuery()
             End If
 
-        ElseIf __global__externalSyncConfig.ResourceType = 11 Then
+        ElseIf __global__externalSyncConfig.ResourceType = ExternalSyncType.ExportOcabskadorFiles Then
             Dim project_filter As String = ""
 
             If sync_ocabskador_customer_filtercategory <> "" Then project_filter = project_filter & "and projectview.int_custom1 in (" & ocabskadorIntList(sync_ocabskador_customer_filtercategory) & ")"

@@ -25,6 +25,7 @@ Imports ZalsaLio.Integration.SupplierInvoice.Actions.MailRejections.Providers
 Imports ZalsaLio.Integration.SupplierInvoice.NER
 Imports ZalsaLio.Services.Common
 Imports ZalsaLio.Services.CentralMail
+Imports ExternalSyncType = ZalsaLio.Core.Types.Enums.ExternalSyncType
 
 Module MelroroSupplierinvoice
 
@@ -1361,7 +1362,7 @@ Module MelroroSupplierinvoice
                         connection.Open()
 
                         int_deleted = 0
-                        If __global__externalSyncConfig.ResourceType = 42 Then
+                        If __global__externalSyncConfig.ResourceType = ExternalSyncType.ImportSupplierinvoiceAutostore Then
                             Dim existing_id As Integer = 0
                             Dim existingSupplierInvoice = New SqlCommand(String.Format(
                                 "select top 1 id, int_status from supplierinvoice where int_company = {0} and (str_filename = '{1}' or str_filename = '{2}')",
@@ -1395,7 +1396,7 @@ Module MelroroSupplierinvoice
                                 Dim cmdCmemt As New SqlCommand(INSERTCOMMENT_SQL, connection)
                             End If
 
-                        ElseIf __global__externalSyncConfig.ResourceType = 65 Then
+                        ElseIf __global__externalSyncConfig.ResourceType = ExternalSyncType.ImportContractAutostore Then
                             Dim contractMatch As Match = Regex.Match(lcasefilename, "id=(\d+)_update_.*\.pdf")
                             If contractMatch.Success = True AndAlso company = __global__externalSyncConfig.Company Then
                                 Dim existing_id As String = contractMatch.Groups(1).Value
@@ -1457,12 +1458,12 @@ Module MelroroSupplierinvoice
                 Dim mailRejectionService As MailRejectionService = New MailRejectionService(smtpMailSender, String.Format("{0} <noreply@invoicemail.example>", system_name), system_name, AddressOf Log.Information)
                 Dim forwardService = New ForwardMailService(smtpMailSender, String.Format("{0} <noreply@invoicemail.example>", system_name), AddressOf Log.Error)
 
-                If __global__externalSyncConfig.ResourceType = 42 Then
+                If __global__externalSyncConfig.ResourceType = ExternalSyncType.ImportSupplierinvoiceAutostore Then
                     MailRejectionServiceUseSupplierInvoiceRejectionToSender.UseSupplierInvoiceRejectionToSender(mailRejectionService)
                     MailRejectionServiceUseSupplierInvoiceRejectionToSystemManager.UseSupplierInvoiceRejectionToSystemManager(mailRejectionService, adminEmailSystemManager)
                 End If
 
-                If __global__externalSyncConfig.ResourceType = 65 Then
+                If __global__externalSyncConfig.ResourceType = ExternalSyncType.ImportContractAutostore Then
                     MailRejectionServiceUseContractRejectionToSender.UseContractRejectionToSender(mailRejectionService)
                     MailRejectionServiceUseContractRejectionToSystemManager.UseContractRejectionToSystemManager(mailRejectionService, adminEmailSystemManager)
                 End If
@@ -1486,7 +1487,7 @@ Module MelroroSupplierinvoice
                 Next
             End If
 
-            If __global__externalSyncConfig.ResourceType = 42 Then
+            If __global__externalSyncConfig.ResourceType = ExternalSyncType.ImportSupplierinvoiceAutostore Then
                 parseDetails(connection, company, pdf2txt_cmd = "1", ftptxt2pdf_cmd = "1")
             End If
 
@@ -1637,7 +1638,7 @@ Module MelroroSupplierinvoice
                     int_email = 1
                 End If
                 byteArray = New Byte() {}
-                If __global__externalSyncConfig.ResourceType = 42 Then
+                If __global__externalSyncConfig.ResourceType = ExternalSyncType.ImportSupplierinvoiceAutostore Then
                     Try
                         Dim fs As System.IO.FileStream = New System.IO.FileStream(pdfFile, System.IO.FileMode.Open, System.IO.FileAccess.Read)
                         Dim byteLen As Integer = Convert.ToInt32(fs.Length)
@@ -1652,7 +1653,7 @@ Module MelroroSupplierinvoice
 
                 Dim fullFilePath As String = MoveWithLoadBalancer(pdfFile, str_invoicepath_in_shared, filterString)
 
-                If __global__externalSyncConfig.ResourceType = 42 Then
+                If __global__externalSyncConfig.ResourceType = ExternalSyncType.ImportSupplierinvoiceAutostore Then
                     connection.Open()
                     int_status = 10
                     Dim str_supplier_number = ""

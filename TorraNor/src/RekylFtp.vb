@@ -2,6 +2,7 @@ Imports System.Data.SqlClient
 Imports ZalsaLio.Integration.Ftp.Models
 Imports ZalsaLio.Integration.Ftp.Actions
 Imports Serilog
+Imports ExternalSyncType = ZalsaLio.Core.Types.Enums.ExternalSyncType
 
 Public Module RekylFtp
     Public Sub syncHandlerFtp(externalSyncConfig As ZalsaLio.Core.Types.__ExternalSync.ExternalSyncConfig)
@@ -9,7 +10,7 @@ Public Module RekylFtp
         RekylCommon.conn = New SqlConnection(RekylCommon.dsn)
 
         ' Resource types other than 173 and 174 run no job.
-        If RekylCommon.externalSyncConfig.ResourceType = 173 Then
+        If RekylCommon.externalSyncConfig.ResourceType = ExternalSyncType.ImportFtpFiles Then
 
             Dim importConfig As ImportConfiguration = New ImportConfiguration(externalSyncConfig)
             Dim validationResult As FtpConfigurationValidationResult = importConfig.Validate()
@@ -26,7 +27,7 @@ Public Module RekylFtp
             Dim ftpImporter As Importer = New Importer(importConfig, New Action(Of String)(AddressOf Log.Information))
             ftpImporter.Import()
 
-        ElseIf RekylCommon.externalSyncConfig.ResourceType = 174 Then
+        ElseIf RekylCommon.externalSyncConfig.ResourceType = ExternalSyncType.ExportFtpFiles Then
 
             Dim exportConfig As ExportConfiguration = New ExportConfiguration(RekylCommon.externalSyncConfig)
             Dim validationResult As FtpConfigurationValidationResult = exportConfig.Validate()

@@ -14,6 +14,7 @@ Imports Newtonsoft.Json
 Imports System.Data.Entity
 Imports Ionic.Zip
 Imports Serilog
+Imports ExternalSyncType = ZalsaLio.Core.Types.Enums.ExternalSyncType
 
 Partial Public Module SymbrioIntegration
 
@@ -31,7 +32,7 @@ Partial Public Module SymbrioIntegration
             extSyncConfigData = ctx.external_sync_config.SingleOrDefault(Function(o) o.id = __global__externalSyncConfig.Id)
         End Using
 
-        If __global__externalSyncConfig.ResourceType = 167 Then
+        If __global__externalSyncConfig.ResourceType = ExternalSyncType.ImportSymbrioArticle Then
             Dim artType As String = __global__externalSyncConfig.Parameter1
             Dim artCategory As String = __global__externalSyncConfig.Parameter2
             Dim artListNo As String = __global__externalSyncConfig.Parameter3
@@ -257,10 +258,10 @@ Partial Public Module SymbrioIntegration
             Log.Information("Symbrio import articles done")
             Return
         End If
-        If __global__externalSyncConfig.ResourceType = 168 Then
+        If __global__externalSyncConfig.ResourceType = ExternalSyncType.ImportSymbrioSupplierinvoice Then
             RaiseEvent SymbrioInvoiceImport("externalSyncImportSymbrioSupplierinvoice", New SymbrioImportEventArgs() With {
                                                 .Company = __global__externalSyncConfig.Company,
-                                                .ResourceType = 168
+                                                .ResourceType = ExternalSyncType.ImportSymbrioSupplierinvoice
                                             })
 
             conn = New SqlClient.SqlConnection(dsn)
@@ -473,10 +474,10 @@ Partial Public Module SymbrioIntegration
             Next
             Return
         End If
-        If __global__externalSyncConfig.ResourceType = 165 Then
+        If __global__externalSyncConfig.ResourceType = ExternalSyncType.ExportSymbrioProject Then
             RaiseEvent SymbrioMainProjectExport("externalSyncExportSymbrioProject", New SymbrioExportEventArgs() With {
                                                 .Company = __global__externalSyncConfig.Company,
-                                                .ResourceType = 165
+                                                .ResourceType = ExternalSyncType.ExportSymbrioProject
                                             })
             Dim lastUpdateTime As Date
 
@@ -663,10 +664,10 @@ Partial Public Module SymbrioIntegration
 
             End Using
         End If
-        If __global__externalSyncConfig.ResourceType = 166 Then
+        If __global__externalSyncConfig.ResourceType = ExternalSyncType.ExportSymbrioWorkorder Then
             RaiseEvent SymbrioMainProjectExport("externalSyncExportSymbrioWorkorder", New SymbrioExportEventArgs() With {
                                                 .Company = __global__externalSyncConfig.Company,
-                                                .ResourceType = 166
+                                                .ResourceType = ExternalSyncType.ExportSymbrioWorkorder
                                             })
 
             ' export all workorders that are connected to a main project and have been modified since last import
