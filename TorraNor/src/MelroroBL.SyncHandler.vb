@@ -5,6 +5,7 @@ Imports System.Security.Cryptography.X509Certificates
 Imports System.Text.RegularExpressions
 Imports System.Runtime.CompilerServices
 Imports ExternalSyncObject = ZalsaLio.Core.Types.Enums.ExternalSyncObjectType
+Imports ExternalSyncType = ZalsaLio.Core.Types.Enums.ExternalSyncType
 
 Partial Module MelroroBL
 
@@ -14,7 +15,7 @@ Partial Module MelroroBL
             accessType = "SQL"
         End If
         Select Case __global__externalSyncConfig.ResourceType
-            Case 26 ' Articles
+            Case ExternalSyncType.ImportBLArticle ' Articles
                 Try
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
 
@@ -49,7 +50,7 @@ Partial Module MelroroBL
                     Serilog.Log.Error(ex, "Error externalSyncImportBLArticle: " & ex.Message)
                 End Try
 
-            Case 27 ' Customers
+            Case ExternalSyncType.ImportBLCustomer ' Customers
                 Try
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
 
@@ -120,7 +121,7 @@ Partial Module MelroroBL
                     Serilog.Log.Error(ex, "Error externalSyncImportBLCustomer: " & ex.Message)
                 End Try
 
-            Case 28 ' Invoice
+            Case ExternalSyncType.ImportBLInvoice ' Invoice
                 Try
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
                     Call closeblconnection(connbl2)
@@ -276,7 +277,7 @@ Partial Module MelroroBL
                     Serilog.Log.Error(ex, "Error externalSyncImportBLInvoice: " & ex.Message)
                 End Try
 
-            Case 162 ' Invoice Payment
+            Case ExternalSyncType.ImportBLInvoicePayment ' Invoice Payment
                 Try
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
 
@@ -340,7 +341,7 @@ Partial Module MelroroBL
                     Serilog.Log.Error(ex, "Error externalSyncImportBLInvoicePayment: " & ex.Message)
                 End Try
 
-            Case 29 ' Price
+            Case ExternalSyncType.ImportBLPrice ' Price
                 Try
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
 
@@ -477,7 +478,7 @@ Partial Module MelroroBL
                     Serilog.Log.Error(ex, "Error externalSyncImportBLPrice:" & ex.Message)
                 End Try
 
-            Case 30 ' Pricelist
+            Case ExternalSyncType.ImportBLPricelist ' Pricelist
                 Try
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
 
@@ -537,7 +538,7 @@ Partial Module MelroroBL
                     Serilog.Log.Error(ex, "Error externalSyncImportBLPricelist: " & ex.Message)
                 End Try
 
-            Case 31 ' Supplierinvoice
+            Case ExternalSyncType.ImportBLSupplierInvoice ' Supplierinvoice
                 Try
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
 
@@ -643,7 +644,7 @@ Partial Module MelroroBL
                     Serilog.Log.Error(ex, "Error externalSyncImportBLSupplierinvoice: " & ex.Message)
                 End Try
 
-            Case 163 ' Supplierinvoice Payment
+            Case ExternalSyncType.ImportBLSupplierinvoicePayment ' Supplierinvoice Payment
                 Try
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
 
@@ -738,7 +739,7 @@ Partial Module MelroroBL
                     Serilog.Log.Error(ex, "ERROR externalSyncImportBLSupplierinvoicePayment: " & ex.Message)
                 End Try
 
-            Case 32 ' Voucher
+            Case ExternalSyncType.ImportBLVoucher ' Voucher
                 Try
                     Dim int_accounts_exist_in_fortnox As String = __global__externalSyncConfig.Parameter2
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
@@ -853,7 +854,7 @@ Partial Module MelroroBL
                     Serilog.Log.Error(ex, "Error externalSyncImportBLVoucher: " & ex.Message)
                 End Try
 
-            Case 33 ' Fortnox Invoice
+            Case ExternalSyncType.ExportBL ' Fortnox Invoice
 
                 If externalSyncToProcessExists( __global__externalSyncConfig.Company ) Then
 
@@ -926,7 +927,7 @@ Partial Module MelroroBL
 
                 End If
 
-            Case 34 'Article Melroro
+            Case ExternalSyncType.ImportBLRekylArticle 'Article Melroro
                 Try
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
                     Dim productNrSpecification As String = __global__externalSyncConfig.Parameter2
@@ -1032,7 +1033,7 @@ Partial Module MelroroBL
                     Serilog.Log.Error(ex, "Error externalSyncImportBLMelroroArticle: " & ex.Message)
                 End Try
 
-            Case 35 ' Contacts
+            Case ExternalSyncType.ImportBLContacts ' Contacts
                 Try
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
 
@@ -1084,7 +1085,7 @@ Partial Module MelroroBL
                     Serilog.Log.Error(ex, "Error externalSyncImportBLContacts: " & ex.Message)
                 End Try
 
-            Case 36 ' Suppliers
+            Case ExternalSyncType.ImportBLSuppliers ' Suppliers
                 Try
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
 
@@ -1142,7 +1143,7 @@ Partial Module MelroroBL
                     Serilog.Log.Error(ex, "Error externalSyncImportBLSuppliers: " & ex.Message)
                 End Try
 
-            Case 37 ' Profit Centres
+            Case ExternalSyncType.ImportBLProfitCentres ' Profit Centres
                 Try
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
 
@@ -1181,7 +1182,7 @@ Partial Module MelroroBL
                     Serilog.Log.Error(ex, "Error externalSyncImportBLProfitCentres: " & ex.Message)
                 End Try
 
-            Case 102 ' Cost Objects
+            Case ExternalSyncType.ImportBLCostobject ' Cost Objects
                 Try
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
 
@@ -1219,7 +1220,7 @@ Partial Module MelroroBL
                     Serilog.Log.Error(ex, "Error externalSyncImportBLCostobject: " & ex.Message)
                 End Try
 
-            Case 38 ' Accounts
+            Case ExternalSyncType.ImportBLAccounts ' Accounts
                 Try
 
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
@@ -1260,7 +1261,7 @@ Partial Module MelroroBL
                     Serilog.Log.Error(ex, "Error externalSyncImportBLAccounts: " & ex.Message)
                 End Try
 
-            Case 39 ' Currencies
+            Case ExternalSyncType.ImportBLCurrencies ' Currencies
                 Try
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
 
@@ -1297,7 +1298,7 @@ Partial Module MelroroBL
                     Serilog.Log.Error(ex, "Error externalSyncImportBLCurrencies: " & ex.Message)
                 End Try
 
-            Case 40 ' Projects
+            Case ExternalSyncType.ImportBLProjects ' Projects
                 Try
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
 
@@ -1393,7 +1394,7 @@ Partial Module MelroroBL
                     Serilog.Log.Error(ex, "Error externalSyncImportBLProjects: " & ex.Message)
                 End Try
 
-            Case 41 ' Discounts
+            Case ExternalSyncType.ImportBLDiscounts ' Discounts
                 Try
                     Call openblconnection(connbl, __global__externalSyncConfig.Parameter1)
 

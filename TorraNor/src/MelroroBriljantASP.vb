@@ -1,6 +1,7 @@
 Imports System.ServiceModel
 Imports System.Text.RegularExpressions
 Imports Serilog
+Imports ExternalSyncType = ZalsaLio.Core.Types.Enums.ExternalSyncType
 
 Module MelroroBriljantASP
     Dim lastBriljantDSN = ""
@@ -37,41 +38,41 @@ Module MelroroBriljantASP
 
     Sub syncHandlerBriljantASP()
         Select Case externalSyncConfig.ResourceType
-            Case 239 'readback - id
+            Case ExternalSyncType.ImportBriljantASPReadbackId 'readback - id
                 ImportBriljantASPReadbackId()
-            Case 224 'article
+            Case ExternalSyncType.ImportBriljantASPArticle 'article
                 ImportBriljantASPArticle()
-            Case 225 'customer
+            Case ExternalSyncType.ImportBriljantASPCustomer 'customer
                 ImportBriljantASPCustomer()
-            Case 226 'invoice
+            Case ExternalSyncType.ImportBriljantASPInvoice 'invoice
                 ImportBriljantASPInvoice()
-            Case 240 'invoice payment
+            Case ExternalSyncType.ImportBriljantASPInvoicePayment 'invoice payment
                 ImportBriljantASPInvoicePayment()
-            Case 227 'price
+            Case ExternalSyncType.ImportBriljantASPPrice 'price
                 ImportBriljantASPPrice()
-            Case 228 'pricelist
+            Case ExternalSyncType.ImportBriljantASPPricelist 'pricelist
                 ImportBriljantASPPricelist()
-            Case 229 'supplierinvoice
+            Case ExternalSyncType.ImportBriljantASPSupplierinvoice 'supplierinvoice
                 ImportBriljantASPSupplierinvoice()
-            Case 241 'supplierinvoice payment
+            Case ExternalSyncType.ImportBriljantASPSupplierinvoicePayment 'supplierinvoice payment
                 ImportBriljantASPSupplierinvoicePayment()
-            Case 230 'voucher
+            Case ExternalSyncType.ImportBriljantASPVoucher 'voucher
                 ImportBriljantASPVoucher()
-            Case 231 'rekylarticle
+            Case ExternalSyncType.ImportBriljantASPRekylArticle 'rekylarticle
                 ImportBriljantASPMelroroArticle()
-            Case 232 'contacts
+            Case ExternalSyncType.ImportBriljantASPContacts 'contacts
                 ImportBriljantASPContacts()
-            Case 233 'suppliers
+            Case ExternalSyncType.ImportBriljantASPSuppliers 'suppliers
                 ImportBriljantASPSuppliers()
-            Case 234 'profitcentres
+            Case ExternalSyncType.ImportBriljantASPProfitCentres 'profitcentres
                 ImportBriljantASPProfitCentres()
-            Case 235 'accounts
+            Case ExternalSyncType.ImportBriljantASPAccounts 'accounts
                 ImportBriljantASPAccounts()
-            Case 236 'currencies
+            Case ExternalSyncType.ImportBriljantASPCurrencies 'currencies
                 ImportBriljantASPCurrencies()
-            Case 237 'projects
+            Case ExternalSyncType.ImportBriljantASPProjects 'projects
                 ImportBriljantASPProjects()
-            Case 238 'discounts
+            Case ExternalSyncType.ImportBriljantASPDiscounts 'discounts
                 ImportBriljantASPDiscounts()
 
         End Select

@@ -13,6 +13,7 @@ Imports ZalsaLio.ExternalSync
 Imports ZalsaLio.Infrastructure.ExternalSync
 Imports ZalsaLio.InvokeSync
 Imports Serilog
+Imports ExternalSyncType = ZalsaLio.Core.Types.Enums.ExternalSyncType
 
 Module MelroroSyncHandler
 
@@ -243,7 +244,7 @@ LabelStartAgain:
 #End Region
 
                                     Select Case resyncedExternalSyncConfig.ResourceType
-                                        Case 13
+                                        Case ExternalSyncType.ImportRapid
 #Region " Import rapid "
                                             Try
                                                 Dim host = resyncedExternalSyncConfig.Parameter1
@@ -334,7 +335,7 @@ LabelStartAgain:
                                                 Throw New Exception("ERROR - externalSyncImportRapid", ex)
                                             End Try
 #End Region
-                                        Case 190
+                                        Case ExternalSyncType.ImportCRMFromCustomer
 #Region " Import CRM from customer "
                                             Try
                                                 If conn3.State <> ConnectionState.Open Then

@@ -2,6 +2,7 @@ Imports System.Data.Common
 Imports System.Data.SqlClient
 Imports System.IO
 Imports AdkNetWrapper
+Imports ExternalSyncType = ZalsaLio.Core.Types.Enums.ExternalSyncType
 
 Partial Module MelroroVisma
 
@@ -11,7 +12,7 @@ Partial Module MelroroVisma
     ''' </summary>
     Public Sub syncHandlerVisma()
         Select Case __global__externalSyncConfig.ResourceType
-            Case 8
+            Case ExternalSyncType.ExportVisma
                 ExportVisma()
             Case 1 To 7, 9, 12, 14 To 18
                 ImportVisma()
@@ -24,13 +25,13 @@ Partial Module MelroroVisma
     Private Sub ImportVisma()
         Dim db As Integer, table As String, columns As String()
         Select Case __global__externalSyncConfig.ResourceType
-            Case 2
+            Case ExternalSyncType.ImportVismaCustomer
                 db = 0 : table = "imported_customer"
                 columns = {"str_no=0", "str_assigner=1", "str_invoice_name=22", "str_invoice_address1=3", "str_invoice_address2=4", "str_invoice_postcode=6", "str_invoice_city=7", "str_invoice_phone=9", "str_invoice_mobile=88", "str_invoice_email=62", "str_pricelist=43", "str_corporateno=25"}
-            Case 14
+            Case ExternalSyncType.ImportVismaSuppliers
                 db = 12 : table = "imported_supplier"
                 columns = {"str_number=0", "str_name=1", "str_mailing_address=3", "str_mailing_address2=4", "str_zipcode=6", "str_city=7", "str_organisation_number=14"}
-            Case 18
+            Case ExternalSyncType.ImportVismaProjects
                 db = 10 : table = "imported_project"
                 columns = {"str_code_of_project=0", "str_name=1", "str_responsible_of_project=5", "str_customer_number=6", "str_customer_name=10", "str_note1=15"}
             Case Else

@@ -1,3 +1,5 @@
+Imports ExternalSyncType = ZalsaLio.Core.Types.Enums.ExternalSyncType
+
 Partial Module MelroroBriljant
 
 	Private _lastBriljantDsn As Object = ""
@@ -7,45 +9,45 @@ Partial Module MelroroBriljant
 		' A ResourceType with no matching Case does nothing and raises no error, so a new resource
 		' type needs its own Case here.
 		Select Case externalSyncConfig.ResourceType
-			Case 101
+			Case ExternalSyncType.ImportBriljantReadbackId
 				Call ImportBriljantReadbackId()
-			Case 84
+			Case ExternalSyncType.ImportBriljantArticle
 				Call ImportBriljantArticle()
-			Case 85
+			Case ExternalSyncType.ImportBriljantCustomer
 				Call ImportBriljantCustomer()
-			Case 86
+			Case ExternalSyncType.ImportBriljantInvoice
 				Call ImportBriljantInvoice()
 			' Case order has no effect because every value is distinct.
-			Case 160
+			Case ExternalSyncType.ImportBriljantInvoicePayment
                 Call ImportBriljantInvoicePayment()
-            Case 87
+            Case ExternalSyncType.ImportBriljantPrice
                 Call ImportBriljantPrice()
-            Case 88
+            Case ExternalSyncType.ImportBriljantPricelist
                 Call ImportBriljantPricelist()
-            Case 89
+            Case ExternalSyncType.ImportBriljantSupplierinvoice
                 Call ImportBriljantSupplierinvoice()
-            Case 161
+            Case ExternalSyncType.ImportBriljantSupplierinvoicePayment
                 Call ImportBriljantSupplierinvoicePayment()
-            Case 90
+            Case ExternalSyncType.ImportBriljantVoucher
                 Call ImportBriljantVoucher()
             ' Code 91 is the only branch that exports; every other code imports.
-            Case 91
+            Case ExternalSyncType.ExportBriljant
                 Call ExportBriljant()
-            Case 92
+            Case ExternalSyncType.ImportBriljantRekylArticle
                 Call ImportBriljantMelroroArticle()
-            Case 93
+            Case ExternalSyncType.ImportBriljantContacts
                 Call ImportBriljantContacts()
-            Case 94
+            Case ExternalSyncType.ImportBriljantSuppliers
                 Call ImportBriljantSuppliers()
-            Case 95
+            Case ExternalSyncType.ImportBriljantProfitCentres
                 Call ImportBriljantProfitCentres()
-            Case 96
+            Case ExternalSyncType.ImportBriljantAccounts
                 Call ImportBriljantAccounts()
-            Case 97
+            Case ExternalSyncType.ImportBriljantCurrencies
                 Call ImportBriljantCurrencies()
-            Case 98
+            Case ExternalSyncType.ImportBriljantProjects
                 Call ImportBriljantProjects()
-            Case 99
+            Case ExternalSyncType.ImportBriljantDiscounts
                 Call ImportBriljantDiscounts()
         End Select
     End Sub

@@ -1,4 +1,5 @@
 Imports Serilog
+Imports ExternalSyncType = ZalsaLio.Core.Types.Enums.ExternalSyncType
 
 Module RekylJalnevex
 
@@ -114,27 +115,27 @@ Module RekylJalnevex
 
         conn = New SqlClient.SqlConnection(dsn)
         Select Case __global__externalSyncConfig.ResourceType
-            Case 105
+            Case ExternalSyncType.ImportJalnevexArticle
                 Return
-            Case 106
+            Case ExternalSyncType.ImportJalnevexCustomer
                 'Exportera kontoplan
                 Return
-            Case 107
+            Case ExternalSyncType.ImportJalnevexInvoice
                 'Exportera projekt
                 Return
-            Case 108
+            Case ExternalSyncType.ImportJalnevexPrice
                 'Exportera allmänna uppgifter
                 Return
-            Case 109
+            Case ExternalSyncType.ImportJalnevexPricelist
                 'Exportera verifikationer
                 Return
-            Case 110
+            Case ExternalSyncType.ImportJalnevexSupplierinvoice
                 'Exportera leverantörsreskontra
                 Return
-            Case 111
+            Case ExternalSyncType.ImportJalnevexVoucher
                 'Exportera kundreskontra
 
-            Case 112
+            Case ExternalSyncType.ExportJalnevex
                 ' The reader query runs only when this check finds pending work for the company.
                 If RekylSyncHandler.externalSyncToProcessExists(__global__externalSyncConfig.Company.Value) Then
                     ' Retry backoff: a new entry (0 attempts) runs at once, after 1 attempt it
@@ -191,12 +192,12 @@ Module RekylJalnevex
 
                     Return
                 End If
-            Case 113
+            Case ExternalSyncType.ImportJalnevexRekylArticle
                 'Exportera fakturor
 
-            Case 114
+            Case ExternalSyncType.ImportJalnevexContacts
                 'Exportera leverantörsfaktura
-            Case 115
+            Case ExternalSyncType.ImportJalnevexSuppliers
                 Dim status As Integer? = __global__externalSyncConfig.Status
                 ' updateFlag is True only when the configured status is 2. An empty status
                 ' compares as not equal.
@@ -232,28 +233,28 @@ Module RekylJalnevex
 
                 Return
 
-            Case 116
+            Case ExternalSyncType.ImportJalnevexProfitCentres
                 Dim status As Integer? = __global__externalSyncConfig.Status
                 Dim updateFlag As Boolean = (status = 2)
                 Dim adapter As New JalnevexAdapter(dsn, status.Value)
                 Dim TransportTypes = adapter.GetProfitCenters
                 Return
 
-            Case 117
+            Case ExternalSyncType.ImportJalnevexAccounts
                 Dim status As Integer? = __global__externalSyncConfig.Status
                 Dim updateFlag As Boolean = (status = 2)
                 Dim adapter As New JalnevexAdapter(dsn, status.Value)
                 Dim currencies = adapter.GetAccounts
                 Return
 
-            Case 118
+            Case ExternalSyncType.ImportJalnevexCurrencies
                 Dim status As Integer? = __global__externalSyncConfig.Status
                 Dim updateFlag As Boolean = (status = 2)
                 Dim adapter As New JalnevexAdapter(dsn, status.Value)
                 Dim currencies = adapter.GetCurrencies
                 Return
 
-            Case 119
+            Case ExternalSyncType.ImportJalnevexProjects
                 'Exportera projekt
                 Dim status As Integer? = __global__externalSyncConfig.Status
                 Dim updateFlag As Boolean = (status = 2)

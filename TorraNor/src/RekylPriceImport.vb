@@ -13,6 +13,7 @@ Imports ZalsaLio.Integration.Price.Selga
 Imports ZalsaLio.Integration.Price.Solar
 Imports EioArticle = ZalsaLio.Integration.Price.Eio.Article
 Imports LundagrossistenArticle = ZalsaLio.Integration.Price.Lundagrossisten.Article
+Imports ExternalSyncType = ZalsaLio.Core.Types.Enums.ExternalSyncType
 
 Module RekylPriceImport
 
@@ -22,19 +23,19 @@ Module RekylPriceImport
     ''' </summary>
     Public Sub syncHandlerPriceImport()
         Select Case __global__externalSyncConfig.ResourceType
-            Case 141 : syncHandlerElectroscandia()
-            Case 142 : syncHandlerFagerhult()
-            Case 143 : syncHandlerMalmbergs()
-            Case 144 : syncHandlerSelga()
-            Case 145 : syncHandlerSolar()
-            Case 140 : syncHandlerCopiax()
-            Case 146 : syncHandlerDahl()
-            Case 152 : syncHandlerStorel()
-            Case 171 : syncHandlerCarpings()
-            Case 172 : syncHandlerOnninen()
-            Case 176 : syncHandlerLundagrossisten()
-            Case 247 : syncHandlerBeijer()
-            Case 248 : syncHandlerBevego()
+            Case ExternalSyncType.ImportPriceElectroscandia : syncHandlerElectroscandia()
+            Case ExternalSyncType.ImportPriceFagerhult : syncHandlerFagerhult()
+            Case ExternalSyncType.ImportPriceMalmbergs : syncHandlerMalmbergs()
+            Case ExternalSyncType.ImportPriceSelga : syncHandlerSelga()
+            Case ExternalSyncType.ImportPriceSolar : syncHandlerSolar()
+            Case ExternalSyncType.ImportPriceCopiax : syncHandlerCopiax()
+            Case ExternalSyncType.ImportPriceDahl : syncHandlerDahl()
+            Case ExternalSyncType.ImportPriceStorel : syncHandlerStorel()
+            Case ExternalSyncType.ImportPriceCarpings : syncHandlerCarpings()
+            Case ExternalSyncType.ImportPriceOnninen : syncHandlerOnninen()
+            Case ExternalSyncType.ImportPriceLundagrossisten : syncHandlerLundagrossisten()
+            Case ExternalSyncType.ImportPriceBeijer : syncHandlerBeijer()
+            Case ExternalSyncType.ImportPriceBevego : syncHandlerBevego()
         End Select
     End Sub
     ''' <summary>
