@@ -132,37 +132,37 @@ Module MelroroCommon
                 If Not reader.IsDBNull(0) Then settings(reader.GetString(0)) = If(reader.IsDBNull(1), "", reader.GetString(1))
             End While
         End Using
-        Dim s = Function(name As String, fallback As String) If(settings.ContainsKey(name), settings(name), fallback)
-        systemid = s("systemid", "")
-        system_name = s("system_name", "")
-        system_base_full_url = s("system_base_full_url", "")
-        system_basepath_web = s("system_basepath_web", "")
-        system_first_year = s("system_first_year", "")
+        Dim setting = Function(name As String, fallback As String) If(settings.ContainsKey(name), settings(name), fallback)
+        systemid = setting("systemid", "")
+        system_name = setting("system_name", "")
+        system_base_full_url = setting("system_base_full_url", "")
+        system_basepath_web = setting("system_basepath_web", "")
+        system_first_year = setting("system_first_year", "")
         ' The same fallbacks as ZalsaLioContainer's SystemConfigurationProvider.
-        api_central = s("api_central", "https://central.example/")
-        api_admin = s("api_admin", "https://admin2.example/")
-        default_article_category = Val(s("default_article_category", "0"))
-        default_article_type = Val(s("default_article_type", "0"))
-        customer_default_pricelist = s("customer_default_pricelist", "")
-        filemanagerbasepath = s("filemanagerbasepath", "")
-        adminEmailSystemManager = s("adminEmailSystemManager", "")
-        smtpserver = s("smtpserver", "")
-        smtpserver_username = s("smtpserver_username", "")
-        smtpserver_password = s("smtpserver_password", "")
-        project_format_0_length = Val(s("project_format_0_length", "0"))
-        project_format_1_length = Val(s("project_format_1_length", "0"))
-        project_format_without_dash = LCase(s("project_format_without_dash", "")) = "true" OrElse s("project_format_without_dash", "") = "1"
-        report_max_workers = Val(s("report_max_workers", report_max_workers))
-        report_query_timeout = Val(s("report_query_timeout", report_query_timeout))
-        report_query_timeout_chat = Val(s("report_query_timeout_chat", report_query_timeout_chat))
-        report_result_path = s("report_result_path", report_result_path)
-        sync_debug = s("sync_debug", "0") = "1"
-        gps_port = Val(s("gps_port", "0"))
-        gps_exportcoords = s("gps_exportcoords", "0") = "1"
-        gps_adjustmenttolerancemeters = Val(s("gps_adjustmenttolerancemeters", "0"))
-        gps_addresscachecoordoffset = Val(s("gps_addresscachecoordoffset", "0"))
-        gps_maximumaverageheadingdeviation = Val(s("gps_maximumaverageheadingdeviation", "180"))
-        gps_minimumcoordinateradiusmeters = Val(s("gps_minimumcoordinateradiusmeters", "0"))
+        api_central = setting("api_central", "https://central.example/")
+        api_admin = setting("api_admin", "https://admin2.example/")
+        default_article_category = Val(setting("default_article_category", "0"))
+        default_article_type = Val(setting("default_article_type", "0"))
+        customer_default_pricelist = setting("customer_default_pricelist", "")
+        filemanagerbasepath = setting("filemanagerbasepath", "")
+        adminEmailSystemManager = setting("adminEmailSystemManager", "")
+        smtpserver = setting("smtpserver", "")
+        smtpserver_username = setting("smtpserver_username", "")
+        smtpserver_password = setting("smtpserver_password", "")
+        project_format_0_length = Val(setting("project_format_0_length", "0"))
+        project_format_1_length = Val(setting("project_format_1_length", "0"))
+        project_format_without_dash = LCase(setting("project_format_without_dash", "")) = "true" OrElse setting("project_format_without_dash", "") = "1"
+        report_max_workers = Val(setting("report_max_workers", report_max_workers))
+        report_query_timeout = Val(setting("report_query_timeout", report_query_timeout))
+        report_query_timeout_chat = Val(setting("report_query_timeout_chat", report_query_timeout_chat))
+        report_result_path = setting("report_result_path", report_result_path)
+        sync_debug = setting("sync_debug", "0") = "1"
+        gps_port = Val(setting("gps_port", "0"))
+        gps_exportcoords = setting("gps_exportcoords", "0") = "1"
+        gps_adjustmenttolerancemeters = Val(setting("gps_adjustmenttolerancemeters", "0"))
+        gps_addresscachecoordoffset = Val(setting("gps_addresscachecoordoffset", "0"))
+        gps_maximumaverageheadingdeviation = Val(setting("gps_maximumaverageheadingdeviation", "180"))
+        gps_minimumcoordinateradiusmeters = Val(setting("gps_minimumcoordinateradiusmeters", "0"))
         Using cmd As New SqlCommand("select top 1 str_quicklogin_hash from salesman where str_username = @name", connection)
             cmd.Parameters.AddWithValue("@name", "system")
             system_hash = If(TryCast(cmd.ExecuteScalar(), String), "")
@@ -291,11 +291,11 @@ Module MelroroCommon
     ''' 0, else dashed, or without dashes with segments 0 and 1 padded to their lengths.
     ''' </summary>
     Public Function getProjectString(ByVal project0 As Object, ByVal project1 As Object, ByVal project2 As Object) As String
-        Dim p = {toSQLint(project0), toSQLint(project1), toSQLint(project2)}
-        If p(0) = "0" Then Return ""
-        If Not project_format_without_dash Then Return String.Join("-", p)
-        Dim p0 = p(0).PadLeft(project_format_0_length, "0"c), p1 = p(1).PadLeft(project_format_1_length, "0"c)
-        Return p0.Substring(p0.Length - project_format_0_length) & p1.Substring(p1.Length - project_format_1_length) & p(2)
+        Dim segments = {toSQLint(project0), toSQLint(project1), toSQLint(project2)}
+        If segments(0) = "0" Then Return ""
+        If Not project_format_without_dash Then Return String.Join("-", segments)
+        Dim p0 = segments(0).PadLeft(project_format_0_length, "0"c), p1 = segments(1).PadLeft(project_format_1_length, "0"c)
+        Return p0.Substring(p0.Length - project_format_0_length) & p1.Substring(p1.Length - project_format_1_length) & segments(2)
     End Function
 
     ''' <summary>Reads the local-currency settings; on failure logs it and conversion is off.</summary>
@@ -455,10 +455,10 @@ Module MelroroCommon
         Dim counts = {lower, upper, digits, signs}
         Dim chars As New List(Of Char)
         Using rng = System.Security.Cryptography.RandomNumberGenerator.Create()
-            Dim b(3) As Byte
+            Dim buffer(3) As Byte
             Dim rnd = Function(n As Integer)
-                          rng.GetBytes(b)
-                          Return CInt(BitConverter.ToUInt32(b, 0) Mod CUInt(n))
+                          rng.GetBytes(buffer)
+                          Return CInt(BitConverter.ToUInt32(buffer, 0) Mod CUInt(n))
                       End Function
             For i = 0 To 3
                 For j = 1 To counts(i)
