@@ -17,7 +17,7 @@ Public Class FileServerJobTests
     Private Shared ReadOnly Host As String = Environment.GetEnvironmentVariable("MELRORO_TEST_FILE_HOST")
     Private Shared ReadOnly Remote As String = Path.Combine(Environment.GetEnvironmentVariable("MELRORO_TEST_FILES"), "melroro")
     Private ReadOnly Company As Integer = New Random().Next(100000, Integer.MaxValue)
-    Private ReadOnly Local As String = Path.Combine(Path.GetTempPath(), "h022-" & Guid.NewGuid().ToString())
+    Private ReadOnly Local As String = Path.Combine(Path.GetTempPath(), "torranor-" & Guid.NewGuid().ToString())
 
     Public Sub New()
         dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")

@@ -173,8 +173,8 @@ Public Class SyncModuleTests
         Next
         table.Rows.Add(2002, 300, 300, "")
         table.Rows.Add(2001, 400, 0, "20261210")
-        Dim b As XNamespace = "Briljant"
-        Using server = BriljantServer(table, Sub(body) sql = XDocument.Parse(body).Descendants(b + "strSQL").Single().Value)
+        Dim briljant As XNamespace = "Briljant"
+        Using server = BriljantServer(table, Sub(body) sql = XDocument.Parse(body).Descendants(briljant + "strSQL").Single().Value)
             Start(New ExternalSyncConfig With {.ResourceType = 241, .Company = company, .Status = 1, .Parameter2 = server.Url & "b.asmx", .Parameter3 = "u", .Parameter4 = "p", .Parameter5 = "7"})
             MelroroBriljantASP.syncHandlerBriljantASP()
         End Using
