@@ -220,8 +220,6 @@ Public Module MelroroEdiImport
                     .Parameters.AddWithValue("@str_icon", "")
                     .Parameters.AddWithValue("@str_xmldata", "")
 
-                    Dim ss = .CommandText
-
                     Dim id = .ExecuteScalar()
 
                     ' Returns int_no rather than the row id, the same number

@@ -112,7 +112,6 @@ Partial Module MelroroFortnox3
             End If
             debugLogLines.Add("DefaultInvoiceDeliveryType: " & externalSyncObjecttypeCustomer.DefaultDeliveryTypes.Invoice)
 
-            Dim t = nodeContent(rs2("str_data"), "int_private_customer", "")
             Dim isPrivateCustomer = False
 
             ' Only "1" maps to PRIVATE here. Every other value, including empty, maps to COMPANY.
