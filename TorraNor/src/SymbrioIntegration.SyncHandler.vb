@@ -294,8 +294,6 @@ Partial Public Module SymbrioIntegration
             Dim pdfFiles As List(Of String) = ImportSymbrioFiles("Invoices_PDF", infoFolder, invoiceFolder, pdfFolder, extSyncConfigData)
             Dim xmlFiles As List(Of String) = ImportSymbrioFiles("Invoices_XML", infoFolder, invoiceFolder, pdfFolder, extSyncConfigData)
 
-            Dim exto As String
-            exto = leverantörsnummerIdentification
             For Each _invLine As String In xmlFiles
 
                 ' These are set only after pairing succeeds, so the catch block archives only
@@ -393,7 +391,7 @@ Partial Public Module SymbrioIntegration
                         Dim symbrioInvoiceHead As New SymbrioInvoiceEdiHeader
                         ' Rows are stored only when validation fills and accepts the header. The
                         ' files are still moved and removed afterwards.
-                        If ValidateEdiFile(_invLine, exto, supplierIdentification, symbrioInvoiceHead, True, Nothing) Then
+                        If ValidateEdiFile(_invLine, leverantörsnummerIdentification, supplierIdentification, symbrioInvoiceHead, True, Nothing) Then
                             If workorderId > 0 Then
                                 symbrioInvoiceHead.WorkorderId = workorderId
                             End If

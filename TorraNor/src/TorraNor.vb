@@ -212,7 +212,7 @@ Public Class TorraNor
             Dim webclient As Net.WebClient = New Net.WebClient
             AddCentralSecret(webclient.Headers)
             Try
-                Dim s = webclient.DownloadString(url)
+                webclient.DownloadString(url)
             Catch ex As Exception
                 Log.Error(ex, "ERROR - registerServiceIp: " & ex.Message)
             End Try
