@@ -131,8 +131,8 @@ LabelStartAgain:
                             If httpInvokeSync.TryInvoke(resyncedExternalSyncConfig) = False Then
                                 resyncErrorHappened = True
                                 If resyncedExternalSyncConfig.AutoResync Then
-                                    resyncedExternalSyncConfig = externalSyncConfigRepository.SetStatus(resyncedExternalSyncConfig, CType(2, Enums.ExternalSyncStatus))
-                                    int_status = Convert.ToInt32(2)
+                                    resyncedExternalSyncConfig = externalSyncConfigRepository.SetStatus(resyncedExternalSyncConfig, Enums.ExternalSyncStatus.Resync)
+                                    int_status = 2
                                 End If
                                 __global__externalSyncConfig = resyncedExternalSyncConfig
 
