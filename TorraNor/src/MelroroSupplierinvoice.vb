@@ -1218,9 +1218,9 @@ Module MelroroSupplierinvoice
                             Dim blobParam As New SqlParameter("@invoiceblob", SqlDbType.Binary, bytes.Length, ParameterDirection.Input.ToString)
                             blobParam.Value = bytes
                             If blobCheck Then
-                                Dim tmp As New SqlCommand(String.Format("insert into supplierinvoice_blob (bin_invoice, int_supplierinvoice) values (@invoiceblob, {0})", insertId), tmpConn)
-                                tmp.Parameters.Add(blobParam)
-                                tmp.ExecuteNonQuery()
+                                Dim blobCommand As New SqlCommand(String.Format("insert into supplierinvoice_blob (bin_invoice, int_supplierinvoice) values (@invoiceblob, {0})", insertId), tmpConn)
+                                blobCommand.Parameters.Add(blobParam)
+                                blobCommand.ExecuteNonQuery()
                             End If
 
                         Catch ex As Exception
@@ -1413,13 +1413,13 @@ Module MelroroSupplierinvoice
                                 Dim blobParam As New SqlParameter("@contractblob", SqlDbType.Binary, binaryImageData.Length, ParameterDirection.Input.ToString)
                                 blobParam.Value = binaryImageData
                                 If blobCheck Then
-                                    Dim tmp As New SqlCommand(String.Format("insert into contract_blob (bin_contract, int_contract) values (@contractblob, {0})", insertId), connection)
-                                    tmp.Parameters.Add(blobParam)
-                                    tmp.ExecuteNonQuery()
+                                    Dim blobCommand As New SqlCommand(String.Format("insert into contract_blob (bin_contract, int_contract) values (@contractblob, {0})", insertId), connection)
+                                    blobCommand.Parameters.Add(blobParam)
+                                    blobCommand.ExecuteNonQuery()
                                 Else
-                                    Dim tmp As New SqlCommand(String.Format("update contract set bin_contract = @contractblob where id = {0}", insertId), connection)
-                                    tmp.Parameters.Add(blobParam)
-                                    tmp.ExecuteNonQuery()
+                                    Dim blobCommand As New SqlCommand(String.Format("update contract set bin_contract = @contractblob where id = {0}", insertId), connection)
+                                    blobCommand.Parameters.Add(blobParam)
+                                    blobCommand.ExecuteNonQuery()
                                 End If
                                 Dim cmdContractCreated As New SqlCommand("insert into comment (int_salesman, int_reference, int_type, time_date, str_comment, int_system) values (0, " & toSQLint(insertId) & ", " & 7 & ", " & "getdate(), " & "'Ankom', " & "1 " & ")", connection)
                                 cmdContractCreated.ExecuteNonQuery()
@@ -1666,9 +1666,9 @@ Module MelroroSupplierinvoice
                     Dim blobParam As New SqlParameter("@invoiceblob", SqlDbType.Binary, byteArray.Length, ParameterDirection.Input.ToString)
                     blobParam.Value = byteArray
                     If blobCheck Then
-                        Dim tmp As New SqlCommand(String.Format("insert into supplierinvoice_blob (bin_invoice, int_supplierinvoice) values (@invoiceblob, {0})", insertId), connection)
-                        tmp.Parameters.Add(blobParam)
-                        tmp.ExecuteNonQuery()
+                        Dim blobCommand As New SqlCommand(String.Format("insert into supplierinvoice_blob (bin_invoice, int_supplierinvoice) values (@invoiceblob, {0})", insertId), connection)
+                        blobCommand.Parameters.Add(blobParam)
+                        blobCommand.ExecuteNonQuery()
                     End If
                     connection.Close()
                 End If
