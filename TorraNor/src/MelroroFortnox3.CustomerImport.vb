@@ -116,7 +116,7 @@ Partial Module MelroroFortnox3
     ''' </summary>
     Private Sub AddImportedCustomerParameters(ByVal command As SqlClient.SqlCommand, ByVal customerFull As Entities.Customer, ByVal pricePerQuantity As Integer, ByVal privatePerson As Integer)
         ' The company comes from the shared config, not from the config passed to the import.
-        command.Parameters.AddWithValue("@company", CStr(toSQLint(RekylCommon.externalSyncConfig.Company)))
+        command.Parameters.AddWithValue("@company", toSQLint(RekylCommon.externalSyncConfig.Company))
         command.Parameters.AddWithValue("@no", Left(customerFull.CustomerNumber, FortnoxProjectLeaderMaxLength))
         command.Parameters.AddWithValue("@corporateno", Left(customerFull.OrganisationNumber, 15))
         command.Parameters.AddWithValue("@assigner", Left(customerFull.Name, FortnoxProjectLeaderMaxLength))
@@ -131,9 +131,9 @@ Partial Module MelroroFortnox3
         command.Parameters.AddWithValue("@mobile", Left(customerFull.Phone2, FortnoxProjectLeaderMaxLength))
         command.Parameters.AddWithValue("@email", Left(customerFull.EmailInvoice, 80))
         command.Parameters.AddWithValue("@paycond", Left(customerFull.TermsOfPayment, FortnoxProjectLeaderMaxLength))
-        command.Parameters.AddWithValue("@buildService", CStr(toSQLint(pricePerQuantity)))
-        command.Parameters.AddWithValue("@privateCustomer", CStr(toSQLint(privatePerson)))
-        command.Parameters.AddWithValue("@administrationFee", CStr(toSQLdec(customerFull.InvoiceAdministrationFee)))
+        command.Parameters.AddWithValue("@buildService", toSQLint(pricePerQuantity))
+        command.Parameters.AddWithValue("@privateCustomer", toSQLint(privatePerson))
+        command.Parameters.AddWithValue("@administrationFee", toSQLdec(customerFull.InvoiceAdministrationFee))
         command.Parameters.AddWithValue("@einvoiceId", Left(customerFull.GLN, FortnoxProjectLeaderMaxLength))
     End Sub
 

@@ -110,7 +110,7 @@ Module MelroroSupplierinvoice
                             End If
                             strDebugInfo &= "Fraud Score: " & fraudScoreObject.Val & " with fraud log " & Join(fraudScoreObject.FraudLogList.ToArray(), ", ") & "; "
                             debugDataNUP.Add("Fraud Score: " & fraudScoreObject.Val & " with fraud log " & Join(fraudScoreObject.FraudLogList.ToArray(), ", ") & "; ")
-                            objOther.Add("int_fraud_score", toSQLint(fraudScoreObject.Val).ToString())
+                            objOther.Add("int_fraud_score", toSQLint(fraudScoreObject.Val))
                         Catch ex As Exception
                             Log.Error(ex, "ParseDetails: Fraud FEL: " & ex.ToString())
                             Log.Information(strDebugInfo)

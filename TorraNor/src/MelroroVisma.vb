@@ -252,7 +252,7 @@ Partial Module MelroroVisma
                 adkResult = Api.AdkGetNumeric(pData, Integer.Parse(field), num)
                 ' A comma decimal separator becomes a dot so the number is a valid SQL literal,
                 ' e.g. "12,5" becomes "12.5".
-                getAdkValue = Replace(CStr(toSQLstr(num)), ",", ".")
+                getAdkValue = Replace(toSQLstr(num), ",", ".")
             Case ADK_FIELD_TYPE.ADK_BOOL
                 Dim bool As Boolean
                 adkResult = Api.AdkGetBool(pData, Integer.Parse(field), bool)
