@@ -31,7 +31,7 @@ Partial Module MelroroBriljant
             '-----------------------------------------------------------------------------------
 
             Dim i As Integer = 0
-            Dim sinceDate As String = CStr(system_first_year & "0101")
+            Dim sinceDate As String = system_first_year & "0101"
             Dim sinceDateAsString As String
             ' Both values are fixed-width yyyyMMdd strings, so comparing them as strings gives
             ' date order. A normal run looks back one year but never before the first system year.
