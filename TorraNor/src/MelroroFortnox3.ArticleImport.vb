@@ -14,12 +14,12 @@ Partial Module MelroroFortnox3
         SetConnectionCredentials(externalSyncConfig)
 
         ' Status 2 imports every article without a modification filter and skips the update step.
-        Dim dbaseonly_temp As Boolean = externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync
-        Dim lastModified As Date = initSync(externalSyncConfig, dbaseonly_temp, "imported_article")
+        Dim resync As Boolean = externalSyncConfig.Status = ZalsaLio.Core.Types.Enums.SyncStatus.Resync
+        Dim lastModified As Date = initSync(externalSyncConfig, resync, "imported_article")
 
         Dim articleConnector As New ArticleConnector With {.RequestXml = True, .ResponseXml = True}
         Dim fortnoxItems As Entities.Articles, fortnoxItem As Article
-        If dbaseonly_temp = False Then articleConnector.LastModified = ModiefiedTolerance(lastModified)
+        If resync = False Then articleConnector.LastModified = ModiefiedTolerance(lastModified)
 
         Dim page As Integer = 1
         Dim limit As Integer = 500
@@ -84,8 +84,6 @@ Partial Module MelroroFortnox3
                         article.QuantityInStock & ", " & article.ReservedQuantity & ", " & article.StockPlace & ", " & article.StockValue & ", " & article.Unit & ", " & article.WebshopArticle & ", " & article.url)
                 Else
 
-                    Dim dbase_only = dbaseonly_temp
-
                     ' Inactive articles are neither updated nor inserted, but still count.
                     If fortnoxItem.Active = "true" Then
 
@@ -113,7 +111,7 @@ Partial Module MelroroFortnox3
 
                         ' When Status is 2 the update is skipped, so updatedRows stays 0 and every
                         ' active article is inserted.
-                        If dbase_only = False Then
+                        If resync = False Then
                             sql = "update imported_article set dec_pricebuy = " & toSQLdec(fortnoxItem.PurchasePrice) & ", " &
                                                               "str_name = @name, " &
                                                               "dec_vatpercent = " & toSQLdec(fortnoxItem.VAT) & "," &
