@@ -1,6 +1,6 @@
 Imports System.Globalization
 
-' The SQL-literal helpers the GPS code calls; 022's MelroroCommon passes its calls on to them.
+' The SQL-literal helpers the GPS code calls; TorraNor's MelroroCommon passes its calls on to them.
 Public Module MelroroCommon
 
     ''' <summary>Text for a quoted SQL string: quotes doubled, Nothing and DBNull give "".</summary>

@@ -13,7 +13,7 @@ Partial Public Class rekylgpsserver
     Private Shared lastDeleteStopwatch As Stopwatch = Stopwatch.StartNew()
 
     ''' <summary>
-    ''' Gives the server the settings the program reads with its others (022's
+    ''' Gives the server the settings the program reads with its others (TorraNor's
     ''' ReadSystemConfiguration) and empty unit, rejection and trigger tables. The program then runs
     ''' GPSServer and AddressLookup on threads of their own and calls StopServer when it ends.
     ''' </summary>
@@ -104,7 +104,7 @@ Partial Public Class rekylgpsserver
         Finally
             conn.Close()
         End Try
-        ' A vehicle's fix also goes to the Zennoto export (045) when the server exports coordinates.
+        ' A vehicle's fix also goes to the Zennoto export (ZalsaLioExternalSyncZennoto) when the server exports coordinates.
         If exportcoords AndAlso int_vehicle > 0 AndAlso IsNumeric(dec_latitude) AndAlso IsNumeric(dec_longitude) AndAlso IsDate(timestamp) Then
             ZalsaLio.ExternalSync.Zennoto.Service.Instance.Add(CDbl(dec_longitude), CDbl(dec_latitude), If(IsNumeric(dec_speed), CDbl(dec_speed), 0), If(IsNumeric(dec_heading), CDbl(dec_heading), 0), CStr(int_vehicle), CDate(timestamp))
         End If

@@ -10,7 +10,7 @@ using Melroro.Tests;
 
 namespace ZalsaLio.ExternalSync.DataPortal.Tests
 {
-    /// <summary>Runs the splitting as the program does (the container's strategy, 017's service and 028's repository on the
+    /// <summary>Runs the splitting as the program does (the container's strategy, ZalsaLioServices's service and ZalsaLioInfrastructure's repository on the
     /// database stand-in, its geography included).</summary>
     public class TimeReportSplittingTests
     {

@@ -12,7 +12,7 @@ using ZalsaLio.ExternalSync.Upsales.Import;
 
 namespace ZalsaLio.ExternalSync.Upsales.Tests
 {
-    /// <summary>Stands in for the CRM's REST API (and 003's file API) on a loopback port; reply null answers 404.</summary>
+    /// <summary>Stands in for the CRM's REST API (and ZalsaLioValbeTraIntegrationHelpe's file API) on a loopback port; reply null answers 404.</summary>
     sealed class FakeApi : IDisposable
     {
         readonly LocalServer _server;

@@ -17,7 +17,7 @@ Imports ZalsaLio.Integration.Price.Solar
 Imports ZalsaLio.Integration.SupplierInvoice
 Imports ZalsaLio.Integration.SupplierInvoice.Actions.MailRejections
 
-''' <summary>The jobs TorraNor (022) runs through 065, each through 065's own code.</summary>
+''' <summary>The jobs TorraNor runs through ZalsaLioIntegration, each through ZalsaLioIntegration's own code.</summary>
 Public Class IntegrationJobTests
     Private Shared Sub Ignore(s As String)
     End Sub
@@ -176,7 +176,7 @@ Public Class IntegrationJobTests
         Assert.Single(Directory.GetFiles(Path.Combine(Environment.GetEnvironmentVariable("MELRORO_TEST_MAIL"), "delivered")).Where(Function(f) File.ReadAllText(f).Contains(subject)))
         Assert.Throws(Of SmtpException)(Sub() Call New SmtpMailSender(host, "melroro", "wrong").Send(New MailMessage("system@example.com", "supplier@example.com", subject, "Not accepted")))
     End Sub
-    ''' <summary>Over HTTP: the Exporter's own steps are the same (022's RekylFtp test runs them over FTP).</summary>
+    ''' <summary>Over HTTP: the Exporter's own steps are the same (TorraNor's RekylFtp test runs them over FTP).</summary>
     <Fact>
     Public Sub FtpExporter_UploadsTheMatchingFilesAndMovesThemAway()
         Dim from = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString()), done = Path.Combine(from, "done")

@@ -1,5 +1,5 @@
 // Stand-in for the BlInfoApiWrapper SDK (Björn Lundén "bla-api" client), which is not to be had: only
-// the sessions, stores and DTOs that 016 calls. Each call sends a real JSON request (camelCase) to
+// the sessions, stores and DTOs that ZalsaLioExternalSyncBL calls. Each call sends a real JSON request (camelCase) to
 // SessionFactory.BaseUrl (environment BLINFO_API_URL, else app setting BlInfoApiUrl, else
 // https://apigateway.blinfo.se): Connect posts client_credentials to {base}/auth/oauth/v2/token;
 // GetClientsAsync gets {base}/bla-api/v1/common/clients; a store posts (or puts) to

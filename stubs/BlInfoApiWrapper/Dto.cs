@@ -1,4 +1,4 @@
-// DTOs of the BlInfoApiWrapper stand-in (see Api.cs): only the members 016 sets or reads.
+// DTOs of the BlInfoApiWrapper stand-in (see Api.cs): only the members ZalsaLioExternalSyncBL sets or reads.
 using System.Collections.Generic;
 
 namespace BlInfoApiWrapper.Dto

@@ -4,10 +4,10 @@
 //   POST api/melroro-service/remote-commands?SystemId&Group&CommandType        queues a command (1 = shut down)
 //   POST api/melroro-service/remote-commands/{id}/executed                     stamps Executed
 //   GET  api/MelroroSystem/{id}/api-url        {"systemBaseApiUrl": this port + "/{id}/"} (the product API's base)
-//   057, Basic systemid:key: GET api/esupplierinvoice/unprocessed?peppolIds=..  the "esupplierinvoices" items sent To
+//   ZalsaLioExternalSyncESupplierInv, Basic systemid:key: GET api/esupplierinvoice/unprocessed?peppolIds=..  the "esupplierinvoices" items sent To
 //     one of the ids, not yet Processed (without their Pdf/Xml); GET .../{id}/pdf -> {"Pdf"}, .../{id}/xml -> {"Xml"}
 //     (base64, as handed); PATCH .../{id}/setprocessed stamps Processed
-//   039: GET api/oauth/{systemId} the "oauth" items of that system [{id, oauthIdentity}]; POST api/oauth
+//   ZalsaLioBackgroundWorkersOauth: GET api/oauth/{systemId} the "oauth" items of that system [{id, oauthIdentity}]; POST api/oauth
 //     {SystemId, OauthIdentity} adds one; DELETE api/oauth/{id} removes it
 // A key is one the database's "system" user holds (str_quicklogin_hash) or one handed in "apikeys" ({"Key"});
 // another key gets 401.

@@ -5,11 +5,11 @@
 //   GET api.asp?action=getmailblob&id  the mail's bytes: field Blob (base64) or Raw (text)
 //   GET api.asp?action=setprocessed|setrejected&id      stamps Processed / Rejected
 //     A run hands mails as {"Id":1,"SystemId":"1","To":"invoices","Raw":"From: ...\r\n\r\n..."} (Id given when absent).
-//   POST api/metrics/users-logged-in   063's count, kept in "metrics" (host metrics.example)
+//   POST api/metrics/users-logged-in   ZalsaLioBackgroundWorkersActiveU's count, kept in "metrics" (host metrics.example)
 //   GET system/<page>.asp?...          the product's web pages (report_mail.asp, edinote_priceupdate.asp, ...): recorded;
 //       the answer is the "pages" item whose Page is that page and whose Query, when it has one ("id=7"), is among the
 //       request's parameters (the one handed last): its Reply (text), or its Blob (base64, e.g. a supplier invoice's PDF
-//       that 016 downloads) as ContentType (default application/pdf); 404 for a page it doesn't hold. The start command
+//       that ZalsaLioExternalSyncBL downloads) as ContentType (default application/pdf); 404 for a page it doesn't hold. The start command
 //       hands it the pages every system has (stubs/CentralApi/pages.json).
 using System.Text;
 using System.Text.Json.Nodes;

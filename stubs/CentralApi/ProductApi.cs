@@ -1,14 +1,14 @@
 // The product's REST API, as the program calls it (a stand-in, no part of the product), on the admin port at
-// [{systemId}/]v1/... (the api-url answer, 059's api.example/{systemId}/, and the configs' base URLs of 031, 046,
-// 066, 067). Every call needs header API-KEY with a key the product takes (Admin.Keys), or a bearer token issued here,
+// [{systemId}/]v1/... (the api-url answer, ZalsaLioBackgroundWorkersGpsSumm's api.example/{systemId}/, and the configs' base URLs of ZalsaLioExternalSyncPythagoras, ZalsaLioExternalSyncVehicleImpor,
+// ZalsaLioExternalSyncPlanon, ZalsaLioExternalSyncFastAPI). Every call needs header API-KEY with a key the product takes (Admin.Keys), or a bearer token issued here,
 // else 401.
-//   POST v1/Authentication/token (form Username, Password, Grant_Type=password; 003's IntegrationHelper): a bearer token
+//   POST v1/Authentication/token (form Username, Password, Grant_Type=password; ZalsaLioValbeTraIntegrationHelpe's IntegrationHelper): a bearer token
 //     for a user the run handed in "users" ({Username, Password}), kept in "tokens"; 400 invalid_grant otherwise
 //   POST v1/sync/commands/invoke-sync {Id}: as the product runs the sync, stamps that external_sync_config row's run
 //     in the database (time_lastrun, time_lastruncompleted, idle, no error; a resync drops back to active) and
 //     answers {SyncKey (the row's), Changes: false, Error: null}; 404 for no such row. Kept in "invocations".
 //   POST v1/object-item/commands/generate-logs-for-items is not served: a 404 as from an API without the command, on
-//     which 029 and 074 make the object items' logs from their schedules themselves (the request is in requests.log)
+//     which ZalsaLioExternalSyncRegenerateAl and ZalsaLioBackgroundWorkersDatabas make the object items' logs from their schedules themselves (the request is in requests.log)
 //   POST v1/time-report/commands/create-imported-voucher {CompanyId, ExternalSyncId, TimeReportId, VoucherType}:
 //     kept in "voucherrequests"; {"vouchertask": the "vouchertasks" items handed with that TimeReportId}
 //   POST v1/trips/ProcessGeoshapeRules, v1/trips/ProcessSpeedLimit[?maxToProcess]: kept in "trips"
@@ -28,7 +28,7 @@
 //       GET .../files/query/folder-structure?path the folder's files
 //     GET v1/workorder/query/modified-files?path&modified: the work orders' files under path modified at or after
 //       modified (the program's date text), without their Content
-//   POST v1/ui/purge/rules/scheduled-run (074's GDPR purge step): kept in "purgeruns" {Id, Time}, and answered with it
+//   POST v1/ui/purge/rules/scheduled-run (ZalsaLioBackgroundWorkersDatabas's GDPR purge step): kept in "purgeruns" {Id, Time}, and answered with it
 using System.Globalization;
 using System.Text.Json;
 using System.Text.Json.Nodes;

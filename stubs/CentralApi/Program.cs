@@ -3,9 +3,9 @@
 // of stubs/OutsideApis, StandIn.cs): it records every request in DATA/<central|admin>/requests.log, keeps its
 // collections in DATA/<central|admin>/<collection>.json and takes data from a run by POST /_stub/<collection>.
 //   central (--central, 5081): Central.cs: the `?todo=` registration, the central mail calls (api.asp), the metrics
-//     post (063), and the product's web pages (system_base_full_url = <central>/system/).
-//   admin (--admin, 5082): Admin.cs: remote commands, the api-url lookup, e-supplier invoices (057), OAuth
-//     identities (039); and ProductApi.cs: the product's REST API (`[{systemId}/]v1/...`), whose base the api-url
+//     post (ZalsaLioBackgroundWorkersActiveU), and the product's web pages (system_base_full_url = <central>/system/).
+//   admin (--admin, 5082): Admin.cs: remote commands, the api-url lookup, e-supplier invoices (ZalsaLioExternalSyncESupplierInv), OAuth
+//     identities (ZalsaLioBackgroundWorkersOauth); and ProductApi.cs: the product's REST API (`[{systemId}/]v1/...`), whose base the api-url
 //     lookup answers. It reads and stamps the stand-in database given by --sql, as the product's API would.
 // Hosts fixed in code that it stands in for (Central.Hosts, Admin.Hosts) are written to DATA/hosts as host=url,...,
 // which the start command adds to MELRORO_HOSTS.

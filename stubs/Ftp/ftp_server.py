@@ -1,4 +1,4 @@
-# Stand-in FTP server for the jobs that use FTP (013, 027 with FTPS, RekylFtp, Symbrio, Pyramid,
+# Stand-in FTP server for the jobs that use FTP (ZalsaLioExternalSyncFTP, ZalsaLioExternalSyncFileDownload with FTPS, RekylFtp, Symbrio, Pyramid,
 # Ocabskador, supplier invoice 61): a start wrapper around Debian's python3-pyftpdlib. Users are
 # the "user:password" lines of DATA/users (read at each login); a user's home is DATA/<user>/, the
 # folder a run fills and reads. With --cert it also takes explicit TLS (AUTH TLS) on the same port.

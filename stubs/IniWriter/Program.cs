@@ -1,6 +1,6 @@
 // Setup step of the start command, no part of the product: writes melroro.ini as the program reads it
-// (022 ReadMelroroIniFile, 021 EncryptedIniFileProvider): line 1 the connection string, line 2 the group,
-// joined by Environment.NewLine, encrypted whole with 061's IniFileEncryption, in Encoding.Default, under the
+// (TorraNor ReadMelroroIniFile, ZalsaLioContainer EncryptedIniFileProvider): line 1 the connection string, line 2 the group,
+// joined by Environment.NewLine, encrypted whole with ZalsaLioCoreTypes's IniFileEncryption, in Encoding.Default, under the
 // sv-SE culture the program reads it with.
 // Usage: mono Melroro.IniWriter.exe PATH/melroro.ini "CONNECTION STRING" GROUP
 using System;

@@ -1,4 +1,4 @@
-// Stand-in for the ERP's (Agresso) SOAP web services that 042's imports call: QueryEngineV201101 (views) and
+// Stand-in for the ERP's (Agresso) SOAP web services that ZalsaLioExternalSyncAgresso's imports call: QueryEngineV201101 (views) and
 // DocArchiveV201101 (documents); no part of the product. SOAP 1.1 on any path, the operation from SOAPAction.
 // Data: "users" ({Username, Client, Password}, the ERP login each call carries); "views" ({Name, Rows: [{column: value}]},
 // a view's TemplateId is its Id); "documents" ({DocId, DocType, FileContent (base64)}). Check-outs are kept in "checkouts".

@@ -1,4 +1,4 @@
-// Stand-in for the distributor's (Also) billing REST service that 041's invoice import (type 223) calls; no part of the
+// Stand-in for the distributor's (Also) billing REST service that ZalsaLioExternalSyncAlso's invoice import (type 223) calls; no part of the
 // product. Data: "users" ({username, password}) may sign in; "customers" (the distributor's customers with their
 // Charges, as getlatestinvoices returns them). Sessions it hands out are kept in "sessions".
 //   POST GetSessionToken {username, password}  -> the session id as a JSON string; 401 for an unknown user

@@ -1,4 +1,4 @@
-// Stand-in for the BL (Björn Lundén) API gateway, apigateway.blinfo.se, as part 016 and the BlInfoApiWrapper
+// Stand-in for the BL (Björn Lundén) API gateway, apigateway.blinfo.se, as part ZalsaLioExternalSyncBL and the BlInfoApiWrapper
 // stand-in library (BLINFO_API_URL) call it: sign-in and the bla-api. Not part of the product.
 //   POST auth/oauth/v2/token (client_credentials): a bearer token; when "clients" holds records, only a
 //   client_id/client_secret pair found there gets one (401 otherwise).

@@ -1,4 +1,4 @@
-// Stand-in for the Biluppgifter vehicle register API (api.biluppgifter.se/api/v1/), read by 025's vehicle import (294).
+// Stand-in for the Biluppgifter vehicle register API (api.biluppgifter.se/api/v1/), read by ZalsaLioExternalSyncBiluppgifter's vehicle import (294).
 // None of this is part of the product. It holds "vehicles" (as the API gives one: attributes.regno, basic, status,
 // inspection, technical, owner.data {type, attributes {orgnr | pnr, ...}}) and "owners" ({type, attributes}).
 //   GET company/orgnr/{n}?limit, person/pnr/{n}?limit: the owner and the vehicles it owns, {"data": {type, attributes,

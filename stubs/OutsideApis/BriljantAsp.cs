@@ -1,5 +1,5 @@
-// Stand-in for the Briljant ASP web service (SOAP 1.1, Basic credentials), called by 023's invoice and supplier-invoice
-// imports (226, 229) and 022's MelroroBriljantASP module (224-241). None of this is part of the product. Its one
+// Stand-in for the Briljant ASP web service (SOAP 1.1, Basic credentials), called by ZalsaLioExternalSyncBriljantAsp's invoice and supplier-invoice
+// imports (226, 229) and TorraNor's MelroroBriljantASP module (224-241). None of this is part of the product. Its one
 // operation, GetData(strDb, iID, strSQL), runs the SQL on the client's database and answers the rows as a DataTable.
 // A run hands it the tables as collections named "<iID>.<strDb>.<table>" (e.g. "7.dr.rkf": client 7, database dr,
 // table rkf) and the "users" (username, password) who may sign in; a call without credentials gets the 401 Basic

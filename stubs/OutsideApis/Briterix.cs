@@ -1,4 +1,4 @@
-// Stand-in for Briterix's order API (078 project export, type 295), not part of the product. The config's Parameter1
+// Stand-in for Briterix's order API (ZalsaLioExternalSyncBriterix project export, type 295), not part of the product. The config's Parameter1
 // points at it, Parameter2 is the key. Collections:
 //   keys:   the keys it accepts, {"key"} (query parameter key)
 //   orders: the orders received, as the export sent them, with an id

@@ -1,4 +1,4 @@
-// Stand-in for a Business Central company API (OData v4, the product's custom entity sets) as part 018 calls it under
+// Stand-in for a Business Central company API (OData v4, the product's custom entity sets) as part ZalsaLioExternalSyncBusinessCent calls it under
 // the config's Parameter1 (and Parameter9). Not part of the product.
 //   Basic auth (when "users" holds records, a username/password pair found there) or a bearer token that the Entra
 //   ID stand-in (EntraId.cs) issued; 401 otherwise.

@@ -1,4 +1,4 @@
-// Stand-in for the CatalystOne HR REST API that 051's employee import (type 304) calls; no part of the product.
+// Stand-in for the CatalystOne HR REST API that ZalsaLioExternalSyncCatalystOne's employee import (type 304) calls; no part of the product.
 // Data: "clients" ({client_id, client_secret}, the API clients it takes); "users" (CatalystOne USER records as the export
 // gives them: @LAST_MODIFIED, STANDARD_FIELDS, CUSTOM_FIELDS). Tokens it issues go to "tokens", bulk imports to "imports".
 //   GET  /api/v2/oauth2/token (headers client_id, client_secret, grant_type) -> {response: {code, responseMessage: token}}

@@ -1,5 +1,5 @@
 // Stand-in for the CloudConvert v2 file-conversion API (api.cloudconvert.com and sync.api.cloudconvert.com, fixed in
-// 042's supplier-invoice import) that 052's converter calls; no part of the product, and no converter: it hands back
+// ZalsaLioExternalSyncAgresso's supplier-invoice import) that MelroroToolsPdf's converter calls; no part of the product, and no converter: it hands back
 // the converted file the run gave it for the uploaded file's name. Data: "keys" ({key}, the API keys it takes, as
 // Bearer); "conversions" ({filename, pdf (base64)}). Jobs it ran are kept in "jobs" (with the uploaded file).
 //   POST /v2/jobs {tasks: {import: import/base64, convert, export: export/url}} -> {data: job}; 401 for an unknown key

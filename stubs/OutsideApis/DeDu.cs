@@ -1,4 +1,4 @@
-// Stand-in for the DeDu task API (Parameter3 = base URL, Basic credentials Parameter1/Parameter2), called by 022's
+// Stand-in for the DeDu task API (Parameter3 = base URL, Basic credentials Parameter1/Parameter2), called by TorraNor's
 // DeDuIntegration (170). None of this is part of the product. It holds "users" (username, password: who may sign in)
 // and "tasks".
 //   POST {base}/CreateTask (a DeDuTask XML document): a new task (its fields, a new ID), answered 200 with the header

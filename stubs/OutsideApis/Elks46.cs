@@ -1,5 +1,5 @@
-// Stand-in for 46elks (api.46elks.com), the SMS and voice-call gateway of the SMS worker (075) and the phone-call worker
-// (001). None of this is part of the product. POST /a1/sms (one-way), /a1/conversations (two-way: token, reply_url) and
+// Stand-in for 46elks (api.46elks.com), the SMS and voice-call gateway of the SMS worker (ZalsaLioBackgroundWorkersSms) and the phone-call worker
+// (ZalsaLioBackgroundWorkersPhoneCa). None of this is part of the product. POST /a1/sms (one-way), /a1/conversations (two-way: token, reply_url) and
 // /a1/calls (from, to, voice_start, whenhangup, timeout) are form posts with Basic credentials; each is kept in "sms",
 // "conversations" or "calls" with its fields, a new id, its time and direction, and answered with that record, keyed
 // as the workers read it (Id, Created, From, To, Direction, ...). A post without

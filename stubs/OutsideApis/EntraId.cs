@@ -1,5 +1,5 @@
 // Stand-in for Microsoft Entra ID's token endpoint (login.microsoftonline.com), not part of the product: the
-// client-credential sign-in of 018 Business Central, 050 Entra and 066 Planon, 018's and 066's made through the Microsoft token library. That library refuses http, so
+// client-credential sign-in of ZalsaLioExternalSyncBusinessCent Business Central, ZalsaLioExternalSyncMicrosoftEnt Entra and ZalsaLioExternalSyncPlanon Planon, ZalsaLioExternalSyncBusinessCent's and ZalsaLioExternalSyncPlanon's made through the Microsoft token library. That library refuses http, so
 // this service listens with https (the stand-in certificate the start command trusts). Collections:
 //   clients: the app registrations it knows, {"client_id","client_secret"} and optionally "tenant" (else any tenant)
 //   tokens:  the tokens it issued ({client, tenant, scope, access_token, issued}); other stand-ins check bearers here

@@ -1,4 +1,4 @@
-// Stand-in for Estatelogs' service-request API (068 import 254, status export 285), not part of the product. The
+// Stand-in for Estatelogs' service-request API (ZalsaLioExternalSyncEstatelogs import 254, status export 285), not part of the product. The
 // config's Parameter1 points at it (ending in "/"). Collections:
 //   tokens:           the API tokens it accepts, {"token"} (header Authorization: Token <token>)
 //   service-requests: service requests as the import reads them ({uuid, reference, information{description,status,

@@ -1,6 +1,6 @@
-// Stand-in for the Norwegian toll-fee service (Evdatix) that 020's trip summariser asks, through 060's
-// EvdatixApiClient, for the toll stations a trip passes (host fixed in 020's _Module.vb). A run hands it
-// "tollstations" in 060's AvgiftsPunkt shape (Navn, Ring_id, Latitude and Longitude as text, Punktradius in meters,
+// Stand-in for the Norwegian toll-fee service (Evdatix) that ZalsaLio's trip summariser asks, through Evdatix's
+// EvdatixApiClient, for the toll stations a trip passes (host fixed in ZalsaLio's _Module.vb). A run hands it
+// "tollstations" in Evdatix's AvgiftsPunkt shape (Navn, Ring_id, Latitude and Longitude as text, Punktradius in meters,
 // Timesregel, Mndtak, Avgifter [{Pris, Size_type_id, ...}]). POST vCustomer/api/bomstasjoner/GetFeesByWaypointList
 // answers {"Tur":[{"AvgiftsPunkter":[...]}]}: the stations within their Punktradius (100 m when none) of a posted
 // waypoint, in the order passed, each with the fees of the posted Bilsize (and those without Size_type_id) and

@@ -1,4 +1,4 @@
-// Stand-in for FastAPI (067 FastAPI case 347, order 348, errand 349, Syrerio order 361 and order export 356), the
+// Stand-in for FastAPI (ZalsaLioExternalSyncFastAPI FastAPI case 347, order 348, errand 349, Syrerio order 361 and order export 356), the
 // Fi2 XML facility API, not part of the product. The config's Parameter1 points at it. Collections:
 //   users:  who may sign in, {"user","password"}; tokens: the access tokens it issued
 //   fi2case, fi2order, fi2errand, fi2property, fi2structure, fi2spatisystem, fi2space: {"Id","xml"}, each the entity's

@@ -1,4 +1,4 @@
-// Stand-in for the Fortnox REST API that stubs/FortnoxApi sends to (022 Fortnox3, 043; the start command points
+// Stand-in for the Fortnox REST API that stubs/FortnoxApi sends to (TorraNor Fortnox3, ZalsaLioExternalSyncFortnoxSyncE; the start command points
 // FORTNOX_API_URL here). Each resource is a collection named as in the URL ("customers", "invoiceaccruals", ...)
 // holding the entities as the program sent them or the run handed them (POST /_stub/customers {"CustomerNumber":..}).
 // Every call needs header Access-Token or a Bearer Authorization (else 401). Under 3/:

@@ -1,4 +1,4 @@
-// Stand-in for the GPS time-zone service that 020's trip summariser asks for a position's UTC offset
+// Stand-in for the GPS time-zone service that ZalsaLio's trip summariser asks for a position's UTC offset
 // (getTimeZoneOffset, host fixed in rekylgpsserver.Listener.vb). A run hands it "zones":
 // {"minLatitude","maxLatitude","minLongitude","maxLongitude","offset"} (offset in seconds); a position in no zone
 // gets 404, and the summariser then takes offset 0.

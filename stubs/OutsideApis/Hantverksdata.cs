@@ -1,4 +1,4 @@
-// Stand-in for the Hantverksdata sign-in and API hosts as part 009 calls them (both on this port). Not part of the
+// Stand-in for the Hantverksdata sign-in and API hosts as part ZalsaLioExternalSyncHantverksdat calls them (both on this port). Not part of the
 // product.
 //   POST api/Authentication/authenticateuser {username, password}: the "accounts" record with that pair gives
 //   {status: "Success", token, user} (its "user" object); any other pair gives {status: "Failure"}.

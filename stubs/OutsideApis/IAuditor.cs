@@ -1,4 +1,4 @@
-// Stand-in for the IAuditor task API as part 006 calls it. Not part of the product.
+// Stand-in for the IAuditor task API as part ZalsaLioExternalSyncIAuditor calls it. Not part of the product.
 //   Bearer token required; when "tokens" holds records ({"access_token": ...}) only those are accepted (401 otherwise).
 //   POST tasks/v1/actions/list {offset, filters: [{field: {operator: IN, value: [...]}}, {field: {from: {operator: GTE,
 //   value}}}]}: the "tasks" records (task objects) that pass every filter, 100 from offset, as {actions: [{task}],

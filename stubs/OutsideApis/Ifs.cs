@@ -1,5 +1,5 @@
 // Stand-in for an IFS Cloud tenant: its OpenID sign-in realm (Parameter1) and its OData main API (Parameter4), read by
-// 038's customer import (500). None of this is part of the product. It holds "clients" (client_id, client_secret),
+// ZalsaLioExternalSyncIfs's customer import (500). None of this is part of the product. It holds "clients" (client_id, client_secret),
 // "tokens" (issued) and one collection per entity set: "CustomerInfoSet" (CustomerId, Name, AssociationNo, Country,
 // CustomerCategory, ...) and "QuickReport_<id>" for a quick report (C1_CUSTOMER_ID, C2_LAST_MODIFIED_TIME_).
 //   POST .../protocol/openid-connect/token (form client_credentials): a token for a client it holds (401 otherwise).

@@ -1,4 +1,4 @@
-// Stand-in for the key-cabinet calls that 019 (cabinet export 324, log import 325) makes on the product's own API
+// Stand-in for the key-cabinet calls that ZalsaLioExternalSyncQuarato (cabinet export 324, log import 325) makes on the product's own API
 // (Parameter4 URL, header API-KEY), for runs on this machine. None of this is part of the product. It holds "cabinets"
 // (Idcab, Name, AlcoholLockFrequency), "keys" (Idcab, Position, Name, KeyNumber, Tag), "users" and "admins" (Idcab,
 // UserNo, Name, Tag, AlcoholLockFrequency, KeyTagAccesses).

@@ -1,4 +1,4 @@
-// Stand-in for the KlarPris price-database API that 076's wholesaler import (type 384) and 055's EDI import with article
+// Stand-in for the KlarPris price-database API that ZalsaLioExternalSyncKlarPris's wholesaler import (type 384) and ZalsaLioExternalSyncZenvatra's EDI import with article
 // lookup (type 387) call; no part of the product. Data: "accounts" ({apikey, token}, the keys it takes); "wholesalers"
 // (the customer's wholesalers: Id, Name, TrialAvailable, ImageUrl, HasLogin); "products" (Number, Description, Ean,
 // ManufacturerLogo, ImageUrl, Prices: [{WholesalerId, Group, ListPrice, Price, Unit}]).

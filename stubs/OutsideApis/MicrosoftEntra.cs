@@ -1,4 +1,4 @@
-// Stand-in for Microsoft Graph (graph.microsoft.com), the host fixed in 050's user import (type 437); no part of the
+// Stand-in for Microsoft Graph (graph.microsoft.com), the host fixed in ZalsaLioExternalSyncMicrosoftEnt's user import (type 437); no part of the
 // product. Its sign-in host is the Entra ID stand-in (EntraId.cs).
 // Graph (takes only tokens Entra ID issued): "users" (Graph user objects with "id", in the order the run gave or changed
 // them: a later record of the same id is its change, one with "@removed" its removal; "managerId" names its manager);

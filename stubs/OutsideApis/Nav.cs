@@ -1,4 +1,4 @@
-// Stand-in for a Dynamics NAV server as 022's NavIntegration calls it (Parameter1 = base URL, Parameter2 domain/user,
+// Stand-in for a Dynamics NAV server as TorraNor's NavIntegration calls it (Parameter1 = base URL, Parameter2 domain/user,
 // Parameter3 password): its OData web services (imports 177-303) and the WS_ImportXMLToNav codeunit (export 189). None
 // of this is part of the product. A call without credentials gets the 401 Basic challenge.
 //   GET {base}/{Resource}?$top&$skip&$filter: an Atom feed of the records of collection "<Resource>" (e.g.

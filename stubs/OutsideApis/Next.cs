@@ -1,4 +1,4 @@
-// Stand-in for the Next API as part 012 calls it (under the config's Parameter1). Not part of the product.
+// Stand-in for the Next API as part ZalsaLioExternalSyncNext calls it (under the config's Parameter1). Not part of the product.
 //   POST token (form, grant_type=password: username = database number, password = API key, client_id, client_secret):
 //   a bearer token; when "clients" holds records, only a form whose client_id, client_secret, username and password
 //   match one record's (those it has) gets one (401 otherwise). Every other call needs a token given here (401 otherwise).

@@ -1,4 +1,4 @@
-// Stand-in for Ordrestyring's GraphQL API (072 GPS trip export, type 323), not part of the product. The config's
+// Stand-in for Ordrestyring's GraphQL API (ZalsaLioExternalSyncOrdrestyring GPS trip export, type 323), not part of the product. The config's
 // Parameter1 points at it, Parameter2 is the bearer token. Collections:
 //   tokens:     the API tokens it accepts, {"token"}
 //   cases:      the cases trips may be linked to, {"id","caseNumber"}

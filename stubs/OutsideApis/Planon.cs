@@ -1,4 +1,4 @@
-// Stand-in for Planon's supplier API (066 Planon import 382, status export 383, file export 385), not part of the
+// Stand-in for Planon's supplier API (ZalsaLioExternalSyncPlanon Planon import 382, status export 383, file export 385), not part of the
 // product. The config's Parameter1 points at it; its sign-in is the entraid stand-in. Collections:
 //   keys:   the key pairs it accepts, {"subscription","planon"} (headers Ocp-Apim-Subscription-Key and X-Planon-Key)
 //   orders: Planon orders as the import reads them ({number, status, type, start_date, reported_on, property{code},

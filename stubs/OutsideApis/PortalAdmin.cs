@@ -1,4 +1,4 @@
-// Stand-in for the portal admin API and its sign-in, which 007's PortalAdminApiClient calls (hosts fixed in
+// Stand-in for the portal admin API and its sign-in, which ZalsaLioBackgroundWorkersExportE's PortalAdminApiClient calls (hosts fixed in
 // PortalAdminApiClient.cs). Sign-in issues a token (kept in "tokens"); every other call needs it as Bearer. It keeps
 // "subdivisions" (subdivisionId, companyId, subdivisionName, externalCompanyNumber, endpointId, fiscalId) and "users"
 // (userDbId, userId, userName, phoneNumber, active, companies, subdivisions) as the program creates, joins, updates

@@ -1,4 +1,4 @@
-// Stand-in for Postmark's e-mail API (015's mail threads; the seed's system_postmark_api_url points here). Every call
+// Stand-in for Postmark's e-mail API (ZalsaLioExternalSyncPostmark's mail threads; the seed's system_postmark_api_url points here). Every call
 // needs header X-Postmark-Server-Token (else 401, ErrorCode 10).
 //   POST email {From, To, Cc, Bcc, Subject, TextBody, HtmlBody, TrackOpens, Attachments}: a message without From or
 //     To, or with an address lacking "@" (addresses split on "," and ";"), is refused with 422 (ErrorCode 300);

@@ -1,4 +1,4 @@
-// Stand-in for the PrilaTra customer API (base URL = Parameter1), read by 035's customer import (439). None of this is
+// Stand-in for the PrilaTra customer API (base URL = Parameter1), read by ZalsaLioExternalSyncPrilaTra's customer import (439). None of this is
 // part of the product. It holds "customers" (CustomerNumber, OrganizationName, OrganizationNumber) and "users"
 // (username, password: who may sign in with Basic credentials).
 //   GET {any path}[?continuationToken=T]: one page of the customers, {Count, Items, ContinuationToken}; the token

@@ -6,7 +6,7 @@
 //   (appended); GET /_stub/<collection> lists a collection, what the program sent included.
 //   Every request is appended to DATA/<service>/requests.log as one JSON line (time, method, path, query, headers, body).
 //   Hosts fixed in code: each service names the hosts it stands in for; DATA/hosts.env gets
-//   MELRORO_HOSTS=host=http://127.0.0.1:port,... (the setting 061's OutsideHost reads), which the start command exports.
+//   MELRORO_HOSTS=host=http://127.0.0.1:port,... (the setting ZalsaLioCoreTypes's OutsideHost reads), which the start command exports.
 //   A service marked Https listens with a self-signed certificate for 127.0.0.1, made once beside this program
 //   (standin-https.pfx); DATA/https.crt is its public part, which the start command adds to Mono's trust store.
 // Usage: dotnet OutsideApisStandIn.dll [--base 5100] [--data DIR]

@@ -1,5 +1,5 @@
 // Stand-in for the Pythagoras facility-management API (base URL = Parameter1, header api_key = Parameter2), called by
-// 031's errand import (342) and work-order status export (346). None of this is part of the product. It holds
+// ZalsaLioExternalSyncPythagoras's errand import (342) and work-order status export (346). None of this is part of the product. It holds
 // "errands" (id, phaseName, updated (ms), errandValueMap, ...), "documents" (id, errandId, documentFileId, name, ...),
 // "documentfiles" (id, data as base64), "values" (errandId, valueTypeId, id, uid, version, value, searchableValue)
 // and "phases" (id, name), and keeps "executions".

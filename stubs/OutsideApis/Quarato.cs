@@ -1,6 +1,6 @@
-// Stand-in for the Quarato key-cabinet API (v2, Basic credentials), called by 019's cabinet export (324) and log
-// import (325) through 011's client. None of this is part of the product. It holds "logs" (Idcab, Id, Time, KeyTag,
-// UserTag, LogType as the number of 005's enum) and "cabinetfiles" (what the export posts).
+// Stand-in for the Quarato key-cabinet API (v2, Basic credentials), called by ZalsaLioExternalSyncQuarato's cabinet export (324) and log
+// import (325) through QuaratoApiClient's client. None of this is part of the product. It holds "logs" (Idcab, Id, Time, KeyTag,
+// UserTag, LogType as the number of QuaratoShared's enum) and "cabinetfiles" (what the export posts).
 //   GET v2/cabinets/{idcab}/logs?IdFrom&DateFrom: the cabinet's logs with Id above IdFrom and Time from DateFrom on.
 //   POST v2/cabinets/{idcab}/logs: adds a log (a new Id).
 //   POST v2/cabinetfiles (multipart: CabinetId, File): keeps the file (its JSON) per cabinet; GET v2/cabinetfiles/{id}

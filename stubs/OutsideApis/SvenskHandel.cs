@@ -1,4 +1,4 @@
-// Stand-in for Svensk Handel's warning list (058 supplier-fraud import, type 60), not part of the product. The
+// Stand-in for Svensk Handel's warning list (ZalsaLioExternalSyncSupplierFrau supplier-fraud import, type 60), not part of the product. The
 // reader's URL is fixed in code (www.svenskhandel.se), pointed here by MELRORO_HOSTS. Collection:
 //   warnings: one object per listed company; its values in order are the row's columns (the import reads nine:
 //             name, company, organisation number, bankgiro, plusgiro, street address, postal address, phone, fax);

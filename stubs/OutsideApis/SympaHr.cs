@@ -1,4 +1,4 @@
-// Stand-in for SympaHR's employee API (073 employee import, type 251), not part of the product. The config's
+// Stand-in for SympaHR's employee API (ZalsaLioExternalSyncSympaHr employee import, type 251), not part of the product. The config's
 // Parameter1 points at it (any path), Parameter2/3 are the user and password. Collections:
 //   users:     who may read, {"username","password"} (Basic auth)
 //   employees: the employee records as the import reads them ({sympaID, employeeNumber, username, firstName, lastName,

@@ -1,4 +1,4 @@
-// Stand-in for Syrerio's database access service (read by 067's Syrerio order import, type 361, for a case's fault
+// Stand-in for Syrerio's database access service (read by ZalsaLioExternalSyncFastAPI's Syrerio order import, type 361, for a case's fault
 // report), not part of the product. The config's Parameter12 points at it. Collections:
 //   users:  who may sign in, {"user","password","systemname"}; tokens: the tokens it issued
 //   one collection per data view, named as the view (API_VIEW_F_FELANMALAN: the fault-report rows)

@@ -1,4 +1,4 @@
-// Stand-in for the TelvaVio web-shop API as part 004 calls it (form POSTs, the key as a form field). Not part of the
+// Stand-in for the TelvaVio web-shop API as part ZalsaLioExternalSyncTelvaVio calls it (form POSTs, the key as a form field). Not part of the
 // product.
 //   POST {list}/fetchlist (list: webshoporder, webshoporderitems, pickupfurniture, rearrangements): the records of the
 //   collection of that name whose fields match every search_datafield_X form value (IS_NULL: empty or absent), as

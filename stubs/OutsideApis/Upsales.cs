@@ -1,4 +1,4 @@
-// Stand-in for the Upsales CRM REST API that 048's imports (types 208, 210, 211, 216) call; no part of the product.
+// Stand-in for the Upsales CRM REST API that ZalsaLioExternalSyncUpsales's imports (types 208, 210, 211, 216) call; no part of the product.
 // Data: "keys" ({token}, the API tokens it takes in ?token=); "products", "orders", "accounts" (Upsales' JSON records);
 // "files" ({id, entity, entityId, filename, mimetype, content (base64)}).
 //   GET {products|orders|accounts|files}/?token=..&field=value -> {data, metadata: {total, limit, offset}}: the records

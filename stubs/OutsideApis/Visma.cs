@@ -1,5 +1,5 @@
-// Stand-ins for Visma's online services that 056 calls; no part of the product:
-//   VismaIdentity (identity.vismaonline.com, fixed in 056's salary parts; also what P4 names for eEkonomi): OAuth tokens.
+// Stand-ins for Visma's online services that ZalsaLioExternalSyncVismaEEkonom calls; no part of the product:
+//   VismaIdentity (identity.vismaonline.com, fixed in ZalsaLioExternalSyncVismaEEkonom's salary parts; also what P4 names for eEkonomi): OAuth tokens.
 //     Data: "clients" ({client_id, client_secret}); "grants" ({client_id, refresh_token} or {client_id, code}: a consent the
 //     user gave). POST /connect/token (Basic client auth; grant_type refresh_token or authorization_code) -> a new token,
 //     kept in "tokens" (its refresh_token refreshes again); 400 invalid_grant / 401 invalid_client otherwise.

@@ -1,4 +1,4 @@
-// Stand-in for the Visma.net ERP API and its sign-in host (connect.visma.com), as part 002 calls them. Not part of
+// Stand-in for the Visma.net ERP API and its sign-in host (connect.visma.com), as part ZalsaLioExternalSyncVismaNet calls them. Not part of
 // the product.
 //   POST connect/token (client_credentials, tenant_id): a bearer token; when "clients" holds records, only a
 //   client_id/client_secret (and tenant_id, when the record has one) pair found there gets one.

@@ -1,4 +1,4 @@
-// Stand-in for the Zendesk API (base URL = Parameter1), called by 034's project export (299). None of this is part of
+// Stand-in for the Zendesk API (base URL = Parameter1), called by ZalsaLioExternalSyncZendesk's project export (299). None of this is part of
 // the product. It holds "tokens" (access_token, refresh_token: the ones the run gave the program's external_sync_token
 // row, and those it issued), "organizations" and "users".
 //   POST oauth/tokens?grant_type=refresh_token&refresh_token=R: a new token pair for a refresh token it holds (401

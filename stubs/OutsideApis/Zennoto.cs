@@ -1,4 +1,4 @@
-// Stand-in for Zennoto's datayard API, where 045's Sender posts vehicles' positions that 020's GPS server queues
+// Stand-in for Zennoto's datayard API, where ZalsaLioExternalSyncZennoto's Sender posts vehicles' positions that ZalsaLio's GPS server queues
 // (host fixed in Sender.cs). Every position it is sent is kept in "positions" with the producer and channel of its
 // path; the reply is the API's success code.
 using System.Text.Json.Nodes;

@@ -1,4 +1,4 @@
-# Stand-in SFTP server for the jobs that use SFTP (013 through SSH.NET, 040 Peppol export): a
+# Stand-in SFTP server for the jobs that use SFTP (ZalsaLioExternalSyncFTP through SSH.NET, ZalsaLioExternalSyncPeppolFTPExp Peppol export): a
 # small server on Debian's python3-paramiko. Users are the "user:password" lines of DATA/users
 # (read at each login); a user sees his home DATA/<user>/ as "/", the folder a run fills and reads.
 # The host key is made at the first start (DATA/sftp_host_key). Every request is recorded in

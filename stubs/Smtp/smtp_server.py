@@ -1,5 +1,5 @@
-# Stand-in SMTP server for the mails the program sends (065 SmtpMailSender for 022's supplier
-# invoices, 020's GPS server): a start wrapper around Debian's python3-aiosmtpd. It keeps every
+# Stand-in SMTP server for the mails the program sends (ZalsaLioIntegration SmtpMailSender for TorraNor's supplier
+# invoices, ZalsaLio's GPS server): a start wrapper around Debian's python3-aiosmtpd. It keeps every
 # delivered mail as DATA/delivered/<n>.eml and records each session's envelope in DATA/smtp.log.
 # AUTH (LOGIN/PLAIN, without TLS) is offered and checked against the "user:password" lines of the
 # users file; a client that does not log in may still send.

@@ -47,7 +47,7 @@ namespace ZalsaLio.Infrastructure.ImportedSupplierInvoice
         {
             // Value tuples compare field by field, and two nulls in the same field count as equal,
             // so null segments in keepRows match null columns. The interface names the positions
-            // Project0..DocumentNo, but callers (056) pass (documentNo, project0, project1, project2).
+            // Project0..DocumentNo, but callers (ZalsaLioExternalSyncVismaEEkonom) pass (documentNo, project0, project1, project2).
             var keep = new HashSet<(int? documentNumber, int? project0, int? project1, int? project2)>(keepRows
                 .Select(x => (x.Item1, x.Item2, x.Item3, x.Item4)));
             using (var context = Entities.ConnectToSqlServer(_systemOptions.DatabaseConnectionString))

@@ -3,7 +3,7 @@ Imports System.Text
 Namespace Price.Eio
 ''' <summary>
 ''' Reads an EIO article price file. The tree holds no description of the EIO layout; this
-''' reads the fixed-width 81-character article record that 071's Elkedjan (an EIO vendor)
+''' reads the fixed-width 81-character article record that ZalsaLioExternalSyncEdi's Elkedjan (an EIO vendor)
 ''' parser reads: article number 0-8, name 8-38, discount code 38-42, unit 42-45, gross price
 ''' in hundredths 51-59, EAN 67-80. Lines of another length are header/trailer posts.
 ''' </summary>
