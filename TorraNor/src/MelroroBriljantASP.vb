@@ -15,7 +15,7 @@ Module MelroroBriljantASP
     End Class
 
     Function GetBriljantSoapClient(ByVal endpoint As String, ByVal username As String, ByVal password As String) As BriljantASP.BriljantASPSoapClient
-        Dim binding As BasicHttpBinding = New BasicHttpBinding(BasicHttpSecurityMode.TransportCredentialOnly)
+        Dim binding As BasicHttpBinding = New BasicHttpBinding(If(endpoint.StartsWith("https:", StringComparison.OrdinalIgnoreCase), BasicHttpSecurityMode.Transport, BasicHttpSecurityMode.TransportCredentialOnly))
         binding.Security.Transport.ClientCredentialType = HttpClientCredentialType.Basic
         binding.MaxReceivedMessageSize = Int32.MaxValue
         binding.SendTimeout = TimeSpan.FromMinutes(10)
