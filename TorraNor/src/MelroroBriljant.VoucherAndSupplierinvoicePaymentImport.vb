@@ -62,7 +62,7 @@ Partial Module MelroroBriljant
             End If
             ' The empty key marks postings stored without a document number and with an empty
             ' type.
-            dictSelect.Add("", "select trdat, text, rtr.bel as bel, rtr.kto as konto, proj, ver, rtr.lnr as lnr, null as invnr from rtr where not exists (select top 1 * from rlf where rlf.fnr = rtr.ver) and not exists (select top 1 * from rkf where rkf.fnr = rtr.ver) and rtr.vtyp not in (32,33,41) or rtr.vtyp = 14 or rtr.vtyp = 11 and proj <> '0' and proj <> '' and rtr.trdat > " & str_syncFromDate & "")
+            dictSelect.Add("", "select trdat, text, rtr.bel as bel, rtr.kto as konto, proj, ver, rtr.lnr as lnr, null as invnr from rtr where (not exists (select top 1 * from rlf where rlf.fnr = rtr.ver) and not exists (select top 1 * from rkf where rkf.fnr = rtr.ver) and rtr.vtyp not in (32,33,41) or rtr.vtyp = 14 or rtr.vtyp = 11) and proj <> '0' and proj <> '' and rtr.trdat > " & str_syncFromDate & "")
             ' The L and F selects take the document number from ver and use the key as
             ' str_type.
             dictSelect.Add("L", "select trdat, text, rtr.bel as bel, rtr.kto as konto, proj, ver, rtr.lnr as lnr, rlf.fnr as invnr from rtr, rlf where rtr.vtyp = 33 and rlf.fnr = rtr.ver and proj <> '0' and proj <> '' and rtr.trdat > " & str_syncFromDate & " order by rlf.fnr asc, ver desc")
