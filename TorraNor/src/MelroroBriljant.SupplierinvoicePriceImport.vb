@@ -269,7 +269,7 @@ Partial Module MelroroBriljant
 
             ' Fetch default price if no pricelist price exists
             Dim sql As String = "select article.anr as articleNumber, article.pris1 as defaultPrice, fpl.pris as pricelistPrice, article.plnr as pricelist from
- (select far.anr, far.pris1, pricelists.plnr from far, (select distinct plnr from fpl) as pricelists) as article
+ (select far.anr, far.pris1, pricelists.plnr from far, (select distinct plnr from fpl union select 1 from far) as pricelists) as article
 left join fpl on article.anr = fpl.anr and article.plnr = fpl.plnr
 order by article.anr, article.plnr"
             rdr = New Data.OleDb.OleDbCommand(sql, connBriljant).ExecuteReader

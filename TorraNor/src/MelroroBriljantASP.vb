@@ -928,7 +928,7 @@ Module MelroroBriljantASP
         Dim lastException As Exception = Nothing
         While tries < 3
             Try
-                Dim query = "select article.anr as articleNumber, article.pris1 as defaultPrice, fpl.pris as pricelistPrice, article.plnr as pricelist from (select far.anr, far.pris1, pricelists.plnr from far, (select distinct plnr from fpl) as pricelists) as article left join fpl on article.anr = fpl.anr and article.plnr = fpl.plnr order by article.anr, article.plnr"
+                Dim query = "select article.anr as articleNumber, article.pris1 as defaultPrice, fpl.pris as pricelistPrice, article.plnr as pricelist from (select far.anr, far.pris1, pricelists.plnr from far, (select distinct plnr from fpl union select 1 from far) as pricelists) as article left join fpl on article.anr = fpl.anr and article.plnr = fpl.plnr order by article.anr, article.plnr"
                 prices = client.GetData("df", clientId, query)
                 Return True
             Catch ex As Exception

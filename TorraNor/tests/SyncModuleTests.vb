@@ -221,6 +221,31 @@ Public Class SyncModuleTests
         Assert.Equal("3001 400.00 2026-12-10, 3002 300.00 ", Rows($"select int_documentno, dec_sum, time_payment_date from imported_invoice_payment where int_company = {company} order by int_documentno"))
     End Sub
 
+    <Fact>
+    Public Sub BriljantAsp_PriceImportAlsoGivesTheDefaultPriceListOne()
+        Dim company = Rnd.Next(100000, Integer.MaxValue)
+        Dim table As New DataTable("t")
+        Dim briljant As XNamespace = "Briljant"
+        ' The server runs each query on a database of its own that holds the articles and the price-list prices.
+        Dim briljantDb = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL").Replace("melroro_test", $"briljant{company}")
+        Using connection As New SqlConnection(briljantDb), cmd As New SqlCommand("create table far (anr int, pris1 decimal(18,2)); create table fpl (anr int, plnr int, pris decimal(18,2)); " &
+                "insert into far values (101, 10.50), (102, 20); insert into fpl values (101, 2, 9.50)", connection)
+            connection.Open() : cmd.ExecuteNonQuery()
+        End Using
+        Using server = BriljantServer(table, Sub(body)
+                                                 table.Reset()
+                                                 Using adapter As New SqlDataAdapter(XDocument.Parse(body).Descendants(briljant + "strSQL").Single().Value, briljantDb)
+                                                     adapter.Fill(table)
+                                                 End Using
+                                             End Sub)
+            Start(New ExternalSyncConfig With {.ResourceType = 227, .Company = company, .Status = 1, .Parameter2 = server.Url & "b.asmx", .Parameter3 = "u", .Parameter4 = "p", .Parameter5 = "7"})
+            MelroroBriljantASP.syncHandlerBriljantASP()
+        End Using
+
+        ' List 1 is the articles' own price (pris1); the other lists take their own price where they have one.
+        Assert.Equal("1 101 10.50, 1 102 20.00, 2 101 9.50, 2 102 20.00", Rows($"select str_pricelist, str_no, dec_price from imported_price where int_company = {company} order by str_pricelist, str_no"))
+    End Sub
+
     ''' <summary>An Onninen article with a discount line of its own and one for its discount group gets its own.</summary>
     <Fact>
     Public Sub PriceImport_OnninenArticleDiscountWinsOverItsGroupDiscount()
