@@ -40,6 +40,20 @@ namespace ZalsaLio.ExternalSync.FTP.Tests
         }
 
         [Fact]
+        public void SftpImportMatchesTheWildcardAgainstTheFileNameAsFtpDoes()
+        {
+            var local = Path.Combine(Path.GetTempPath(), "h013-" + Guid.NewGuid());
+            var folder = "sftp" + Guid.NewGuid().ToString("N");
+            var remote = Path.Combine(Environment.GetEnvironmentVariable("MELRORO_TEST_FILES")!, "melroro", folder);
+            Directory.CreateDirectory(remote);
+            foreach (var name in new[] { "a1.xml", "b.xml" }) File.WriteAllText(Path.Combine(remote, name), "<" + name + "/>");
+            var config = new ExternalSyncConfig { ResourceType = 414, Parameter1 = folder, Parameter2 = local, Parameter3 = "sftp://" + Environment.GetEnvironmentVariable("MELRORO_TEST_FILE_HOST"),
+                Parameter4 = "melroro", Parameter5 = "melroro", Parameter6 = "a*.xml" };
+            new ImportFtpSyncFactory(NullLogger<ImportSync>.Instance).Create(config).Run();
+            Assert.Equal(new[] { "a1.xml" }, Directory.GetFiles(local).Select(Path.GetFileName));
+        }
+
+        [Fact]
         public void ExportSendsOnlyFilesMatchingTheWildcardAndAHostWithoutProtocolIsRefused()
         {
             var folder = Path.Combine(Path.GetTempPath(), "h013-" + Guid.NewGuid());

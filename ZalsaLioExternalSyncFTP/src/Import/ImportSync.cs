@@ -71,7 +71,7 @@ namespace ZalsaLio.ExternalSync.FTP.Import
                 var files = sftp.ListDirectory(_config.FromFolder);
                 foreach (var file in files)
                 {
-                    if (Regex.IsMatch(file.FullName, _config.Predicate.WildCardToRegular()))
+                    if (Regex.IsMatch(file.Name, _config.Predicate.WildCardToRegular()))
                     {
                         var fileToDownload = file.FullName;
                         _logger.LogError($@"SFTP import - downloading file: {fileToDownload}");
