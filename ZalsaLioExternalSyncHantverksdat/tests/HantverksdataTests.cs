@@ -51,6 +51,16 @@ namespace ZalsaLio.ExternalSync.Hantverksdata.Tests
                 Assert.Equal((company, "Site 1", 3), (wo.CompanyId, wo.WorkingSite, wo.OfficeId));
             }
         }
+
+        [Fact]
+        public void WorkorderImportTranslatesTheOrdersStatusCode()
+        {
+            int company = Rnd.Next(100000, int.MaxValue);
+            var order = "H" + Guid.NewGuid();
+            Assert.True(Run(313, company, "[{\"OrderNumber\":\"" + order + "\",\"Mark\":\"Site 2\",\"Status\":60,\"Deleted\":0}]", new List<string>(), c => c.Parameter4 = "3").Changes);
+            using (var db = Db())
+                Assert.Equal(WorkorderStatus.Completed, db.Workorder.Single(x => x.ExternalReference == order).Status);
+        }
     
         [Fact]
         public void SalesmanImportKeepsUsersOfTheCompanyNumberGivesThemAccessToTheCompanyAndFindsThemAgainNextRun()

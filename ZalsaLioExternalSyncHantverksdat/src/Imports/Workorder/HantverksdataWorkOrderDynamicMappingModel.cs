@@ -34,7 +34,7 @@ namespace ZalsaLio.ExternalSync.Hantverksdata.Imports.Workorder
         {
             new DymanicMappingDefaultValue<ImportedWorkorderDto>("workorder_workingsite", x=> x.Mark),
             new DymanicMappingDefaultValue<ImportedWorkorderDto>("workorder_salesman", x=> "system"),
-            new DymanicMappingDefaultValue<ImportedWorkorderDto>("workorder_status", x=> Model.Deleted > 0 ? 5 : 0),
+            new DymanicMappingDefaultValue<ImportedWorkorderDto>("workorder_status", x=> Model.Deleted > 0 ? 5 : HantverksdataImportParser.ParseStatus(Model.Status)),
             new DymanicMappingDefaultValue<ImportedWorkorderDto>("workorder_contactperson", x=> "-"),
             new DymanicMappingDefaultValue<ImportedWorkorderDto>("workorder_office", x=> int.Parse(_config.Office)),
         };
