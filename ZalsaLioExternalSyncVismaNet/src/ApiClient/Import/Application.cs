@@ -11,9 +11,9 @@ namespace ZalsaLio.ExternalSync.VismaNet.ApiClient.Import
         public string docType { get; set; }
         public string customerCD { get; set; }
         public string refNbr { get; set; }
-        public int amountPaid { get; set; }
-        public int cashDiscountTaken { get; set; }
-        public int balance { get; set; }
+        public decimal amountPaid { get; set; }
+        public decimal cashDiscountTaken { get; set; }
+        public decimal balance { get; set; }
         public bool pendingPPD { get; set; }
         public bool released { get; set; }
         public bool hold { get; set; }
