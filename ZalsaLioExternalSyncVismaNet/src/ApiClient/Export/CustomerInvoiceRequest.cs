@@ -15,7 +15,7 @@ namespace ZalsaLio.ExternalSync.VismaNet.ApiClient.Export
         public Value<System.DateTime>? documentDueDate { get; set; }
         public Value<string>? externalReference { get; set; }
         public Value<string>? customerProject { get; set; }
-        public Value<int>? exchangeRate { get; set; }
+        public Value<decimal>? exchangeRate { get; set; }
         public Value<bool>? domesticServicesDeductibleDocument { get; set; }
         /// <summary>
         /// This is a plain object rather than Value-wrapped like billingAddress. Only its inner
