@@ -97,7 +97,7 @@ namespace ZalsaLio.ExternalSync.VismaNet.ApiClient.Export
     {
         public Value<string>? supplierAccount { get; set; }
 
-        public Value<string>? paymeexpenseAccountntMethodDetailValue { get; set; }
+        public Value<string>? expenseAccount { get; set; }
 
         public Value<string>? expenseAccountNonTax { get; set; }
 
