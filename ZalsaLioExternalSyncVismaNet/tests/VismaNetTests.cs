@@ -78,6 +78,7 @@ namespace ZalsaLio.ExternalSync.VismaNet.Tests
         /// connect.visma.com and the API; each reply is "path prefix|json": both records answered are stored for the company.</summary>
         [Theory]
         [InlineData(362, "imported_article", "v1/inventory|[{\"inventoryNumber\":\"A1\",\"description\":\"Rör\"," + Meta + "},{\"inventoryNumber\":\"A2\",\"description\":\"Tim\"," + Meta + "}]")]
+        [InlineData(362, "imported_article", "v1/inventory|[{\"inventoryNumber\":\"A1\",\"costPriceStatistics\":{\"averageCost\":12.5}," + Meta + "},{\"inventoryNumber\":\"A2\",\"costPriceStatistics\":{\"lastCost\":0.75}," + Meta + "}]")]
         [InlineData(363, "imported_account", "v1/account|[{\"accountCD\":\"1930\",\"description\":\"Bank\"},{\"accountCD\":\"3001\",\"description\":\"Sales\"}]")]
         [InlineData(364, "imported_currency", "v1/currency|[{\"id\":\"EUR\"},{\"id\":\"NOK\"}]")]
         [InlineData(365, "imported_invoice_payment", "v1/customerPayment|[{\"type\":\"Payment\",\"paymentLines\":[{\"refNbr\":\"1\",\"amountPaid\":5}]," + Meta + "},{\"type\":\"Payment\",\"paymentLines\":[{\"refNbr\":\"2\",\"amountPaid\":5}]," + Meta + "}]")]

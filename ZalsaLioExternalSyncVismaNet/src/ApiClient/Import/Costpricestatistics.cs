@@ -1,13 +1,13 @@
 namespace ZalsaLio.ExternalSync.VismaNet.ApiClient.Import
 {
     /// <summary>
-    /// Cost figures for an item, held as whole numbers.
+    /// Cost figures for an item, held as decimals like the item's other costs.
     /// </summary>
     public class Costpricestatistics
     {
-        public int lastCost { get; set; }
-        public int averageCost { get; set; }
-        public int minCost { get; set; }
-        public int maxCost { get; set; }
+        public decimal lastCost { get; set; }
+        public decimal averageCost { get; set; }
+        public decimal minCost { get; set; }
+        public decimal maxCost { get; set; }
     }
 }
