@@ -59,10 +59,25 @@ namespace ZalsaLio.ExternalSync.Quarato.Tests
                 : path.StartsWith("/v/key-cabinet/commands/") ? "" : null, calls, "5");
 
             Assert.True(result.Changes);
-            Assert.Equal("9", result.SyncKey);
+            Assert.Equal("{\"cab1\":9}", result.SyncKey);
             var commands = calls.FindAll(x => x.StartsWith("POST /v/key-cabinet/commands/")).ConvertAll(x => x.Substring(29, x.IndexOf('{') - 30));
             Assert.Equal(new[] { "check-out-key", "check-in-key", "alcotest-fail", "illegal-opening" }, commands);
             Assert.Contains(calls, x => x.Contains("check-out-key") && x.Contains("\"KeycardTag\":\"A\",\"SalesmanBadge\":\"b1\""));
+        }
+
+        /// <summary>Cabinet 1's log 7 comes in after cabinet 1 was read and before cabinet 2's log 8 is read: the next run reads cabinet 1 from 6.</summary>
+        [Fact]
+        public void LogImportReadsEachCabinetOnFromItsOwnHighestId()
+        {
+            var calls = new List<string>();
+            var first = Run(325, (path, body) =>
+                path == "/v/key-cabinet" ? "[{\"Idcab\":\"cab1\"},{\"Idcab\":\"cab2\"}]"
+                : path == "/q/v2/cabinets/cab1/logs?IdFrom=5" ? "[{\"Id\":6,\"LogType\":9}]"
+                : path == "/q/v2/cabinets/cab2/logs?IdFrom=5" ? "[{\"Id\":8,\"LogType\":9}]" : null, calls, "5");
+            Run(325, (path, body) => path == "/v/key-cabinet" ? "[{\"Idcab\":\"cab1\"},{\"Idcab\":\"cab2\"}]" : path.StartsWith("/q/") ? "[]" : null, calls, first.SyncKey);
+
+            Assert.Contains("GET /q/v2/cabinets/cab1/logs?IdFrom=6 ", calls);
+            Assert.Contains("GET /q/v2/cabinets/cab2/logs?IdFrom=8 ", calls);
         }
 
         [Fact]

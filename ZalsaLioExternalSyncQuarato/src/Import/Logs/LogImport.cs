@@ -3,6 +3,8 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 
+using Newtonsoft.Json;
+
 using Quarato.ApiClient.Interfaces;
 using Quarato.Shared.Commands;
 using Quarato.Shared.Enums;
@@ -15,7 +17,7 @@ namespace ZalsaLio.ExternalSync.Quarato.Import.Logs
 {
     /// <summary>
     /// Reads cabinet event logs newer than the stored sync key and forwards them to the backend.
-    /// The highest log id seen becomes the next sync key.
+    /// The highest log id seen in each cabinet becomes that cabinet's part of the next sync key.
     /// </summary>
     public class LogImport : BaseExternalSync
     {
@@ -49,33 +51,36 @@ namespace ZalsaLio.ExternalSync.Quarato.Import.Logs
 
             // Fetch the logs since last sync key
             var hasChanges = false;
-            // Starts from the stored id, so a run with no new logs keeps it.
-            var latestId = _config.FetchFromId;
+            // Each cabinet keeps its own id, starting from its stored one, so a run with no new
+            // logs keeps it, and a log that reaches a cabinet already read is not passed by the
+            // higher id of a cabinet read after it.
+            var latestIds = new Dictionary<string, int?>();
             foreach (var melroroCabinet in melroroCabinets)
             {
                 // If importing throws, the run ends before Completed, so no new key is reported
                 // and the same logs come back next run.
                 var logs = (await GetCabinetLogs(melroroCabinet)).ToList();
+                latestIds[melroroCabinet.Idcab] = _config.FetchFromIdOf(melroroCabinet.Idcab);
                 if (logs.Any())
                 {
                     await ImportCabinetLogs(melroroCabinet, logs);
                     hasChanges = true;
-                    // Example: stored key 120, cabinet A's highest id 135, cabinet B's 128 gives a
-                    // key of 135. The "?? 0" covers a first run with no stored key.
-                    latestId = Math.Max(latestId ?? 0, logs.Max(x => x.Id));
+                    // Example: stored key 120 for cabinet A, its highest id 135, gives A a key of
+                    // 135. The "?? 0" covers a first run with no stored key.
+                    latestIds[melroroCabinet.Idcab] = Math.Max(latestIds[melroroCabinet.Idcab] ?? 0, logs.Max(x => x.Id));
                 }
             }
 
-            return Completed(hasChanges, result => result.SyncKey(latestId.ToString()));
+            return Completed(hasChanges, result => result.SyncKey(JsonConvert.SerializeObject(latestIds)));
         }
 
         private async Task<IEnumerable<LogModel>> GetCabinetLogs(CabinetModelResult melroroCabinet)
         {
-            // Every cabinet is queried from the same stored id, not from latestId.
+            // Every cabinet is queried from its own stored id.
             var command = new ListLogsCommand
             {
                 Idcab = melroroCabinet.Idcab,
-                IdFrom = _config.FetchFromId,
+                IdFrom = _config.FetchFromIdOf(melroroCabinet.Idcab),
             };
             var logs = await _quaratoApiClient.Logs.List(command);
             // A failed query ends the whole run, so later cabinets are not read.

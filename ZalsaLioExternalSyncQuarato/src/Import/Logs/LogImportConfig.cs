@@ -1,4 +1,7 @@
 using System;
+using System.Collections.Generic;
+
+using Newtonsoft.Json;
 
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.__ExternalSync;
@@ -42,6 +45,20 @@ namespace ZalsaLio.ExternalSync.Quarato.Import.Logs
             }
 
             return _syncConfig.SyncKey.ToNullableInt();
+        }
+
+        /// <summary>
+        /// The cabinet's own highest log id from a stored key that holds one per cabinet as JSON
+        /// ({"idcab":id}); a key that is one number counts for every cabinet.
+        /// </summary>
+        public int? FetchFromIdOf(string idcab)
+        {
+            if (Resync || _syncConfig.SyncKey?.StartsWith("{") != true)
+            {
+                return FetchFromId;
+            }
+
+            return JsonConvert.DeserializeObject<Dictionary<string, int?>>(_syncConfig.SyncKey).TryGetValue(idcab, out var id) ? id : null;
         }
     }
 }
