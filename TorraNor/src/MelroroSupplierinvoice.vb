@@ -411,7 +411,7 @@ Module MelroroSupplierinvoice
                                 debugDataNUP.Add("No model")
                             End If
 
-                            If modelExists AndAlso (modelExists And strSupplierNumber <> Nothing And model.indexBySupplier.ContainsKey(strSupplierNumber)) Then
+                            If modelExists AndAlso (model IsNot Nothing AndAlso strSupplierNumber <> Nothing AndAlso model.indexBySupplier.ContainsKey(strSupplierNumber)) Then
                                 Dim inv As NER.Invoice = New NER.Invoice(
                                     strOCRData.ToString(),
                                     dsn,

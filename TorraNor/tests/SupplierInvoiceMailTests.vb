@@ -2,6 +2,7 @@ Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Reflection
 Imports System.Text
+Imports Serilog
 Imports Xunit
 Imports ZalsaLio.Core.Types.__ExternalSync
 
@@ -49,5 +50,27 @@ Public Class SupplierInvoiceMailTests
         Dim stored = Assert.Single(Directory.GetFiles(root & "shared/"))
         Assert.StartsWith($"1-{company}-7-mail", Path.GetFileName(stored))
         Assert.Equal(Convert.FromBase64String(Pdf), File.ReadAllBytes(stored))
+    End Sub
+
+    ''' <summary>The read of a stored invoice, for a supplier whose model is stored but whose training texts weren't
+    ''' loaded in this run.</summary>
+    <Fact>
+    Public Sub ParseDetails_ReadsAnInvoiceOfASupplierWithAStoredModelWithoutError()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Using connection As New SqlConnection(dsn), cmd As New SqlCommand("insert into imported_supplier (int_company, str_number, str_name, int_inactive) values (@c, @n, 'El AB', 0); " &
+                "insert into supplierinvoice_model (str_supplier_id) values (@n); insert into supplierinvoice (int_company, int_status, str_ocrdata) values (@c, 0, 'Faktura El AB')", connection)
+            connection.Open()
+            cmd.Parameters.AddWithValue("@c", company)
+            cmd.Parameters.AddWithValue("@n", $"S{company}")
+            cmd.ExecuteNonQuery()
+        End Using
+        Dim logFile = Path.Combine(Path.GetTempPath(), $"parse{company}.log")
+        Log.Logger = New LoggerConfiguration().WriteTo.File(logFile).CreateLogger()
+        conn2 = New SqlConnection(dsn) : conn2.Open()
+        MelroroSupplierinvoice.parseDetails(New SqlConnection(dsn), company, False, False)
+        Log.CloseAndFlush()
+        Assert.Contains("Processar faktura", File.ReadAllText(logFile))
+        Assert.DoesNotContain("Supplier Invoice FEL", File.ReadAllText(logFile))
     End Sub
 End Class
