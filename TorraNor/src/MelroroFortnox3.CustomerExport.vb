@@ -132,10 +132,10 @@ Partial Module MelroroFortnox3
             Dim obj2 As Object = nodeContent(rs2("str_data"), "str_einvoice_id", "")
             If obj2 IsNot Nothing Then
                 Dim stringGLN As String = obj2.ToString().Replace(" ", "")
-                Dim GLNInt As Integer
-                ' The GLN is kept only if it parses as an Int32 after spaces are removed, so "123
+                Dim GLNInt As Long
+                ' The GLN is kept only if it parses as an Int64 after spaces are removed, so "123
                 ' 456" is sent as "123456" and "ABC" is sent as empty.
-                If Int32.TryParse(stringGLN, GLNInt) Then
+                If Int64.TryParse(stringGLN, GLNInt) Then
                     externalSyncObjecttypeCustomer.GLN = stringGLN
                     debugLogLines.Add("GLN: " & stringGLN)
                 Else

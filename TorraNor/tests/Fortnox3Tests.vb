@@ -183,6 +183,23 @@ Public Class Fortnox3Tests
     End Sub
 
     <Fact>
+    Public Sub Export_SendsTheCustomersThirteenDigitGln()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Using connection As New SqlConnection(dsn), cmd As New SqlCommand("insert into external_sync (int_company, int_objecttype, int_task, time_created, str_data) values (@c, 0, 0, getdate(), " &
+                "'<str_assigner>Bygg AB</str_assigner><str_einvoice_id>7350053850019</str_einvoice_id>')", connection)
+            connection.Open()
+            cmd.Parameters.AddWithValue("@c", company)
+            cmd.ExecuteNonQuery()
+        End Using
+        Dim sent As New List(Of String)
+        Dim answers As New Dictionary(Of String, String) From {{"/3/customers", "{""Customer"":{""CustomerNumber"":""41"",""Name"":""Bygg AB"",""GLN"":""7350053850019""}}"}}
+        Dim config = New ExternalSyncConfig With {.ResourceType = 73, .Company = company, .Status = 1, .Parameter1 = "secret", .Parameter2 = "token"}
+        RunSync(config, answers, sent, $"select str_no from imported_customer where int_company = {company}")
+        Assert.Contains("""GLN"":""7350053850019""", sent.Single(Function(s) s.StartsWith("POST /3/customers ")))
+    End Sub
+
+    <Fact>
     Public Sub TimereportExport_ReversesAnEntryThatLeavesInvoicedOnTheProjectItWasBookedOn()
         dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
         Dim company = New Random().Next(100000, Integer.MaxValue)
