@@ -40,7 +40,8 @@ Module RekylJalnevex
 
             End Select
 
-            ' On success the linked invoice's earlier export error is cleared. Entries without a
+            ' On success the linked invoice's earlier export error is cleared. The file export gets
+            ' no document number back, so a supplier invoice keeps its own. Entries without a
             ' writeback id are only marked complete.
             If Not IsDBNull(rs2.Item("int_writebackid")) Then
                 Select Case rs2.Item("int_objecttype")
@@ -50,7 +51,7 @@ Module RekylJalnevex
                         query.ExecuteNonQuery()
 
                     Case 3
-                        query = New SqlClient.SqlCommand("update supplierinvoice set int_documentno = " & lastbooknr & ", str_exporterror = '' where id = @writebackid", conn3)
+                        query = New SqlClient.SqlCommand("update supplierinvoice set str_exporterror = '' where id = @writebackid", conn3)
                         query.Parameters.AddWithValue("@writebackid", rs2.Item("int_writebackid"))
                         query.ExecuteNonQuery()
 

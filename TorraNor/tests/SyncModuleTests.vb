@@ -248,6 +248,20 @@ Public Class SyncModuleTests
 
     ''' <summary>An Onninen article with a discount line of its own and one for its discount group gets its own.</summary>
     <Fact>
+    Public Sub Jalnevex_ExportOfASupplierInvoiceKeepsItsDocumentNumber()
+        Dim company = Rnd.Next(100000, Integer.MaxValue)
+        Dim folder = Path.Combine(Path.GetTempPath(), "jalnevex" & company)
+        Directory.CreateDirectory(folder)
+        Start(New ExternalSyncConfig With {.ResourceType = 112, .Company = company, .Status = 1, .Parameter1 = folder})
+        Run($"insert into supplierinvoice (int_company, int_status, int_documentno) values ({company}, 3, 4711)")
+        Run($"insert into external_sync (int_company, int_objecttype, int_task, time_created, int_writebackid, str_data) values ({company}, 3, 1, getdate(), " &
+            $"(select max(id) from supplierinvoice where int_company = {company}), '<int_status>3</int_status><str_invoice_number>F1</str_invoice_number>')")
+        RekylJalnevex.syncHandlerJalnevex()
+        Assert.Single(Directory.GetFiles(folder, "supplierinvoice.*.xml"))
+        Assert.Equal("4711", Rows($"select int_documentno from supplierinvoice where int_company = {company}"))
+    End Sub
+
+    <Fact>
     Public Sub PriceImport_OnninenArticleDiscountWinsOverItsGroupDiscount()
         Dim company = Rnd.Next(100000, Integer.MaxValue)
         Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), $"onninen{company}")).FullName
