@@ -135,6 +135,21 @@ Public Class Fortnox3Tests
     End Sub
 
     <Fact>
+    Public Sub SupplierinvoiceImport_EndsAtAPageItCantReadAndKeepsTheSyncTime()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Dim configId As Integer
+        Using connection As New SqlConnection(dsn), cmd As New SqlCommand("insert into external_sync_config (int_company, int_resourcetype, int_status, time_sync) values (@c, 71, 1, '2026-12-01'); select max(id) from external_sync_config", connection)
+            connection.Open()
+            cmd.Parameters.AddWithValue("@c", company)
+            configId = CInt(cmd.ExecuteScalar())
+        End Using
+        Dim config = New ExternalSyncConfig With {.Id = configId, .ResourceType = 71, .Company = company, .Status = 1, .Sync = New DateTime(2026, 12, 1), .Parameter1 = "secret", .Parameter2 = "token"}
+        ' The list of supplier invoices isn't served (404).
+        Assert.Equal("2026-12-01", RunSync(config, New Dictionary(Of String, String), New List(Of String), $"select convert(varchar(10), time_sync, 120) from external_sync_config where id = {configId}"))
+    End Sub
+
+    <Fact>
     Public Sub RekylArticleImport_AddsANewActiveArticleWithItsImportLink()
         dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
         Dim company = New Random().Next(100000, Integer.MaxValue)
