@@ -8,12 +8,14 @@ using Microsoft.Extensions.DependencyInjection;
 using Newtonsoft.Json;
 using Xunit;
 using ZalsaLio.Core.Services.ImportedArticle;
+using ZalsaLio.Core.Services.ImportedCustomer;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BL.ApiClient;
 using ZalsaLio.ExternalSync.BL.ApiClient.Interface;
 using ZalsaLio.ExternalSync.BL.Import.Articles;
+using ZalsaLio.ExternalSync.BL.Import.Customers;
 
 namespace ZalsaLio.ExternalSync.BL.Tests
 {
@@ -49,6 +51,19 @@ namespace ZalsaLio.ExternalSync.BL.Tests
             object Col(string no, string column) => Db.Scalar($"select {column} from imported_article where int_company = @p0 and str_no = @p1", _company, no);
             Assert.Equal(("Skruv", 2.5m, 25m, "3001"), (Col("A1", "str_name"), Convert.ToDecimal(Col("A1", "dec_pricebuy")), Convert.ToDecimal(Col("A1", "dec_vatpercent")), Col("A1", "str_salesaccount")));
             Assert.Equal((0m, 0m, null), (Convert.ToDecimal(Col("A2", "dec_pricebuy")), Convert.ToDecimal(Col("A2", "dec_vatpercent")), Col("A2", "str_salesaccount")));
+        }
+
+        [Theory]
+        [InlineData(null)]
+        [InlineData("[]")]
+        public void CustomerResyncKeepsTheCustomersWhenTheListFailsOrIsEmpty(string list)
+        {
+            Db.Insert("imported_customer", "int_company,str_no", _company, "K1");
+            if (list != null) _api["customer"] = list;
+            var job = new ImportCustomersIntegration(new ImportCustomersConfig(new ExternalSyncConfig { Company = _company, Status = 2 }), this, ProgramServices.Services.Value.GetRequiredService<IImportedCustomerService>());
+
+            Assert.Equal(list == null, Record.Exception(() => job.Run()) != null);
+            Assert.Equal("K1", Db.Scalar("select str_no from imported_customer where int_company = @p0", _company));
         }
 
         /// <summary>The job the strategy creates for the config, against a LocalServer standing in for the API host (token and

@@ -26,14 +26,6 @@ namespace ZalsaLio.ExternalSync.BL.Import.Customers
 
         public override IExternalSyncResult Run()
         {
-            // On resync, all imported customers of the company are deleted before the fetch. If
-            // the API then returns none, the company keeps no customers, yet the run still reports
-            // no changes.
-            if (_config.Resync)
-            {
-                _importService.DeleteAll(_config.CompanyId);
-            }
-
             // .Result blocks until the request ends. A failed request surfaces here as an
             // AggregateException and stops the run.
             var customersFromApi = _client.List<CustomerResponse>(new Endpoint(_config.Url, $"customer")).Result.ToList();
@@ -41,6 +33,13 @@ namespace ZalsaLio.ExternalSync.BL.Import.Customers
             if (!customersFromApi.Any())
             {
                 return NoChanges();
+            }
+
+            // On resync, the company's imported customers are deleted only once the API has listed
+            // some, and are replaced by them; a failed or empty fetch leaves them as they are.
+            if (_config.Resync)
+            {
+                _importService.DeleteAll(_config.CompanyId);
             }
 
             foreach (var customer in customersFromApi)
