@@ -8,14 +8,13 @@ using Microsoft.Extensions.DependencyInjection;
 using Newtonsoft.Json;
 using Xunit;
 using ZalsaLio.Core.Services.ImportedArticle;
-using ZalsaLio.Core.Services.ImportedCustomer;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.Core.Types.Enums;
 using ZalsaLio.Core.Types.__ExternalSync;
 using ZalsaLio.ExternalSync.BL.ApiClient;
 using ZalsaLio.ExternalSync.BL.ApiClient.Interface;
 using ZalsaLio.ExternalSync.BL.Import.Articles;
-using ZalsaLio.ExternalSync.BL.Import.Customers;
+using ZalsaLio.ExternalSync.BL.Import.CostBearers;
 
 namespace ZalsaLio.ExternalSync.BL.Tests
 {
@@ -53,17 +52,38 @@ namespace ZalsaLio.ExternalSync.BL.Tests
             Assert.Equal((0m, 0m, null), (Convert.ToDecimal(Col("A2", "dec_pricebuy")), Convert.ToDecimal(Col("A2", "dec_vatpercent")), Col("A2", "str_salesaccount")));
         }
 
+        /// <summary>A resync against an API that refuses each request (403, as for an unknown User-Key), or for customers
+        /// lists none, keeps the company's imported rows. Type 0 is the cost-bearer import, which no config selects.</summary>
         [Theory]
-        [InlineData(null)]
-        [InlineData("[]")]
-        public void CustomerResyncKeepsTheCustomersWhenTheListFailsOrIsEmpty(string list)
+        [InlineData(265, "imported_customer", 200)]
+        [InlineData(265, "imported_customer", 403)]
+        [InlineData(255, "imported_article", 403)]
+        [InlineData(256, "imported_project", 403)]
+        [InlineData(257, "imported_price", 403)]
+        [InlineData(259, "imported_supplier", 403)]
+        [InlineData(260, "imported_account", 403)]
+        [InlineData(261, "imported_voucher", 403)]
+        [InlineData(262, "imported_profitcentre", 403)]
+        [InlineData(263, "imported_supplierinvoice", 403)]
+        [InlineData(264, "imported_invoice", 403)]
+        [InlineData(266, "imported_invoice_payment", 403)]
+        [InlineData(267, "imported_supplierinvoice_payment", 403)]
+        [InlineData(360, "imported_currency", 403)]
+        [InlineData(0, "imported_profitcentre", 403)]
+        public void ResyncKeepsTheImportedRowsWhenTheListFailsOrIsEmpty(int type, string table, int status)
         {
-            Db.Insert("imported_customer", "int_company,str_no", _company, "K1");
-            if (list != null) _api["customer"] = list;
-            var job = new ImportCustomersIntegration(new ImportCustomersConfig(new ExternalSyncConfig { Company = _company, Status = 2 }), this, ProgramServices.Services.Value.GetRequiredService<IImportedCustomerService>());
+            Db.Insert(table, "int_company,int_nodelete", _company, 0);
+            using var api = new LocalServer(c =>
+            {
+                var token = c.Request.Url.AbsolutePath.EndsWith("/token");
+                LocalServer.Reply(c, token ? 200 : status, token ? "{\"access_token\":\"t\",\"expires_in\":3600}" : "[]");
+            });
+            Environment.SetEnvironmentVariable("MELRORO_HOSTS", "apigateway.blinfo.se=" + api.Url);
+            var config = new ExternalSyncConfig { ResourceType = type, Company = _company, Status = 2, Parameter1 = "id", Parameter2 = "secret", Parameter3 = "pk" };
+            var job = type == 0 ? ProgramServices.Services.Value.GetServices<IExternalSyncFactory>().OfType<ImportCostBearersFactory>().Single().Create(config) : Create(config);
 
-            Assert.Equal(list == null, Record.Exception(() => job.Run()) != null);
-            Assert.Equal("K1", Db.Scalar("select str_no from imported_customer where int_company = @p0", _company));
+            Assert.Equal(status != 200, Record.Exception(() => job.Run()) != null);
+            Assert.Equal(1, Convert.ToInt32(Db.Scalar($"select count(*) from {table} where int_company = @p0", _company)));
         }
 
         /// <summary>The job the strategy creates for the config, against a LocalServer standing in for the API host (token and

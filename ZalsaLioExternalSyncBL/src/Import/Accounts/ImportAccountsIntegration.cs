@@ -25,13 +25,6 @@ namespace ZalsaLio.ExternalSync.BL.Import.Accounts
 
         public override IExternalSyncResult Run()
         {
-            // On resync, all imported accounts are deleted before the fetch. An empty API list
-            // then leaves the company with none, and no changes are reported.
-            if (_config.Resync)
-            {
-                _importService.DeleteAll(_config.CompanyId);
-            }
-
             // .Result blocks until the request ends. A failed request surfaces as an
             // AggregateException and stops the run.
             var accounts = _client.List<AccountResponse>(new Endpoint(_config.Url, $"account")).Result.ToList();
@@ -39,6 +32,13 @@ namespace ZalsaLio.ExternalSync.BL.Import.Accounts
             if (!accounts.Any())
             {
                 return NoChanges();
+            }
+
+            // On resync, all imported accounts are deleted only once the API has listed some, and
+            // are replaced by them; a failed or empty fetch leaves them as they are.
+            if (_config.Resync)
+            {
+                _importService.DeleteAll(_config.CompanyId);
             }
 
             foreach (var account in accounts)

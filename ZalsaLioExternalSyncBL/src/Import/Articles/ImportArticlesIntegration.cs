@@ -25,13 +25,6 @@ namespace ZalsaLio.ExternalSync.BL.Import.Articles
 
         public override IExternalSyncResult Run()
         {
-            // On resync, all imported articles are deleted before anything is fetched. An empty
-            // API list then leaves the company with none.
-            if (_config.Resync)
-            {
-                _importService.DeleteAll(_config.CompanyId);
-            }
-
             // Company details are fetched once per run and shared by every article model, because
             // VAT depends on them. A failing request here ends the run before any article is
             // imported.
@@ -41,6 +34,13 @@ namespace ZalsaLio.ExternalSync.BL.Import.Articles
             if (!articlesFromApi.Any())
             {
                 return NoChanges();
+            }
+
+            // On resync, all imported articles are deleted only once the API has listed some, and
+            // are replaced by them; a failed or empty fetch leaves them as they are.
+            if (_config.Resync)
+            {
+                _importService.DeleteAll(_config.CompanyId);
             }
 
             foreach (var article in articlesFromApi)

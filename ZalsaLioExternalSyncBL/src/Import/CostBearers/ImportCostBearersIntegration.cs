@@ -25,13 +25,6 @@ namespace ZalsaLio.ExternalSync.BL.Import.CostBearers
 
         public override IExternalSyncResult Run()
         {
-            // On resync, all imported profit centres are deleted before the fetch. An empty API
-            // list then leaves the company with none, and no changes are reported.
-            if (_config.Resync)
-            {
-                _service.DeleteAll(_config.CompanyId);
-            }
-
             // .Result blocks until the request ends. A failed request surfaces as an
             // AggregateException and stops the run.
             var costBearersFromApi = _client.List<CostBearerResponse>(new Endpoint(_config.Url, "costbearer")).Result.ToList();
@@ -39,6 +32,13 @@ namespace ZalsaLio.ExternalSync.BL.Import.CostBearers
             if (!costBearersFromApi.Any())
             {
                 return NoChanges();
+            }
+
+            // On resync, all imported profit centres are deleted only once the API has listed
+            // some, and are replaced by them; a failed or empty fetch leaves them as they are.
+            if (_config.Resync)
+            {
+                _service.DeleteAll(_config.CompanyId);
             }
 
             foreach (var costBearer in costBearersFromApi)

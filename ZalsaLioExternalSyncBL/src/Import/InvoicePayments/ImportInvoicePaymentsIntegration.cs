@@ -29,16 +29,17 @@ namespace ZalsaLio.ExternalSync.BL.Import.InvoicePayments
         /// </summary>
         public override IExternalSyncResult Run()
         {
-            if (_config.Resync)
-            {
-                _service.DeleteAll(_config.CompanyId);
-            }
-
             var endpoint = new Endpoint(_config.Url, "customerinvoice");
             // Appends the date range to the endpoint's TopPath. Both dates use the yyyy-MM-dd
             // format.
             endpoint.TopPath += $"/date/{_config.FetchFrom:yyyy-MM-dd}/{DateTime.Now:yyyy-MM-dd}";
             var list = _client.List<InvoiceResponse>(endpoint).Result.ToList();
+
+            if (_config.Resync)
+            {
+                _service.DeleteAll(_config.CompanyId);
+            }
+
             var atLeastOneChange = false;
 
             foreach (var customerInvoice in list)

@@ -34,16 +34,16 @@ namespace ZalsaLio.ExternalSync.BL.Import.Invoices
         /// </summary>
         public override IExternalSyncResult Run()
         {
-            if (_config.Resync)
-            {
-                _service.DeleteAll(_config.CompanyId);
-            }
-
             // Blocks until the request finishes. The end of the range is today's local date,
             // formatted yyyy-MM-dd.
             var list = _client.List<InvoiceResponse>(new Endpoint(
                 _config.Url,
                 $"customerinvoice/date/{_config.FetchFrom?.ToString("yyyy-MM-dd")}/{DateTime.Now:yyyy-MM-dd}")).Result.ToList();
+
+            if (_config.Resync)
+            {
+                _service.DeleteAll(_config.CompanyId);
+            }
 
             // Becomes true only after a project row is imported. An invoice with no project
             // entries counts as no change.

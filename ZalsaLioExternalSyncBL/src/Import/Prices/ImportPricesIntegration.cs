@@ -27,24 +27,23 @@ namespace ZalsaLio.ExternalSync.BL.Import.Prices
         /// </summary>
         public override IExternalSyncResult Run()
         {
-            // A manual resync clears the company's earlier imported prices first, so the run
-            // replaces them instead of adding to them.
-            if (_config.Resync)
-            {
-                _importService.DeleteAll(_config.CompanyId);
-            }
-
             // Blocks until the request finishes. All articles come in one list, with no date
             // filter.
             var articles = _client.List<ArticleResponse>(new Endpoint(_config.Url, "article")).Result.ToList();
 
             var priceLists = PriceListRepository.GetPriceLists();
 
-            // With no articles nothing is imported, but on a resync the delete above has already
-            // run.
+            // With no articles nothing is imported, and a resync keeps the earlier prices.
             if (!articles.Any())
             {
                 return NoChanges();
+            }
+
+            // A manual resync clears the company's earlier imported prices once the API has listed
+            // articles, so the run replaces them instead of adding to them.
+            if (_config.Resync)
+            {
+                _importService.DeleteAll(_config.CompanyId);
             }
 
             foreach (var article in articles)

@@ -25,22 +25,21 @@ public class ImportProfitCentersIntegration : BaseExternalSync
 
     public override IExternalSyncResult Run()
     {
-        // Clearing runs before the fetch, so a fetch that fails afterwards leaves no imported cost
-        // centres for the company.
-        if (_config.Resync)
-        {
-            _service.DeleteAll(_config.CompanyId);
-        }
-        
         // Profit centres are read from the "costcenter" resource.
         var endpoint = new Endpoint(_config.Url, "costcenter");
         var listOfProfitCenters = _client.List<ProfitCenterResponse>(endpoint).Result.ToList();
 
-        // An empty list reports no changes, even when a resync has just deleted the earlier cost
-        // centres.
+        // An empty list reports no changes, and a resync keeps the earlier cost centres.
         if (!listOfProfitCenters.Any())
         {
             return NoChanges();
+        }
+
+        // Clearing runs only once the API has listed some, so a fetch that fails or lists none
+        // keeps the company's imported cost centres.
+        if (_config.Resync)
+        {
+            _service.DeleteAll(_config.CompanyId);
         }
         
         foreach (var profitCenter in listOfProfitCenters)

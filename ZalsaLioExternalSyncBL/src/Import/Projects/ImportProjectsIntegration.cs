@@ -25,21 +25,20 @@ public class ImportProjectsIntegration : BaseExternalSync
 
     public override IExternalSyncResult Run()
     {
-        // Clearing runs before the fetch, so a fetch that fails afterwards leaves no imported
-        // projects for the company.
-        if (_config.Resync)
-        {
-            _importService.DeleteAll(_config.CompanyId);
-        }
-        
         var endpoint = new Endpoint(_config.Url, "project");
         var listOfProjects = _client.List<ProjectResponse>(endpoint).Result.ToList();
 
-        // An empty list reports no changes, even when a resync has just deleted the earlier
-        // projects.
+        // An empty list reports no changes, and a resync keeps the earlier projects.
         if (!listOfProjects.Any())
         {
             return NoChanges();
+        }
+
+        // Clearing runs only once the API has listed some, so a fetch that fails or lists none
+        // keeps the company's imported projects.
+        if (_config.Resync)
+        {
+            _importService.DeleteAll(_config.CompanyId);
         }
 
         foreach (var project in listOfProjects)

@@ -26,13 +26,6 @@ public class ImportSupplierInvoicePaymentsIntegration : BaseExternalSync
 
     public override IExternalSyncResult Run()
     {
-        // Clearing runs before the fetch, so a fetch that fails afterwards leaves no imported
-        // payments for the company.
-        if (_config.Resync)
-        {
-            _service.DeleteAll(_config.CompanyId);
-        }
-        
         // Paged batch query from FetchFrom to today, newest first; with no FetchFrom the query
         // reads "startdate=&enddate=" followed by today.
         var supplierInvoicesEndpoint = new Endpoint(_config.Url, "supplierinvoice/batch");
@@ -40,6 +33,13 @@ public class ImportSupplierInvoicePaymentsIntegration : BaseExternalSync
             $"sortorder=desc&startdate={_config.FetchFrom?.ToString("yyyy-MM-dd")}&enddate={DateTime.Now:yyyy-MM-dd}";
         
         var supplierInvoices = _client.ListWithPaging<SupplierInvoiceResponse>(supplierInvoicesEndpoint).Result.ToList();
+
+        // Clearing runs after every page is fetched, so a fetch that fails keeps the company's
+        // imported payments.
+        if (_config.Resync)
+        {
+            _service.DeleteAll(_config.CompanyId);
+        }
 
         bool hasChanges = false;
         foreach (var supplierInvoice in supplierInvoices)

@@ -35,13 +35,6 @@ public class ImportSupplierInvoicesIntegration : BaseExternalSync
 
     public override IExternalSyncResult Run()
     {
-        // On a resync the company's earlier imports are cleared before anything is fetched, so a
-        // fetch that fails after this leaves the company with no imported rows until the next run.
-        if (_config.Resync)
-        {
-            _service.DeleteAll(_config.CompanyId);
-        }
-
         string url = _config.Url;
         string resourceFormat = "{0}/{1}/{2:yyyy-MM-dd}";
         string resource = "supplierinvoice/date";
@@ -52,6 +45,14 @@ public class ImportSupplierInvoicesIntegration : BaseExternalSync
         var supplierInvoicesEndpoint = new Endpoint(url, string.Format(resourceFormat, resource, _config.FetchFrom?.ToString("yyyy-MM-dd"), DateTime.Now));
         
         var supplierInvoices = _client.List<SupplierInvoiceResponse>(supplierInvoicesEndpoint).Result.ToList();
+
+        // On a resync the company's earlier imports are cleared once the invoice list is fetched,
+        // so a list fetch that fails keeps them; a verification fetch that fails in the loop below
+        // leaves the company with only the rows imported before it, until the next run.
+        if (_config.Resync)
+        {
+            _service.DeleteAll(_config.CompanyId);
+        }
 
         bool hasChanges = false;
         foreach (var supplierInvoice in supplierInvoices)

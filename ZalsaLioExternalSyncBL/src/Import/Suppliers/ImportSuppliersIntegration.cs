@@ -23,19 +23,19 @@ public class ImportSuppliersIntegration : BaseExternalSync
 
     public override IExternalSyncResult Run()
     {
-        // Resync deletes the company's suppliers before the fetch, so this run's list replaces
-        // them.
-        if (_config.Resync)
-            _importService.DeleteAll(_config.CompanyId);
-
         // The whole supplier list is fetched in one call, without paging or a date filter.
         var suppliers = _client.List<SupplierResponse>(new Endpoint(_config.Url, "supplier")).Result.ToList();
 
-        // An empty list reports NoChanges, but any resync deletion has already happened.
+        // An empty list reports NoChanges, and a resync keeps the company's suppliers.
         if (!suppliers.Any())
         {
             return NoChanges();
         }
+
+        // Resync deletes the company's suppliers once the API has listed some, so this run's list
+        // replaces them.
+        if (_config.Resync)
+            _importService.DeleteAll(_config.CompanyId);
 
         foreach (var supplier in suppliers)
         {

@@ -32,11 +32,6 @@ public class ImportVouchersIntegration : BaseExternalSync
 
     public override IExternalSyncResult Run()
     {
-        // Deletion runs before the fetch, so after a resync the company holds only what this run
-        // imports.
-        if (_config.Resync)
-            _service.DeleteAll(_config.CompanyId);
-
         // The window runs from FetchFrom to today's date. Entries come newest first.
         var endpoint = new Endpoint(_config.Url, "journal/entry/batch")
         {
@@ -50,6 +45,12 @@ public class ImportVouchersIntegration : BaseExternalSync
         {
             return NoChanges();
         }
+
+        // Deletion runs once the fetch has listed some entries, so after a resync the company
+        // holds only what this run imports, and a fetch that fails or lists none keeps the earlier
+        // vouchers.
+        if (_config.Resync)
+            _service.DeleteAll(_config.CompanyId);
 
         foreach (var journal in journalEntries)
         {
