@@ -246,7 +246,6 @@ Public Class SyncModuleTests
         Assert.Equal("1 101 10.50, 1 102 20.00, 2 101 9.50, 2 102 20.00", Rows($"select str_pricelist, str_no, dec_price from imported_price where int_company = {company} order by str_pricelist, str_no"))
     End Sub
 
-    ''' <summary>An Onninen article with a discount line of its own and one for its discount group gets its own.</summary>
     <Fact>
     Public Sub Jalnevex_ExportOfASupplierInvoiceKeepsItsDocumentNumber()
         Dim company = Rnd.Next(100000, Integer.MaxValue)
@@ -261,6 +260,7 @@ Public Class SyncModuleTests
         Assert.Equal("4711", Rows($"select int_documentno from supplierinvoice where int_company = {company}"))
     End Sub
 
+    ''' <summary>An Onninen article with a discount line of its own and one for its discount group gets its own.</summary>
     <Fact>
     Public Sub PriceImport_OnninenArticleDiscountWinsOverItsGroupDiscount()
         Dim company = Rnd.Next(100000, Integer.MaxValue)
