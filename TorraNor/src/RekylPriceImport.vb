@@ -78,20 +78,16 @@ Module RekylPriceImport
             Dim articleLines = eioPosts.Where(Function(post As EioPost) post.Posttype <> FileSectionTypes.Header)
 
             Dim allLines As List(Of String) = IO.File.ReadAllLines(priceFile, Encoding.Default).ToList
-            Dim dataLines = allLines.Skip(1)
-            ' Prices arrive in hundredths, e.g. "12345" becomes 123.45. Column 0 must be an
-            ' integer, and every line needs at least eight fields.
-            articles = dataLines.Select(Function(line As String) As LundagrossistenArticle
-                                            Dim lineParts = line.Split(";"c)
-                                            Return New LundagrossistenArticle() With {.Rsk = CInt(lineParts(0)),
-                                                            .Artikelbenamning = lineParts(1),
-                                                            .Mangdpris = Integer.Parse(lineParts(2)) / 100,
-                                                            .Nettopris = Integer.Parse(lineParts(3)) / 100,
-                                                            .Bruttopris = Integer.Parse(lineParts(4)) / 100,
-                                                            .ForpEnh = lineParts(5),
-                                                            .Lundanr = lineParts(6),
-                                                            .ForpStl = lineParts(7)}
-                                        End Function).ToList
+            ' An EIO record has the article number (the RSK number, an integer), name, unit and
+            ' gross price, and no net price, so the net price is the gross price too.
+            articles = articleLines.Select(Function(post As EioPost) As LundagrossistenArticle
+                                               Dim record = New EioArticle(post.Line)
+                                               Return New LundagrossistenArticle() With {.Rsk = CInt(record.ArticleNo),
+                                                            .Artikelbenamning = record.Name,
+                                                            .Nettopris = record.Price,
+                                                            .Bruttopris = record.Price,
+                                                            .ForpEnh = record.Unit}
+                                           End Function).ToList
             totalSyncItems = allLines.Count
         Else
             Dim allLines As List(Of String) = IO.File.ReadAllLines(priceFile, Encoding.Default).ToList

@@ -274,4 +274,17 @@ Public Class SyncModuleTests
 
         Assert.Equal($"O{company} 70.00, Q{company} 90.00", Rows($"select str_no, dec_pricebuy from article where str_no in ('O{company}', 'Q{company}') order by str_no"))
     End Sub
+
+    ''' <summary>A Lundagrossisten price file in EIO format (81-character records after a header line) is read as EIO.</summary>
+    <Fact>
+    Public Sub PriceImport_LundagrossistenReadsAnEioPriceFile()
+        Dim company = Rnd.Next(100000, Integer.MaxValue)
+        Dim priceFile = Path.Combine(Path.GetTempPath(), $"lunda{company}.txt")
+        File.WriteAllLines(priceFile, {"EIO PRISFIL", "5712301".PadRight(8) & "Kabel EKK".PadRight(30) & "K1".PadRight(4) & "M".PadRight(3) & Space(6) & "00001250" & Space(8) & "7312345000011".PadRight(14)})
+        Start(New ExternalSyncConfig With {.ResourceType = 176, .Company = company, .Status = 1, .Parameter1 = priceFile, .Parameter2 = $"L{company}-", .Parameter3 = $"Lundagrossisten {company}"})
+        RekylPriceImport.syncHandlerPriceImport()
+        File.Delete(priceFile)
+
+        Assert.Equal($"L{company}-5712301 Kabel EKK 12.50 12.50", Rows($"select str_no, str_name, dec_price, dec_pricebuy from article where str_no like 'L{company}-%'"))
+    End Sub
 End Class
