@@ -1683,7 +1683,7 @@ Module MelroroSupplierinvoice
         Dim fullFilePath As String
 
         If System.IO.Directory.GetDirectories(str_invoicepath_in_shared).Any Then
-            Dim workDirectory As String = GetTargetWorkFolder(str_invoicepath_in_shared)
+            Dim workDirectory As String = GetTargetWorkFolder(str_invoicepath_in_shared) & "\"
             fullFilePath = workDirectory & IIf(System.IO.Path.GetFileName(filePath).StartsWith(filterString), "", filterString) & System.IO.Path.GetFileName(filePath)
             If System.IO.File.Exists(fullFilePath) Then
                 fullFilePath = workDirectory & IIf(System.IO.Path.GetFileName(filePath).StartsWith(filterString), "", filterString) & rndm.Next.ToString() & System.IO.Path.GetFileName(filePath)

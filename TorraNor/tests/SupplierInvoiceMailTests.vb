@@ -52,6 +52,26 @@ Public Class SupplierInvoiceMailTests
         Assert.Equal(Convert.FromBase64String(Pdf), File.ReadAllBytes(stored))
     End Sub
 
+    ''' <summary>Where the shared folder (Parameter6) holds work folders, a PDF goes into the one with the fewest files.</summary>
+    <Fact>
+    Public Sub Type42_MovesThePdfIntoTheWorkFolderWithTheFewestFiles()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Dim root = Path.Combine(Path.GetTempPath(), "si" & company) & "/"
+        Directory.CreateDirectory(root & "archive/w1") : Directory.CreateDirectory(root & "archive/w2") : Directory.CreateDirectory(root & "shared")
+        File.WriteAllText(root & "archive/w1/busy.pdf", "%PDF") : File.WriteAllText(root & "shared/f.pdf", "%PDF f")
+        systemid = "1"
+        conn3 = New SqlConnection(dsn) : conn3.Open()
+        __global__externalSyncConfig = New ExternalSyncConfig With {.Id = 7, .ResourceType = 42, .Company = company,
+            .Parameter1 = root & "in/", .Parameter2 = root & "shared/", .Parameter6 = root & "archive/"}
+        MelroroSupplierinvoice.syncHandlerSupplierinvoice()
+        Assert.Equal({$"1-{company}-7-f.pdf"}, Directory.GetFiles(root & "archive/w2").Select(Function(f) Path.GetFileName(f)))
+        Using connection As New SqlConnection(dsn), cmd As New SqlCommand($"select str_filename from supplierinvoice where int_company = {company}", connection)
+            connection.Open()
+            Assert.Equal($"1-{company}-7-f.pdf", cmd.ExecuteScalar())
+        End Using
+    End Sub
+
     ''' <summary>The read of a stored invoice, for a supplier whose model is stored but whose training texts weren't
     ''' loaded in this run.</summary>
     <Fact>
