@@ -95,7 +95,6 @@ Partial Module MelroroBriljant
 
                     End If
                     sqlMain = ""
-                    If int_status <> 2 Then
                         sqlMain = "update imported_supplierinvoice set " _
                             & "time_supplierinvoicedate = '" & Left(toSQLstr(supplierinvoicedate), 20) & "', " _
                             & "str_suppliername = '" & Left(toSQLstr(suppliername), 50) & "', " _
@@ -111,7 +110,6 @@ Partial Module MelroroBriljant
 
                         command = New SqlClient.SqlCommand(sqlMain, conn2)
                         updateRows = command.ExecuteNonQuery
-                    End If
 
                     If updateRows = 0 Then
                         sqlMain = "insert into imported_supplierinvoice " _
@@ -199,7 +197,6 @@ Partial Module MelroroBriljant
                 pdesc = rdr("namn")
                 updateRows = 0
 
-                If int_status <> 2 Then
                     sqlMain = "update imported_pricelist set " _
                         & "str_name = @str_name " _
                         & "where str_no = @str_no " _
@@ -210,7 +207,6 @@ Partial Module MelroroBriljant
                     command.Parameters.AddWithValue("@str_no", Convert.ToString(pid))
                     command.Parameters.AddWithValue("@int_company", externalSyncConfig.Company)
                     updateRows = command.ExecuteNonQuery
-                End If
 
                 If updateRows = 0 Then
                     sqlMain = "insert into imported_pricelist " _
@@ -286,7 +282,6 @@ order by article.anr, article.plnr"
                 pricelist = rdr("pricelist")
                 updateRows = 0
 
-                If int_status <> 2 Then
                     sqlMain = "update imported_price set " _
                          & "dec_price = @dec_price " _
                          & "where str_pricelist = @str_pricelist " _
@@ -303,7 +298,6 @@ order by article.anr, article.plnr"
                     If updateRows > 1 Then
                         Log.Information("WARNING! externalSyncImportBriljantPrice: updatedRows = " & updateRows & " on " & sqlMain)
                     End If
-                End If
 
                 If updateRows = 0 Then
                     sqlMain = "insert into imported_price " _
@@ -389,7 +383,6 @@ order by article.anr, article.plnr"
                     Dim updatedRows As Integer = 0
                     Dim sqlMain As String
 
-                    If int_status <> 2 Then
                         sqlMain _
                         = "update imported_invoice_payment set " _
                         & "dec_sum = @dec_sum, " _
@@ -402,7 +395,6 @@ order by article.anr, article.plnr"
                         sqlCommand.Parameters.AddWithValue("@int_documentno", documentno)
                         sqlCommand.Parameters.AddWithValue("@time_payment_date", timepaid)
                         updatedRows = sqlCommand.ExecuteNonQuery()
-                    End If
 
                     If updatedRows = 0 Then
                         sqlMain _
@@ -418,7 +410,7 @@ order by article.anr, article.plnr"
                         & "@time_payment_date" _
                         & ")"
 
-                        Dim sqlCommand = New SqlClient.SqlCommand(sqlMain, conn2)
+                        sqlCommand = New SqlClient.SqlCommand(sqlMain, conn2)
                         sqlCommand.Parameters.AddWithValue("@int_company", externalSyncConfig.Company)
                         sqlCommand.Parameters.AddWithValue("@dec_sum", invxmoms)
                         sqlCommand.Parameters.AddWithValue("@int_documentno", documentno)

@@ -27,8 +27,8 @@ Partial Module MelroroBriljant
 
     ''' <summary>
     ''' Imports account postings into imported_voucher for this company. A full resync clears
-    ''' the table first. Otherwise each row is updated in place or inserted when no match
-    ''' exists. Any exception ends the whole import, but rows already written stay.
+    ''' the table first, except rows flagged int_nodelete. Each row is then updated in place or
+    ''' inserted when no match exists. Any exception ends the whole import, but rows already written stay.
     ''' </summary>
     Private Sub ImportBriljantVoucher()
         Try
@@ -39,8 +39,8 @@ Partial Module MelroroBriljant
             Dim arrExclusions As String() = Split(externalSyncConfig.Parameter2, ",")
             If MelroroSyncHandler.int_status = 2 Then
                 Log.Information("Resync")
-                ' Rows flagged int_nodelete survive a resync. All other rows are rebuilt by
-                ' inserts, since the update step is skipped while int_status is 2.
+                ' Rows flagged int_nodelete survive a resync and are updated in place below.
+                ' All other rows are rebuilt by inserts.
                 Dim comDel As New SqlCommand("delete from imported_voucher where isnull(int_nodelete, 0) = 0 and int_company = " & externalSyncConfig.Company, conn2)
                 comDel.ExecuteNonQuery()
             End If
@@ -108,9 +108,7 @@ Partial Module MelroroBriljant
                         int_date = int_date.Substring(0, 4) & "-" & int_date.Substring(4, 2) & "-" & int_date.Substring(6, 2)
 
                         Dim updStr As String = ""
-                        ' After a resync the table has just been cleared, so there is nothing
-                        ' to update.
-                        If MelroroSyncHandler.int_status <> 2 Then
+                        ' After a resync only the rows kept by int_nodelete are left to update.
                             Dim rel As String = "= @int_documentno"
                             ' "= NULL" never matches in SQL, so rows without a document number
                             ' need "is null".
@@ -125,9 +123,7 @@ Partial Module MelroroBriljant
                             If str_documentno <> "null" Then comUpd.Parameters.AddWithValue("@int_documentno", str_documentno)
                             comUpd.Parameters.AddWithValue("@int_row", int_row)
                             updatedRows = comUpd.ExecuteNonQuery()
-                        End If
-                        ' No existing row matched, or this is a resync, so a new row is
-                        ' written.
+                        ' No existing row matched, so a new row is written.
                         If updatedRows = 0 Then
                             updStr = ("insert into imported_voucher (int_documentno, str_type, int_company, time_date, str_info, dec_sum, str_account_number, int_project0, int_project1, int_project2, str_project, str_yearid, int_deleted, int_verification, int_row) values (@int_documentno, '" & Left(MelroroCommon.toSQLstr(str_Type), 60) & "', " & int_company & ", '" & Left(MelroroCommon.toSQLstr(int_date), 50) & "', '" & Left(MelroroCommon.toSQLstr(str_info), 500) & "', '" & MelroroCommon.toSQLdec(dec_sum) & "', " & "'" & Replace(str_account_number, "'", "''") & "', " & MelroroCommon.toSQLint(int_project0) & ", " & MelroroCommon.toSQLint(int_project1) & ", " & MelroroCommon.toSQLint(int_project2) & ", " & "'" & MelroroCommon.toSQLstr(getProjectString(int_project0, int_project1, int_project2)) & "', " & "'', " & "'0', " & MelroroCommon.toSQLdec(int_verification) & ", @int_row)")
 
@@ -194,7 +190,6 @@ Partial Module MelroroBriljant
                     'Ingen rest kvar, detta är en betalning
                     Dim rowCount As Integer = 0
                     Dim sqlStr As String
-                    If MelroroSyncHandler.int_status <> 2 Then
                         ' Matching uses only company and document number. When one fnr appears
                         ' on several rows, the last row read decides the sum and date.
                         sqlStr = "update imported_supplierinvoice_payment set dec_sum = @dec_sum, time_payment_date = @time_payment_date where int_company = @int_company and int_documentno = @int_documentno"
@@ -204,10 +199,9 @@ Partial Module MelroroBriljant
                         sqlComm.Parameters.AddWithValue("@int_documentno", str_documentno)
                         sqlComm.Parameters.AddWithValue("@time_payment_date", time_paymentdate)
                         rowCount = sqlComm.ExecuteNonQuery()
-                    End If
                     If rowCount = 0 Then
                         sqlStr = "insert into imported_supplierinvoice_payment (int_company, dec_sum, int_documentno, time_payment_date) values (@int_company, @dec_sum, @int_documentno, @time_payment_date)"
-                        Dim sqlComm As New SqlCommand(sqlStr, conn2)
+                        sqlComm = New SqlCommand(sqlStr, conn2)
                         sqlComm.Parameters.AddWithValue("@int_company", externalSyncConfig.Company)
                         sqlComm.Parameters.AddWithValue("@dec_sum", dec_sum)
                         sqlComm.Parameters.AddWithValue("@int_documentno", str_documentno)
