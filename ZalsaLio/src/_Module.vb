@@ -86,7 +86,7 @@ Partial Public Class rekylgpsserver
             End Try
 
             Try
-                If clientSocket.Connected = True Then clientSocket.Close()
+                clientSocket.Close()
             Catch closeex As Exception
 
             End Try

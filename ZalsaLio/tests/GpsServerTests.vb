@@ -59,4 +59,45 @@ Public Class GpsServerTests
             End Using
         End Using
     End Sub
+
+    ''' <summary>
+    ''' A Teltonika unit that resets its connection right after sending its IMEI, so that the
+    ''' server's answer fails, has its socket closed by the server.
+    ''' </summary>
+    <Fact>
+    Public Sub TeltonikaUnitResettingItsConnectionBeforeTheAnswer_HasItsSocketClosed()
+        Dim dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        If dsn Is Nothing Then Throw New Exception("MELRORO_TEST_SQL is not set")
+        Dim server As New rekylgpsserver(dsn, "1", 0, "", "", "", "", False, 0, 0, 180, 0)
+        Dim imei = "35" & New Random().Next(100000000, 999999999) & "0000"
+        Using connection As New SqlConnection(dsn)
+            connection.Open()
+            Dim cmd As New SqlCommand("insert into gpsunit (str_imei, int_deleted) values (@imei, 0)", connection)
+            cmd.Parameters.AddWithValue("@imei", imei)
+            cmd.ExecuteNonQuery()
+        End Using
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim device As New TcpClient()
+        device.Connect(IPAddress.Loopback, CType(listener.LocalEndpoint, IPEndPoint).Port)
+        Dim accepted = listener.AcceptSocket()
+        listener.Stop()
+        Call New rekylgpsserver.GPSHandler().startClient(accepted)
+        Dim hello = BigEndian(15, 2).Concat(Text.Encoding.ASCII.GetBytes(imei)).ToArray()
+        device.GetStream().Write(hello, 0, hello.Length)
+        device.LingerState = New LingerOption(True, 0)
+        device.Close()
+        Dim closed = False
+        For i = 1 To 100
+            Threading.Thread.Sleep(100)
+            Try
+                Dim available = accepted.Available
+            Catch disposed As ObjectDisposedException
+                closed = True
+                Exit For
+            Catch reset As SocketException
+            End Try
+        Next
+        Assert.True(closed)
+    End Sub
 End Class
