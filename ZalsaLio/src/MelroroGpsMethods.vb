@@ -530,7 +530,8 @@ Module MelroroGpsMethods
     End Function
 
     ''' <summary>
-    ''' Returns Nothing when the vehicle is missing or the column is NULL.
+    ''' Returns Nothing when the vehicle is missing or the column is NULL. Opens a closed connection
+    ''' and leaves it open.
     ''' </summary>
     Public Function GetGpsFeePriceListNorway(vehicleId As Integer, connection As SqlConnection) As Integer?
         If connection.State = ConnectionState.Closed Then
@@ -545,7 +546,6 @@ Module MelroroGpsMethods
         WHERE vehicle.id = @vehicleId
     "
 
-        Using connection
             Using command As New SqlCommand(query, connection)
                 command.Parameters.AddWithValue("@vehicleId", vehicleId)
 
@@ -556,7 +556,6 @@ Module MelroroGpsMethods
                     priceList = Convert.ToInt32(result)
                 End If
             End Using
-        End Using
         Return priceList
     End Function
 

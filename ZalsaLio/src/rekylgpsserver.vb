@@ -480,7 +480,7 @@ Partial Public Class rekylgpsserver
                                         Call New SqlDataAdapter(cmstored).Fill(summary)
                                         AssignSalesmanFromLoan(summary.Rows(0)("id"), cnscalc)
                                         ProcessBeacons(summary.Rows(0)("id"), cnscalc)
-                                        Dim pricelist As Integer? = GetGpsFeePriceListNorway(dr("int_resource"), New SqlConnection(DSN))
+                                        Dim pricelist As Integer? = GetGpsFeePriceListNorway(dr("int_resource"), cnscalc)
                                         If pricelist IsNot Nothing Then
                                             Dim coords As New List(Of Evdatix.Models.Coordinate)
                                             Dim cmcoords As New SqlCommand("select dec_latitude, dec_longitude, time_timestamp from gps where int_resourcetype = 5 and int_resource = @resource and time_timestamp >= @start and time_timestamp <= @stop and dec_latitude <> 0 and dec_longitude <> 0 order by time_timestamp", cnscalc)

@@ -70,6 +70,21 @@ Public Class TripSummaryStepsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The summariser's price-list lookup of a vehicle, on the connection the summariser goes on
+    ''' using for the trip's points and passages, leaves that connection open.
+    ''' </summary>
+    <Fact>
+    Public Sub GetGpsFeePriceListNorway_LeavesTheCallersConnectionOpen()
+        Using connection As New SqlConnection(Environment.GetEnvironmentVariable("MELRORO_TEST_SQL"))
+            connection.Open()
+            Dim car = CInt(New SqlCommand("insert into vehicle (str_name, int_deleted, int_gps_fee_pricelist_norway) values ('toll car', 0, 24); select scope_identity()", connection).ExecuteScalar())
+            Dim lookup = GetType(rekylgpsserver).Assembly.GetType("ZalsaLio.MelroroGpsMethods").GetMethod("GetGpsFeePriceListNorway")
+            Assert.Equal(24, CInt(lookup.Invoke(Nothing, {car, connection})))
+            Assert.Equal(car, CInt(New SqlCommand("select id from vehicle where id = " & car, connection).ExecuteScalar()))
+        End Using
+    End Sub
+
     ' A listener stands in for the fee and time-zone services (MELRORO_HOSTS, as the start command sets it): the fee
     ' service's n-th call (from 1) gets stations(n), the time-zone service an hour. Each new vehicle (its AutoPASS
     ' discount in percent) gets an active loan of salesman 7 and a trip of 18 minutes; the summariser runs until
