@@ -116,6 +116,37 @@ namespace ZalsaLio.ExternalSync.FastAPI.Tests
             Assert.Contains("{\"Usage\":\"Phone\",\"Text\":\"+46 8-123 45 67\"}", log.Last());
         }
 
+        /// <summary>The property finder's lists, read as FastAPI sends them, lead from a space up to its property without
+        /// fetching any entity on its own.</summary>
+        [Fact]
+        public void PropertyFinderFindsASpacesPropertyInTheListsItLoaded()
+        {
+            var log = new List<string>();
+            var lists = new Dictionary<string, string>
+            {
+                ["fi2property"] = "<fi2property id=\"P1\"/><fi2property id=\"P2\"/>",
+                ["fi2structure"] = $"<fi2structure id=\"T1\">{Parent("fi2struct_parentobject", "fi2property", "P2")}</fi2structure>",
+                ["fi2spatisystem"] = $"<fi2spatisystem id=\"Y1\">{Parent("fi2spsys_parentobject", "fi2structure", "T1")}</fi2spatisystem>",
+                ["fi2space"] = $"<fi2space id=\"S0\"/><fi2space id=\"S1\">{Parent("fi2space_parentobject", "fi2spatisystem", "Y1")}</fi2space>"
+            };
+            using (var api = new LocalServer(c =>
+            {
+                var r = Uri.UnescapeDataString(c.Request.Url.PathAndQuery);
+                lock (log) log.Add(r);
+                LocalServer.Reply(c, 200, Fi2(lists.FirstOrDefault(x => r.Contains($"/{x.Key}/?")).Value, x => "")(r));
+            }))
+            {
+                var finder = PropertyFinder.Create(new FastApiClient(new System.Net.Http.HttpClient { BaseAddress = new Uri(api.Url) }, "u&1", "p"));
+                finder.LoadFi2Properties().GetAwaiter().GetResult();
+                finder.LoadFi2Structures().GetAwaiter().GetResult();
+                finder.LoadFi2SpatiSystems().GetAwaiter().GetResult();
+                finder.LoadFi2Spaces().GetAwaiter().GetResult();
+                var count = log.Count;
+                Assert.Equal("P2", finder.Find("fi2space", "S1").GetAwaiter().GetResult()?.Id);
+                Assert.Equal(count, log.Count);
+            }
+        }
+
         [Fact]
         public void SyrerioOrderImportAddsTheCasesErrorReport()
         {

@@ -4,10 +4,9 @@ using System.Xml.Serialization;
 namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Property
 {
     /// <summary>
-    /// Matched with no namespace; a fi2simplemessage root in another namespace makes Deserialize
-    /// throw.
+    /// The root must be fi2simplemessage in this namespace, or deserialization throws.
     /// </summary>
-    [XmlRoot(ElementName ="fi2simplemessage")]
+    [XmlRoot(ElementName ="fi2simplemessage", Namespace = "http://www.fi2.se/schemas/1.31")]
     public class PropertyResponse
     {
         [XmlElement(ElementName ="fi2property")]

@@ -4,16 +4,16 @@ using System.Xml.Serialization;
 namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Space
 {
     /// <summary>
-    /// Matched with no namespace; a root in another namespace makes Deserialize throw.
+    /// The root must be fi2simplemessage in this namespace, or deserialization throws.
     /// </summary>
-    [XmlRoot(ElementName ="fi2simplemessage")]
+    [XmlRoot(ElementName ="fi2simplemessage", Namespace = "http://www.fi2.se/schemas/1.31")]
     public class Fi2SpaceResponse
     {
         /// <summary>
-        /// The element name, not the class, decides what is read: each fi2spatisystem child becomes
+        /// The element name, not the class, decides what is read: each fi2space child becomes
         /// a Fi2Space.
         /// </summary>
-        [XmlElement(ElementName ="fi2spatisystem")]
+        [XmlElement(ElementName ="fi2space")]
         public List<Fi2Space> Fi2Spaces { get; set; }
     }
 }
