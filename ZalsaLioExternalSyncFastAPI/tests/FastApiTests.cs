@@ -116,6 +116,17 @@ namespace ZalsaLio.ExternalSync.FastAPI.Tests
             Assert.Contains("{\"Usage\":\"Phone\",\"Text\":\"+46 8-123 45 67\"}", log.Last());
         }
 
+        /// <summary>A contact address without a postal code is sent on without one, not with the code "0".</summary>
+        [Fact]
+        public void OrderImportSendsAContactAddressWithoutPostalCodeWithoutOne()
+        {
+            var log = new List<string>();
+            var result = Run(348, log, Fi2("<fi2order id=\"O1\"><fi2order_contractor><fi2actor_partner><fi2part_contact><fi2cont_address><fi2addr_city>Solna</fi2addr_city></fi2cont_address></fi2part_contact></fi2actor_partner></fi2order_contractor></fi2order>",
+                r => "{\"ImportResult\":1}"));
+            Assert.False(result.Changes);
+            Assert.Contains("\"Fi2AddrZipcodeText\":null,\"Fi2AddrCity\":\"Solna\"", log.Last());
+        }
+
         /// <summary>The property finder's lists, read as FastAPI sends them, lead from a space up to its property without
         /// fetching any entity on its own.</summary>
         [Fact]

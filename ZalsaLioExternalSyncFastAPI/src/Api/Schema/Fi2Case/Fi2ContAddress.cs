@@ -32,7 +32,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Case
 			set { Fi2AddrZipcodeText = value.ToString(); }
 		}
 		[XmlElement(ElementName = "fi2addr_zipcode")]
-		public string Fi2AddrZipcodeText { get; set; } = "0";
+		public string Fi2AddrZipcodeText { get; set; }
 		[XmlElement(ElementName = "fi2addr_city")]
 		public string Fi2AddrCity { get; set; }
 		[XmlElement(ElementName = "fi2addr_country")]
