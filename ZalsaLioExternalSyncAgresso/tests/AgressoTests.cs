@@ -98,6 +98,28 @@ namespace ZalsaLio.ExternalSync.Agresso.Tests
         }
 
         [Fact]
+        public void SyncIdLeavesThePreinvoiceUnnumberedWhileItsWorkordersCantBeQueued()
+        {
+            int company = Rnd.Next(100000, int.MaxValue);
+            var pre = new PreInvoice();
+            using (var db = Db()) { db.PreInvoice.Add(pre); db.SaveChanges(); }
+            // A line break pasted from a word processor (a vertical tab) that XML can't hold.
+            var wo = Workorder.Create(company, w => { w.PreInvoiceId = pre.id; w.ManagerId = 0; w.Comment = "Ring\vportvakten"; });
+            using (var db = Db()) { db.Workorder.Add(wo); db.SaveChanges(); }
+            using (var api = View($"<AgressoQE><description>Melroro:{pre.id}</description><ext_inv_ref>778</ext_inv_ref></AgressoQE>"))
+            {
+                Assert.NotNull(Run(219, company, c => { c.str_parameter1 = api.Url; c.str_parameter5 = "V1"; }).str_syncerror);
+                using (var db = Db()) { db.Workorder.Single(x => x.Id == wo.Id).Comment = "Ring portvakten"; db.SaveChanges(); }
+                Assert.Null(Run(219, company, c => { c.str_parameter1 = api.Url; c.str_parameter5 = "V1"; }).str_syncerror);
+            }
+            using (var db = Db())
+            {
+                Assert.Equal(778, db.PreInvoice.Single(x => x.id == pre.id).int_documentno);
+                Assert.Equal(wo.Id.ToString(), db.ExternalSyncs.Single(x => x.int_company == company && x.int_objecttype == 7).WriteBackId);
+            }
+        }
+
+        [Fact]
         public void TimereportExportPostsAnApprovedReportAsDebitAndCredit()
         {
             int company = Rnd.Next(100000, int.MaxValue);

@@ -55,9 +55,6 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                             preinvoice.time_modified = DateTime.Now;
 
                             entities.Entry(preinvoice).State = System.Data.Entity.EntityState.Modified;
-                            // Saved before the work orders are queued. If queuing then fails, the
-                            // pre-invoice keeps its number and this job does not pick it up again.
-                            entities.SaveChanges();
 
                             foreach (var model in entities.workorderview.Where(x => x.int_preinvoice == preinvoice.id).ToList())
                             {
@@ -95,8 +92,10 @@ namespace ZalsaLio.ExternalSync.Agresso.Import
                                     int_attempts = 0
                                 };
                                 entities.Entry(workorder).State = System.Data.Entity.EntityState.Added;
-                                entities.SaveChanges();
                             }
+                            // Saved together with its queued work orders. If queuing fails, the
+                            // pre-invoice keeps no number and the next run picks it up again.
+                            entities.SaveChanges();
                             updated = true;
                         }
                     }
