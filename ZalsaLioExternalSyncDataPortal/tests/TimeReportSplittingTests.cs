@@ -4,6 +4,7 @@ using ZalsaLio.Core.Types.Enums;
 using System.Linq;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
+using ZalsaLio.Core.Infrastructure.TimeReportSplitting;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
 using ZalsaLio.EntityFramework;
 using Melroro.Tests;
@@ -141,6 +142,22 @@ namespace ZalsaLio.ExternalSync.DataPortal.Tests
                 Assert.Equal(new[] { $"{a.Id}: 1.00 1.00" }, copies.OrderBy(x => x.WorkorderId)
                     .Select(x => $"{x.WorkorderId}: {string.Join(" ", db.timereport_line.Where(l => l.int_timereport == x.Id).Select(l => l.dec_quantity).ToList())}"));
             }
+        }
+
+        [Fact]
+        public void TheArticleLookupOfLinesGivesARepeatedArticleItsFirstLineAndSkipsALineWithoutArticle()
+        {
+            var article = "h029" + Guid.NewGuid().ToString("N");
+            var lines = new[] { article, article, null }.Select(x => new timereport_line { dec_quantity = 1, str_article_no = x }).ToList();
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
+            {
+                db.timereport_line.AddRange(lines);
+                db.SaveChanges();
+            }
+
+            var found = ProgramServices.Services.Value.GetRequiredService<ITimeReportSplittingRepository>().GetArticleForTimeReportLines(lines.Select(x => x.id).ToList());
+
+            Assert.Equal(new[] { (article, lines[0].id) }, found.Select(x => (x.Key, x.Value)));
         }
     }
 }

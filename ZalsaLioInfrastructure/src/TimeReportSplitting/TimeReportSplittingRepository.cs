@@ -563,13 +563,13 @@ namespace ZalsaLio.Infrastructure.TimeReportSplitting
         {
             using (Entities db = Entities.ConnectToSqlServer(_systemOptions.DatabaseConnectionString))
             {
-                // ToDictionary is keyed by article number. Two lines with the same article throw
-                // ArgumentException, and a null article number throws ArgumentNullException.
-                return db.timereport_line.Where(l => timeReportLineIds.Contains(l.id)).Select(l => new
+                // Keyed by article number: lines sharing an article give the first (lowest id) of
+                // them, and a line without an article number is left out.
+                return db.timereport_line.Where(l => timeReportLineIds.Contains(l.id) && l.str_article_no != null).Select(l => new
                 {
                     Article = l.str_article_no,
                     TimeReportLineId = l.id
-                }).ToDictionary(l => l.Article, l => l.TimeReportLineId);
+                }).AsEnumerable().GroupBy(l => l.Article).ToDictionary(g => g.Key, g => g.Min(l => l.TimeReportLineId));
             }
         }
 
