@@ -56,7 +56,7 @@ namespace ZalsaLio.ExternalSync.Pythagoras.Tests
                 wo = db.Workorder.Single(x => x.CompanyId == company).Id;
             }
             Assert.Contains(log, x => x.StartsWith($"PUT /errand/{id}/valuetype/77/value ") && x.Contains("\"id\":3") && x.Contains($"\"value\":\"{wo}\""));
-            Assert.Contains(log, x => x.StartsWith($"POST /v/v1/workorder/{wo}/files/filer ") && x.Contains("filename=a.pdf") && x.Contains("PDF"));
+            Assert.Contains(log, x => x.StartsWith($"POST /v/v1/workorder/{wo}/files/filer?overwrite=true ") && x.Contains("filename=a.pdf") && x.Contains("PDF"));
         }
 
         [Fact]

@@ -104,8 +104,13 @@ internal class Workorder : IWorkorderEndpoints
 
     public async Task<ApiResponse<AddFileResponse[]>> FilesUpload(int id, string path, bool? overwrite = null, List<FilesUploadRequest> files = null)
     {
-        // path is inserted as given, e.g. id 5 and "gps" give "/v1/workorder/5/files/gps".
+        // path is inserted as given, e.g. id 5 and "gps" give "/v1/workorder/5/files/gps". A set
+        // overwrite goes into the query, e.g. "/v1/workorder/5/files/gps?overwrite=true"; null sends none.
         var url = $@"/v1/workorder/{id}/files/{path}";
+        if (overwrite.HasValue)
+        {
+            url += "?overwrite=" + (overwrite.Value ? "true" : "false");
+        }
 
         // Disposing the multipart content also disposes each StreamContent and with it the
         // caller's streams, so they cannot be reused after this call.
