@@ -37,5 +37,18 @@ namespace ZalsaLio.ExternalSync.KlarPris.Tests
                 Assert.All(rows, r => Assert.Equal("W" + id, r.str_name));
             }
         }
+
+        /// <summary>Page, page size, wholesalers and account set on the endpoint go into the wholesaler request's query.</summary>
+        [Fact]
+        public void WholesalerRequestSendsTheEndpointsPageWholesalersAndAccount()
+        {
+            string query = null;
+            using (var api = new LocalServer(c => { query = c.Request.Url.Query; LocalServer.Reply(c, 200, "[]"); }))
+            {
+                var endpoint = new ApiClient.Endpoint(api.Url + "api/", "GetCustomerWholesalers", "k", "t") { Page = 2, PageSize = 50, Wholesalers = new[] { "7", "9" }, AccountId = 3 };
+                new ApiClient.KlarPrisApiClient().GetCustomerWholesalers(endpoint).GetAwaiter().GetResult();
+            }
+            Assert.Equal("?apikey=k&token=t&searchText=&page=2&pageSize=50&wholesalers=7&wholesalers=9&accountId=3", query);
+        }
     }
 }

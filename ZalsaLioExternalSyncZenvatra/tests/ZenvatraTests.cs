@@ -63,5 +63,18 @@ namespace ZalsaLio.ExternalSync.Zenvatra.Tests
             }
             Directory.Delete(folder, true);
         }
+
+        /// <summary>Page, page size, wholesalers and account set on the endpoint go into the product search's query.</summary>
+        [Fact]
+        public void ProductSearchSendsTheEndpointsPageWholesalersAndAccount()
+        {
+            string query = null;
+            using (var api = new LocalServer(c => { query = c.Request.Url.Query; LocalServer.Reply(c, 200, "[]"); }))
+            {
+                var endpoint = new ApiClient.Endpoint(api.Url + "api/", "SearchProducts", "k", "t") { SearchText = "R1", Page = 2, PageSize = 50, Wholesalers = new[] { "7", "9" }, AccountId = 3 };
+                new ApiClient.KlarPrisApiClient().SearchProducts(endpoint).GetAwaiter().GetResult();
+            }
+            Assert.Equal("?apikey=k&token=t&searchText=R1&page=2&pageSize=50&wholesalers=7&wholesalers=9&accountId=3", query);
+        }
     }
 }

@@ -1,12 +1,12 @@
 using System;
 using System.Collections.Generic;
 using System.Configuration;
+using System.Linq;
 
 namespace ZalsaLio.ExternalSync.KlarPris.ApiClient
 {
     /// <summary>
-    /// Describes one KlarPris request. Only Path, TopPath, ApiKey and Token affect the URI built
-    /// here.
+    /// Describes one KlarPris request. SearchText does not affect the URI built here.
     /// </summary>
     public class Endpoint
     {
@@ -64,6 +64,24 @@ namespace ZalsaLio.ExternalSync.KlarPris.ApiClient
             query.Add("token=" + Uri.EscapeDataString(Token));
 
             query.Add("searchText=" + Uri.EscapeDataString(string.Empty));
+            // Page, page size and account id are sent when set (above 0), each wholesaler id as its
+            // own "wholesalers" parameter.
+            if (Page > 0)
+            {
+                query.Add("page=" + Page);
+            }
+            if (PageSize > 0)
+            {
+                query.Add("pageSize=" + PageSize);
+            }
+            if (Wholesalers != null)
+            {
+                query.AddRange(Wholesalers.Select(w => "wholesalers=" + Uri.EscapeDataString(w)));
+            }
+            if (AccountId > 0)
+            {
+                query.Add("accountId=" + AccountId);
+            }
 
             // Replaces any query already in Path. Key and token are percent-escaped.
             uriBuilder.Query = ToQueryString(query);

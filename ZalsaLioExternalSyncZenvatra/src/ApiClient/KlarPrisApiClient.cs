@@ -100,6 +100,24 @@ namespace ZalsaLio.ExternalSync.Zenvatra.ApiClient
             queryparams.Add($"apikey={Uri.EscapeDataString(ApiKey)}");
             queryparams.Add($"token={Uri.EscapeDataString(Token)}");
             queryparams.Add($"searchText={Uri.EscapeDataString(searchText)}");
+            // Page, page size and account id are sent when set (above 0), each wholesaler id as its
+            // own "wholesalers" parameter, e.g. "page=2&pageSize=50&wholesalers=7&wholesalers=9&accountId=3".
+            if (Page > 0)
+            {
+                queryparams.Add($"page={Page}");
+            }
+            if (PageSize > 0)
+            {
+                queryparams.Add($"pageSize={PageSize}");
+            }
+            if (Wholesalers != null)
+            {
+                queryparams.AddRange(Wholesalers.Select(w => $"wholesalers={Uri.EscapeDataString(w)}"));
+            }
+            if (AccountId > 0)
+            {
+                queryparams.Add($"accountId={AccountId}");
+            }
             
             builder.Query = ToQueryString(queryparams);
 
