@@ -64,6 +64,40 @@ namespace ZalsaLio.ExternalSync.Zenvatra.Tests
             Directory.Delete(folder, true);
         }
 
+        /// <summary>A supplier and a category named with fewer than four characters match the note's supplier on their whole name.</summary>
+        [Fact]
+        public void EdiImportMatchesSupplierAndCategoryNamesShorterThanFourCharacters()
+        {
+            var strategy = ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>();
+            var rnd = new Random();
+            int company = rnd.Next(100000, int.MaxValue), wholesaler = rnd.Next(100000, int.MaxValue), supplierNo = rnd.Next(100000, int.MaxValue), categoryNo = rnd.Next(100000, int.MaxValue);
+            string article = "A" + wholesaler;
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
+            {
+                foreach (var (property, no) in new[] { ("article_supplier", supplierNo), ("article_category", categoryNo) })
+                    db.object_value.Add(new object_value { int_property = Property(db, property), int_no = no, str_name = "VVS", str_parameter = "supplieridentification=" + wholesaler });
+                db.SaveChanges();
+            }
+            var folder = Path.Combine(Path.GetTempPath(), "h055-" + Guid.NewGuid());
+            Directory.CreateDirectory(folder);
+            File.WriteAllText(Path.Combine(folder, "note.xml"), "<BEKRAFTELSE><BEKRAFTELSEHUVUD><H_Bekraftelsedatum>2026-03-01</H_Bekraftelsedatum><H_S_Namn>VVS-huset AB</H_S_Namn><H_K_Identitet>c1</H_K_Identitet><H_Bekraftelsenr>O" + wholesaler
+                + "</H_Bekraftelsenr></BEKRAFTELSEHUVUD><BEKRAFTELSERAD><R_Kvantitet>1</R_Kvantitet><R_Nettopris>5</R_Nettopris><R_Artikelnr_Saljarens>" + article + "</R_Artikelnr_Saljarens></BEKRAFTELSERAD></BEKRAFTELSE>");
+            using (var api = new LocalServer(c => LocalServer.Reply(c, 200, c.Request.Url.AbsolutePath == "/api/GetCustomerWholesalers" ? "[{\"Id\":" + wholesaler + ",\"Name\":\"VVS\"}]"
+                : "[{\"Number\":\"" + article + "\",\"Description\":\"Rör\",\"Prices\":[{\"WholesalerId\":" + wholesaler + ",\"ListPrice\":8,\"Price\":5}]}]")))
+            {
+                var config = new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 387, Company = company, Parameter1 = "C1", Parameter2 = folder,
+                    Parameter9 = "t", Parameter10 = "k", Parameter11 = api.Url + "api/" };
+                Assert.True(strategy.Create(config).Run().Changes);
+            }
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
+            {
+                Assert.Equal(supplierNo, db.edinote.Single(x => x.int_company == company).int_supplier);
+                var a = db.article.Single(x => x.str_no == article);
+                Assert.Equal((supplierNo, categoryNo), (a.int_supplier, a.int_category));
+            }
+            Directory.Delete(folder, true);
+        }
+
         /// <summary>Page, page size, wholesalers and account set on the endpoint go into the product search's query.</summary>
         [Fact]
         public void ProductSearchSendsTheEndpointsPageWholesalersAndAccount()

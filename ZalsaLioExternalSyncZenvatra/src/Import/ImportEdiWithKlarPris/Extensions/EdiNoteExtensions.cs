@@ -30,8 +30,8 @@ namespace ZalsaLio.ExternalSync.Zenvatra.Import.ImportEdiWithKlarPris.Extensions
             foreach (var item in suppliers[wholeSalerId.ToString()])
             {
                 // Uses the same four-character, case-insensitive prefix rule as
-                // ValidateArticleCategory. Keys shorter than four characters throw.
-                var substring = item.Key.Substring(0, 4);
+                // ValidateArticleCategory. A shorter key is compared whole.
+                var substring = item.Key.Substring(0, Math.Min(4, item.Key.Length));
 
                 if (name.ToLower().StartsWith(substring.ToLower()) && item.Value.HasValue)
                 {

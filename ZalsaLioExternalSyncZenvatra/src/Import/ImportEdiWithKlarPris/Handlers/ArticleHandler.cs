@@ -4,6 +4,7 @@ using ZalsaLio.ExternalSync.Zenvatra.Interfaces;
 using ZalsaLio.ExternalSync.Zenvatra.Import.Models;
 using ZalsaLio.ExternalSync.Zenvatra.ApiClient;
 using ZalsaLio.ExternalSync.Zenvatra.ApiClient.Import;
+using System;
 using System.Collections.Generic;
 using System.Linq;
 
@@ -89,9 +90,9 @@ namespace ZalsaLio.ExternalSync.Zenvatra.Import.ImportEdiWithKlarPris.Handlers
             foreach (var item in categories[customerWholeSaler.Id.ToString()])
             {
                 // Only the first four characters of a key are compared, ignoring case. For
-                // example, key "Abcdef" matches supplier "ABCD Ltd". Keys shorter than four
-                // characters make Substring throw.
-                var substring = item.Key.Substring(0, 4);
+                // example, key "Abcdef" matches supplier "ABCD Ltd". A shorter key is compared
+                // whole, e.g. "VVS" matches supplier "VVS-huset".
+                var substring = item.Key.Substring(0, Math.Min(4, item.Key.Length));
 
                 if (edi.SupplierName.ToLower().StartsWith(substring.ToLower()) && item.Value != null)
                 {
