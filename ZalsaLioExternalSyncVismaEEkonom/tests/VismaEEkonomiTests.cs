@@ -234,5 +234,20 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.Tests
             Assert.Contains(_requests, r => r.StartsWith("POST /v2/customerinvoicedrafts Bearer fresh ") && r.Contains("\"ArticleId\":\"" + article + "\""));
             Assert.NotNull(Sql("select time_completed from external_sync where id = @p0", id));
         }
+
+        [Fact]
+        public void InvoiceExportSendsEachAttachmentWithTheDraftsDocumentId()
+        {
+            Guid draft = Guid.NewGuid();
+            Sql("insert into imported_customer (int_company, str_no, guid_id) values (@c, 'K1', @p0)", Guid.NewGuid());
+            Sql("insert into imported_article (int_company, str_no, guid_id) values (@c, 'A1', @p0)", Guid.NewGuid());
+            var preInvoice = Sql("insert into preinvoice (int_documentno) output inserted.id values (0)");
+            var attachment = Sql("insert into attachment (str_filename, str_contenttype, bin_attachment) output inserted.id values ('ritning.pdf', 'application/pdf', @p0)", new byte[] { 37, 80, 68, 70 });
+            Sql("insert into external_sync (int_company, int_objecttype, str_data, int_writebackid, time_created) output inserted.id values (@c, 2, @p0, @p1, @p2)",
+                "<str_no>K1</str_no><time_date>2026-03-01</time_date><row><str_type_of_row>A</str_type_of_row><str_imported_articleno>A1</str_imported_articleno><dec_quantity>1</dec_quantity><dec_price>50</dec_price></row>"
+                + "<int_attachment>" + attachment + "</int_attachment>", preInvoice.ToString(), DateTime.Now);
+            Run(281, c => "{\"Id\":\"" + draft + "\"}", c => c.Parameter6 = "1");
+            Assert.Contains(_requests, r => r.StartsWith("POST /v2/salesdocumentattachments/customerinvoicedraft Bearer fresh ") && r.Contains("\"DocumentId\":\"" + draft + "\"") && r.Contains("\"ritning.pdf\""));
+        }
     }
 }

@@ -169,7 +169,7 @@ public class CustomerInvoiceCreateExport : IVismaEEkonomiExportProvider
                         var supplierInvoiceAttachment = _supplierInvoiceService.GetAttachment(supplierInvoiceId);
                         _vismaEEkonomiRepository.CreateCustomerInvoiceDraftAttachment(new CustomerInvoiceDraftAttachmentExport
                         {
-                            DockumentId = invoiceDraftId,
+                            DocumentId = invoiceDraftId,
                             ContentType = "application/pdf",
                             FileName = $"{supplierInvoiceAttachment.SupplierName} {supplierInvoiceAttachment.InvoiceNumber}.pdf",
                             Data = Convert.ToBase64String(supplierInvoiceAttachment.Blob)
@@ -184,7 +184,7 @@ public class CustomerInvoiceCreateExport : IVismaEEkonomiExportProvider
                         var attachment = _attachmentService.Get(attachmentId);
                         _vismaEEkonomiRepository.CreateCustomerInvoiceDraftAttachment(new CustomerInvoiceDraftAttachmentExport
                         {
-                            DockumentId = invoiceDraftId,
+                            DocumentId = invoiceDraftId,
                             ContentType = attachment.ContentType ?? "application/pdf",
                             FileName = attachment.FileName ?? $"Attachment_{attachmentId}.pdf",
                             Data = Convert.ToBase64String(attachment.Blob)

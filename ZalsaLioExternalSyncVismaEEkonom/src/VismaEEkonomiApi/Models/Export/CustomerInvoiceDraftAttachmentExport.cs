@@ -7,7 +7,7 @@ namespace ZalsaLio.ExternalSync.VismaEEkonomi.VismaEEkonomiApi.Models.Export
     {
         public string? ContentType { get; set; }
         public string? FileName { get; set; }
-        public string? DockumentId { get; set; }
+        public string? DocumentId { get; set; }
         public string? Data { get; set; }
         public string? Url { get; set; }
     }
