@@ -67,5 +67,23 @@ namespace ZalsaLio.ExternalSync.Briterix.Tests
                 Assert.Contains("500", posts.Single(x => x.WriteBackId == bad.id.ToString()).str_error);
             }
         }
+
+        [Fact]
+        public void ProjectExportOfAFactoryGivenOnlyTheProjectServiceRecordsEachAttempt()
+        {
+            int company = Rnd.Next(100000, int.MaxValue);
+            project good = new project { int_company = company, str_workingsite = "Site A", str_project = "P1", time_created = DateTime.Now },
+                bad = new project { int_company = company, str_workingsite = "Bad", time_created = DateTime.Now };
+            using (var db = Db()) { db.project.Add(good); db.project.Add(bad); db.SaveChanges(); }
+            var factory = new Exports.Project.ExportProjectFactory(ProgramServices.Services.Value.GetRequiredService<Core.Services.Project.IProjectService>());
+            using (var api = new LocalServer(c => LocalServer.Reply(c, LocalServer.Body(c).Contains("Bad") ? 500 : 200, "\"ok\"")))
+                Assert.True(factory.Create(new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 295, Company = company, Parameter1 = api.Url + "api", Parameter2 = "tok" }).Run().Changes);
+            using (var db = Db())
+            {
+                var posts = db.ExternalSyncs.Where(x => x.int_company == company).ToList();
+                Assert.Null(posts.Single(x => x.WriteBackId == good.id.ToString()).str_error);
+                Assert.Contains("500", posts.Single(x => x.WriteBackId == bad.id.ToString()).str_error);
+            }
+        }
     }
 }

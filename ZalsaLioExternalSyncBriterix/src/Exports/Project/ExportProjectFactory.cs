@@ -1,4 +1,5 @@
 using Microsoft.Extensions.Logging;
+using Microsoft.Extensions.Logging.Abstractions;
 using ZalsaLio.Core.Services.Project;
 using ZalsaLio.Core.SharedKernel.Configuration;
 using ZalsaLio.Core.SharedKernel.ExternalSync;
@@ -25,6 +26,8 @@ namespace ZalsaLio.ExternalSync.Briterix.Exports.Project
         public ExportProjectFactory(IProjectService projectService)
         {
             _projectService = projectService;
+            _systemOptions = new SystemOptions();
+            _logger = NullLogger<ExportProject>.Instance;
         }
 
         /// <summary>
