@@ -59,7 +59,7 @@ namespace ZalsaLio.ExternalSync.VismaNet.ApiClient.Export
     public class Taxdetailline
     {
         public Value<string>? taxId { get; set; }
-        public Value<int>? taxableAmount { get; set; }
-        public Value<int>? vatAmount { get; set; }
+        public Value<decimal>? taxableAmount { get; set; }
+        public Value<decimal>? vatAmount { get; set; }
     }
 }
