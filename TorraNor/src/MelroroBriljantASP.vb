@@ -123,7 +123,6 @@ Module MelroroBriljantASP
                 End If
 
                 Dim query = ""
-                If int_status <> 2 Then
                     query = "update imported_project set str_name = '" & Left(toSQLstr(ben), 50) & "', " &
                             "str_date_of_beginning = '', " &
                             "str_date_of_end = '', " &
@@ -148,11 +147,10 @@ Module MelroroBriljantASP
                             "and int_company = " & externalSyncConfig.Company
                     Dim cmd As New SqlClient.SqlCommand(query, conn2)
                     k = cmd.ExecuteNonQuery()
-                End If
 
                 If k = 0 Then
                     query = "insert into imported_project (str_code_of_project, str_name, str_date_of_beginning, str_date_of_end, str_date_of_closure, str_responsible_of_project, str_customer_number, str_customer_name, str_our_order_number, str_customer_order_number, str_customer_reference_name, str_telephone, str_fax, str_note_about_workplace, str_note_about_workplace2, str_note1, str_note2, str_note3, str_note4, str_chart_of_accounts_type, int_closed, int_company) values ('" & Left(toSQLstr(proj), 10) & "', '" & Left(toSQLstr(ben), 50) & "', '', '', '" & Left(toSQLstr(dateClosed), 50) & "', '', '', '', '', '', '', '', '', '', '', '', '', '', '', '', '" & toSQLint(closed) & "', " & externalSyncConfig.Company & ")"
-                    Dim cmd As New SqlClient.SqlCommand(query, conn2)
+                    cmd = New SqlClient.SqlCommand(query, conn2)
                     k = cmd.ExecuteNonQuery()
                 End If
 
@@ -280,10 +278,8 @@ Module MelroroBriljantASP
                 Dim name As String = CStr(row.Item("namn"))
                 Dim query = ""
 
-                If int_status <> 2 Then
                     query = "update imported_profitcentre set str_name = '" & Left(toSQLstr(name), 255) & "' where str_code = '" & Left(toSQLstr(number), 6) & "' and int_company = " & externalSyncConfig.Company
                     k = New SqlClient.SqlCommand(query, conn2).ExecuteNonQuery()
-                End If
 
                 If k = 0 Then
                     k = New SqlClient.SqlCommand("insert into imported_profitcentre (str_code, str_name, int_company) values ('" & Left(toSQLstr(number), 6) & "', '" & Left(toSQLstr(name), 255) & "', " & externalSyncConfig.Company & ")", conn2).ExecuteNonQuery()
@@ -330,10 +326,8 @@ Module MelroroBriljantASP
                 Dim paymentTerm As String = Left(toSQLstr(row.Item("bv")), 50)
                 Dim query = ""
 
-                If int_status <> 2 Then
                     query = "update imported_supplier set str_organisation_number = '" & Left(toSQLstr(orgNumber), 14) & "', str_bgiro = '" & Left(toSQLstr(row.Item("bg")), 34) & "', str_pgiro = '" & Left(toSQLstr(row.Item("pg")), 13) & "', str_telephone = '" & Left(toSQLstr(row.Item("tel")), 20) & "', str_telephone2 = '" & Left(toSQLstr(row.Item("fax")), 20) & "', str_name = '" & Left(toSQLstr(row.Item("namn")), 50) & "', str_code_of_terms_of_payment = '" & paymentTerm & "', str_preacct = '" & Left(toSQLstr(row.Item("kto")), 6) & "', str_our_customer_number = '" & Left(toSQLstr(row.Item("ref")), 20) & "' where str_number = '" & Left(toSQLstr(row.Item("lnr")), 16) & "' and int_company = " & externalSyncConfig.Company
                     k = New SqlClient.SqlCommand(query, conn2).ExecuteNonQuery()
-                End If
 
                 If k = 0 Then
                     query = "insert into imported_supplier (str_number, str_organisation_number, str_bgiro, str_pgiro, str_telephone, str_telephone2, str_name, str_code_of_terms_of_payment, str_preacct, str_our_customer_number, int_company) values ('" & Left(toSQLstr(row.Item("lnr")), 16) & "', '" & Left(toSQLstr(orgNumber), 14) & "', '" & Left(toSQLstr(row.Item("bg")), 34) & "', '" & Left(toSQLstr(row.Item("pg")), 13) & "', '" & Left(toSQLstr(row.Item("tel")), 20) & "', '" & Left(toSQLstr(row.Item("fax")), 20) & "', '" & Left(toSQLstr(row.Item("namn")), 50) & "', '" & paymentTerm & "', '" & Left(toSQLstr(row.Item("kto")), 6) & "', '" & Left(toSQLstr(row.Item("ref")), 20) & "', " & externalSyncConfig.Company & ")"
@@ -582,7 +576,6 @@ Module MelroroBriljantASP
                         If bindings.Contains(konto) = False Then
                             trdat = trdat.Substring(0, 4) & "-" & trdat.Substring(4, 2) & "-" & trdat.Substring(6, 2)
                             Dim queryS = ""
-                            If int_status <> 2 Then
                                 Dim [operator] = "="
                                 If fnrS = "null" Then [operator] = "is"
                                 queryS = "update imported_voucher set time_date = '" & Left(toSQLstr(trdat), 50) & "', " & _
@@ -606,7 +599,6 @@ Module MelroroBriljantASP
                                 If fnrS <> "null" Then cmdUpdate.Parameters.AddWithValue("@int_documentno", fnrS)
                                 cmdUpdate.Parameters.AddWithValue("@int_row", lnr)
                                 k = cmdUpdate.ExecuteNonQuery()
-                            End If
 
                             If k = 0 Then
                                 queryS = "insert into imported_voucher (int_documentno, str_type, int_company, time_date, str_info, dec_sum, str_account_number, int_project0, int_project1, int_project2, str_project, str_yearid, int_deleted, int_verification, int_row) values (@int_documentno, '" & Left(toSQLstr(invno), 60) & "', " & cComp & ", '" & Left(toSQLstr(trdat), 50) & "', '" & Left(toSQLstr(info_txt), 500) & "', '" & toSQLdec(sum) & "', @str_account_number, " & toSQLint(p0) & ", " & toSQLint(p1) & ", " & toSQLint(p2) & ", '" & toSQLstr(getProjectString(p0, p1, p2)) & "', '', '0', " & toSQLdec(ver) & ", @int_row)"
@@ -667,7 +659,6 @@ Module MelroroBriljantASP
                     Dim k = 0
                     Dim query As String
 
-                    If int_status <> 2 Then
                         query = "update imported_supplierinvoice_payment set dec_sum = @dec_sum, time_payment_date = @time_payment_date where int_company = @int_company and int_documentno = @int_documentno"
 
                         Dim cmd = New SqlClient.SqlCommand(query, conn2)
@@ -676,11 +667,10 @@ Module MelroroBriljantASP
                         cmd.Parameters.AddWithValue("@int_documentno", fnr)
                         cmd.Parameters.AddWithValue("@time_payment_date", timePaymentDate)
                         k = cmd.ExecuteNonQuery()
-                    End If
 
                     If k = 0 Then
                         query = "insert into imported_supplierinvoice_payment (int_company, dec_sum, int_documentno, time_payment_date) values (@int_company, @dec_sum, @int_documentno, @time_payment_date)"
-                        Dim cmd = New SqlClient.SqlCommand(query, conn2)
+                        cmd = New SqlClient.SqlCommand(query, conn2)
                         cmd.Parameters.AddWithValue("@int_company", externalSyncConfig.Company)
                         cmd.Parameters.AddWithValue("@dec_sum", invsum)
                         cmd.Parameters.AddWithValue("@int_documentno", fnr)
@@ -752,7 +742,6 @@ Module MelroroBriljantASP
 
                 Dim query = ""
 
-                If int_status <> 2 Then
                     query = "update imported_supplierinvoice set time_supplierinvoicedate = '" & Left(toSQLstr(invoiceDate), 20) & "', " &
                         "str_suppliername = '" & Left(toSQLstr(supplierName), 50) & "', " &
                         "str_supplierinvoicetype = '" & Left(toSQLstr(invoiceType), 10) & "', " &
@@ -766,7 +755,6 @@ Module MelroroBriljantASP
                         "and int_project2 = " & toSQLint(getProjectSegments(project, 2))
 
                     k = New SqlClient.SqlCommand(query, conn2).ExecuteNonQuery()
-                End If
 
                 If k = 0 Then
                     query = "insert into imported_supplierinvoice (int_project0, int_project1, int_project2, str_project, int_documentno, int_company, time_supplierinvoicedate, str_suppliername, str_supplierinvoicetype, dec_sum, dec_invoice_total, str_supplierinvoiceno) values (" & toSQLint(getProjectSegments(project, 0)) & ", " & toSQLint(getProjectSegments(project, 1)) & ", " & toSQLint(getProjectSegments(project, 2)) & ", '" & toSQLstr(project) & "', '" & Left(toSQLstr(invoiceNumber), 50) & "', " & externalSyncConfig.Company & ", '" & Left(toSQLstr(invoiceDate), 20) & "', '" & Left(toSQLstr(supplierName), 50) & "', '" & Left(toSQLstr(invoiceType), 10) & "', '" & toSQLdec(Math.Abs(invoiceTotalIncVAT)) & "', '" & toSQLdec(Math.Abs(invoiceTotalFromHeader)) & "', '" & Left(toSQLstr(supplierinvoiceNo), 50) & "')"
@@ -815,7 +803,6 @@ Module MelroroBriljantASP
 
                 Dim k = 0
 
-                If int_status <> 2 Then
                     query2 = "update imported_pricelist set str_name = @str_name " &
                             "where str_no = @str_no " &
                             "and int_company = " & externalSyncConfig.Company
@@ -824,11 +811,10 @@ Module MelroroBriljantASP
                     cmd.Parameters.AddWithValue("@str_name", CStr(plnr & " - " & ben))
                     cmd.Parameters.AddWithValue("@str_no", Convert.ToString(plnr))
                     k = cmd.ExecuteNonQuery()
-                End If
 
                 If k = 0 Then
                     query2 = "insert into imported_pricelist (str_no, str_name, int_company) values (@str_no, @str_name, " & externalSyncConfig.Company & ")"
-                    Dim cmd As New SqlClient.SqlCommand(query2, conn2)
+                    cmd = New SqlClient.SqlCommand(query2, conn2)
                     cmd.Parameters.AddWithValue("@str_no", Convert.ToString(plnr))
                     cmd.Parameters.AddWithValue("@str_name", CStr(plnr & " - " & ben))
                     k = cmd.ExecuteNonQuery()
@@ -897,7 +883,6 @@ Module MelroroBriljantASP
             Dim price2 As Object = GetPrice(pricelistPrice, defaultPrice)
 
             Dim k = 0
-            If int_status <> 2 Then
                 Dim query = "update imported_price set dec_price = @dec_price " &
                              "where str_pricelist = @str_pricelist " &
                              "and str_no = @str_no " &
@@ -911,7 +896,6 @@ Module MelroroBriljantASP
                 If k > 1 Then
                     Log.Information("WARNING! externalSyncImportBriljantPrice: updatedRows = " & k & " on " & query)
                 End If
-            End If
 
             If k = 0 Then
                 Dim cmdInsert As New SqlClient.SqlCommand("insert into imported_price (str_pricelist, str_no, dec_price, int_company) values (@str_pricelist, @str_no, @dec_price, " & externalSyncConfig.Company & ")", conn2)
@@ -963,7 +947,6 @@ Module MelroroBriljantASP
 
             For Each plnr1 In pricelist
                 Dim k = 0
-                If int_status <> 2 Then
                     query2 = "update imported_price set dec_price = '" & toSQLdec(row.Item("pris1")) & "' " & _
                              "where str_pricelist = @str_pricelist " & _
                              "and str_no = '" & Left(toSQLstr(article_no), 50) & "' " & _
@@ -972,7 +955,6 @@ Module MelroroBriljantASP
                     Dim cmdUpdate As New SqlClient.SqlCommand(query2, conn2)
                     cmdUpdate.Parameters.AddWithValue("@str_pricelist", plnr1)
                     k = cmdUpdate.ExecuteNonQuery()
-                End If
                 If k = 0 Then
                     query2 = "insert into imported_price (str_pricelist, str_no, dec_price, int_company) values (@str_pricelist, '" & Left(toSQLstr(article_no), 50) & "', '" & toSQLdec(row.Item("pris1")) & "', " & externalSyncConfig.Company & ")"
                     Dim cmdInsert As New SqlClient.SqlCommand(query2, conn2)
@@ -1055,7 +1037,6 @@ Module MelroroBriljantASP
                     Dim k = 0
                     Dim query As String
 
-                    If int_status <> 2 Then
                         query = "update imported_invoice_payment set dec_sum = @dec_sum, time_payment_date = @time_payment_date where int_company = @int_company and int_documentno = @int_documentno"
 
                         Dim cmd = New SqlClient.SqlCommand(query, conn2)
@@ -1064,11 +1045,10 @@ Module MelroroBriljantASP
                         cmd.Parameters.AddWithValue("@int_documentno", documentno)
                         cmd.Parameters.AddWithValue("@time_payment_date", timepaid)
                         k = cmd.ExecuteNonQuery()
-                    End If
 
                     If k = 0 Then
                         query = "insert into imported_invoice_payment (int_company, dec_sum, int_documentno, time_payment_date) values (@int_company, @dec_sum, @int_documentno, @time_payment_date)"
-                        Dim cmd = New SqlClient.SqlCommand(query, conn2)
+                        cmd = New SqlClient.SqlCommand(query, conn2)
                         cmd.Parameters.AddWithValue("@int_company", externalSyncConfig.Company)
                         cmd.Parameters.AddWithValue("@dec_sum", netto)
                         cmd.Parameters.AddWithValue("@int_documentno", documentno)
@@ -1179,7 +1159,6 @@ Module MelroroBriljantASP
                     Dim k = 0
 
                     Dim query4 As String = ""
-                    If int_status <> 2 Then
                         query4 = "update imported_invoice set time_invoicedate = '" & Left(toSQLstr(invdate), 20) & "', " &
                                 "str_customername = '" & Left(toSQLstr(customername), 50) & "', " &
                                 "str_invoicetype = '" & Left(toSQLstr(invoicetype), 10) & "', " &
@@ -1193,7 +1172,6 @@ Module MelroroBriljantASP
                                 "and int_project2 = " & toSQLint(getProjectSegments(proj, 2))
 
                         k = New SqlClient.SqlCommand(query4, conn2).ExecuteNonQuery()
-                    End If
 
                     If k = 0 Then
                         query4 = "insert into imported_invoice (int_documentno, int_company, time_invoicedate, str_customername, str_invoicetype, dec_sum, dec_invoice_total, int_canceled, int_project0, int_project1, int_project2, str_project) " & _
@@ -1265,7 +1243,6 @@ Module MelroroBriljantASP
                 Dim k = 0
                 Dim query2 = ""
 
-                If int_status <> 2 Then
                     query2 = "update imported_customer set str_corporateno = '" & Left(toSQLstr(row.Item("orgnr")), 15) & "', " &
                             "str_assigner = '" & Left(toSQLstr(row.Item("knamn")), 50) & "', " &
                             "str_invoice_name = '" & Left(toSQLstr(row.Item("ref1")), 100) & "', " &
@@ -1284,7 +1261,6 @@ Module MelroroBriljantASP
                             "where str_no = '" & Left(toSQLstr(orgnumber), 50) & "' " &
                             "and int_company = " & externalSyncConfig.Company
                     k = New SqlClient.SqlCommand(query2, conn2).ExecuteNonQuery()
-                End If
 
                 If k = 0 Then
                     query2 = "insert into imported_customer (int_company, str_no, str_corporateno, str_assigner, str_invoice_name, str_invoice_address1, str_invoice_address2, str_invoice_postcode, str_invoice_city, str_invoice_phone, str_pricelist, str_invoice_mobile, str_invoice_fax, str_invoice_email, int_buildservice, str_discount_agreement, str_paycond " &
@@ -1334,13 +1310,11 @@ Module MelroroBriljantASP
                 number = number.TrimStart(CChar("0"))
                 Dim query2 = ""
 
-                If int_status <> 2 Then
                     query2 = "update imported_article set dec_pricebuy = '" & toSQLdec(row.Item("inpris")) & "', " & _
                         "str_name = '" & Left(toSQLstr(row.Item("namn")), 50) & "' " & _
                         "where str_no = '" & Left(toSQLstr(Right(number, 16)), 50) & "' " & _
                         "and int_company = " & externalSyncConfig.Company
                     k = New SqlClient.SqlCommand(query2, conn2).ExecuteNonQuery()
-                End If
 
                 If k = 0 Then
                     query2 = "insert into imported_article (str_no, dec_pricebuy, str_name, int_company) values ('" & Left(toSQLstr(Right(number, 16)), 50) & "', '" & toSQLdec(row.Item("inpris")) & "', '" & Left(toSQLstr(row.Item("namn")), 50) & "', " & externalSyncConfig.Company & ")"
