@@ -204,6 +204,25 @@ Public Class SyncModuleTests
     End Sub
 
     <Fact>
+    Public Sub BriljantAsp_ImportedArticleResyncUpdatesTheRowKeptByNoDeleteInsteadOfWritingItAgain()
+        Dim company = Rnd.Next(100000, Integer.MaxValue)
+        Dim table As New DataTable("t")
+        table.Columns.Add("anr", GetType(String))
+        table.Columns.Add("namn", GetType(String))
+        table.Columns.Add("inpris", GetType(Decimal))
+        table.Rows.Add("101", "Rör 22 mm", 12.5D)
+        table.Rows.Add("102", "Koppling", 5D)
+        Using server = BriljantServer(table)
+            Start(New ExternalSyncConfig With {.ResourceType = 224, .Company = company, .Status = 2, .Parameter2 = server.Url & "b.asmx", .Parameter3 = "u", .Parameter4 = "p", .Parameter5 = "7"})
+            Run($"insert into imported_article (str_no, str_name, dec_pricebuy, int_company, int_nodelete) values ('101', 'Rör', 10, {company}, 1), ('103', 'Utgått', 1, {company}, null)")
+            MelroroBriljantASP.syncHandlerBriljantASP()
+        End Using
+
+        ' The resync clears the unflagged row; the row kept by int_nodelete takes Briljant's values, once.
+        Assert.Equal("101 Rör 22 mm 12.50 1, 102 Koppling 5.00 ", Rows($"select str_no, str_name, dec_pricebuy, int_nodelete from imported_article where int_company = {company} order by str_no, id"))
+    End Sub
+
+    <Fact>
     Public Sub BriljantAsp_ImportsThePaymentsOfSettledInvoicesAlsoWithoutAPaymentDate()
         Dim company = Rnd.Next(100000, Integer.MaxValue)
         Dim table As New DataTable("t")
