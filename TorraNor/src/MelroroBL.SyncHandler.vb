@@ -27,12 +27,10 @@ Partial Module MelroroBL
                     Dim rsBL As OleDb.OleDbDataReader = New OleDb.OleDbCommand("select * from Prod", connbl).ExecuteReader
                     Do While rsBL.Read
                         Dim int_return as Integer = 0
-                        If int_status <> 2 Then
                             int_return = new SqlClient.SqlCommand("update imported_article set dec_pricebuy = '" & toSQLdec(rsbl.item("InPris")) & "', " & _
                                             "str_name = '" & Left(toSQLstr(rsbl.item("Beskr")),50)  & "' " & _
                                             "where str_no = '" & Left(toSQLstr(rsbl.item("ProdNr")), 16) & "' " & _
                                             "and int_company = " & __global__externalSyncConfig.Company, conn2).ExecuteNonQuery
-                        End If
                         If int_return = 0 Then
                             Call New SqlClient.SqlCommand("insert into imported_article (str_no, dec_pricebuy, str_name, int_company) values ('" & Left(toSQLstr(rsbl.item("ProdNr")), 16) & "', '" & _
                                             toSQLdec(rsbl.item("InPris")) & "', " & _
@@ -62,7 +60,6 @@ Partial Module MelroroBL
                     Dim rsBL1 As OleDb.OleDbDataReader = New OleDb.OleDbCommand("select * from Kund where Passiv = 0", connbl).ExecuteReader
                     Do While rsBL1.Read
                         Dim int_return as Integer = 0
-                        If int_status <> 2 Then
                             int_return = new SqlClient.SqlCommand("update imported_customer set " & _
                                                             "str_corporateno = '" & Left(toSQLstr(rsbl1.Item("Orgnr")),15)  & "', " & _
                                                             "str_assigner = '" & Left(toSQLstr(rsbl1.Item("Name")),50)  & "', " & _
@@ -81,7 +78,6 @@ Partial Module MelroroBL
                                                             "str_paycond = '" & Left(toSQLstr(rsbl1.Item("BetVillkor")),50)  & "' " & _
                                                             "where str_no = '" & Left(toSQLstr(rsbl1.Item("Id")),50) & "' " & _
                                                             "and int_company = " & __global__externalSyncConfig.Company, conn2).ExecuteNonQuery
-                        End If
                         If int_return = 0 Then
                             Call New SqlClient.SqlCommand("insert into imported_customer " & _
                                             "(int_company, str_no, str_corporateno, str_assigner, " & _
@@ -226,7 +222,6 @@ Partial Module MelroroBL
                                 Dim apt As String = ptToAmount.Key
                                 Dim aAmount As Decimal = ptToAmount.Value
 
-                                If int_status <> 2 Then
                                     sqlstring1 = "update imported_invoice set " & _
                                                     "time_invoicedate = '" &  Left(toSQLstr(rsBL.item("KundFaktFaktDatum")),20)  & "', " & _
                                                     "str_customername = '" & Left(toSQLstr(rsBL.item("Name")),50)  & "', " & _
@@ -240,7 +235,6 @@ Partial Module MelroroBL
                                                     "and int_project2 = " & toSQLint(getProjectSegments(apt, 2))
 
                                     int_return = new SqlClient.SqlCommand(sqlstring1, conn2).ExecuteNonQuery
-                                End If
                                 If int_return = 0 Then
                                     sqlstring1 = "insert into imported_invoice " & _
                                                 "(int_documentno, int_company, " & _
@@ -306,7 +300,6 @@ Partial Module MelroroBL
                             lastBetDatum = Left(toSQLstr(lastBetDatum), 20)
 
                             Dim sqlstring As String
-                            If int_status <> 2 Then
                                 sqlstring = "update imported_invoice_payment set dec_sum = @dec_sum, time_payment_date = @time_payment_date where int_company = @int_company and int_documentno = @int_documentno"
 
                                 Dim sqlcommand As New SqlClient.SqlCommand(sqlstring, conn2)
@@ -316,10 +309,9 @@ Partial Module MelroroBL
                                 sqlcommand.Parameters.AddWithValue("@time_payment_date", lastBetDatum)
 
                                 int_return = sqlcommand.ExecuteNonQuery
-                            End If
                             If int_return = 0 Then
                                 sqlstring = "insert into imported_invoice_payment (int_company, dec_sum, int_documentno, time_payment_date) values (@int_company, @dec_sum, @int_documentno, @time_payment_date)"
-                                Dim sqlcommand As New SqlClient.SqlCommand(sqlstring, conn2)
+                                sqlcommand = New SqlClient.SqlCommand(sqlstring, conn2)
                                 sqlcommand.Parameters.AddWithValue("@int_company", __global__externalSyncConfig.Company)
                                 sqlcommand.Parameters.AddWithValue("@dec_sum", orderSumma)
                                 sqlcommand.Parameters.AddWithValue("@int_documentno", invoiceNo)
@@ -354,12 +346,10 @@ Partial Module MelroroBL
                     Do While rsBL5.Read
                         For i = 1 to 5
                             Dim int_return as Integer = 0
-                            If int_status <> 2 Then
                                 int_return = new SqlClient.SqlCommand("update imported_price set dec_price = '" & toSQLdec(rsBL5.Item("UtPris" & i)) & "' " & _
                                                 "where str_pricelist = '" & i & "' " & _
                                                 "and str_no = '" & Left(toSQLstr(rsBL5.Item("ProdNr")), 50) & "' " & _
                                                 "and int_company = " & __global__externalSyncConfig.Company, conn2).ExecuteNonQuery
-                            End If
                             If int_return = 0 Then
                                 Call New SqlClient.SqlCommand("insert into imported_price (str_pricelist, str_no, dec_price, int_company) values ('" & i & "', " & _
                                                 "'" & Left(toSQLstr(rsBL5.Item("ProdNr")), 50) & "', " & _
@@ -446,12 +436,10 @@ Partial Module MelroroBL
                                 End Try
 
                                 Dim int_return As Integer = 0
-                                If int_status <> 2 Then
                                     int_return = new sqlclient.sqlcommand("update imported_price set dec_price = '" & toSQLdec(priceToInsert) & "' " &
                                                     "where str_pricelist = '0" & toSQLstr(kId) & "' " &
                                                     "and str_no = '" & Left(toSQLstr( el_el.ProdNr ), 50) & "' " &
                                                     "and int_company = " & __global__externalSyncConfig.Company, conn2).executenonquery
-                                End If
                                 If int_return = 0 Then
                                     Call New SqlClient.SqlCommand("insert into imported_price (str_pricelist, str_no, dec_price, int_company) values ('0" & toSQLstr(kId) & "', " &
                                                      "'" & Left(toSQLstr( el_el.ProdNr ), 50) & "', " &
@@ -490,12 +478,10 @@ Partial Module MelroroBL
                     Dim rsBL6 As OleDb.OleDbDataReader
                     For i = 1 To 5
                         Dim int_return as Integer = 0
-                        If int_status <> 2 Then
                             int_return = new SqlClient.SqlCommand("update imported_pricelist set " & _
                                             "str_name = 'Prislista " & i & "' " & _
                                             "where str_no = '" & i & "' " & _
                                             "and int_company = " & __global__externalSyncConfig.Company, conn2).ExecuteNonQuery
-                        End If
 
                         If int_return = 0 Then
                             Call New SqlClient.SqlCommand("insert into imported_pricelist " & _
@@ -511,12 +497,10 @@ Partial Module MelroroBL
                                                      "where KundRabatt.KundId = Kund.Id ", connbl).ExecuteReader
                     Do While rsBL6.Read
                         Dim int_return as Integer = 0
-                        If int_status <> 2 Then
                             int_return = new SqlClient.SqlCommand("update imported_pricelist set " & _
                                             "str_name = '" & Left(toSQLstr(rsBL6.Item("Name")),50) & "' " & _
                                             "where str_no = '0" & toSQLstr(rsBL6.Item("KundId")) & "' " & _
                                             "and int_company = " & __global__externalSyncConfig.Company, conn2).ExecuteNonQuery
-                        End If
                         If int_return = 0 Then
                             Call New SqlClient.SqlCommand("insert into imported_pricelist " & _
                                             "(str_no, str_name, int_company) " & _
@@ -593,7 +577,6 @@ Partial Module MelroroBL
                                 invoicetype = "K"
                             End If
 
-                            If int_status <> 2 Then
                                 int_return = new SqlClient.SqlCommand("update imported_supplierinvoice set " & _
                                             "time_supplierinvoicedate = '" & Left(toSQLstr(rsBL7.item("FaktDatum")),20)  & "', " & _
                                             "str_suppliername = '" & Left(toSQLstr(rsBL7.Item("Name")),50)  & "', " & _
@@ -606,7 +589,6 @@ Partial Module MelroroBL
                                             "and int_project0 = " & toSQLint(getProjectSegments(rsBL7.Item("Pt"), 0)) & " " & _
                                             "and int_project1 = " & toSQLint(getProjectSegments(rsBL7.Item("Pt"), 1)) & "  " & _
                                             "and int_project2 = " & toSQLint(getProjectSegments(rsBL7.Item("Pt"), 2)), conn2).ExecuteNonQuery
-                            End If
                             If int_return = 0 Then
                                 Call New SqlClient.SqlCommand("insert into imported_supplierinvoice " & _
                                             "(int_project0, int_project1, int_project2, str_project, " & _
@@ -699,7 +681,6 @@ Partial Module MelroroBL
                         If supplierinvoiceBetald Then
 
                             Dim int_return As Integer = 0
-                            If int_status <> 2 Then
 
                                 sqlstring = "update imported_supplierinvoice_payment set dec_sum = @dec_sum, time_payment_date = @time_payment_date where int_company = @int_company and int_documentno = @int_documentno"
 
@@ -711,11 +692,10 @@ Partial Module MelroroBL
 
                                 int_return = sqlcommand.ExecuteNonQuery
 
-                            End If
                             If int_return = 0 Then
 
                                 sqlstring = "insert into imported_supplierinvoice_payment (int_company, dec_sum, int_documentno, time_payment_date) values (@int_company, @dec_sum, @int_documentno, @time_payment_date)"
-                                Dim sqlcommand As New SqlClient.SqlCommand(sqlstring, conn2)
+                                sqlcommand = New SqlClient.SqlCommand(sqlstring, conn2)
                                 sqlcommand.Parameters.AddWithValue("@int_company", __global__externalSyncConfig.Company)
                                 sqlcommand.Parameters.AddWithValue("@dec_sum", supplierinvoiceAmount)
                                 sqlcommand.Parameters.AddWithValue("@int_documentno", supplierinvoiceNo)
@@ -803,7 +783,6 @@ Partial Module MelroroBL
                         'Skip vouchers with account numbers in fortnox. Case 3420.
                         If Not int_accounts_exist_in_fortnox.Contains(toSQLstr(rsBL11.Item("VerTrKto"))) Then
 
-                            If int_status <> 2 Then
 
                                 int_return = new SqlClient.SqlCommand("update imported_voucher set " & _
                             "time_date = '" & Left(toSQLstr(rsBL11.Item("Datum")),50)  & "', " & _
@@ -821,7 +800,6 @@ Partial Module MelroroBL
                             "and int_row = " & toSQLint(rsBL11.Item("VerTrLine")) & " " & _
                             "and int_company = " & __global__externalSyncConfig.Company & " " & _
                             "and int_verification = '" & rsBL11.Item("VerTrVerNo") & "' ", conn2).ExecuteNonQuery
-                            End If
                             If int_return = 0 Then
                                 Call New SqlClient.SqlCommand("insert into imported_voucher (int_documentno, str_type, int_company, time_date, str_info, dec_sum, int_row, int_project0, int_project1, int_project2, str_project, str_yearid, str_account_number, int_deleted, int_verification)" & _
                                                         " values (" & int_documentno & ", " & _
@@ -1045,7 +1023,6 @@ Partial Module MelroroBL
                     Dim rsBL13 As OleDb.OleDbDataReader = New OleDb.OleDbCommand("select * from KundAdr", connbl).ExecuteReader
                     Do While rsBL13.Read
                         Dim int_return As Integer = 0
-                        If int_status <> 2 Then
                             int_return = new SqlClient.SqlCommand("update imported_contact set " & _
                                                             "str_name = '" & Left(toSQLstr(rsBL13.Item("YourRef")), 50) & "', " & _
                                                             "str_telephone = '" & Left(toSQLstr(rsBL13.Item("Telephone")), 20) & "', " & _
@@ -1056,7 +1033,6 @@ Partial Module MelroroBL
                                                             "where int_contactid = " & toSQLint(rsBL13.Item("Id")) & " " & _
                                                             "and str_customer_number = '" & Left(toSQLstr(rsBL13.Item("KundId")), 16) & "' " & _
                                                             "and int_company = " & __global__externalSyncConfig.Company, conn2).ExecuteNonQuery
-                        End If
                         If int_return = 0 Then
                             Call New SqlClient.SqlCommand("insert into imported_contact " & _
                                             "(int_company, int_contactid, str_customer_number, str_name, str_telephone, str_telephone2, str_mobilephone, str_email, str_notes) " & _
@@ -1101,7 +1077,6 @@ Partial Module MelroroBL
                         If Left(UCase(orgNumber), 2) = "SE" Then
                             orgNumber = Mid(orgNumber, 3, Len(orgNumber) - 4)
                         End If
-                        If int_status <> 2 Then
                             int_return = new SqlClient.SqlCommand("update imported_supplier set " & _
                                 "str_organisation_number = '" & Left(toSQLstr(orgNumber), 14) & "', " & _
                                 "str_bgiro = '" & Left(toSQLstr(rsBL14.Item("Bg")), 34) & "', " & _
@@ -1114,7 +1089,6 @@ Partial Module MelroroBL
                                 "str_code_of_terms_of_payment = '" & Left(toSQLstr(rsBL14.Item("BetVillkor")), 50) & "' " & _
                                 "where str_number = '" & Left(toSQLstr(rsBL14.Item("Id")), 16) & "' " & _
                                 "and int_company = " & __global__externalSyncConfig.Company, conn2).ExecuteNonQuery
-                        End If
                         If int_return = 0 Then
                             Call New SqlClient.SqlCommand("insert into imported_supplier " & _
                                 "(str_number, str_organisation_number, str_bgiro, str_pgiro, str_telephone, str_telephone2, str_name, str_our_customer_number, str_preacct, str_code_of_terms_of_payment, int_company) " & _
@@ -1155,12 +1129,10 @@ Partial Module MelroroBL
                     Dim rsBL15 As OleDb.OleDbDataReader = New OleDb.OleDbCommand("select * from Kst", connbl).ExecuteReader
                     Do While rsBL15.Read
                         Dim int_return as Integer = 0
-                        If int_status <> 2 Then
                             int_return = new SqlClient.SqlCommand("update imported_profitcentre set " & _
                             "str_name = '" & Left(toSQLstr(rsBL15.Item("Name")), 255) & "' " & _
                             "where str_code = '" & Left(toSQLstr(rsBL15.Item("Id")), 6) & "' " & _
                             "and int_company = " & __global__externalSyncConfig.Company, conn2).ExecuteNonQuery
-                        End If
                         If int_return = 0 Then
                             Call New SqlClient.SqlCommand("insert into imported_profitcentre " & _
                             "(str_code, str_name, int_company) " & _
@@ -1194,12 +1166,10 @@ Partial Module MelroroBL
                     Dim rsBL7 As OleDb.OleDbDataReader = New OleDb.OleDbCommand("select * from Kb", connbl).ExecuteReader
                     Do While rsBL7.Read
                         Dim int_return as Integer = 0
-                        If int_status <> 2 Then
                             int_return = new SqlClient.SqlCommand("update imported_profitcentre set " & _
                                 "str_name = '" & Left(toSQLstr(rsBL7.Item("Name")), 255) & "' " & _
                                 "where str_code = '" & Left(toSQLstr(rsBL7.Item("Id")), 6) & "' " & _
                                 "and int_company = " & __global__externalSyncConfig.Company, conn2).ExecuteNonQuery
-                        End If
                         If int_return = 0 Then
                             Call New SqlClient.SqlCommand("insert into imported_profitcentre " & _
                                 "(str_code, str_name, int_company) " & _
@@ -1233,14 +1203,12 @@ Partial Module MelroroBL
                     Dim rsBL18 As OleDb.OleDbDataReader = New OleDb.OleDbCommand("select * from Konto", connbl).ExecuteReader
                     Do While rsBL18.Read
                         Dim int_return as Integer = 0
-                        If int_status <> 2 Then
                             int_return = new SqlClient.SqlCommand("update imported_account set " & _
                                 "str_text = '" & Left(toSQLstr(rsBL18.Item("Name")), 59) & "', " & _
                                 "int_projectallowed = 1, " & _
                                 "int_profitcentreallowed = 1 " & _
                                 "where str_number = '" & Left(toSQLstr(rsBL18.Item("Id")), 6) & "' " & _
                                 "and int_company = " & __global__externalSyncConfig.Company, conn2).ExecuteNonQuery
-                        End If
                         If int_return = 0 Then
                             Call New SqlClient.SqlCommand("insert into imported_account " & _
                                 "(str_number, str_text, int_projectallowed, int_profitcentreallowed, int_company) " & _
@@ -1273,12 +1241,10 @@ Partial Module MelroroBL
                     Dim rsBL20 As OleDb.OleDbDataReader = New OleDb.OleDbCommand("select * from Valuta", connbl).ExecuteReader
                     Do While rsBL20.Read
                         Dim int_return As Integer = 0
-                        If int_status <> 2 Then
                             int_return = new SqlClient.SqlCommand("update imported_currency set " & _
                                 "str_code = '" & Left(toSQLstr(rsBL20.Item("Id")), 4) & "' " & _
                                 "where str_code = '" & Left(toSQLstr(rsBL20.Item("Id")), 4) & "' " & _
                                 "and int_company = " & __global__externalSyncConfig.Company, conn2).ExecuteNonQuery
-                        End If
                         If int_return = 0 Then
                             Call New SqlClient.SqlCommand("insert into imported_currency " & _
                                 "(str_code, int_company) " & _
@@ -1326,7 +1292,6 @@ Partial Module MelroroBL
                         Dim remarks As String = IIf(IsDBNull(rsBL19.Item("Remarks")), "", Left(toSQLstr(rsBL19.Item("Remarks")), 60))
 
                         Dim int_return as Integer = 0
-                        If int_status <> 2 Then
                             int_return = new SqlClient.SqlCommand("update imported_project set " & _
                                             "str_name = '" & ptNamn & "', " & _
                                             "str_date_of_beginning = '" & start_date & "', " & _
@@ -1350,7 +1315,6 @@ Partial Module MelroroBL
                                             "int_closed = 0 " & _
                                         "where str_code_of_project = '" & ptId & "' " & _
                                         "and int_company = " & __global__externalSyncConfig.Company, conn2).ExecuteNonQuery
-                        End If
                         If int_return = 0 Then
                             Call New SqlClient.SqlCommand("insert into imported_project " & _
                             "(str_code_of_project, str_name, str_date_of_beginning, str_date_of_end, str_date_of_closure, " & _
@@ -1406,7 +1370,6 @@ Partial Module MelroroBL
                     Dim rsBL19 As OleDb.OleDbDataReader = New OleDb.OleDbCommand("select * from KundRabatt", connbl).ExecuteReader
                     Do While rsBL19.Read
                         Dim int_return as Integer = 0
-                        If int_status <> 2 Then
                             int_return = new SqlClient.SqlCommand("update imported_discount set " & _
                                             "dec_price = '" & toSQLdec(rsBL19.Item("Pris")) & "', " & _
                                             "dec_discount = '" & toSQLdec(rsBL19.Item("Rabatt")) & "', " & _
@@ -1414,7 +1377,6 @@ Partial Module MelroroBL
                                             "where str_customer_no = '" & Left(toSQLstr(rsBL19.Item("KundId")), 50) & "' " & _
                                             "and str_article_no = '" & Left(toSQLstr(rsBL19.Item("Id")), 20) & "' " & _
                                             "and int_company = " & __global__externalSyncConfig.Company, conn2).ExecuteNonQuery
-                        End If
                         If int_return = 0 Then
                             Call New SqlClient.SqlCommand("insert into imported_discount " & _
                                             "(str_customer_no, str_article_no, dec_price, dec_discount, dec_coverage, int_company) " & _
