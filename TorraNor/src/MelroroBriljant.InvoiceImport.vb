@@ -159,9 +159,7 @@ Partial Module MelroroBriljant
                     Dim updatedRows As Integer = 0
                     Dim strUpdateSQL As String
 
-                    ' During a resync the table was just cleared, so the update is skipped and
-                    ' every project row is inserted.
-                    If int_status <> 2 Then
+                    ' During a resync only the rows kept by int_nodelete are left to update.
                         strUpdateSQL = "update imported_invoice " _
                             & "set time_invoicedate = '" & Microsoft.VisualBasic.Left(toSQLstr(time_invoicedate), 20) & "', " _
                             & "str_customername = '" & Microsoft.VisualBasic.Left(toSQLstr(int_customername), 50) & "', " _
@@ -175,7 +173,6 @@ Partial Module MelroroBriljant
                             & "and int_project1 = " & toSQLint(getProjectSegments(str_project, 1)) & " " _
                             & "and int_project2 = " & toSQLint(getProjectSegments(str_project, 2))
                         updatedRows = New SqlCommand(strUpdateSQL, conn2).ExecuteNonQuery
-                    End If
 
                     If updatedRows = 0 Then
                         strUpdateSQL = "insert into imported_invoice (int_documentno, int_company, time_invoicedate, " _

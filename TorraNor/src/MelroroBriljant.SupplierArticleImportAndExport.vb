@@ -37,7 +37,7 @@ Partial Module MelroroBriljant
             OpenBriljantConnection(connBriljant, __global__externalSyncConfig.Parameter1)
 
             ' Resync removes this company's imported suppliers, except rows flagged int_nodelete.
-            ' The loop below then inserts every Briljant row.
+            ' The loop below then updates those and inserts every other Briljant row.
             If int_status = 2 Then
                 Serilog.Log.Information("Resync")
                 Dim cmdDeleteExternalObjectMapping As New SqlCommand("delete from imported_supplier where isnull(int_nodelete, 0) = 0 and int_company = " & __global__externalSyncConfig.Company, conn2)
@@ -53,19 +53,17 @@ Partial Module MelroroBriljant
                 Dim rkorg As String = ""
                 Dim terms_of_payment As String = BriljantText(lr("bv"), 50)
                 Dim sql2 As String = ""
-                ' On resync the update is skipped, so updatedRows stays 0 and the insert always
-                ' runs.
-                If int_status <> 2 Then
+                ' The update also runs during a resync, where only rows kept by int_nodelete can
+                ' match.
                     sql2 = "update imported_supplier set str_organisation_number = @orgno, str_bgiro = @bgiro, str_pgiro = @pgiro, str_telephone = @telephone, str_telephone2 = @telephone2, str_name = @name, str_code_of_terms_of_payment = @terms, str_preacct = @preacct, str_our_customer_number = @customerno where str_number = @number and int_company = " & __global__externalSyncConfig.Company
                     Dim cmdExternalObjectMapping2 As New SqlCommand(sql2, conn2)
                     AddBriljantSupplierParameters(cmdExternalObjectMapping2, lr, rkorg, terms_of_payment)
                     updatedRows = cmdExternalObjectMapping2.ExecuteNonQuery()
-                End If
                 ' An insert happens only when no existing row for this number and company was
                 ' updated.
                 If updatedRows = 0 Then
                     sql2 = "insert into imported_supplier (str_number, str_organisation_number, str_bgiro, str_pgiro, str_telephone, str_telephone2, str_name, str_code_of_terms_of_payment, str_preacct, str_our_customer_number, int_company) values (@number, @orgno, @bgiro, @pgiro, @telephone, @telephone2, @name, @terms, @preacct, @customerno, " & __global__externalSyncConfig.Company & ")"
-                    Dim cmdExternalObjectMapping2 As New SqlCommand(sql2, conn2)
+                    cmdExternalObjectMapping2 = New SqlCommand(sql2, conn2)
                     AddBriljantSupplierParameters(cmdExternalObjectMapping2, lr, rkorg, terms_of_payment)
                     updatedRows = cmdExternalObjectMapping2.ExecuteNonQuery()
                 End If

@@ -168,7 +168,7 @@ Partial Module MelroroBriljant
             Dim cmd As New System.Data.OleDb.OleDbCommand("select * from tpr", connBriljant)
             reader = cmd.ExecuteReader
             ' Status 2 is a resync. This company's rows not marked int_nodelete are deleted, and
-            ' every source row is then inserted without an update attempt.
+            ' the source rows are then upserted as below.
             If int_status = 2 Then
                 Log.Information("Resync")
                 cmd2 = New SqlClient.SqlCommand("delete from imported_project where isnull(int_nodelete, 0) = 0 and int_company = " & __global__externalSyncConfig.Company, conn2)
@@ -200,9 +200,8 @@ Partial Module MelroroBriljant
                 End If
                 Dim sqlStr As String = ""
 
-                ' Otherwise rows are upserted: update by project code and company, and insert only
-                ' if no row matched.
-                If int_status <> 2 Then
+                ' Rows are upserted: update by project code and company, and insert only if no row
+                ' matched.
                     sqlStr = "update imported_project" &
                         " set str_name = @str_name, str_date_of_beginning = '', str_date_of_end = '', str_date_of_closure = @str_date_of_closure, str_responsible_of_project = '', str_customer_number = '', str_customer_name = '', str_our_order_number = '', str_customer_order_number = '', str_customer_reference_name = '', str_telephone = '', str_fax = '', str_note_about_workplace = '', str_note_about_workplace2 = '', str_note1 = '', str_note2 = '', str_note3 = '', str_note4 = '', str_chart_of_accounts_type = '', int_closed = " & toSQLint(int_closed) & " " &
                         "where str_code_of_project = @str_code_of_project " &
@@ -212,7 +211,6 @@ Partial Module MelroroBriljant
                     updateCommand.Parameters.AddWithValue("@str_date_of_closure", Left(str_date_of_closure, 50))
                     updateCommand.Parameters.AddWithValue("@str_code_of_project", Left(str_code_of_project, 10))
                     updatedRows = updateCommand.ExecuteNonQuery
-                End If
 
                 If updatedRows = 0 Then
                     sqlStr = "insert into imported_project" &
@@ -290,8 +288,7 @@ Partial Module MelroroBriljant
                 Dim str_text As String = reader("namn")
                 Dim updatedRows As Integer = 0
                 Dim sqlStr2 As String = ""
-                ' Unlike projects and profit centres, accounts try the update first even on
-                ' resync.
+                ' Like projects and profit centres, accounts try the update first even on resync.
                 sqlStr2 = "update imported_account set " &
                     "str_text = @str_text, " &
                     "int_projectallowed = 1, " &
@@ -414,13 +411,11 @@ Partial Module MelroroBriljant
                 Dim name As String = reader("namn")
 
                 Dim sqlStr As String = ""
-                If int_status <> 2 Then
                     sqlStr = "update imported_profitcentre set str_name = @str_name where str_code = @str_code and int_company = " & __global__externalSyncConfig.Company
                     Dim updateCommand As New SqlClient.SqlCommand(sqlStr, conn2)
                     updateCommand.Parameters.AddWithValue("@str_name", Left(name, 255))
                     updateCommand.Parameters.AddWithValue("@str_code", Left(avd, 6))
                     updatedRows = updateCommand.ExecuteNonQuery
-                End If
                 If updatedRows = 0 Then
                     Dim insertCommand As New SqlClient.SqlCommand("insert into imported_profitcentre (str_code, str_name, int_company) values (" &
                         "@str_code, " &
