@@ -158,6 +158,27 @@ namespace ZalsaLio.ExternalSync.FastAPI.Tests
             }
         }
 
+        /// <summary>A case read from FastAPI and updated is sent back with its own values and registration date.</summary>
+        [Fact]
+        public void CaseUpdateSendsTheCasesOwnValuesAndRegistrationDate()
+        {
+            string Value(string code, string value) => $"<fi2case_value><fi2value_code>{code}</fi2value_code><fi2value_value>{value}</fi2value_value></fi2case_value>";
+            var log = new List<string>();
+            using (var api = new LocalServer(c =>
+            {
+                lock (log) log.Add(LocalServer.Body(c));
+                LocalServer.Reply(c, 200, c.Request.Url.AbsolutePath.EndsWith("login") ? "<FastAPI-AccessToken>T</FastAPI-AccessToken>"
+                    : $"<fi2case id=\"C1\"{Ns}><fi2case_ids><fi2_id>9</fi2_id></fi2case_ids>{Value("ChangedBy", "Eva")}{Value("ChangedDate", "2026-03-04T10:00:00")}"
+                    + $"{Value("CreatedBy", "Bo")}{Value("CreatedDate", "2026-03-01T08:00:00")}{Value("ETag", "E7")}<fi2case_registrationdate>2026-03-01</fi2case_registrationdate>"
+                    + "<fi2case_category/><fi2case_status/></fi2case>");
+            }))
+            {
+                var client = new FastApiClient(new System.Net.Http.HttpClient { BaseAddress = new Uri(api.Url) }, "u", "p");
+                client.Update(client.GetFi2CaseAsync("C1").GetAwaiter().GetResult()).GetAwaiter().GetResult();
+                Assert.Matches("(?s)>Eva<.*>2026-03-04T10:00:00<.*>Bo<.*>2026-03-01T08:00:00<.*>E7<.*<fi2case_registrationdate>2026-03-01<", log.Last());
+            }
+        }
+
         [Fact]
         public void SyrerioOrderImportAddsTheCasesErrorReport()
         {

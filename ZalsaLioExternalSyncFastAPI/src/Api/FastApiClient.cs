@@ -163,14 +163,16 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api
         }
 
         /// <summary>
-        /// Only the id, case number, Description and Comment texts, category, status and
+        /// Only the id, case number, the ChangedBy, ChangedDate, CreatedBy, CreatedDate and ETag
+        /// values, Description and Comment texts, registration date, category, status and
         /// fi2spatisystem parent id come from the case. Everything else is fixed text in the
         /// template. Fi2CaseIds, Fi2CaseDescr, Fi2CaseCategory, Fi2CaseStatus and
-        /// Fi2CaseParentobject must be non-null, or building the text throws. A missing
+        /// Fi2CaseParentobject must be non-null, or building the text throws. A missing value,
         /// description, comment or parent is written as an empty element.
         /// </summary>
         public async Task Update(Fi2Case @case)
         {
+            string Value(string code) => SecurityElement.Escape(@case.Fi2CaseValue?.FirstOrDefault(x => x.Fi2ValueCode == code)?.Fi2ValueValue);
             var content =
                 $@"<fi2case id=""{@case.Id}"" xmlns=""http://www.fi2.se/schemas/1.31"">
     <fi2case_ids>
@@ -183,7 +185,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api
             <fi2scheme_name>Tillåtna värden för alla typer av fi2objekt</fi2scheme_name>
             <fi2scheme_url>http://www.fi2.se/valuelist/VB001_005_001.xml</fi2scheme_url>
         </fi2value_scheme>
-        <fi2value_value>Demo</fi2value_value>
+        <fi2value_value>{Value("ChangedBy")}</fi2value_value>
     </fi2case_value>
     <fi2case_value>
         <fi2value_code>ChangedDate</fi2value_code>
@@ -192,7 +194,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api
             <fi2scheme_name>Tillåtna värden för alla typer av fi2objekt</fi2scheme_name>
             <fi2scheme_url>http://www.fi2.se/valuelist/VB001_005_001.xml</fi2scheme_url>
         </fi2value_scheme>
-        <fi2value_value>2020-06-04T16:58:19</fi2value_value>
+        <fi2value_value>{Value("ChangedDate")}</fi2value_value>
     </fi2case_value>
     <fi2case_value>
         <fi2value_code>CreatedBy</fi2value_code>
@@ -201,7 +203,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api
             <fi2scheme_name>Tillåtna värden för alla typer av fi2objekt</fi2scheme_name>
             <fi2scheme_url>http://www.fi2.se/valuelist/VB001_005_001.xml</fi2scheme_url>
         </fi2value_scheme>
-        <fi2value_value>Script</fi2value_value>
+        <fi2value_value>{Value("CreatedBy")}</fi2value_value>
     </fi2case_value>
     <fi2case_value>
         <fi2value_code>CreatedDate</fi2value_code>
@@ -210,7 +212,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api
             <fi2scheme_name>Tillåtna värden för alla typer av fi2objekt</fi2scheme_name>
             <fi2scheme_url>http://www.fi2.se/valuelist/VB001_005_001.xml</fi2scheme_url>
         </fi2value_scheme>
-        <fi2value_value>2018-10-23T00:00:00</fi2value_value>
+        <fi2value_value>{Value("CreatedDate")}</fi2value_value>
     </fi2case_value>
     <fi2case_value>
         <fi2value_code>ETag</fi2value_code>
@@ -219,11 +221,11 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api
             <fi2scheme_name>Tillåtna värden för alla typer av fi2objekt</fi2scheme_name>
             <fi2scheme_url>http://www.fi2.se/valuelist/VB001_005_001.xml</fi2scheme_url>
         </fi2value_scheme>
-        <fi2value_value>2018-10-24T00:00:00.000</fi2value_value>
+        <fi2value_value>{Value("ETag")}</fi2value_value>
     </fi2case_value>
     <fi2case_descr lang=""sv"" usage=""Description"">{SecurityElement.Escape(@case.Fi2CaseDescr.FirstOrDefault(x => x.Usage == "Description")?.Text)}</fi2case_descr>
     <fi2case_descr lang=""sv"" usage=""Comment"">{SecurityElement.Escape(@case.Fi2CaseDescr.FirstOrDefault(x => x.Usage == "Comment")?.Text)}</fi2case_descr>
-    <fi2case_registrationdate>2018-10-16</fi2case_registrationdate>
+    <fi2case_registrationdate>{@case.Fi2CaseRegistrationdate:yyyy-MM-dd}</fi2case_registrationdate>
     <fi2case_category>
         <fi2class_code>{@case.Fi2CaseCategory.Fi2ClassCode}</fi2class_code>
         <fi2class_scheme>
