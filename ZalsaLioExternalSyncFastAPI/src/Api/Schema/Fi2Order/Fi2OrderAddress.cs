@@ -14,10 +14,10 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Order
         [XmlElement(ElementName = "fi2addr_addrline")]
         public Fi2AddrAddrline Fi2AddrAddrline { get; set; }
         /// <summary>
-        /// Int32: leading zeros are dropped, and a missing element reads as 0.
+        /// A string, so leading zeros and spaces survive, and a missing element stays null and is not written.
         /// </summary>
         [XmlElement(ElementName = "fi2addr_zipcode")]
-        public int Fi2AddrZipcode { get; set; }
+        public string Fi2AddrZipcode { get; set; }
         [XmlElement(ElementName = "fi2addr_city")]
         public string Fi2AddrCity { get; set; }
         [XmlElement(ElementName = "fi2addr_country")]

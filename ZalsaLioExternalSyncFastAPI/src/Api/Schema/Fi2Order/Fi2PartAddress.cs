@@ -14,8 +14,7 @@ namespace ZalsaLio.ExternalSync.FastAPI.Api.Schema.Fi2Order
         [XmlElement(ElementName = "fi2addr_addrline")]
         public List<Fi2AddrAddrline> Fi2AddrAddrline { get; set; }
         /// <summary>
-        /// A string here, so leading zeros and spaces survive, unlike the Int32 zip code in
-        /// Fi2ContAddress and Fi2OrderAddress.
+        /// A string here, so leading zeros and spaces survive.
         /// </summary>
         [XmlElement(ElementName = "fi2addr_zipcode")]
         public string Fi2AddrZipcode { get; set; }
