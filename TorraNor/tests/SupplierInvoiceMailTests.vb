@@ -7,7 +7,7 @@ Imports Xunit
 Imports ZalsaLio.Core.Types.__ExternalSync
 
 ''' <summary>
-''' Supplier-invoice type 42 as the program holds it (the built program's MelroroSupplierinvoice), with a LocalServer
+''' Supplier-invoice types 42 and 147 as the program holds them (the built program's MelroroSupplierinvoice), with a LocalServer
 ''' standing in for the central mail calls (api.asp at api_central).
 ''' </summary>
 <Collection("The program's module state")>
@@ -69,6 +69,24 @@ Public Class SupplierInvoiceMailTests
         Using connection As New SqlConnection(dsn), cmd As New SqlCommand($"select str_filename from supplierinvoice where int_company = {company}", connection)
             connection.Open()
             Assert.Equal($"1-{company}-7-f.pdf", cmd.ExecuteScalar())
+        End Using
+    End Sub
+
+    ''' <summary>A type 147 data file (fields 6-8: net, VAT, total) names its PDF last; the invoice keeps the total.</summary>
+    <Fact>
+    Public Sub Type147_StoresTheInvoiceTotalIncludingVat()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Dim root = Path.Combine(Path.GetTempPath(), "si" & company) & "/"
+        Directory.CreateDirectory(root)
+        File.WriteAllText(root & "f.pdf", "%PDF f")
+        File.WriteAllText(root & "f.txt", "S1;R1;20240105;125;20240205;;100;25;125;;1234567" & New String(";"c, 19) & "f.pdf")
+        conn3 = New SqlConnection(dsn) : conn3.Open()
+        __global__externalSyncConfig = New ExternalSyncConfig With {.Id = 7, .ResourceType = 147, .Company = company, .Parameter1 = root, .Parameter2 = "S1"}
+        MelroroSupplierinvoice.syncHandlerSupplierinvoice()
+        Using connection As New SqlConnection(dsn), cmd As New SqlCommand($"select dec_total from supplierinvoice where int_company = {company}", connection)
+            connection.Open()
+            Assert.Equal(125D, CDec(cmd.ExecuteScalar()))
         End Using
     End Sub
 
