@@ -72,6 +72,26 @@ Public Class SupplierInvoiceMailTests
         End Using
     End Sub
 
+    ''' <summary>With pdf2txt on (Parameter9), a stored PDF is marked exported and stays in training.</summary>
+    <Fact>
+    Public Sub Type42_WithPdf2TxtStoresTheInvoiceAsExported()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Dim root = Path.Combine(Path.GetTempPath(), "si" & company) & "/"
+        Directory.CreateDirectory(root & "archive") : Directory.CreateDirectory(root & "shared")
+        File.WriteAllText(root & "shared/f.pdf", "%PDF f")
+        systemid = "1"
+        conn3 = New SqlConnection(dsn) : conn3.Open()
+        __global__externalSyncConfig = New ExternalSyncConfig With {.Id = 7, .ResourceType = 42, .Company = company,
+            .Parameter1 = root & "in/", .Parameter2 = root & "shared/", .Parameter6 = root & "archive/", .Parameter9 = "1"}
+        MelroroSupplierinvoice.syncHandlerSupplierinvoice()
+        Using connection As New SqlConnection(dsn), cmd As New SqlCommand($"select int_exported, int_exclude_for_training from supplierinvoice where int_company = {company}", connection)
+            connection.Open()
+            Dim row = cmd.ExecuteReader() : row.Read()
+            Assert.Equal({1, 0}, {CInt(row(0)), CInt(row(1))})
+        End Using
+    End Sub
+
     ''' <summary>A type 147 data file (fields 6-8: net, VAT, total) names its PDF last; the invoice keeps the total.</summary>
     <Fact>
     Public Sub Type147_StoresTheInvoiceTotalIncludingVat()
