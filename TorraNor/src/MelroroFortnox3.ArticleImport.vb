@@ -60,9 +60,10 @@ Partial Module MelroroFortnox3
             For Each article In If(fortnoxItems.ArticleSubset, Enumerable.Empty(Of ArticleSubset)())
 
                 Dim succeded As Boolean = True
-                ' Retries the Get without limit while it throws IOException; a service error
-                ' instead skips straight to the next article without writing it or recording sync
-                ' time.
+                Dim tries As Integer = 0
+                ' Retries the Get while it throws IOException, six tries at most; then, as a
+                ' service error does at once, it skips straight to the next article without writing
+                ' it or recording sync time.
                 Do
                     Try
                         fortnoxItem = articleConnector.Get(article.ArticleNumber)
@@ -74,6 +75,8 @@ Partial Module MelroroFortnox3
                     Catch ex As IOException
                         Log.Error(ex, "ERROR " & ex.Message)
                         succeded = False
+                        tries += 1
+                        If tries > 5 Then Continue For
                     End Try
                 Loop Until succeded
 

@@ -69,8 +69,10 @@ Partial Module RekylFortnox3
             For Each fortnoxArticle As ArticleSubset In If(fortnoxArticles.ArticleSubset, Enumerable.Empty(Of ArticleSubset)())
                 Dim success As Boolean = True
                 Dim fortnoxArticleUpdated As Article = Nothing
-                ' Only an IOException leads to another try. An API error skips the article through
-                ' nextObject, so it is neither counted nor used to update the sync time.
+                Dim tries As Integer = 0
+                ' Only an IOException leads to another try, six tries at most. An API error, or the
+                ' sixth IOException, skips the article through nextObject, so it is neither counted
+                ' nor used to update the sync time.
                 Do
                     Try
                         fortnoxArticleUpdated = articleService.Get(fortnoxArticle.ArticleNumber)
@@ -82,6 +84,8 @@ Partial Module RekylFortnox3
                     Catch ex As IO.IOException
                         Log.Error(ex, "ERROR " & ex.Message)
                         success = False
+                        tries += 1
+                        If tries > 5 Then GoTo nextObject
                     End Try
                 Loop Until success
 

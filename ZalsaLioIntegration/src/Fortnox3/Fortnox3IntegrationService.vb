@@ -138,9 +138,11 @@ Public Class Fortnox3IntegrationService
             For Each articleSubset As ArticleSubset In articles.ArticleSubset
                 Dim tempArticle As Entities.Article = Nothing
                 Dim done = True
+                Dim tries = 0
                 ' Loop as long as we dont have a successful get
                 Do
-                    ' An IOException retries the same article until Get succeeds.
+                    ' An IOException retries the same article, six tries at most; the sixth skips
+                    ' it without buffering it.
                     Try
                         ' Hämta detaljer för hver artikel genom dens ID eller artikelnummer
 
@@ -166,6 +168,8 @@ Public Class Fortnox3IntegrationService
                         HandleSynkException(syncConfig, $"ERROR  {ex.Message}")
                         ' Retry
                         done = False
+                        tries += 1
+                        If tries > 5 Then Continue For
                     End Try
                 Loop Until done
 
