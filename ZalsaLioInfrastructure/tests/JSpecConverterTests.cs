@@ -24,5 +24,23 @@ namespace ZalsaLio.Infrastructure.Tests
                 Thread.CurrentThread.CurrentCulture = culture;
             }
         }
+
+        [Fact]
+        public void ADotDecimalAmountTextOnACommaDecimalCultureKeepsItsValueAndEmptyTextIsNull()
+        {
+            var culture = Thread.CurrentThread.CurrentCulture;
+            Thread.CurrentThread.CurrentCulture = new CultureInfo("sv-SE");
+            try
+            {
+                var charge = JsonSerializer.Deserialize<JSpecAllowanceCharge>("{\"amount\":\"12.50\",\"base_amount\":\"\"}");
+
+                Assert.Equal(12.50m, charge.Amount);
+                Assert.Null(charge.BaseAmount);
+            }
+            finally
+            {
+                Thread.CurrentThread.CurrentCulture = culture;
+            }
+        }
     }
 }

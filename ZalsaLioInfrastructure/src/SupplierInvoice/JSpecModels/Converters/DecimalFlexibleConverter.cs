@@ -17,10 +17,9 @@ namespace ZalsaLio.Infrastructure.SupplierInvoice.JSpecModels.Converters
             switch (reader.TokenType)
             {
                 case JsonTokenType.String:
-                    // TryParse leaves d at 0 on failure, so empty or unparseable text reads as 0,
-                    // not null.
-                    decimal.TryParse(reader.GetString(), out var d);
-                    return d;
+                    // Read as the invoice lines read theirs: a dot or comma decimal in any
+                    // culture, and empty or unparseable text as null.
+                    return Utils.ParseDecimal(reader.GetString());
                 case JsonTokenType.Number:
                     return reader.GetDecimal();
                 // Deserializing from StartObject consumes the whole object, leaving the reader on

@@ -17,10 +17,9 @@ namespace ZalsaLio.Infrastructure.SupplierInvoice.JSpecModels.Converters
             switch (reader.TokenType)
             {
                 case JsonTokenType.String:
-                    // A failed parse leaves d at 0, so text like "abc" reads as 0 rather than
-                    // null.
-                    double.TryParse(reader.GetString(), out var d);
-                    return d;
+                    // Read with a dot decimal, as the value object below; text like "abc" reads
+                    // as null.
+                    return double.TryParse(reader.GetString(), NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out var d) ? d : (double?)null;
                 case JsonTokenType.Number:
                     return reader.GetDouble();
                 case JsonTokenType.StartObject:
