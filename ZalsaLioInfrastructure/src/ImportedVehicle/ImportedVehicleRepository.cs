@@ -196,9 +196,10 @@ public class ImportedVehicleRepository : IImportedVehicleRepository
         }
         catch (Exception e)
         {
-            // Unlike AddManualVehiclesToImport, a failure here is only logged, so the caller
-            // continues as if the plates were queued.
-            _logger.LogError(e.Message);
+            // Logged with its stack trace and, as in AddManualVehiclesToImport, passed on, so
+            // the caller does not continue as if the plates were queued.
+            _logger.LogError(e, e.Message);
+            throw;
         }
     }
 
