@@ -77,7 +77,6 @@ Partial Public Class rekylgpsserver
 
             Catch ex As System.TimeoutException
                 Serilog.Log.Information("GPS [" & Threading.Thread.CurrentThread.ManagedThreadId & "] IMEI " & IMEI & " socket timed out")
-                System.Threading.Thread.CurrentThread.Abort()
 
             Catch wsaex As System.Net.Sockets.SocketException
                 Serilog.Log.Information("GPS [" & Threading.Thread.CurrentThread.ManagedThreadId & "] IMEI " & IMEI & " disconnected (" & wsaex.SocketErrorCode.ToString & ": " & wsaex.Message & ")")
