@@ -28,7 +28,7 @@ public class ImportPricesModel : IImportedPriceModel
     /// replaced with 0.
     /// </summary>
     public decimal? Price => _price.Price;
-    public string PriceList => "1";
+    public string PriceList => _price.SalesPriceListId;
 
     public int? NoDelete => null;
     public Guid? Guid => null;
