@@ -207,6 +207,8 @@ namespace ZalsaLio.ExternalSync.Agresso.Tests
             Job(199, "<article>A{0}</article><art_descr>Skruv</art_descr>", (db, co, k) => db.imported_article.Any(x => x.int_company == co && x.str_no == "A" + k && x.str_name == "Skruv")),
             Job(204, "<apar_id>K{0}</apar_id><apar_name>Kund AB</apar_name><address>Gatan\n  1</address>", (db, co, k) => db.imported_customer.Any(x => x.int_company == co && x.str_no == "K" + k && x.str_invoice_address1 == "Gatan 1")),
             Job(209, "<apar_id>S{0}</apar_id><apar_name>Lev AB</apar_name><address>Vagen 2</address><e_mail>a@b.se, c@d.se</e_mail>", (db, co, k) => db.imported_supplier.Any(x => x.int_company == co && x.str_number == "S" + k && x.str_email == "a@b.se,c@d.se")),
+            Job(204, "<apar_id>K{0}</apar_id>", (db, co, k) => db.imported_customer.Any(x => x.int_company == co && x.str_no == "K" + k)),
+            Job(209, "<apar_id>S{0}</apar_id>", (db, co, k) => db.imported_supplier.Any(x => x.int_company == co && x.str_number == "S" + k)),
             Job(202, "<article>A{0}</article><sales_amt>12.5</sales_amt>", (db, co, k) => db.imported_price.Any(x => x.int_company == co && x.str_no == "A" + k && x.dec_price == 12.5m)),
             Job(200, "<dim_value>P{0}</dim_value><description>Bygget</description>", (db, co, k) => db.imported_project.Any(x => x.int_company == co && x.str_code_of_project == "P" + k && x.str_name == "Bygget")),
             Job(201, "<dim_value>12{0}</dim_value><description>Bygget</description><period_from>202501</period_from>", (db, co, k) => db.project.Any(x => x.int_company == co && x.str_project == "12" + k && x.int_project1 == 12)),

@@ -30,8 +30,8 @@ namespace ZalsaLio.EntityFramework.Mapping
                         if (!string.IsNullOrEmpty(mapToAttribute.RegexPattern))
                         {
                             // Runs before truncation, so the length limit applies to the replaced
-                            // text. A pattern requires a non-null value.
-                            value = Regex.Replace(value.ToString(), mapToAttribute.RegexPattern, mapToAttribute.RegexReplaceWith);
+                            // text. As below, a null becomes an empty string.
+                            value = Regex.Replace(System.Convert.ToString(value), mapToAttribute.RegexPattern, mapToAttribute.RegexReplaceWith);
                         }
 
                         // Zero or less means no limit. Here a null becomes an empty string, and a
