@@ -45,7 +45,7 @@ namespace ZalsaLio.ExternalSync.Upsales.Tests
             using (var db = Db()) return db.ExternalSyncConfigs.Single(x => x.id == c.id);
         }
 
-        static string Products(int id) => "{\"data\":[{\"id\":" + id + ",\"name\":\"P" + id + "\",\"listPrice\":12.5,\"category\":{\"id\":3}}]}";
+        static string Products(int id, int total = 1) => "{\"data\":[{\"id\":" + id + ",\"name\":\"P" + id + "\",\"listPrice\":12.5,\"category\":{\"id\":3}}],\"metadata\":{\"total\":" + total + "}}";
 
         [Fact]
         public void ArticleImportWritesActiveProductsAsImportedArticles()
@@ -72,6 +72,19 @@ namespace ZalsaLio.ExternalSync.Upsales.Tests
                     Assert.Equal(12.5m, article.dec_price);
                     Assert.True(db.article_imported_link.Any(x => x.int_company == company && x.int_article == article.id));
                 }
+            }
+        }
+
+        [Fact]
+        public void BothArticleImportsFetchEveryPageOfProducts()
+        {
+            int company = Rnd.Next(100000, int.MaxValue), id = Rnd.Next(1, int.MaxValue - 1);
+            using (var api = new FakeApi(r => Products(id + int.Parse(r.QueryString["offset"] ?? "0"), 2)))
+            {
+                Run(208, company, api);
+                Run(211, company, api);
+                using (var db = Db())
+                    Assert.Equal((1, 1), (db.imported_article.Count(x => x.int_company == company && x.str_no == (id + 1).ToString()), db.article.Count(x => x.str_no == (id + 1).ToString())));
             }
         }
 

@@ -34,8 +34,17 @@ namespace ZalsaLio.ExternalSync.Upsales.Import {
                     var filter = new NameValueCollection();
                     filter.Add("active", "1");
 
-                    // One request with active=1 and no paging parameters.
-                    var data = IntegrationHelper.Instance(syncConfig).GetJson<Models.Response.Product.ProductList>(IntegrationHelper.API_PRODUCT, filter).data;
+                    // The API answers a page at a time: each request with active=1 starts after the
+                    // products fetched so far, until the total is reached.
+                    var data = new List<Models.Product>();
+                    while (true) {
+                        filter["offset"] = data.Count.ToString();
+                        var response = IntegrationHelper.Instance(syncConfig).GetJson<Models.Response.Product.ProductList>(IntegrationHelper.API_PRODUCT, filter);
+                        data.AddRange(response.data);
+                        if (response.data.Count == 0 || data.Count >= response.metadata.total) {
+                            break;
+                        }
+                    }
                     // An empty list writes nothing and leaves time_sync as it was.
                     if (data.Any()) {
                         var changes = Comparer.CompareList(entities.imported_article.Where(x => x.int_company == syncConfig.int_company).ToList(), data);

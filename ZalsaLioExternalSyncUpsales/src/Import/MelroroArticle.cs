@@ -45,7 +45,19 @@ namespace ZalsaLio.ExternalSync.Upsales.Import
                        };
 
 
-                    var Products = IntegrationHelper.Instance(syncConfig).GetJson<ZalsaLio.ExternalSync.Upsales.Models.Response.Product.ProductList>("products/", queryParams).data;
+                    // The API answers a page at a time: each request starts after the products fetched so far,
+                    // until the total is reached.
+                    var Products = new List<ZalsaLio.ExternalSync.Upsales.Models.Product>();
+                    while (true)
+                    {
+                        queryParams["offset"] = Products.Count.ToString();
+                        var response = IntegrationHelper.Instance(syncConfig).GetJson<ZalsaLio.ExternalSync.Upsales.Models.Response.Product.ProductList>("products/", queryParams);
+                        Products.AddRange(response.data);
+                        if (response.data.Count == 0 || Products.Count >= response.metadata.total)
+                        {
+                            break;
+                        }
+                    }
 
 
                     var Articles = _db.article.ToList();
