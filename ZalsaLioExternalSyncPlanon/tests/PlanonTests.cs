@@ -139,6 +139,16 @@ namespace ZalsaLio.ExternalSync.Planon.Tests
         }
 
         [Fact]
+        public void AScheduledOrderStartingLaterKeepsTheSyncTimeSoTheNextRunListsItAgain()
+        {
+            var log = new List<string>();
+            var result = Run(382, "Planon", log, p => p.EndsWith("/orders/P1") ? "{\"number\":\"P1\",\"comments\":[],\"attachments\":[]}"
+                    : "[{\"number\":\"P1\",\"start_date\":\"2020-01-01T00:00:00\"},{\"number\":\"P2\",\"start_date\":\"2999-01-01T00:00:00\"}]",
+                o => "{\"data\":{\"id\":77}}", (c, own) => new ImportWorkorders(new ImportWorkordersConfig(c), Planon, own, NullLogger<ImportWorkorders>.Instance), c => c.Parameter15 = "Scheduled");
+            Assert.Equal((false, 3), (result.Changes, log.Count));
+        }
+
+        [Fact]
         public void AnOrderPlanonFailsToGiveIsReportedAndTheRunGoesOn()
         {
             var log = new List<string>();

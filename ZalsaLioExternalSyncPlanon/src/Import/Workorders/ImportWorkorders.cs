@@ -49,9 +49,11 @@ public class ImportWorkorders : BaseExternalSync
             return Completed(importedData: false);
 
         // Scheduled orders are taken only once their start date is today or earlier. Later ones
-        // are left for a future run.
+        // are left for a future run, so the sync time then stays where it is and lists them again.
+        var anyScheduledLater = false;
         if (_config.WorkorderType?.ToUpper() == SCHEDULED_TYPE)
         {
+            anyScheduledLater = workorderSummaries.Any(x => x.start_date > DateTime.Today);
             workorderSummaries = workorderSummaries.Where(x => x.start_date <= DateTime.Today).ToArray();
         }
 
@@ -114,13 +116,13 @@ public class ImportWorkorders : BaseExternalSync
             anyImportedWorkorders = true;
         }
 
-        // Only the success branch asks for the sync time to be taken from the run start. A fetch
-        // failure reports the order numbers instead.
+        // Only the success branch asks for the sync time to be taken from the run start, and moves it
+        // only when no scheduled order was left for later. A fetch failure reports the order numbers instead.
         return failedWorkorders.Any()
             ? Completed(
                 false,
                 options => options.ReportError($"Could not fetch workorders from Planon: {string.Join(", ", failedWorkorders)}"))
-            : Completed(anyImportedWorkorders,
+            : Completed(anyImportedWorkorders && !anyScheduledLater,
                 options => options.SyncTimeFromRunStart());
     }
     /// <summary>
