@@ -40,6 +40,21 @@ namespace ZalsaLio.ExternalSync.FTP.Tests
         }
 
         [Fact]
+        public void SftpExportWithMoveMovesTheUploadedLocalFileToThePostProcessFolder()
+        {
+            var local = Path.Combine(Path.GetTempPath(), "h013-" + Guid.NewGuid());
+            var folder = "sftp" + Guid.NewGuid().ToString("N");
+            Directory.CreateDirectory(Path.Combine(Environment.GetEnvironmentVariable("MELRORO_TEST_FILES")!, "melroro", folder, "done"));
+            Directory.CreateDirectory(local);
+            File.WriteAllText(Path.Combine(local, "a.xml"), "<a/>");
+            var config = new ExternalSyncConfig { ResourceType = 416, Parameter1 = local, Parameter2 = folder, Parameter3 = "sftp://" + Environment.GetEnvironmentVariable("MELRORO_TEST_FILE_HOST"),
+                Parameter4 = "melroro", Parameter5 = "melroro", Parameter6 = "*.xml", Parameter9 = "1", Parameter10 = folder + "/done" };
+            new ExportFtpSyncFactory(NullLogger<ExportSync>.Instance).Create(config).Run();
+            Assert.Empty(Directory.GetFiles(local));
+            Assert.Equal("<a/>", File.ReadAllText(Path.Combine(Environment.GetEnvironmentVariable("MELRORO_TEST_FILES")!, "melroro", folder, "done", "a.xml")));
+        }
+
+        [Fact]
         public void SftpImportMatchesTheWildcardAgainstTheFileNameAsFtpDoes()
         {
             var local = Path.Combine(Path.GetTempPath(), "h013-" + Guid.NewGuid());

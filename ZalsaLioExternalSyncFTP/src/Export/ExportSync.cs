@@ -61,7 +61,11 @@ namespace ZalsaLio.ExternalSync.FTP.Export
                     using (var sftp = new SftpClient(host, _config.Username, _config.Password))
                     {
                         sftp.Connect();
-                        sftp.UploadFile(File.OpenRead(fileName), _config.ToFolder + "/" + file);
+                        using (var localFile = File.OpenRead(fileName))
+                        {
+                            sftp.UploadFile(localFile, _config.ToFolder + "/" + file);
+                        }
+
                         sftp.Disconnect();
                     }
 
