@@ -364,6 +364,7 @@ LabelStartAgain:
                                     Throw
                                 Catch ex1 As SqlException
                                     Log.Error(ex1, ex1.Message)
+                                    externalSyncConfigRepository.SetError(resyncedExternalSyncConfig, ex1.Message)
                                 Catch ex As Exception
                                     Dim errorMessage As String = ex.Message
                                     If Not IsNothing(ex.Data) Then

@@ -156,6 +156,24 @@ Public Class FileServerJobTests
         Assert.Equal(2, CInt(Run($"select count(*) from crm where int_company = {Company}")))
     End Sub
 
+    ''' <summary>A job's database error (the other installation's server refuses the connection) is kept on its config.</summary>
+    <Fact>
+    Public Sub SyncLoop_ADatabaseErrorOfAJobIsRecordedOnItsConfig()
+        int_group = Company
+        Dim id = CInt(Run($"insert into external_sync_config (int_company, int_group, int_resourcetype, int_status, int_interval, time_startafter, time_startbefore, str_parameter1) " &
+                          $"values ({Company}, {Company}, 289, 1, 3600, '', '', 'Data Source=127.0.0.1,1;Connect Timeout=2'); select scope_identity()"))
+        File.WriteAllText(PROGRAM_FOLDER & "melroro.ini", New IniFileEncryption().Encrypt(dsn & Environment.NewLine & "1"), Encoding.Default)
+        Dim services = Startup.Create("test").Services, configs = services.GetService(Of IExternalSyncConfigService)()
+        Dim loop289 As New Thread(Sub() syncHandler(services.GetService(Of IExternalSyncStrategy)(), configs, New HttpInvokeSync(Nothing, Nothing, configs))) With {.IsBackground = True}
+        loop289.Start()
+        Dim until = Now.AddSeconds(30)
+        While Now < until And IsDBNull(Run($"select time_lastruncompleted from external_sync_config where id = {id}"))
+            Thread.Sleep(200)
+        End While
+        loop289.Abort()
+        Assert.NotEqual("", Run($"select isnull(str_syncerror, '') from external_sync_config where id = {id}"))
+    End Sub
+
     <Fact>
     Public Sub Pyramid_AFolderInWorkStaysThereAndTheFilesBesideItAreImported()
         Dim folder = "pyr" & Company, work = Path.Combine(Remote, folder, "work")
