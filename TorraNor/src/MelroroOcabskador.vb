@@ -37,9 +37,10 @@ Module MelroroOcabskador
                 rs2.Close()
             End If
             If LCase(fileext) = ".pdf" Or LCase(fileext) = ".jpg" Or LCase(fileext) = ".jpeg" Then
-                ' Publish and retract build this name from the same inputs, so a retraction names
-                ' the file that was published for the same path and project.
-                Dim exportfile = "dormelor_dok_" & sync_ocabskador_sysid & "_" & str_from_project & "_" & Math.Abs(filepath.GetHashCode())
+                ' Publish and retract build this name from the same inputs, the path hashed with
+                ' backslashes only, so a retraction names the file that was published for the same
+                ' path and project, also where a full walk gave the path with slashes.
+                Dim exportfile = "dormelor_dok_" & sync_ocabskador_sysid & "_" & str_from_project & "_" & Math.Abs(Replace(filepath, "/", "\").GetHashCode())
                 ' The random suffix lets several records for the same document, such as a publish
                 ' and a retract in one run, get different XML names.
                 Dim exporttmpfile As String = exportfile & "_" & Int(1000000 * Rnd()) & ".xml"

@@ -174,6 +174,27 @@ Public Class FileServerJobTests
         Assert.NotEqual("", Run($"select isnull(str_syncerror, '') from external_sync_config where id = {id}"))
     End Sub
 
+    ''' <summary>A document that a resync's walk published is retracted, once the history deletes it, under the name it was published with.</summary>
+    <Fact>
+    Public Sub Ocabskador_ADocumentPublishedByAResyncIsRetractedUnderItsPublishedName()
+        Dim project = "P" & Company
+        Run($"insert into project (int_company, str_project, int_status) values ({Company}, '{project}', 1)")
+        Directory.CreateDirectory(Path.Combine(Local, "project", project)) : Directory.CreateDirectory(Path.Combine(Local, "workorder"))
+        File.WriteAllText(Path.Combine(Local, "project", project, "Report.pdf"), "%PDF")
+        filemanagerbasepath = Local & "/"
+        Run($"insert into filemanager_history (str_filepath, str_project, int_deleted) values ('project\{project}\Report.pdf', '{project}', 0)")
+        Dim config = Use(New ExternalSyncConfig With {.ResourceType = 11, .Parameter1 = Host, .Parameter2 = "melroro", .Parameter3 = "melroro", .Parameter5 = "S"})
+        MelroroSyncHandler.int_status = 2
+        MelroroOcabskador.syncHandlerOcabskador()
+        Run($"insert into filemanager_history (str_filepath, str_project, int_deleted) values ('project\{project}\Report.pdf', '{project}', 1)")
+        MelroroSyncHandler.int_status = 1
+        config.SyncKey = Run($"select str_synckey from external_sync_config where id = {config.Id}")
+        MelroroOcabskador.syncHandlerOcabskador()
+        Dim retraction = Directory.GetFiles(Remote, $"dormelor_dok_S_{project}_*.xml").Select(Function(f) File.ReadAllText(f)).Single(Function(x) x.Contains("<Status>B"))
+        Dim name = Text.RegularExpressions.Regex.Match(retraction, "<Filnamn>(.*)</Filnamn>").Groups(1).Value
+        Assert.Equal("%PDF", File.ReadAllText(Path.Combine(Remote, name)))
+    End Sub
+
     <Fact>
     Public Sub Pyramid_AFolderInWorkStaysThereAndTheFilesBesideItAreImported()
         Dim folder = "pyr" & Company, work = Path.Combine(Remote, folder, "work")
