@@ -593,13 +593,16 @@ Module MelroroOcabskador
                 ' max(id) is read before the walk, so history rows added while walking get higher
                 ' ids and are picked up by the next incremental run.
                 rs2 = New SqlCommand("select max(id) as id, getdate() as time_sync from filemanager_history with(nolock)", conn2).ExecuteReader()
-                ocabskadortraversefiles(__global__externalSyncConfig.Id, filemanagerbasepath & "project", sync_ocabskador_sysid, __global__externalSyncConfig.Company)
-                ocabskadortraversefiles(__global__externalSyncConfig.Id, filemanagerbasepath & "workorder", sync_ocabskador_sysid, __global__externalSyncConfig.Company)
-                If rs2.Read() Then
-                    query = New SqlCommand("update external_sync_config set time_sync = '" & rs2("time_sync") & "', str_synckey = " & rs2("id") & " where id = " & __global__externalSyncConfig.Id, conn3)
-                    query.ExecuteNonQuery()
-                End If
-                rs2.Close()
+                Try
+                    ocabskadortraversefiles(__global__externalSyncConfig.Id, filemanagerbasepath & "project", sync_ocabskador_sysid, __global__externalSyncConfig.Company)
+                    ocabskadortraversefiles(__global__externalSyncConfig.Id, filemanagerbasepath & "workorder", sync_ocabskador_sysid, __global__externalSyncConfig.Company)
+                    If rs2.Read() Then
+                        query = New SqlCommand("update external_sync_config set time_sync = '" & rs2("time_sync") & "', str_synckey = " & rs2("id") & " where id = " & __global__externalSyncConfig.Id, conn3)
+                        query.ExecuteNonQuery()
+                    End If
+                Finally
+                    rs2.Close()
+                End Try
             End If
             ' The sync key is already stored at this point. Files that fail to send stay in the
             ' folder and go out with a later upload.

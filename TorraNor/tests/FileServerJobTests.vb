@@ -195,6 +195,23 @@ Public Class FileServerJobTests
         Assert.Equal("%PDF", File.ReadAllText(Path.Combine(Remote, name)))
     End Sub
 
+    ''' <summary>A resync whose walk fails (no workorder folder) leaves the program's connection free, so the next run exports.</summary>
+    <Fact>
+    Public Sub Ocabskador_AResyncWithoutAWorkorderFolderFailsAndTheNextRunStillExports()
+        Dim project = "P" & Company
+        Run($"insert into project (int_company, str_project, int_status) values ({Company}, '{project}', 1)")
+        Directory.CreateDirectory(Path.Combine(Local, "project", project))
+        File.WriteAllText(Path.Combine(Local, "project", project, "Report.pdf"), "%PDF")
+        filemanagerbasepath = Local & "/"
+        Run($"insert into filemanager_history (str_filepath, str_project, int_deleted) values ('project\{project}\Report.pdf', '{project}', 0)")
+        Use(New ExternalSyncConfig With {.ResourceType = 11, .Parameter1 = Host, .Parameter2 = "melroro", .Parameter3 = "melroro", .Parameter5 = "S", .SyncKey = "0"})
+        MelroroSyncHandler.int_status = 2
+        Assert.Throws(Of DirectoryNotFoundException)(Sub() MelroroOcabskador.syncHandlerOcabskador())
+        MelroroSyncHandler.int_status = 1
+        MelroroOcabskador.syncHandlerOcabskador()
+        Assert.NotEmpty(Directory.GetFiles(Remote, $"dormelor_dok_S_{project}_*.pdf"))
+    End Sub
+
     <Fact>
     Public Sub Pyramid_AFolderInWorkStaysThereAndTheFilesBesideItAreImported()
         Dim folder = "pyr" & Company, work = Path.Combine(Remote, folder, "work")
