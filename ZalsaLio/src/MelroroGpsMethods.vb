@@ -406,10 +406,10 @@ Module MelroroGpsMethods
         End If
 
         ' Zeroed passages are not counted in MonthlyPassageCount, so the count stops growing once
-        ' it passes the cap. With a cap of 40, passages with 0 to 40 earlier charged ones are
-        ' billed (41 in all), and from the 42nd on each is free.
-        If monthlyMaxPassageCount > 0.0 AndAlso monthlyPassageCount > monthlyMaxPassageCount Then
-            ' ** If we have a monthly maxpass count, and it is exceeded, set charge to zero
+        ' it reaches the cap. With a cap of 40, passages with 0 to 39 earlier charged ones are
+        ' billed (40 in all), and from the 41st on each is free.
+        If monthlyMaxPassageCount > 0.0 AndAlso monthlyPassageCount >= monthlyMaxPassageCount Then
+            ' ** If we have a monthly maxpass count, and it is reached, set charge to zero
             finalCharge = 0
             Log.Debug("Charge set to zero due to exceeding monthly maxpassage count")
         End If

@@ -57,6 +57,27 @@ Public Class TripSummaryStepsTests
     End Sub
 
     ''' <summary>
+    ''' A station's monthly passage cap of 2: the vehicle's first two passages of the month are charged,
+    ''' the third is free.
+    ''' </summary>
+    <Fact>
+    Public Sub AddressLookup_ChargesNoPassageBeyondTheMonthlyPassageCap()
+        Dim start = Date.UtcNow.AddHours(-2).Date.AddHours(Date.UtcNow.AddHours(-2).Hour)
+        Dim stations = "{""Tur"":[{""AvgiftsPunkter"":[" & String.Join(",", {"Bom D", "Bom E", "Bom F"}.Select(Function(s, i) "{""Navn"":""" & s & """,""Ring_id"":""R3"",""Latitude"":""59.33"",""Longitude"":""18.07"",""Timesregel"":false,""Mndtak"":""2"",""Passeringstid_Est"":""" & start.AddMinutes(4 * i).ToString("yyyyMMdd_HHmm") & """,""Avgifter"":[{""Pris"":30}]}")) & "]}]}"
+        Dim car = Summarise(start, Function(n) stations, 0)(0)
+        Dim charges As New List(Of Decimal)
+        Using connection As New SqlConnection(Environment.GetEnvironmentVariable("MELRORO_TEST_SQL"))
+            connection.Open()
+            Using reader = New SqlCommand("select dec_charge_limited from gps_fee_passage where int_resource = " & car & " order by time_timestamp", connection).ExecuteReader()
+                While reader.Read()
+                    charges.Add(CDec(reader(0)))
+                End While
+            End Using
+        End Using
+        Assert.Equal({30D, 30D, 0D}, charges)
+    End Sub
+
+    ''' <summary>
     ''' A vehicle whose earlier stop has no trip before it (its first point, ignition off) still gets its trip
     ''' summarised, the trip starting at its own first point.
     ''' </summary>
