@@ -640,7 +640,7 @@ Module MelroroGpsMethods
                         FROM summary s
                         JOIN top_candidates tc ON 1 = 1
                         WHERE (SELECT cnt FROM candidate_check) > 1
-                        AND tc.salesman_id <> s.int_salesman;"
+                        AND (s.int_salesman IS NULL OR tc.salesman_id <> s.int_salesman);"
 
                 Using insertCmd As New SqlCommand(insertQuery, connection, transaction)
                     insertCmd.Parameters.AddWithValue("@summary_id", summaryId)

@@ -78,6 +78,30 @@ Public Class TripSummaryStepsTests
     End Sub
 
     ''' <summary>
+    ''' A summary with no salesman whose vehicle's unit heard two salesmen's beacons equally often gets both
+    ''' salesmen as candidates.
+    ''' </summary>
+    <Fact>
+    Public Sub ProcessBeacons_GivesASummaryWithNoSalesmanEachCandidateSalesman()
+        Using connection As New SqlConnection(Environment.GetEnvironmentVariable("MELRORO_TEST_SQL"))
+            connection.Open()
+            Dim run = Function(sql As String) CLng(New SqlCommand(sql & "; select scope_identity()", connection).ExecuteScalar())
+            Dim unit = run("insert into gpsunit (str_imei, int_company) values ('IMEI-80', 1)")
+            Dim car = run("insert into vehicle (str_name, int_deleted, int_gpsunit, int_company) values ('beacon car', 0, " & unit & ", 1)")
+            Dim heard As New List(Of Long)
+            For Each salesman In {11, 12}
+                Dim beacon = run("insert into gpsunit (str_imei, int_company) values ('beacon', 1)")
+                run("insert into gpsunit_resource (int_gpsunit, int_resource) values (" & beacon & ", " & salesman & ")")
+                heard.Add(run("insert into gps (int_resourcetype, int_resource, time_timestamp) values (6, " & beacon & ", getdate())"))
+                run("insert into gps_reference (int_gps, str_reference) values (" & heard.Last() & ", 'IMEI-80')")
+            Next
+            Dim summary = CInt(run("insert into gps_summary (int_resourcetype, int_resource, int_gps_start, int_gps_stop) values (5, " & car & ", " & heard(0) & ", " & heard(1) & ")"))
+            GetType(rekylgpsserver).Assembly.GetType("ZalsaLio.MelroroGpsMethods").GetMethod("ProcessBeacons").Invoke(Nothing, {summary, connection})
+            Assert.Equal(2, CInt(New SqlCommand("select count(*) from gps_summary_salesman where int_salesman in (11, 12) and int_gps_summary = " & summary, connection).ExecuteScalar()))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' A vehicle whose earlier stop has no trip before it (its first point, ignition off) still gets its trip
     ''' summarised, the trip starting at its own first point.
     ''' </summary>
