@@ -970,7 +970,7 @@ Module MelroroSupplierinvoice
                             Dim file2 As String = LCase(Path.GetFileName(strPath2))
                             Dim fext2 As String = Mid(file2, InStrRev(file2, ".") + 1)
 
-                            If Left(file2, Len(ftxt)) = ftxt Then
+                            If Path.GetFileNameWithoutExtension(file2) = ftxt Then
                                 If fext2 = "txt" Then
                                     Log.Information("InsertInvoices: Läser in textfil: " & strPath2)
                                     Dim readText As StreamReader = New StreamReader(strPath2, System.Text.Encoding.Default)
@@ -1016,7 +1016,7 @@ Module MelroroSupplierinvoice
                             System.IO.File.Delete(strPath)
 
                             For Each strPath2 As String In arrFiles2
-                                If Left(Path.GetFileName(strPath2), Len(ftxt)) = ftxt Then System.IO.File.Delete(strPath2)
+                                If Path.GetFileNameWithoutExtension(strPath2) = ftxt Then System.IO.File.Delete(strPath2)
                             Next
                         End If
                     End If

@@ -7,7 +7,7 @@ Imports Xunit
 Imports ZalsaLio.Core.Types.__ExternalSync
 
 ''' <summary>
-''' Supplier-invoice types 42 and 147 as the program holds them (the built program's MelroroSupplierinvoice), with a LocalServer
+''' Supplier-invoice types 25, 42 and 147 as the program holds them (the built program's MelroroSupplierinvoice), with a LocalServer
 ''' standing in for the central mail calls (api.asp at api_central).
 ''' </summary>
 <Collection("The program's module state")>
@@ -89,6 +89,27 @@ Public Class SupplierInvoiceMailTests
             connection.Open()
             Dim row = cmd.ExecuteReader() : row.Read()
             Assert.Equal({1, 0}, {CInt(row(0)), CInt(row(1))})
+        End Using
+    End Sub
+
+    ''' <summary>Type 25 stores each PDF of its pdf folder with the OCR text of its own file in the txt folder.</summary>
+    <Fact>
+    Public Sub Type25_StoresEachPdfWithItsOwnTextWhereOneNameExtendsAnother()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Dim root = Path.Combine(Path.GetTempPath(), "si" & company) & "/"
+        Directory.CreateDirectory(root & "pdf") : Directory.CreateDirectory(root & "txt")
+        File.WriteAllText(root & "pdf/a.pdf", "%PDF a") : File.WriteAllText(root & "pdf/ab.pdf", "%PDF ab")
+        File.WriteAllText(root & "txt/a.txt", "Faktura A") : File.WriteAllText(root & "txt/ab.txt", "Faktura AB")
+        conn2 = New SqlConnection(dsn) : conn2.Open()
+        conn3 = New SqlConnection(dsn) : conn3.Open()
+        __global__externalSyncConfig = New ExternalSyncConfig With {.Id = 7, .ResourceType = 25, .Company = company, .Parameter1 = root}
+        MelroroSupplierinvoice.syncHandlerSupplierinvoice()
+        Using connection As New SqlConnection(dsn), cmd As New SqlCommand($"select str_filename, str_ocrdata from supplierinvoice where int_company = {company} order by str_filename", connection)
+            connection.Open()
+            Dim rows As New List(Of String), reader = cmd.ExecuteReader()
+            While reader.Read() : rows.Add(reader(0) & "=" & reader(1)) : End While
+            Assert.Equal({"a.pdf=Faktura A", "ab.pdf=Faktura AB"}, rows)
         End Using
     End Sub
 
