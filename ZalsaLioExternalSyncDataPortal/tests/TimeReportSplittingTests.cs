@@ -53,6 +53,35 @@ namespace ZalsaLio.ExternalSync.DataPortal.Tests
         }
 
         [Fact]
+        public void AReportThatNoTargetTakesBecauseOverheadSplittingIsOffStaysUnsplit()
+        {
+            Workorder source = Workorder.Create(1), a = Workorder.Create(1);
+            var report = new TimeReport { Status = 1, Split = 0 };
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
+            {
+                var split = db.TimeReportSplitting.Add(new EntityFramework.TimeReportSplitting { Name = "h076", Active = 1, OverheadSplitSetting = 0, SkipGeofencing = 1 });
+                db.Workorder.AddRange(new[] { source, a });
+                db.SaveChanges();
+                db.TimeReportSplittingLink.AddRange(new[] { (source, 0, 0), (a, 1, 100) }.Select(x =>
+                    new TimeReportSplittingLink { GroupId = split.Id, WorkorderId = x.Item1.Id, Type = x.Item2, PercentageShare = x.Item3 }));
+                db.GeoShapes.Add(new GeoShape { ResourceId = a.Id, Identifier = "h076", Created = DateTime.Now, Modified = DateTime.Now });
+                report.WorkorderId = source.Id;
+                db.TimeReport.Add(report);
+                db.SaveChanges();
+                db.timereport_line.Add(new timereport_line { int_timereport = report.Id, dec_quantity = 8, str_article_no = "h076" });
+                db.SaveChanges();
+            }
+
+            ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>().Create(new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 298 }).Run();
+
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
+            {
+                Assert.Empty(db.TimeReport.Where(x => x.SplitReference == report.Id).ToList());
+                Assert.Equal(0, db.TimeReport.Single(x => x.Id == report.Id).Split);
+            }
+        }
+
+        [Fact]
         public void AReportOfAnUntrackedResourceIsSplitOverAllTargetsWhenGeofencingIsOn()
         {
             var strategy = ProgramServices.Services.Value.GetRequiredService<IExternalSyncStrategy>(); // the program's start, geography included

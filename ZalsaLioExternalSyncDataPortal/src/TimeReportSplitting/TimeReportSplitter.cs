@@ -156,10 +156,10 @@ public class TimeReportSplitter : ITimeReportSplitter
                         CreateTimeReportLine(tuple.Id, targetTimeReportId, minimumChargeableQuantity);
                     }
                 }
-            }
 
-            // This runs once per target workorder, including those that received no lines.
-            _splittingService.SetSourceTimeReportAsSplit(_sourceTimeReport.TimeReportId);
+                // The source is marked as split once a target report holds its lines, as in CreateTimeReports.
+                _splittingService.SetSourceTimeReportAsSplit(_sourceTimeReport.TimeReportId);
+            }
         }
 
         return hasMatches;
