@@ -91,5 +91,25 @@ namespace ZalsaLio.ExternalSync.DataPortal.Tests
                 Assert.False(File.Exists(tag + ".kmz.zip") || File.Exists("doc.kml"));
             }
         }
+
+        [Fact]
+        public void AKmzHoldingIconsBesideItsKmlIsImportedAgainOnTheNextRun()
+        {
+            var (tag, workorder) = Workorder("Gate");
+            var ms = new MemoryStream();
+            using (var zip = new ZipArchive(ms, ZipArchiveMode.Create, true))
+            {
+                using (var w = new StreamWriter(zip.CreateEntry("doc.kml").Open()))
+                    w.Write("<kml xmlns=\"http://www.opengis.net/kml/2.2\"><Document><Placemark><name>Gate</name><Point><coordinates>18.05,59.05,0</coordinates></Point></Placemark></Document></kml>");
+                using (var w = new StreamWriter(zip.CreateEntry("images/icon-1.png").Open())) w.Write("png");
+            }
+            using (var api = new LocalServer(c => LocalServer.Reply(c, 200, ms.ToArray())))
+            {
+                var config = new ExternalSyncConfig { ResourceType = 297, Status = 1, Parameter1 = tag, Parameter2 = "kmz", Parameter4 = "name", Parameter5 = "workorder_zone", Parameter7 = api.Url + "zones.kmz", Parameter9 = "str_customtext30", Parameter10 = tag };
+                Assert.True(Run(config).Changes);
+                Assert.True(Run(config).Changes);
+                Assert.Equal("POINT (18.05 59.05)", Sql("select geo_shape.STAsText() from geoshape where int_resource = @p0 and str_identifier = 'Gate'", workorder));
+            }
+        }
     }
 }

@@ -19,7 +19,7 @@ namespace ZalsaLio.ExternalSync.DataPortal.FileManagers
 
         /// <summary>
         /// Only names ending in "zip" are extracted, and the check is case-sensitive. Any other
-        /// name except kml returns without doing anything.
+        /// name except kml returns without doing anything. Only the entry fileToExtract is written.
         /// </summary>
         public void Extract(string sourceFile, string fileToExtract, string targetFolder)
         {
@@ -30,8 +30,11 @@ namespace ZalsaLio.ExternalSync.DataPortal.FileManagers
 
             if (sourceFile.EndsWith("zip"))
             {
-                // This throws if a file to be extracted already exists in targetFolder.
-                ZipFile.ExtractToDirectory(sourceFile, targetFolder);
+                // A fileToExtract left in targetFolder by an earlier run is overwritten.
+                using (var archive = ZipFile.OpenRead(sourceFile))
+                {
+                    archive.GetEntry(fileToExtract).ExtractToFile(Path.Combine(targetFolder, fileToExtract), true);
+                }
             }
         }
 

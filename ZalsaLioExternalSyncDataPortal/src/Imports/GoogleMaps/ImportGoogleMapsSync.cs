@@ -44,7 +44,7 @@ namespace ZalsaLio.ExternalSync.DataPortal.Imports.GoogleMaps
             // A KMZ is a zip of its KML, doc.kml; a .kml is read as it is.
             if (_configuration.FileExtension == "kmz")
             {
-                _fileManager.Extract(fileName, "ldkf", Environment.CurrentDirectory);
+                _fileManager.Extract(fileName, "doc.kml", Environment.CurrentDirectory);
                 _fileManager.Delete(fileName);
                 fileName = "doc.kml";
             }
