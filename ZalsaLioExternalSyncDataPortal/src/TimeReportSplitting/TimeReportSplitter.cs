@@ -92,11 +92,13 @@ public class TimeReportSplitter : ITimeReportSplitter
         }
 
         LogHelper.LogInfo("Splitting time report lines without tracking.", _logger);
-        // If only some lines lack tracking, the distribution uses the targets already loaded. If
-        // every line lacks tracking, all target workorders of the group are fetched instead.
+        // If only some lines lack tracking, only those lines are distributed, over the targets
+        // already loaded. If every line lacks tracking, all target workorders of the group are
+        // fetched instead.
         if (linesWithoutTrackingQuantity.Count != processedLines.Count)
         {
-            return DistributeQuantities(_targetWorkorders, overheadDistribution);
+            return DistributeQuantities(_targetWorkorders, overheadDistribution,
+                linesWithoutTrackingQuantity.Select(line => line.SourceTimeReportLineId).ToHashSet());
         }
 
         return DistributeQuantitiesOverAllTargetWorkorders();
@@ -106,10 +108,10 @@ public class TimeReportSplitter : ITimeReportSplitter
     /// Splits each source line quantity by the normalised overhead shares and rounds each share up
     /// separately. For example, shares 0.6 and 0.4 of 8 with precision 0.25 give 4.8 → 5.0 and 3.2
     /// → 3.25, so the total can exceed the source. When overhead splitting is disabled, every share
-    /// is 0, nothing is created and the method returns false.
+    /// is 0, nothing is created and the method returns false. Given lineIds, only those lines are split.
     /// </summary>
     internal bool DistributeQuantities(List<ITargetWorkorderModelResult> targetWorkorders,
-        Dictionary<int, decimal> overheadDistribution)
+        Dictionary<int, decimal> overheadDistribution, HashSet<int>? lineIds = null)
     {
         _logger.LogInformation("DistributeQuantities()");
         var overhead = CalculateOverheadDistribution(overheadDistribution, overheadDistribution.Keys.ToHashSet());
@@ -118,7 +120,8 @@ public class TimeReportSplitter : ITimeReportSplitter
         {
             var quantitiesToDistribute = new List<(int Id, decimal Quantity)>();
             var lineQuantities = _splittingService
-                .GetQuantityForTimeReportLine(_sourceTimeReport.TimeReportId);
+                .GetQuantityForTimeReportLine(_sourceTimeReport.TimeReportId)
+                .Where(lineQuantity => lineIds == null || lineIds.Contains(lineQuantity.Id));
             foreach (var lineQuantity in lineQuantities)
             {
                 // Every targetWorkorder id is a key of overhead, because both come from the same
