@@ -1321,7 +1321,7 @@ Module MelroroSupplierinvoice
                         Try
                             Dim fs As System.IO.FileStream = New System.IO.FileStream(filePath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
                             Dim byteLen As Integer = Convert.ToInt32(fs.Length)
-                            ReDim binaryImageData(byteLen)
+                            ReDim binaryImageData(byteLen - 1)
                             fs.Read(binaryImageData, 0, byteLen)
                             fs.Close()
                         Catch ex As Exception

@@ -92,6 +92,25 @@ Public Class SupplierInvoiceMailTests
         End Using
     End Sub
 
+    ''' <summary>Type 65 stores a contract PDF with its own size, byte for byte.</summary>
+    <Fact>
+    Public Sub Type65_StoresTheContractWithTheFilesOwnSize()
+        dsn = Environment.GetEnvironmentVariable("MELRORO_TEST_SQL")
+        Dim company = New Random().Next(100000, Integer.MaxValue)
+        Dim root = Path.Combine(Path.GetTempPath(), "si" & company) & "/"
+        Directory.CreateDirectory(root & "in")
+        File.WriteAllText(root & $"in/1-{company}-7-c.pdf", "%PDF c") : File.WriteAllText(root & $"in/1-{company}-7-c.txt", "Avtal")
+        systemid = "1"
+        conn3 = New SqlConnection(dsn) : conn3.Open()
+        __global__externalSyncConfig = New ExternalSyncConfig With {.Id = 7, .ResourceType = 65, .Company = company,
+            .Parameter1 = root & "in/", .Parameter2 = root & "shared/", .Parameter6 = root & "archive/"}
+        MelroroSupplierinvoice.syncHandlerSupplierinvoice()
+        Using connection As New SqlConnection(dsn), cmd As New SqlCommand($"select int_filesize from contract where int_company = {company}", connection)
+            connection.Open()
+            Assert.Equal(6, CInt(cmd.ExecuteScalar()))
+        End Using
+    End Sub
+
     ''' <summary>Type 25 stores each PDF of its pdf folder with the OCR text of its own file in the txt folder.</summary>
     <Fact>
     Public Sub Type25_StoresEachPdfWithItsOwnTextWhereOneNameExtendsAnother()
