@@ -130,36 +130,7 @@ namespace ZalsaLio.ExternalSync.DataPortal.Tests
             int unit = new Random().Next(100000, int.MaxValue);
             Workorder source = Workorder.Create(1), a = Workorder.Create(1), b = Workorder.Create(1);
             var report = new TimeReport { Status = 1, Split = 0 };
-            var line = new timereport_line { dec_quantity = 1, dec_trackingquantity = 1, int_unit = unit, str_article_no = "h033g" };
-            var start = DateTime.Today.AddHours(12);
-            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
-            {
-                var property = db.object_property.FirstOrDefault(x => x.str_name == "article_unit") ?? db.object_property.Add(new object_property { str_name = "article_unit" });
-                var split = db.TimeReportSplitting.Add(new EntityFramework.TimeReportSplitting { Name = "h033g", Active = 1, OverheadSplitSetting = 1, SkipGeofencing = 0 });
-                db.Workorder.AddRange(new[] { source, a, b });
-                db.SaveChanges();
-                db.object_value.Add(new object_value { int_property = property.id, int_no = unit, str_name = "tim", str_parameter = "type=hours&precision=0,25" });
-                db.TimeReportSplittingLink.AddRange(new[] { (source, 0, 0), (a, 1, 50), (b, 1, 50) }.Select(x =>
-                    new TimeReportSplittingLink { GroupId = split.Id, WorkorderId = x.Item1.Id, Type = x.Item2, PercentageShare = x.Item3 }));
-                foreach (var (w, x) in new[] { (a, 18), (b, 19) })
-                    db.GeoShapes.Add(new GeoShape { ResourceId = w.Id, ResourceType = (int)ResourceType.WORKORDER, Identifier = "h033g", Created = DateTime.Now, Modified = DateTime.Now,
-                        GeographyShape = DbGeography.FromText($"POLYGON (({x} 59, {x}.1 59, {x}.1 59.1, {x} 59.1, {x} 59))") });
-                report.WorkorderId = source.Id;
-                db.TimeReport.Add(report);
-                db.SaveChanges();
-                line.int_timereport = report.Id;
-                db.timereport_line.Add(line);
-                db.SaveChanges();
-                var button = db.object_property.FirstOrDefault(x => x.str_name == "timereport_button") ?? db.object_property.Add(new object_property { str_name = "timereport_button" });
-                db.SaveChanges();
-                db.object_value.Add(new object_value { int_property = button.id, int_no = unit, str_name = "tid", str_parameter = "timehours" });
-                var track = db.tracking.Add(new tracking { int_resource = line.id, int_resourcetype = (int)ResourceType.TIMEREPORT, int_button = unit });
-                db.SaveChanges();
-                // 40 minutes in a's zone, then 20 minutes on the road (in no zone)
-                for (var m = 0; m <= 60; m += 10)
-                    db.gps.Add(new gps { int_resource = track.id, int_resourcetype = (int)ResourceType.TRACKING, time_timestamp = start.AddMinutes(m), dec_latitude = 59.05m, dec_longitude = m <= 40 ? 18.05m : 20m });
-                db.SaveChanges();
-            }
+            SeedTrackedReport("h033g", unit, source, a, b, report);
 
             var result = strategy.Create(new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 298 }).Run();
 
@@ -180,34 +151,7 @@ namespace ZalsaLio.ExternalSync.DataPortal.Tests
             int unit = new Random().Next(100000, int.MaxValue);
             Workorder source = Workorder.Create(1), a = Workorder.Create(1), b = Workorder.Create(1);
             var report = new TimeReport { Status = 1, Split = 0 };
-            var start = DateTime.Today.AddHours(12);
-            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
-            {
-                var property = db.object_property.FirstOrDefault(x => x.str_name == "article_unit") ?? db.object_property.Add(new object_property { str_name = "article_unit" });
-                var split = db.TimeReportSplitting.Add(new EntityFramework.TimeReportSplitting { Name = "h1mix", Active = 1, OverheadSplitSetting = 1, SkipGeofencing = 0 });
-                db.Workorder.AddRange(new[] { source, a, b });
-                db.SaveChanges();
-                db.object_value.Add(new object_value { int_property = property.id, int_no = unit, str_name = "tim", str_parameter = "type=hours&precision=0,25" });
-                db.TimeReportSplittingLink.AddRange(new[] { (source, 0, 0), (a, 1, 50), (b, 1, 50) }.Select(x =>
-                    new TimeReportSplittingLink { GroupId = split.Id, WorkorderId = x.Item1.Id, Type = x.Item2, PercentageShare = x.Item3 }));
-                foreach (var (w, x) in new[] { (a, 18), (b, 19) })
-                    db.GeoShapes.Add(new GeoShape { ResourceId = w.Id, ResourceType = (int)ResourceType.WORKORDER, Identifier = "h1mix", Created = DateTime.Now, Modified = DateTime.Now,
-                        GeographyShape = DbGeography.FromText($"POLYGON (({x} 59, {x}.1 59, {x}.1 59.1, {x} 59.1, {x} 59))") });
-                report.WorkorderId = source.Id;
-                db.TimeReport.Add(report);
-                db.SaveChanges();
-                // a tracked line (40 minutes in a's zone, 20 on the road) and a line of 2 hours without tracking
-                var tracked = db.timereport_line.Add(new timereport_line { int_timereport = report.Id, dec_quantity = 1, dec_trackingquantity = 1, int_unit = unit, str_article_no = "h1mix" });
-                db.timereport_line.Add(new timereport_line { int_timereport = report.Id, dec_quantity = 2, int_unit = unit, str_article_no = "h1mix" });
-                var button = db.object_property.FirstOrDefault(x => x.str_name == "timereport_button") ?? db.object_property.Add(new object_property { str_name = "timereport_button" });
-                db.SaveChanges();
-                db.object_value.Add(new object_value { int_property = button.id, int_no = unit, str_name = "tid", str_parameter = "timehours" });
-                var track = db.tracking.Add(new tracking { int_resource = tracked.id, int_resourcetype = (int)ResourceType.TIMEREPORT, int_button = unit });
-                db.SaveChanges();
-                for (var m = 0; m <= 60; m += 10)
-                    db.gps.Add(new gps { int_resource = track.id, int_resourcetype = (int)ResourceType.TRACKING, time_timestamp = start.AddMinutes(m), dec_latitude = 59.05m, dec_longitude = m <= 40 ? 18.05m : 20m });
-                db.SaveChanges();
-            }
+            SeedTrackedReport("h1mix", unit, source, a, b, report, 2);
 
             strategy.Create(new Core.Types.__ExternalSync.ExternalSyncConfig { ResourceType = 298 }).Run();
 
@@ -217,6 +161,44 @@ namespace ZalsaLio.ExternalSync.DataPortal.Tests
                 var lines = db.TimeReport.Where(x => x.SplitReference == report.Id).Join(db.timereport_line, t => t.Id, l => l.int_timereport, (t, l) => new { t.WorkorderId, l.dec_quantity }).ToList();
                 Assert.Equal(new[] { $"{a.Id} 1.00", $"{a.Id} 1.00", $"{a.Id} 1.00", $"{b.Id} 1.00" },
                     lines.OrderBy(x => x.WorkorderId).ThenBy(x => x.dec_quantity).Select(x => $"{x.WorkorderId} {x.dec_quantity}"));
+            }
+        }
+
+        /// <summary>A group of the source and two targets (50/50, zones side by side) and a report on the source holding
+        /// one tracked hour (40 minutes in a's zone, then 20 on the road) and the untracked lines given.</summary>
+        private static void SeedTrackedReport(string name, int unit, Workorder source, Workorder a, Workorder b, TimeReport report, params decimal[] untrackedQuantities)
+        {
+            var line = new timereport_line { dec_quantity = 1, dec_trackingquantity = 1, int_unit = unit, str_article_no = name };
+            var start = DateTime.Today.AddHours(12);
+            using (var db = Entities.ConnectToSqlServer(ProgramServices.Dsn))
+            {
+                var property = db.object_property.FirstOrDefault(x => x.str_name == "article_unit") ?? db.object_property.Add(new object_property { str_name = "article_unit" });
+                var split = db.TimeReportSplitting.Add(new EntityFramework.TimeReportSplitting { Name = name, Active = 1, OverheadSplitSetting = 1, SkipGeofencing = 0 });
+                db.Workorder.AddRange(new[] { source, a, b });
+                db.SaveChanges();
+                db.object_value.Add(new object_value { int_property = property.id, int_no = unit, str_name = "tim", str_parameter = "type=hours&precision=0,25" });
+                db.TimeReportSplittingLink.AddRange(new[] { (source, 0, 0), (a, 1, 50), (b, 1, 50) }.Select(x =>
+                    new TimeReportSplittingLink { GroupId = split.Id, WorkorderId = x.Item1.Id, Type = x.Item2, PercentageShare = x.Item3 }));
+                foreach (var (w, x) in new[] { (a, 18), (b, 19) })
+                    db.GeoShapes.Add(new GeoShape { ResourceId = w.Id, ResourceType = (int)ResourceType.WORKORDER, Identifier = name, Created = DateTime.Now, Modified = DateTime.Now,
+                        GeographyShape = DbGeography.FromText($"POLYGON (({x} 59, {x}.1 59, {x}.1 59.1, {x} 59.1, {x} 59))") });
+                report.WorkorderId = source.Id;
+                db.TimeReport.Add(report);
+                db.SaveChanges();
+                line.int_timereport = report.Id;
+                db.timereport_line.Add(line);
+                foreach (var quantity in untrackedQuantities)
+                    db.timereport_line.Add(new timereport_line { int_timereport = report.Id, dec_quantity = quantity, int_unit = unit, str_article_no = name });
+                db.SaveChanges();
+                var button = db.object_property.FirstOrDefault(x => x.str_name == "timereport_button") ?? db.object_property.Add(new object_property { str_name = "timereport_button" });
+                db.SaveChanges();
+                db.object_value.Add(new object_value { int_property = button.id, int_no = unit, str_name = "tid", str_parameter = "timehours" });
+                var track = db.tracking.Add(new tracking { int_resource = line.id, int_resourcetype = (int)ResourceType.TIMEREPORT, int_button = unit });
+                db.SaveChanges();
+                // 40 minutes in a's zone, then 20 minutes on the road (in no zone)
+                for (var m = 0; m <= 60; m += 10)
+                    db.gps.Add(new gps { int_resource = track.id, int_resourcetype = (int)ResourceType.TRACKING, time_timestamp = start.AddMinutes(m), dec_latitude = 59.05m, dec_longitude = m <= 40 ? 18.05m : 20m });
+                db.SaveChanges();
             }
         }
 
